@@ -1,0 +1,72 @@
+Imports Microsoft.Win32
+
+Public Module AppUtils
+
+
+    ''' <summary>
+    ''' Nothing and DBNull both give an empty string; any other value is trimmed and upper-cased
+    ''' with current culture rules.
+    ''' </summary>
+    Public Function SafeToUpper(ByVal obj As Object) As Object
+        If obj Is Nothing OrElse IsDBNull(obj) Then
+            Return ""
+        Else
+            Return obj.ToString().Trim().ToUpper()
+        End If
+    End Function
+
+
+    Public Function GetRegistryTagWeight(tagCode As Integer) As Decimal
+        ' Key: SOFTWARE\TalneRa\Tagwts
+        ' ValueName: TagWt_{tagCode}
+
+        ' 1. Check HKEY_LOCAL_MACHINE
+        Try
+            ' The machine-wide value wins over the per-user one. A missing key, a missing
+            ' value, a read error or a value Convert.ToDecimal rejects falls through to the
+            ' next step, ending at 0.05.
+            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\TalneRa\Tagwts", False)
+                If key IsNot Nothing Then
+                    Dim val = key.GetValue("TagWt_" & tagCode)
+                    If val IsNot Nothing Then
+                        Return Convert.ToDecimal(val)
+                    End If
+                End If
+            End Using
+        Catch ex As Exception
+            ' Ignore errors and try CurrentUser or default
+        End Try
+
+        ' 2. Fallback: Check HKEY_CURRENT_USER
+        Try
+            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\TalneRa\Tagwts", False)
+                If key IsNot Nothing Then
+                    Dim val = key.GetValue("TagWt_" & tagCode)
+                    If val IsNot Nothing Then
+                        Return Convert.ToDecimal(val)
+                    End If
+                End If
+            End Using
+        Catch ex As Exception
+        End Try
+
+        ' 3. Return Default if not found in either location
+        Return 0.05D
+    End Function
+
+    Public Sub SaveRegistryTagWeight(tagCode As Integer, weight As Decimal)
+        RegistryHelper.WriteValue("Tagwts", "TagWt_" & tagCode, weight)
+    End Sub
+
+    Public Function IsPreventDuplicateBarcodeAcrossTrials() As Boolean
+        Dim val = RegistryHelper.ReadValue("PosBarcode", "PreventDuplicateBarcodeAcrossTrials", "True")
+        Dim intVal As Integer
+        ' Integer text is tried first, so "0" is False and any other whole number is True.
+        ' "True" or "False" come next, and any other text counts as True.
+        If Integer.TryParse(val, intVal) Then Return intVal <> 0
+        Dim boolVal As Boolean
+        If Boolean.TryParse(val, boolVal) Then Return boolVal
+        Return True
+    End Function
+
+End Module

@@ -1,0 +1,19 @@
+Imports System.Windows
+Imports System.Windows.Input
+
+Public Class BaseProcessView
+    ''' <summary>
+    ''' Enter moves focus to the next control like Tab, except on a button, where it is left to
+    ''' press the button.
+    ''' </summary>
+    Private Sub Form_PreviewKeyDown(sender As Object, e As Input.KeyEventArgs)
+        If e.Key = Key.Enter Then
+            Dim focusedElement = TryCast(Keyboard.FocusedElement, UIElement)
+            If focusedElement IsNot Nothing AndAlso Not TypeOf focusedElement Is Controls.Button Then
+                Dim request = New TraversalRequest(FocusNavigationDirection.Next)
+                focusedElement.MoveFocus(request)
+                e.Handled = True
+            End If
+        End If
+    End Sub
+End Class

@@ -1,0 +1,6 @@
+Imports System.Windows.Controls
+
+Partial Public Class CounterSalesView
+    Inherits UserControl
+
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' Code-behind for ManualEInvoiceView. The XAML declares an empty user control.
+''' </summary>
+Public Class ManualEInvoiceView
+End Class

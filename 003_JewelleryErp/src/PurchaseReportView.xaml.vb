@@ -1,0 +1,4 @@
+Imports System.Windows.Controls
+Partial Public Class PurchaseReportView : Inherits UserControl
+
+End Class

@@ -1,0 +1,6 @@
+Imports System.Windows.Controls
+
+Public Partial Class SalesReportView
+    Inherits UserControl
+
+End Class

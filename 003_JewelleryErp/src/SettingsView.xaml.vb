@@ -1,0 +1,6 @@
+''' <summary>
+''' This view has no code-behind logic.
+''' </summary>
+Public Class SettingsView
+
+End Class
