@@ -3,6 +3,9 @@ Imports System.Xml
 Imports System.IO
 Imports System.Data
 Imports System.IO.Compression
+Imports System.Text.Encodings.Web
+Imports System.Text.Json
+Imports System.Text.Json.Serialization
 
 
 Public Class Utilities
@@ -291,5 +294,81 @@ Public Class Utilities
         Return rt
     End Function
 
+#Region "Json"
+
+    Private Shared ReadOnly JsonOptions As New JsonSerializerOptions With {
+        .Encoder = JavaScriptEncoder.UnsafeRelaxedJsonEscaping,
+        .ReferenceHandler = ReferenceHandler.IgnoreCycles,
+        .NumberHandling = JsonNumberHandling.AllowNamedFloatingPointLiterals
+    }
+
+    ''' <summary>
+    ''' Serializes a value to plain JSON, keeping property and key names as written.
+    ''' </summary>
+    Public Shared Function SerializeJson(value As Object) As String
+        value = ToPlain(value)
+        If value Is Nothing Then Return "null"
+        Return JsonSerializer.Serialize(value, value.GetType(), JsonOptions)
+    End Function
+
+    ''' <summary>DBNull becomes null and a table an array of row objects, inside dictionaries too.</summary>
+    Private Shared Function ToPlain(value As Object) As Object
+        If TypeOf value Is DBNull Then Return Nothing
+        If TypeOf value Is DataTable Then
+            Dim dt = DirectCast(value, DataTable)
+            Return dt.Rows.Cast(Of DataRow)().Select(Function(r) dt.Columns.Cast(Of DataColumn)().ToDictionary(Function(c) c.ColumnName, Function(c) ToPlain(r(c)))).ToList()
+        End If
+        If TypeOf value Is IDictionary(Of String, Object) Then
+            Return DirectCast(value, IDictionary(Of String, Object)).ToDictionary(Function(kv) kv.Key, Function(kv) ToPlain(kv.Value))
+        End If
+        Return value
+    End Function
+
+    ''' <summary>
+    ''' Reads a JSON object into a dictionary: nested objects become dictionaries, arrays lists,
+    ''' numbers Long or Decimal, and null Nothing. Returns Nothing when the text is not an object.
+    ''' </summary>
+    Public Shared Function DeserializeJsonToDict(json As String) As Dictionary(Of String, Object)
+        Using doc = JsonDocument.Parse(json)
+            Return TryCast(ToValue(doc.RootElement), Dictionary(Of String, Object))
+        End Using
+    End Function
+
+    Private Shared Function ToValue(el As JsonElement) As Object
+        Select Case el.ValueKind
+            Case JsonValueKind.Object
+                Dim dict As New Dictionary(Of String, Object)
+                For Each p In el.EnumerateObject()
+                    dict(p.Name) = ToValue(p.Value)
+                Next
+                Return dict
+            Case JsonValueKind.Array
+                Return el.EnumerateArray().Select(Function(e) ToValue(e)).ToList()
+            Case JsonValueKind.String
+                Return el.GetString()
+            Case JsonValueKind.Number
+                Dim l As Long
+                If el.TryGetInt64(l) Then Return l
+                Dim d As Decimal
+                If el.TryGetDecimal(d) Then Return d
+                Return el.GetDouble()
+            Case JsonValueKind.True
+                Return True
+            Case JsonValueKind.False
+                Return False
+            Case Else
+                Return Nothing
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' Converts a data set to a JSON object holding one array of row objects per table, keyed by
+    ''' the table name.
+    ''' </summary>
+    Public Shared Function CnvDataSetToJson(ds As DataSet) As String
+        Return SerializeJson(ds.Tables.Cast(Of DataTable)().ToDictionary(Function(dt) dt.TableName, Function(dt) CObj(dt)))
+    End Function
+
+#End Region
 
 End Class
