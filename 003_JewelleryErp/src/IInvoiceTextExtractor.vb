@@ -2,6 +2,13 @@ Imports System.IO
 Imports System.Text
 
 ''' <summary>
+''' Reads the text of an invoice file (PDF or scanned image) for the invoice parser.
+''' </summary>
+Public Interface IInvoiceTextExtractor
+    Function ExtractTextAsync(filePath As String) As Task(Of String)
+End Interface
+
+''' <summary>
 ''' The file is never opened. One of two fixed texts is chosen from the file name alone.
 ''' </summary>
 Public Class PdfTextExtractor
