@@ -251,10 +251,10 @@ Public Class BillPrintoutsViewModel
             doc.Open()
 
             ' Elegant font definitions
-            Dim titleFont As New Font(Font.FontFamily.HELVETICA, 16, Font.BOLD, BaseColor.DARK_GRAY)
-            Dim sectionFont As New Font(Font.FontFamily.HELVETICA, 11, Font.BOLD, BaseColor.BLACK)
-            Dim normalFont As New Font(Font.FontFamily.HELVETICA, 10, Font.NORMAL, BaseColor.BLACK)
-            Dim italicFont As New Font(Font.FontFamily.HELVETICA, 9, Font.ITALIC, BaseColor.GRAY)
+            Dim titleFont As New Font(Font.HELVETICA, 16, Font.BOLD, BaseColor.DarkGray)
+            Dim sectionFont As New Font(Font.HELVETICA, 11, Font.BOLD, BaseColor.BLACK)
+            Dim normalFont As New Font(Font.HELVETICA, 10, Font.NORMAL, BaseColor.BLACK)
+            Dim italicFont As New Font(Font.HELVETICA, 9, Font.ITALIC, BaseColor.GRAY)
 
             ' Header
             Dim header As New Paragraph(compName.ToUpper(), titleFont) With {
@@ -305,7 +305,7 @@ Public Class BillPrintoutsViewModel
             ' The table fills cells row by row, so these six cells make the header row.
             For Each headerText In {"Sl", "Description", "Purity", "Weight", "Rate", "Amount"}
                 Dim hCell As New PdfPCell(New Phrase(headerText, sectionFont)) With {
-                    .BackgroundColor = BaseColor.LIGHT_GRAY,
+                    .BackgroundColor = BaseColor.LightGray,
                     .Padding = 4
                 }
                 itemTable.AddCell(hCell)

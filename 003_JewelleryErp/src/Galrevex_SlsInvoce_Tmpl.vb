@@ -826,7 +826,7 @@ Public Class Galrevex_SlsInvoce_Tmpl
             Dim gstBlockBodyTCell As New PdfPCell(gstBlockBodyCell)
             ' Border 15 draws all four sides (top 1, bottom 2, left 4, right 8).
             gstBlockBodyTCell.Border = 15
-            gstBlockBodyTCell.BorderColor = BaseColor.LIGHT_GRAY
+            gstBlockBodyTCell.BorderColor = BaseColor.LightGray
             gstBlockBodyTCell.PaddingTop = 4
             gstBlockBodyTCell.PaddingBottom = 4
             gstBlockBodyTCell.PaddingLeft = 4
@@ -873,7 +873,7 @@ Public Class Galrevex_SlsInvoce_Tmpl
             Dim leftBlockBodyCell1 As New PdfPCell()
             leftBlockBodyCell1.Border = If(hasBankInfo, 15, 0)
             leftBlockBodyCell1.BorderWidth = 0.5F
-            leftBlockBodyCell1.BorderColor = BaseColor.LIGHT_GRAY
+            leftBlockBodyCell1.BorderColor = BaseColor.LightGray
             leftBlockBodyCell1.PaddingTop = 3
             leftBlockBodyCell1.PaddingBottom = 4
             leftBlockBodyCell1.PaddingLeft = 4
@@ -1064,7 +1064,7 @@ Public Class Galrevex_SlsInvoce_Tmpl
             disclaimerTable.SpacingBefore = 2
             disclaimerTable.SpacingAfter = 3
             Dim disclaimerText As String = "This is a computer generated invoice and does not require original signature"
-            Dim discriptionFonts As New Font(baseFont, 8, 0, BaseColor.DARK_GRAY)
+            Dim discriptionFonts As New Font(baseFont, 8, 0, BaseColor.DarkGray)
             Dim disclaimerCell As PdfPCell = PhraseCell(New Phrase(disclaimerText, discriptionFonts), Element.ALIGN_CENTER)
             disclaimerTable.AddCell(disclaimerCell)
             disclaimerTable.WriteSelectedRows(0, -1, 40, doc.Top - 779 + logoYOffset, writer.DirectContent)
@@ -1077,7 +1077,7 @@ Public Class Galrevex_SlsInvoce_Tmpl
             DrawLine(writer, 40, doc.Top - 572 + logoYOffset, doc.PageSize.Width - 40, doc.Top - 572 + logoYOffset, BaseColor.GRAY)   ' after total, before tax summary
             ' This line sits 2pt above the signature table, which is written at doc.Top - 700.
             DrawLine(writer, 40, doc.Top - 698 + logoYOffset, doc.PageSize.Width - 40, doc.Top - 698 + logoYOffset, BaseColor.BLACK) ' before sig
-            DrawLine(writer, 40, doc.Top - 775 + logoYOffset, doc.PageSize.Width - 40, doc.Top - 775 + logoYOffset, BaseColor.LIGHT_GRAY)
+            DrawLine(writer, 40, doc.Top - 775 + logoYOffset, doc.PageSize.Width - 40, doc.Top - 775 + logoYOffset, BaseColor.LightGray)
             doc.Close()
         End Using
     End Sub

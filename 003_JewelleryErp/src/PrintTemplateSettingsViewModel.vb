@@ -339,7 +339,7 @@ Partial Public Class PrintTemplateSettingsViewModel
             If tmpl.GeneratePdf(pdfPath, info) Then
                 ' UseShellExecute must be True on .NET to open the PDF with its associated
                 ' viewer. Without it, Process.Start tries to run the file as an executable.
-                Diagnostics.Process.Start(New ProcessStartInfo With {
+                System.Diagnostics.Process.Start(New ProcessStartInfo With {
                     .FileName = pdfPath,
                     .UseShellExecute = True
                 })

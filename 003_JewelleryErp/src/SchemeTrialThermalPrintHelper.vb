@@ -46,12 +46,12 @@ Public Module SchemeTrialThermalPrintHelper
                 PdfWriter.GetInstance(doc, stream)
                 doc.Open()
 
-                Dim shopFont As New Font(Font.FontFamily.HELVETICA, 11.0F, Font.BOLD, BaseColor.BLACK)
-                Dim branchFont As New Font(Font.FontFamily.HELVETICA, 8.0F, Font.NORMAL, BaseColor.DARK_GRAY)
-                Dim titleFont As New Font(Font.FontFamily.HELVETICA, 8.5F, Font.BOLD, BaseColor.BLACK)
-                Dim trialNoFont As New Font(Font.FontFamily.HELVETICA, 13.0F, Font.BOLD, BaseColor.BLACK)
-                Dim smallFont As New Font(Font.FontFamily.HELVETICA, 8.0F, Font.NORMAL, BaseColor.BLACK)
-                Dim tinyFont As New Font(Font.FontFamily.HELVETICA, 7.5F, Font.NORMAL, BaseColor.GRAY)
+                Dim shopFont As New Font(Font.HELVETICA, 11.0F, Font.BOLD, BaseColor.BLACK)
+                Dim branchFont As New Font(Font.HELVETICA, 8.0F, Font.NORMAL, BaseColor.DarkGray)
+                Dim titleFont As New Font(Font.HELVETICA, 8.5F, Font.BOLD, BaseColor.BLACK)
+                Dim trialNoFont As New Font(Font.HELVETICA, 13.0F, Font.BOLD, BaseColor.BLACK)
+                Dim smallFont As New Font(Font.HELVETICA, 8.0F, Font.NORMAL, BaseColor.BLACK)
+                Dim tinyFont As New Font(Font.HELVETICA, 7.5F, Font.NORMAL, BaseColor.GRAY)
 
                 ' Shop name
                 Dim shopPara As New Paragraph("SUNRISE GEMS & JEWELS", shopFont) With {.Alignment = Element.ALIGN_CENTER}

@@ -561,7 +561,7 @@ Public Class Selnelio_BillSpy_Tmpl
             Dim bankBorderCell As PdfPCell = New PdfPCell()
             bankBorderCell.Border = If(hasBank, Rectangle.BOX, Rectangle.NO_BORDER)
             bankBorderCell.BorderWidth = 0.5F
-            bankBorderCell.BorderColor = BaseColor.LIGHT_GRAY
+            bankBorderCell.BorderColor = BaseColor.LightGray
             bankBorderCell.PaddingTop = 3
             bankBorderCell.PaddingBottom = 4
             bankBorderCell.PaddingLeft = 4
@@ -752,7 +752,7 @@ Public Class Selnelio_BillSpy_Tmpl
             footerNotice_table.SpacingBefore = 2
             footerNotice_table.SpacingAfter = 3
 
-            Dim footerNotice As Font = New Font(bf, 8, Font.NORMAL, BaseColor.DARK_GRAY)
+            Dim footerNotice As Font = New Font(bf, 8, Font.NORMAL, BaseColor.DarkGray)
             Dim footerNoticeTxt As PdfPCell = PhraseCell(New Phrase("This is a computer generated invoice and does not require original signature", footerNotice), Element.ALIGN_CENTER)
             footerNotice_table.AddCell(footerNoticeTxt)
             Dim posFootNotice As Single = document.Top - 779 + deltaT
@@ -770,7 +770,7 @@ Public Class Selnelio_BillSpy_Tmpl
             DrawLine(writer, 40, document.Top - 551 + deltaT, document.PageSize.Width - 40, document.Top - 551 + deltaT, BaseColor.GRAY)
             DrawLine(writer, 40, document.Top - 572 + deltaT, document.PageSize.Width - 40, document.Top - 572 + deltaT, BaseColor.GRAY)
             DrawLine(writer, 40, document.Top - 698 + deltaT, document.PageSize.Width - 40, document.Top - 698 + deltaT, BaseColor.BLACK)
-            DrawLine(writer, 40, document.Top - 775 + deltaT, document.PageSize.Width - 40, document.Top - 775 + deltaT, BaseColor.LIGHT_GRAY)
+            DrawLine(writer, 40, document.Top - 775 + deltaT, document.PageSize.Width - 40, document.Top - 775 + deltaT, BaseColor.LightGray)
 
             ' Close Document
             document.Close()

@@ -904,7 +904,7 @@ Public Class Selnelio_IssVoc_Tmpl
             footerTable.LockedWidth = True
             footerTable.SpacingBefore = 2
             footerTable.SpacingAfter = 3
-            Dim fnttComp As New iTextSharp.text.Font(bfBase, 8, iTextSharp.text.Font.NORMAL, BaseColor.DARK_GRAY)
+            Dim fnttComp As New iTextSharp.text.Font(bfBase, 8, iTextSharp.text.Font.NORMAL, BaseColor.DarkGray)
             Dim cFootr As PdfPCell = PhraseCell(New Phrase("This is a computer generated delivery challan and does not require original signature", fnttComp), Element.ALIGN_CENTER)
             footerTable.AddCell(cFootr)
             Dim start8 As Single = doc.Top - 779 + fSize
@@ -917,7 +917,7 @@ Public Class Selnelio_IssVoc_Tmpl
             DrawLine(writer, 40, doc.Top - 551 + fSize, doc.PageSize.Width - 40, doc.Top - 551 + fSize, BaseColor.GRAY)
             DrawLine(writer, 40, doc.Top - 572 + fSize, doc.PageSize.Width - 40, doc.Top - 572 + fSize, BaseColor.GRAY)
             DrawLine(writer, 40, doc.Top - 698 + fSize, doc.PageSize.Width - 40, doc.Top - 698 + fSize, BaseColor.GRAY)
-            DrawLine(writer, 40, doc.Top - 775 + fSize, doc.PageSize.Width - 40, doc.Top - 775 + fSize, BaseColor.LIGHT_GRAY)
+            DrawLine(writer, 40, doc.Top - 775 + fSize, doc.PageSize.Width - 40, doc.Top - 775 + fSize, BaseColor.LightGray)
             doc.Close()
         End Using
     End Sub

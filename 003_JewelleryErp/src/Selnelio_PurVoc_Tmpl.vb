@@ -196,8 +196,8 @@ Public Class Selnelio_PurVoc_Tmpl
         Try
             Dim bNo = header.TranNo & "-" & header.BillNo
             ' The QR code encodes TranNo-BillNo, the same text printed beneath it.
-            Dim qrCode As New BarcodeQRCode(bNo, 1, 1, Nothing)
-            Dim qrImage As iTextSharp.text.Image = qrCode.GetImage()
+            Dim qrCode As New QRCoder.PngByteQRCode(New QRCoder.QRCodeGenerator().CreateQrCode(bNo, QRCoder.QRCodeGenerator.ECCLevel.L))
+            Dim qrImage As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(qrCode.GetGraphic(20))
             ' The QR image is forced to a 55pt square whatever its module count.
             qrImage.ScaleAbsolute(55.0F, 55.0F) : qrImage.Alignment = Element.ALIGN_RIGHT
             Dim cQRCode = New PdfPCell() With {.Border = PdfPCell.NO_BORDER, .HorizontalAlignment = PdfPCell.ALIGN_RIGHT, .PaddingRight = 0.0F, .PaddingBottom = 2.0F}

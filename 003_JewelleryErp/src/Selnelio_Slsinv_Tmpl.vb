@@ -935,7 +935,7 @@ Public Class Selnelio_Slsinv_Tmpl
 
             rI = New PdfPCell(tempGstTable)
             rI.Border = Rectangle.BOX
-            rI.BorderColor = BaseColor.LIGHT_GRAY
+            rI.BorderColor = BaseColor.LightGray
             rI.PaddingTop = 4
             rI.PaddingBottom = 4
             rI.PaddingLeft = 4
@@ -1000,7 +1000,7 @@ Public Class Selnelio_Slsinv_Tmpl
             ' The box is drawn only when there is at least one bank field to show.
             leftMerge.Border = If(isCompHasAccDet, Rectangle.BOX, 0)
             leftMerge.BorderWidth = 0.5F
-            leftMerge.BorderColor = BaseColor.LIGHT_GRAY
+            leftMerge.BorderColor = BaseColor.LightGray
             leftMerge.PaddingTop = 3.0F
             leftMerge.PaddingBottom = 4.0F
             leftMerge.PaddingLeft = 4.0F
@@ -1224,7 +1224,7 @@ Public Class Selnelio_Slsinv_Tmpl
             billDateTable.SpacingAfter = 3
 
 
-            Dim footFont As New Font(baseFont, 8, Font.NORMAL, BaseColor.DARK_GRAY)
+            Dim footFont As New Font(baseFont, 8, Font.NORMAL, BaseColor.DarkGray)
 
             Dim cellBillDate = PhraseCell(New Phrase("This is a computer generated invoice and does not require original signature", footFont), 1)
 
@@ -1243,7 +1243,7 @@ Public Class Selnelio_Slsinv_Tmpl
 
             DrawLine(writer, 40, doc.Top - 698 + subTotalCustome, doc.PageSize.Width - 40, doc.Top - 698 + subTotalCustome, BaseColor.BLACK) ' Line
 
-            DrawLine(writer, 40, doc.Top - 775 + subTotalCustome, doc.PageSize.Width - 40, doc.Top - 775 + subTotalCustome, BaseColor.LIGHT_GRAY) ' Line
+            DrawLine(writer, 40, doc.Top - 775 + subTotalCustome, doc.PageSize.Width - 40, doc.Top - 775 + subTotalCustome, BaseColor.LightGray) ' Line
 
             ' ── Close ──
             doc.Close()

@@ -575,14 +575,14 @@ Public Class StockRegisterPdf
         labelCell.VerticalAlignment = 5 ' Middle
         labelCell.Padding = 3
         labelCell.MinimumHeight = 18
-        labelCell.BorderColor = BaseColor.LIGHT_GRAY
+        labelCell.BorderColor = BaseColor.LightGray
         table.AddCell(labelCell)
 
         ' Gross weight cell
         Dim grossCell As New PdfPCell(New Phrase(gross.ToString("F3"), cellFont))
         grossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         grossCell.VerticalAlignment = 5
-        grossCell.BorderColor = BaseColor.LIGHT_GRAY
+        grossCell.BorderColor = BaseColor.LightGray
         grossCell.Padding = 3
         grossCell.MinimumHeight = 18
         table.AddCell(grossCell)
@@ -592,7 +592,7 @@ Public Class StockRegisterPdf
             Dim stwtCell As New PdfPCell(New Phrase(stwt.ToString("F3"), cellFont))
             stwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             stwtCell.VerticalAlignment = 5
-            stwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            stwtCell.BorderColor = BaseColor.LightGray
             stwtCell.Padding = 3
             stwtCell.MinimumHeight = 18
             table.AddCell(stwtCell)
@@ -601,14 +601,14 @@ Public Class StockRegisterPdf
             Dim dctCell As New PdfPCell(New Phrase(dct.ToString("F3"), cellFont))
             dctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             dctCell.VerticalAlignment = 5
-            dctCell.BorderColor = BaseColor.LIGHT_GRAY
+            dctCell.BorderColor = BaseColor.LightGray
             dctCell.Padding = 3
             dctCell.MinimumHeight = 18
             table.AddCell(dctCell)
         End If
         If hasAddWeight Then
             Dim addWtCellOp As New PdfPCell(New Phrase("", cellFont))
-            addWtCellOp.BorderColor = BaseColor.LIGHT_GRAY
+            addWtCellOp.BorderColor = BaseColor.LightGray
             addWtCellOp.Padding = 3
             addWtCellOp.MinimumHeight = 18
             table.AddCell(addWtCellOp)
@@ -618,7 +618,7 @@ Public Class StockRegisterPdf
         Dim netCell As New PdfPCell(New Phrase(net.ToString("F3"), cellFont))
         netCell.HorizontalAlignment = Element.ALIGN_RIGHT
         netCell.VerticalAlignment = 5
-        netCell.BorderColor = BaseColor.LIGHT_GRAY
+        netCell.BorderColor = BaseColor.LightGray
         netCell.Padding = 3
         netCell.MinimumHeight = 18
         table.AddCell(netCell)
@@ -639,14 +639,14 @@ Public Class StockRegisterPdf
         labelCell.VerticalAlignment = 5
         labelCell.Padding = 3
         labelCell.MinimumHeight = 18
-        labelCell.BorderColor = BaseColor.LIGHT_GRAY
+        labelCell.BorderColor = BaseColor.LightGray
         table.AddCell(labelCell)
 
         ' Gross weight cell
         Dim grossCell As New PdfPCell(New Phrase(gross.ToString("F3"), cellFont))
         grossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         grossCell.VerticalAlignment = 5
-        grossCell.BorderColor = BaseColor.LIGHT_GRAY
+        grossCell.BorderColor = BaseColor.LightGray
         grossCell.Padding = 3
         grossCell.MinimumHeight = 18
         table.AddCell(grossCell)
@@ -656,7 +656,7 @@ Public Class StockRegisterPdf
             Dim stwtCell As New PdfPCell(New Phrase(stwt.ToString("F3"), cellFont))
             stwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             stwtCell.VerticalAlignment = 5
-            stwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            stwtCell.BorderColor = BaseColor.LightGray
             stwtCell.Padding = 3
             stwtCell.MinimumHeight = 18
             table.AddCell(stwtCell)
@@ -665,7 +665,7 @@ Public Class StockRegisterPdf
             Dim dctCell As New PdfPCell(New Phrase(dct.ToString("F3"), cellFont))
             dctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             dctCell.VerticalAlignment = 5
-            dctCell.BorderColor = BaseColor.LIGHT_GRAY
+            dctCell.BorderColor = BaseColor.LightGray
             dctCell.Padding = 3
             dctCell.MinimumHeight = 18
             table.AddCell(dctCell)
@@ -673,7 +673,7 @@ Public Class StockRegisterPdf
 
         If hasAddWeight Then
             Dim addWtCellBf As New PdfPCell(New Phrase("", cellFont))
-            addWtCellBf.BorderColor = BaseColor.LIGHT_GRAY
+            addWtCellBf.BorderColor = BaseColor.LightGray
             addWtCellBf.Padding = 3
             addWtCellBf.MinimumHeight = 18
             table.AddCell(addWtCellBf)
@@ -683,7 +683,7 @@ Public Class StockRegisterPdf
         Dim netCell As New PdfPCell(New Phrase(net.ToString("F3"), cellFont))
         netCell.HorizontalAlignment = Element.ALIGN_RIGHT
         netCell.VerticalAlignment = 5
-        netCell.BorderColor = BaseColor.LIGHT_GRAY
+        netCell.BorderColor = BaseColor.LightGray
         netCell.Padding = 3
         netCell.MinimumHeight = 18
         table.AddCell(netCell)
@@ -704,14 +704,14 @@ Public Class StockRegisterPdf
         labelCell.VerticalAlignment = 5
         labelCell.Padding = 3
         labelCell.MinimumHeight = 18
-        labelCell.BorderColor = BaseColor.LIGHT_GRAY
+        labelCell.BorderColor = BaseColor.LightGray
         table.AddCell(labelCell)
 
         ' Gross weight cell
         Dim grossCell As New PdfPCell(New Phrase(gross.ToString("F3"), cellFont))
         grossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         grossCell.VerticalAlignment = 5
-        grossCell.BorderColor = BaseColor.LIGHT_GRAY
+        grossCell.BorderColor = BaseColor.LightGray
         grossCell.Padding = 3
         grossCell.MinimumHeight = 18
         table.AddCell(grossCell)
@@ -721,7 +721,7 @@ Public Class StockRegisterPdf
             Dim stwtCell As New PdfPCell(New Phrase(stwt.ToString("F3"), cellFont))
             stwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             stwtCell.VerticalAlignment = 5
-            stwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            stwtCell.BorderColor = BaseColor.LightGray
             stwtCell.Padding = 3
             stwtCell.MinimumHeight = 18
             table.AddCell(stwtCell)
@@ -730,7 +730,7 @@ Public Class StockRegisterPdf
             Dim dctCell As New PdfPCell(New Phrase(dct.ToString("F3"), cellFont))
             dctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             dctCell.VerticalAlignment = 5
-            dctCell.BorderColor = BaseColor.LIGHT_GRAY
+            dctCell.BorderColor = BaseColor.LightGray
             dctCell.Padding = 3
             dctCell.MinimumHeight = 18
             table.AddCell(dctCell)
@@ -738,7 +738,7 @@ Public Class StockRegisterPdf
 
         If hasAddWeight Then
             Dim addWtCellCf As New PdfPCell(New Phrase("", cellFont))
-            addWtCellCf.BorderColor = BaseColor.LIGHT_GRAY
+            addWtCellCf.BorderColor = BaseColor.LightGray
             addWtCellCf.Padding = 3
             addWtCellCf.MinimumHeight = 18
             table.AddCell(addWtCellCf)
@@ -748,7 +748,7 @@ Public Class StockRegisterPdf
         Dim netCell As New PdfPCell(New Phrase(net.ToString("F3"), cellFont))
         netCell.HorizontalAlignment = Element.ALIGN_RIGHT
         netCell.VerticalAlignment = 5
-        netCell.BorderColor = BaseColor.LIGHT_GRAY
+        netCell.BorderColor = BaseColor.LightGray
         netCell.Padding = 3
         netCell.MinimumHeight = 18
         table.AddCell(netCell)
@@ -762,7 +762,7 @@ Public Class StockRegisterPdf
         Dim emptyCell As New PdfPCell(New Phrase("", spacerFont))
         emptyCell.Colspan = totalCols
         emptyCell.MinimumHeight = 18
-        emptyCell.BorderColor = BaseColor.LIGHT_GRAY
+        emptyCell.BorderColor = BaseColor.LightGray
         table.AddCell(emptyCell)
     End Sub
 
@@ -888,14 +888,14 @@ Public Class StockRegisterPdf
         labelCell.VerticalAlignment = Element.ALIGN_MIDDLE
         labelCell.Padding = 3
         labelCell.MinimumHeight = 18
-        labelCell.BorderColor = BaseColor.LIGHT_GRAY
+        labelCell.BorderColor = BaseColor.LightGray
         table.AddCell(labelCell)
 
         ' Receipt Side
         Dim recGrossCell As New PdfPCell(New Phrase(recGross.ToString("F3"), cellFont))
         recGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         recGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        recGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        recGrossCell.BorderColor = BaseColor.LightGray
         recGrossCell.Padding = 3
         recGrossCell.MinimumHeight = 18
         table.AddCell(recGrossCell)
@@ -903,21 +903,21 @@ Public Class StockRegisterPdf
             Dim recStwtCell As New PdfPCell(New Phrase(recStwt.ToString("F3"), cellFont))
             recStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             recStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            recStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            recStwtCell.BorderColor = BaseColor.LightGray
             recStwtCell.Padding = 3
             recStwtCell.MinimumHeight = 18
             table.AddCell(recStwtCell)
             Dim recDctCell As New PdfPCell(New Phrase(recDct.ToString("F3"), cellFont))
             recDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             recDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            recDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            recDctCell.BorderColor = BaseColor.LightGray
             recDctCell.Padding = 3
             recDctCell.MinimumHeight = 18
             table.AddCell(recDctCell)
         End If
         If hasAddWeight Then
             Dim addWtRecCell As New PdfPCell(New Phrase("", cellFont))
-            addWtRecCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtRecCell.BorderColor = BaseColor.LightGray
             addWtRecCell.Padding = 3
             addWtRecCell.MinimumHeight = 18
             table.AddCell(addWtRecCell)
@@ -925,7 +925,7 @@ Public Class StockRegisterPdf
         Dim recNetCell As New PdfPCell(New Phrase(recNet.ToString("F3"), cellFont))
         recNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         recNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        recNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        recNetCell.BorderColor = BaseColor.LightGray
         recNetCell.Padding = 3
         recNetCell.MinimumHeight = 18
         table.AddCell(recNetCell)
@@ -933,7 +933,7 @@ Public Class StockRegisterPdf
         ' Issue Side (Party and Voucher empty)
         Dim emptyPartyCell As New PdfPCell(New Phrase("", cellFont))
         emptyPartyCell.Colspan = 2 ' Party and Voucher
-        emptyPartyCell.BorderColor = BaseColor.LIGHT_GRAY
+        emptyPartyCell.BorderColor = BaseColor.LightGray
         emptyPartyCell.Padding = 3
         emptyPartyCell.MinimumHeight = 18
         table.AddCell(emptyPartyCell)
@@ -941,7 +941,7 @@ Public Class StockRegisterPdf
         Dim issGrossCell As New PdfPCell(New Phrase(issGross.ToString("F3"), cellFont))
         issGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         issGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        issGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        issGrossCell.BorderColor = BaseColor.LightGray
         issGrossCell.Padding = 3
         issGrossCell.MinimumHeight = 18
         table.AddCell(issGrossCell)
@@ -949,21 +949,21 @@ Public Class StockRegisterPdf
             Dim issStwtCell As New PdfPCell(New Phrase(issStwt.ToString("F3"), cellFont))
             issStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             issStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            issStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            issStwtCell.BorderColor = BaseColor.LightGray
             issStwtCell.Padding = 3
             issStwtCell.MinimumHeight = 18
             table.AddCell(issStwtCell)
             Dim issDctCell As New PdfPCell(New Phrase(issDct.ToString("F3"), cellFont))
             issDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             issDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            issDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            issDctCell.BorderColor = BaseColor.LightGray
             issDctCell.Padding = 3
             issDctCell.MinimumHeight = 18
             table.AddCell(issDctCell)
         End If
         If hasAddWeight Then
             Dim addWtIssCell As New PdfPCell(New Phrase("", cellFont))
-            addWtIssCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtIssCell.BorderColor = BaseColor.LightGray
             addWtIssCell.Padding = 3
             addWtIssCell.MinimumHeight = 18
             table.AddCell(addWtIssCell)
@@ -971,7 +971,7 @@ Public Class StockRegisterPdf
         Dim issNetCell As New PdfPCell(New Phrase(issNet.ToString("F3"), cellFont))
         issNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         issNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        issNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        issNetCell.BorderColor = BaseColor.LightGray
         issNetCell.Padding = 3
         issNetCell.MinimumHeight = 18
         table.AddCell(issNetCell)
@@ -980,7 +980,7 @@ Public Class StockRegisterPdf
             Dim lossCell As New PdfPCell(New Phrase(loss.ToString("F3"), cellFont))
             lossCell.HorizontalAlignment = Element.ALIGN_RIGHT
             lossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            lossCell.BorderColor = BaseColor.LIGHT_GRAY
+            lossCell.BorderColor = BaseColor.LightGray
             lossCell.Padding = 3
             lossCell.MinimumHeight = 18
             table.AddCell(lossCell)
@@ -988,7 +988,7 @@ Public Class StockRegisterPdf
             Dim diffCell As New PdfPCell(New Phrase(diff.ToString("F3"), cellFont))
             diffCell.HorizontalAlignment = Element.ALIGN_RIGHT
             diffCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            diffCell.BorderColor = BaseColor.LIGHT_GRAY
+            diffCell.BorderColor = BaseColor.LightGray
             diffCell.Padding = 3
             diffCell.MinimumHeight = 18
             table.AddCell(diffCell)
@@ -998,7 +998,7 @@ Public Class StockRegisterPdf
         Dim balGrossCell As New PdfPCell(New Phrase(gross.ToString("F3"), cellFont))
         balGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         balGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        balGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        balGrossCell.BorderColor = BaseColor.LightGray
         balGrossCell.Padding = 3
         balGrossCell.MinimumHeight = 18
         table.AddCell(balGrossCell)
@@ -1006,21 +1006,21 @@ Public Class StockRegisterPdf
             Dim balStwtCell As New PdfPCell(New Phrase(stwt.ToString("F3"), cellFont))
             balStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             balStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            balStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            balStwtCell.BorderColor = BaseColor.LightGray
             balStwtCell.Padding = 3
             balStwtCell.MinimumHeight = 18
             table.AddCell(balStwtCell)
             Dim balDctCell As New PdfPCell(New Phrase(dct.ToString("F3"), cellFont))
             balDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             balDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            balDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            balDctCell.BorderColor = BaseColor.LightGray
             balDctCell.Padding = 3
             balDctCell.MinimumHeight = 18
             table.AddCell(balDctCell)
         End If
         If hasAddWeight Then
             Dim addWtBalCell As New PdfPCell(New Phrase("", cellFont))
-            addWtBalCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtBalCell.BorderColor = BaseColor.LightGray
             addWtBalCell.Padding = 3
             addWtBalCell.MinimumHeight = 18
             table.AddCell(addWtBalCell)
@@ -1028,7 +1028,7 @@ Public Class StockRegisterPdf
         Dim balNetCell As New PdfPCell(New Phrase(net.ToString("F3"), cellFont))
         balNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         balNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        balNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        balNetCell.BorderColor = BaseColor.LightGray
         balNetCell.Padding = 3
         balNetCell.MinimumHeight = 18
         table.AddCell(balNetCell)
@@ -1050,14 +1050,14 @@ Public Class StockRegisterPdf
         labelCell.VerticalAlignment = Element.ALIGN_MIDDLE
         labelCell.Padding = 3
         labelCell.MinimumHeight = 18
-        labelCell.BorderColor = BaseColor.LIGHT_GRAY
+        labelCell.BorderColor = BaseColor.LightGray
         table.AddCell(labelCell)
 
         ' Receipt Side
         Dim recGrossCell As New PdfPCell(New Phrase(recGross.ToString("F3"), cellFont))
         recGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         recGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        recGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        recGrossCell.BorderColor = BaseColor.LightGray
         recGrossCell.Padding = 3
         recGrossCell.MinimumHeight = 18
         table.AddCell(recGrossCell)
@@ -1065,21 +1065,21 @@ Public Class StockRegisterPdf
             Dim recStwtCell As New PdfPCell(New Phrase(recStwt.ToString("F3"), cellFont))
             recStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             recStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            recStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            recStwtCell.BorderColor = BaseColor.LightGray
             recStwtCell.Padding = 3
             recStwtCell.MinimumHeight = 18
             table.AddCell(recStwtCell)
             Dim recDctCell As New PdfPCell(New Phrase(recDct.ToString("F3"), cellFont))
             recDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             recDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            recDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            recDctCell.BorderColor = BaseColor.LightGray
             recDctCell.Padding = 3
             recDctCell.MinimumHeight = 18
             table.AddCell(recDctCell)
         End If
         If hasAddWeight Then
             Dim addWtRecCell As New PdfPCell(New Phrase("", cellFont))
-            addWtRecCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtRecCell.BorderColor = BaseColor.LightGray
             addWtRecCell.Padding = 3
             addWtRecCell.MinimumHeight = 18
             table.AddCell(addWtRecCell)
@@ -1087,7 +1087,7 @@ Public Class StockRegisterPdf
         Dim recNetCell As New PdfPCell(New Phrase(recNet.ToString("F3"), cellFont))
         recNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         recNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        recNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        recNetCell.BorderColor = BaseColor.LightGray
         recNetCell.Padding = 3
         recNetCell.MinimumHeight = 18
         table.AddCell(recNetCell)
@@ -1095,7 +1095,7 @@ Public Class StockRegisterPdf
         ' Issue Side (Party and Voucher empty)
         Dim emptyPartyCell As New PdfPCell(New Phrase("", cellFont))
         emptyPartyCell.Colspan = 2 ' Party and Voucher
-        emptyPartyCell.BorderColor = BaseColor.LIGHT_GRAY
+        emptyPartyCell.BorderColor = BaseColor.LightGray
         emptyPartyCell.Padding = 3
         emptyPartyCell.MinimumHeight = 18
         table.AddCell(emptyPartyCell)
@@ -1103,7 +1103,7 @@ Public Class StockRegisterPdf
         Dim issGrossCell As New PdfPCell(New Phrase(issGross.ToString("F3"), cellFont))
         issGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         issGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        issGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        issGrossCell.BorderColor = BaseColor.LightGray
         issGrossCell.Padding = 3
         issGrossCell.MinimumHeight = 18
         table.AddCell(issGrossCell)
@@ -1111,21 +1111,21 @@ Public Class StockRegisterPdf
             Dim issStwtCell As New PdfPCell(New Phrase(issStwt.ToString("F3"), cellFont))
             issStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             issStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            issStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            issStwtCell.BorderColor = BaseColor.LightGray
             issStwtCell.Padding = 3
             issStwtCell.MinimumHeight = 18
             table.AddCell(issStwtCell)
             Dim issDctCell As New PdfPCell(New Phrase(issDct.ToString("F3"), cellFont))
             issDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             issDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            issDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            issDctCell.BorderColor = BaseColor.LightGray
             issDctCell.Padding = 3
             issDctCell.MinimumHeight = 18
             table.AddCell(issDctCell)
         End If
         If hasAddWeight Then
             Dim addWtIssCell As New PdfPCell(New Phrase("", cellFont))
-            addWtIssCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtIssCell.BorderColor = BaseColor.LightGray
             addWtIssCell.Padding = 3
             addWtIssCell.MinimumHeight = 18
             table.AddCell(addWtIssCell)
@@ -1133,7 +1133,7 @@ Public Class StockRegisterPdf
         Dim issNetCell As New PdfPCell(New Phrase(issNet.ToString("F3"), cellFont))
         issNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         issNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        issNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        issNetCell.BorderColor = BaseColor.LightGray
         issNetCell.Padding = 3
         issNetCell.MinimumHeight = 18
         table.AddCell(issNetCell)
@@ -1142,7 +1142,7 @@ Public Class StockRegisterPdf
             Dim lossCell As New PdfPCell(New Phrase(loss.ToString("F3"), cellFont))
             lossCell.HorizontalAlignment = Element.ALIGN_RIGHT
             lossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            lossCell.BorderColor = BaseColor.LIGHT_GRAY
+            lossCell.BorderColor = BaseColor.LightGray
             lossCell.Padding = 3
             lossCell.MinimumHeight = 18
             table.AddCell(lossCell)
@@ -1150,7 +1150,7 @@ Public Class StockRegisterPdf
             Dim diffCell As New PdfPCell(New Phrase(diff.ToString("F3"), cellFont))
             diffCell.HorizontalAlignment = Element.ALIGN_RIGHT
             diffCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            diffCell.BorderColor = BaseColor.LIGHT_GRAY
+            diffCell.BorderColor = BaseColor.LightGray
             diffCell.Padding = 3
             diffCell.MinimumHeight = 18
             table.AddCell(diffCell)
@@ -1160,7 +1160,7 @@ Public Class StockRegisterPdf
         Dim balGrossCell As New PdfPCell(New Phrase(gross.ToString("F3"), cellFont))
         balGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         balGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        balGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        balGrossCell.BorderColor = BaseColor.LightGray
         balGrossCell.Padding = 3
         balGrossCell.MinimumHeight = 18
         table.AddCell(balGrossCell)
@@ -1168,21 +1168,21 @@ Public Class StockRegisterPdf
             Dim balStwtCell As New PdfPCell(New Phrase(stwt.ToString("F3"), cellFont))
             balStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             balStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            balStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            balStwtCell.BorderColor = BaseColor.LightGray
             balStwtCell.Padding = 3
             balStwtCell.MinimumHeight = 18
             table.AddCell(balStwtCell)
             Dim balDctCell As New PdfPCell(New Phrase(dct.ToString("F3"), cellFont))
             balDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             balDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            balDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            balDctCell.BorderColor = BaseColor.LightGray
             balDctCell.Padding = 3
             balDctCell.MinimumHeight = 18
             table.AddCell(balDctCell)
         End If
         If hasAddWeight Then
             Dim addWtBalCell As New PdfPCell(New Phrase("", cellFont))
-            addWtBalCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtBalCell.BorderColor = BaseColor.LightGray
             addWtBalCell.Padding = 3
             addWtBalCell.MinimumHeight = 18
             table.AddCell(addWtBalCell)
@@ -1190,7 +1190,7 @@ Public Class StockRegisterPdf
         Dim balNetCell As New PdfPCell(New Phrase(net.ToString("F3"), cellFont))
         balNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         balNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        balNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        balNetCell.BorderColor = BaseColor.LightGray
         balNetCell.Padding = 3
         balNetCell.MinimumHeight = 18
         table.AddCell(balNetCell)
@@ -1212,14 +1212,14 @@ Public Class StockRegisterPdf
         labelCell.VerticalAlignment = Element.ALIGN_MIDDLE
         labelCell.Padding = 3
         labelCell.MinimumHeight = 18
-        labelCell.BorderColor = BaseColor.LIGHT_GRAY
+        labelCell.BorderColor = BaseColor.LightGray
         table.AddCell(labelCell)
 
         ' Receipt Side
         Dim recGrossCell As New PdfPCell(New Phrase(recGross.ToString("F3"), cellFont))
         recGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         recGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        recGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        recGrossCell.BorderColor = BaseColor.LightGray
         recGrossCell.Padding = 3
         recGrossCell.MinimumHeight = 18
         table.AddCell(recGrossCell)
@@ -1227,21 +1227,21 @@ Public Class StockRegisterPdf
             Dim recStwtCell As New PdfPCell(New Phrase(recStwt.ToString("F3"), cellFont))
             recStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             recStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            recStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            recStwtCell.BorderColor = BaseColor.LightGray
             recStwtCell.Padding = 3
             recStwtCell.MinimumHeight = 18
             table.AddCell(recStwtCell)
             Dim recDctCell As New PdfPCell(New Phrase(recDct.ToString("F3"), cellFont))
             recDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             recDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            recDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            recDctCell.BorderColor = BaseColor.LightGray
             recDctCell.Padding = 3
             recDctCell.MinimumHeight = 18
             table.AddCell(recDctCell)
         End If
         If hasAddWeight Then
             Dim addWtRecCell As New PdfPCell(New Phrase("", cellFont))
-            addWtRecCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtRecCell.BorderColor = BaseColor.LightGray
             addWtRecCell.Padding = 3
             addWtRecCell.MinimumHeight = 18
             table.AddCell(addWtRecCell)
@@ -1249,7 +1249,7 @@ Public Class StockRegisterPdf
         Dim recNetCell As New PdfPCell(New Phrase(recNet.ToString("F3"), cellFont))
         recNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         recNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        recNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        recNetCell.BorderColor = BaseColor.LightGray
         recNetCell.Padding = 3
         recNetCell.MinimumHeight = 18
         table.AddCell(recNetCell)
@@ -1257,7 +1257,7 @@ Public Class StockRegisterPdf
         ' Issue Side (Party and Voucher empty)
         Dim emptyPartyCell As New PdfPCell(New Phrase("", cellFont))
         emptyPartyCell.Colspan = 2 ' Party and Voucher
-        emptyPartyCell.BorderColor = BaseColor.LIGHT_GRAY
+        emptyPartyCell.BorderColor = BaseColor.LightGray
         emptyPartyCell.Padding = 3
         emptyPartyCell.MinimumHeight = 18
         table.AddCell(emptyPartyCell)
@@ -1265,7 +1265,7 @@ Public Class StockRegisterPdf
         Dim issGrossCell As New PdfPCell(New Phrase(issGross.ToString("F3"), cellFont))
         issGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         issGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        issGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        issGrossCell.BorderColor = BaseColor.LightGray
         issGrossCell.Padding = 3
         issGrossCell.MinimumHeight = 18
         table.AddCell(issGrossCell)
@@ -1273,21 +1273,21 @@ Public Class StockRegisterPdf
             Dim issStwtCell As New PdfPCell(New Phrase(issStwt.ToString("F3"), cellFont))
             issStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             issStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            issStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            issStwtCell.BorderColor = BaseColor.LightGray
             issStwtCell.Padding = 3
             issStwtCell.MinimumHeight = 18
             table.AddCell(issStwtCell)
             Dim issDctCell As New PdfPCell(New Phrase(issDct.ToString("F3"), cellFont))
             issDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             issDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            issDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            issDctCell.BorderColor = BaseColor.LightGray
             issDctCell.Padding = 3
             issDctCell.MinimumHeight = 18
             table.AddCell(issDctCell)
         End If
         If hasAddWeight Then
             Dim addWtIssCell As New PdfPCell(New Phrase("", cellFont))
-            addWtIssCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtIssCell.BorderColor = BaseColor.LightGray
             addWtIssCell.Padding = 3
             addWtIssCell.MinimumHeight = 18
             table.AddCell(addWtIssCell)
@@ -1295,7 +1295,7 @@ Public Class StockRegisterPdf
         Dim issNetCell As New PdfPCell(New Phrase(issNet.ToString("F3"), cellFont))
         issNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         issNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        issNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        issNetCell.BorderColor = BaseColor.LightGray
         issNetCell.Padding = 3
         issNetCell.MinimumHeight = 18
         table.AddCell(issNetCell)
@@ -1304,7 +1304,7 @@ Public Class StockRegisterPdf
             Dim lossCell As New PdfPCell(New Phrase(loss.ToString("F3"), cellFont))
             lossCell.HorizontalAlignment = Element.ALIGN_RIGHT
             lossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            lossCell.BorderColor = BaseColor.LIGHT_GRAY
+            lossCell.BorderColor = BaseColor.LightGray
             lossCell.Padding = 3
             lossCell.MinimumHeight = 18
             table.AddCell(lossCell)
@@ -1312,7 +1312,7 @@ Public Class StockRegisterPdf
             Dim diffCell As New PdfPCell(New Phrase(diff.ToString("F3"), cellFont))
             diffCell.HorizontalAlignment = Element.ALIGN_RIGHT
             diffCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            diffCell.BorderColor = BaseColor.LIGHT_GRAY
+            diffCell.BorderColor = BaseColor.LightGray
             diffCell.Padding = 3
             diffCell.MinimumHeight = 18
             table.AddCell(diffCell)
@@ -1322,7 +1322,7 @@ Public Class StockRegisterPdf
         Dim balGrossCell As New PdfPCell(New Phrase(gross.ToString("F3"), cellFont))
         balGrossCell.HorizontalAlignment = Element.ALIGN_RIGHT
         balGrossCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        balGrossCell.BorderColor = BaseColor.LIGHT_GRAY
+        balGrossCell.BorderColor = BaseColor.LightGray
         balGrossCell.Padding = 3
         balGrossCell.MinimumHeight = 18
         table.AddCell(balGrossCell)
@@ -1330,21 +1330,21 @@ Public Class StockRegisterPdf
             Dim balStwtCell As New PdfPCell(New Phrase(stwt.ToString("F3"), cellFont))
             balStwtCell.HorizontalAlignment = Element.ALIGN_RIGHT
             balStwtCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            balStwtCell.BorderColor = BaseColor.LIGHT_GRAY
+            balStwtCell.BorderColor = BaseColor.LightGray
             balStwtCell.Padding = 3
             balStwtCell.MinimumHeight = 18
             table.AddCell(balStwtCell)
             Dim balDctCell As New PdfPCell(New Phrase(dct.ToString("F3"), cellFont))
             balDctCell.HorizontalAlignment = Element.ALIGN_RIGHT
             balDctCell.VerticalAlignment = Element.ALIGN_MIDDLE
-            balDctCell.BorderColor = BaseColor.LIGHT_GRAY
+            balDctCell.BorderColor = BaseColor.LightGray
             balDctCell.Padding = 3
             balDctCell.MinimumHeight = 18
             table.AddCell(balDctCell)
         End If
         If hasAddWeight Then
             Dim addWtBalCell As New PdfPCell(New Phrase("", cellFont))
-            addWtBalCell.BorderColor = BaseColor.LIGHT_GRAY
+            addWtBalCell.BorderColor = BaseColor.LightGray
             addWtBalCell.Padding = 3
             addWtBalCell.MinimumHeight = 18
             table.AddCell(addWtBalCell)
@@ -1352,7 +1352,7 @@ Public Class StockRegisterPdf
         Dim balNetCell As New PdfPCell(New Phrase(net.ToString("F3"), cellFont))
         balNetCell.HorizontalAlignment = Element.ALIGN_RIGHT
         balNetCell.VerticalAlignment = Element.ALIGN_MIDDLE
-        balNetCell.BorderColor = BaseColor.LIGHT_GRAY
+        balNetCell.BorderColor = BaseColor.LightGray
         balNetCell.Padding = 3
         balNetCell.MinimumHeight = 18
         table.AddCell(balNetCell)
@@ -1369,7 +1369,7 @@ Public Class StockRegisterPdf
         cell.Rowspan = rowSpan
         cell.Padding = 4
         cell.BackgroundColor = New BaseColor(245, 245, 245)
-        cell.BorderColor = BaseColor.LIGHT_GRAY
+        cell.BorderColor = BaseColor.LightGray
         table.AddCell(cell)
     End Sub
 
@@ -1384,7 +1384,7 @@ Public Class StockRegisterPdf
         cell.PaddingTop = 2
         cell.PaddingBottom = 2
         cell.MinimumHeight = 18
-        cell.BorderColor = BaseColor.LIGHT_GRAY
+        cell.BorderColor = BaseColor.LightGray
         table.AddCell(cell)
     End Sub
 
