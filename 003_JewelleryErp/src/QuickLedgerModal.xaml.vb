@@ -294,7 +294,7 @@ Public Partial Class QuickLedgerModal
             DataCache.RefreshSuppliers()
             Dim brId As Integer = BranchHelper.GetCurrentBranchId()
             ' Set before DialogResult so the opener can read it once the dialog returns True.
-            CreatedSupplier = New SupplierItem(newId, brId, lName, "", "", lAd1, lAd2, "", lPost, lPin, lDist, lState, stCode, CStr(5_000_000.00D), 0.1D, 0D, "")
+            CreatedSupplier = New SupplierItem(newId, brId, lName, "", "", "", lAd1, lAd2, "", lPost, lPin, lDist, lState, stCode, 5_000_000.00D, 0.1D, "")
 
             Me.DialogResult = True
             Me.Close()
