@@ -190,7 +190,7 @@ Public Class MfgStlProcessor
                 Next
             Next
 
-            Dim wb = New Windows.Media.Imaging.WriteableBitmap(size, size, 96, 96, System.Windows.Media.PixelFormats.Bgra32, Nothing)
+            Dim wb = New System.Windows.Media.Imaging.WriteableBitmap(size, size, 96, 96, System.Windows.Media.PixelFormats.Bgra32, Nothing)
             ' Stride is 256 × 4 = 1024 bytes per row.
             wb.WritePixels(New System.Windows.Int32Rect(0, 0, size, size), pixels, size * 4, 0)
             wb.Freeze()
@@ -251,7 +251,7 @@ Public Class MfgStlProcessor
                 Next
             Next
 
-            Dim wb = New Windows.Media.Imaging.WriteableBitmap(size, size, 96, 96, System.Windows.Media.PixelFormats.Bgra32, Nothing)
+            Dim wb = New System.Windows.Media.Imaging.WriteableBitmap(size, size, 96, 96, System.Windows.Media.PixelFormats.Bgra32, Nothing)
             wb.WritePixels(New System.Windows.Int32Rect(0, 0, size, size), pixels, size * 4, 0)
             wb.Freeze()
             Dim brush = New ImageBrush(wb)
@@ -395,7 +395,7 @@ Public Class MfgStlProcessor
                             ' to 0.02..0.98.
                             Dim uCoord = Math.Max(0.02, Math.Min(0.98, 0.5 + 0.45 * faceN.X + bias))
                             Dim vCoord = Math.Max(0.02, Math.Min(0.98, 0.5 - 0.45 * faceN.Y - bias))
-                            Dim uv = New Windows.Point(uCoord, vCoord)
+                            Dim uv = New System.Windows.Point(uCoord, vCoord)
                             diamondMesh.TextureCoordinates.Add(uv)
                             diamondMesh.TextureCoordinates.Add(uv)
                             diamondMesh.TextureCoordinates.Add(uv)
@@ -928,7 +928,7 @@ Public Class MfgStlProcessor
                 Dim vCoord = 0.5 - 0.46 * (viewDotY - heroViewY * 0.16)
                 If uCoord < 0.02 Then uCoord = 0.02 Else If uCoord > 0.98 Then uCoord = 0.98
                 If vCoord < 0.02 Then vCoord = 0.02 Else If vCoord > 0.98 Then vCoord = 0.98
-                gMesh.TextureCoordinates.Add(New Windows.Point(uCoord, vCoord))
+                gMesh.TextureCoordinates.Add(New System.Windows.Point(uCoord, vCoord))
                 gMesh.TriangleIndices.Add(globalIdx)
             Next
         Next
@@ -973,10 +973,10 @@ Public Class MfgStlProcessor
             Dim fw = Math.Max(32.0, (maxX2 - minX2) * 0.72), fd = Math.Max(28.0, (maxZ2 - minZ2) * 0.72)
             Dim fMesh As New MeshGeometry3D()
             fMesh.Positions.Add(New Point3D(-fw, floorY, -fd)) : fMesh.Positions.Add(New Point3D(fw, floorY, -fd)) : fMesh.Positions.Add(New Point3D(fw, floorY, fd)) : fMesh.Positions.Add(New Point3D(-fw, floorY, fd))
-            fMesh.TextureCoordinates.Add(New Windows.Point(0, 0)) : fMesh.TextureCoordinates.Add(New Windows.Point(1, 0)) : fMesh.TextureCoordinates.Add(New Windows.Point(1, 1)) : fMesh.TextureCoordinates.Add(New Windows.Point(0, 1))
+            fMesh.TextureCoordinates.Add(New System.Windows.Point(0, 0)) : fMesh.TextureCoordinates.Add(New System.Windows.Point(1, 0)) : fMesh.TextureCoordinates.Add(New System.Windows.Point(1, 1)) : fMesh.TextureCoordinates.Add(New System.Windows.Point(0, 1))
             ' This winding gives the floor quad an upward (+Y) face normal.
             fMesh.TriangleIndices.Add(0) : fMesh.TriangleIndices.Add(2) : fMesh.TriangleIndices.Add(1) : fMesh.TriangleIndices.Add(0) : fMesh.TriangleIndices.Add(3) : fMesh.TriangleIndices.Add(2)
-            Dim fGrad As New RadialGradientBrush() With {.Center = New Windows.Point(0.5, 0.5), .RadiusX = 0.5, .RadiusY = 0.5}
+            Dim fGrad As New RadialGradientBrush() With {.Center = New System.Windows.Point(0.5, 0.5), .RadiusX = 0.5, .RadiusY = 0.5}
             fGrad.GradientStops.Add(New GradientStop(Color.FromArgb(115, 15, 23, 42), 0.0))
             fGrad.GradientStops.Add(New GradientStop(Color.FromArgb(65, 30, 41, 59), 0.45))
             fGrad.GradientStops.Add(New GradientStop(Color.FromArgb(0, 30, 41, 59), 1.0))
@@ -1285,7 +1285,7 @@ Public Class MfgStlProcessor
                             End Sub)
 
         ' Re-project verified prong stones to high-resolution coordinates
-        Dim dsCnt = New List(Of Windows.Point)()
+        Dim dsCnt = New List(Of System.Windows.Point)()
         Dim flID = 1
         If geom.VerifiedStones IsNot Nothing AndAlso geom.VerifiedStones.Count > 0 Then
             For Each sData In geom.VerifiedStones
@@ -1306,7 +1306,7 @@ Public Class MfgStlProcessor
                 ' A sparkle is added only if the table centre is on screen and at most 1.5 units
                 ' behind the metal already drawn there. Dividing by 2 converts to output pixels.
                 If pix >= 0 AndAlso pix < sw AndAlso piy >= 0 AndAlso piy < sh AndAlso tcn.Z >= zB(piy * sw + pix) - 1.5F Then
-                    dsCnt.Add(New Windows.Point(pX / 2.0, pY / 2.0))
+                    dsCnt.Add(New System.Windows.Point(pX / 2.0, pY / 2.0))
                 End If
                 ' Rasterize the gem table and crown ring facets as gem material
                 Dim topRing(11), baseRing(11) As Point3D
@@ -1480,17 +1480,17 @@ Public Class MfgStlProcessor
             Next
         Next
 
-        Dim bmp = New WriteableBitmap(uw, uh, 96, 96, Windows.Media.PixelFormats.Pbgra32, Nothing)
-        bmp.WritePixels(New Windows.Int32Rect(0, 0, uw, uh), fP, uw * 4, 0) : bmp.Freeze()
+        Dim bmp = New WriteableBitmap(uw, uh, 96, 96, System.Windows.Media.PixelFormats.Pbgra32, Nothing)
+        bmp.WritePixels(New System.Windows.Int32Rect(0, 0, uw, uh), fP, uw * 4, 0) : bmp.Freeze()
         Dim dv = New DrawingVisual()
         Using dc = dv.RenderOpen()
             If Not transparentBackground Then
-                Dim bg = New RadialGradientBrush() With {.Center = New Windows.Point(0.5, 0.42), .GradientOrigin = New Windows.Point(0.5, 0.38), .RadiusX = 0.75, .RadiusY = 0.75}
+                Dim bg = New RadialGradientBrush() With {.Center = New System.Windows.Point(0.5, 0.42), .GradientOrigin = New System.Windows.Point(0.5, 0.38), .RadiusX = 0.75, .RadiusY = 0.75}
                 bg.GradientStops.Add(New GradientStop(Color.FromRgb(255, 255, 255), 0.0))
                 bg.GradientStops.Add(New GradientStop(Color.FromRgb(248, 249, 252), 0.58))
                 bg.GradientStops.Add(New GradientStop(Color.FromRgb(233, 237, 244), 1.0))
                 bg.Freeze()
-                dc.DrawRectangle(bg, Nothing, New Windows.Rect(0, 0, uw, uh))
+                dc.DrawRectangle(bg, Nothing, New System.Windows.Rect(0, 0, uw, uh))
             End If
             If includeFloorShadow Then
                 ' Shadow centre is the middle of the covered columns, or the image centre if
@@ -1498,24 +1498,24 @@ Public Class MfgStlProcessor
                 Dim scx = If(bX0 < bX1, (bX0 + bX1) * 0.5, uw * 0.5), fs = Math.Min(uh * 0.89, bY + uh * 0.012), sg = Math.Max(uw * 0.18, (bX1 - bX0) * 0.52)
                 ' A mirrored, squashed (-0.35) copy at 14% opacity forms a floor reflection. Each
                 ' Push needs its Pop.
-                dc.PushOpacity(0.14) : dc.PushTransform(New ScaleTransform(1.0, -0.35, scx, fs)) : dc.DrawImage(bmp, New Windows.Rect(0, 0, uw, uh)) : dc.Pop() : dc.Pop()
+                dc.PushOpacity(0.14) : dc.PushTransform(New ScaleTransform(1.0, -0.35, scx, fs)) : dc.DrawImage(bmp, New System.Windows.Rect(0, 0, uw, uh)) : dc.Pop() : dc.Pop()
                 Dim sA As New RadialGradientBrush()
                 sA.GradientStops.Add(New GradientStop(Color.FromArgb(76, 15, 23, 42), 0.0))
                 sA.GradientStops.Add(New GradientStop(Color.FromArgb(36, 30, 41, 59), 0.52))
                 sA.GradientStops.Add(New GradientStop(Color.FromArgb(0, 30, 41, 59), 1.0))
-                sA.Freeze() : dc.DrawEllipse(sA, Nothing, New Windows.Point(scx, fs + uh * 0.01), sg * 1.15, uh * 0.05)
-                Dim sP As New RadialGradientBrush() : sP.GradientStops.Add(New GradientStop(Color.FromArgb(46, 218, 165, 32), 0.0)) : sP.GradientStops.Add(New GradientStop(Color.FromArgb(0, 218, 165, 32), 1.0)) : sP.Freeze() : dc.DrawEllipse(sP, Nothing, New Windows.Point(scx, fs + uh * 0.004), sg * 0.72, uh * 0.03)
-                Dim sC As New RadialGradientBrush() : sC.GradientStops.Add(New GradientStop(Color.FromArgb(156, 15, 23, 42), 0.0)) : sC.GradientStops.Add(New GradientStop(Color.FromArgb(82, 15, 23, 42), 0.42)) : sC.GradientStops.Add(New GradientStop(Color.FromArgb(0, 15, 23, 42), 1.0)) : sC.Freeze() : dc.DrawEllipse(sC, Nothing, New Windows.Point(scx, fs), sg * 0.58, uh * 0.022)
+                sA.Freeze() : dc.DrawEllipse(sA, Nothing, New System.Windows.Point(scx, fs + uh * 0.01), sg * 1.15, uh * 0.05)
+                Dim sP As New RadialGradientBrush() : sP.GradientStops.Add(New GradientStop(Color.FromArgb(46, 218, 165, 32), 0.0)) : sP.GradientStops.Add(New GradientStop(Color.FromArgb(0, 218, 165, 32), 1.0)) : sP.Freeze() : dc.DrawEllipse(sP, Nothing, New System.Windows.Point(scx, fs + uh * 0.004), sg * 0.72, uh * 0.03)
+                Dim sC As New RadialGradientBrush() : sC.GradientStops.Add(New GradientStop(Color.FromArgb(156, 15, 23, 42), 0.0)) : sC.GradientStops.Add(New GradientStop(Color.FromArgb(82, 15, 23, 42), 0.42)) : sC.GradientStops.Add(New GradientStop(Color.FromArgb(0, 15, 23, 42), 1.0)) : sC.Freeze() : dc.DrawEllipse(sC, Nothing, New System.Windows.Point(scx, fs), sg * 0.58, uh * 0.022)
             End If
             ' The model is drawn after the shadow layers so it stays on top.
-            dc.DrawImage(bmp, New Windows.Rect(0, 0, uw, uh))
+            dc.DrawImage(bmp, New System.Windows.Rect(0, 0, uw, uh))
             If dsCnt.Count > 0 Then
                 ' At most 10 sparkles, spread evenly over the visible stones. Example: 25 centres
                 ' gives step 2 and stops after 10. Sizes alternate between 2.4% and 1.6% of the
                 ' width.
                 Dim sc2 = Math.Min(10, dsCnt.Count), dsStep = Math.Max(1, dsCnt.Count \ sc2), ds2 = 0
                 For di = 0 To dsCnt.Count - 1 Step dsStep
-                    Dim sc As Windows.Point = dsCnt(di)
+                    Dim sc As System.Windows.Point = dsCnt(di)
                     Dim ssz = If(ds2 Mod 2 = 0, uw * 0.024, uw * 0.016)
                     DrawDiamondSparkle(dc, sc, ssz, ds2 Mod 2 = 0)
                     ds2 += 1
@@ -1524,29 +1524,29 @@ Public Class MfgStlProcessor
             End If
         End Using
 
-        Dim rtb = New RenderTargetBitmap(uw, uh, 96, 96, Windows.Media.PixelFormats.Pbgra32)
+        Dim rtb = New RenderTargetBitmap(uw, uh, 96, 96, System.Windows.Media.PixelFormats.Pbgra32)
         rtb.Render(dv)
         Return rtb
     End Function
 
     ' ===================== PERSPECTIVE 3D-TO-2D PROJECTION =====================
-    Private Shared Function Project3DTo2D(pt As Point3D, cam As PerspectiveCamera, width As Double, height As Double) As Windows.Point
+    Private Shared Function Project3DTo2D(pt As Point3D, cam As PerspectiveCamera, width As Double, height As Double) As System.Windows.Point
         ' Points behind or within 1 unit of the camera return (-100, -100), off-screen.
         Dim f = cam.LookDirection : f.Normalize()
         Dim ri = Vector3D.CrossProduct(f, cam.UpDirection) : ri.Normalize()
         Dim u = Vector3D.CrossProduct(ri, f) : u.Normalize()
         Dim tSV = pt - cam.Position, cz = Vector3D.DotProduct(tSV, f)
-        If cz <= 1.0 Then Return New Windows.Point(-100.0, -100.0)
+        If cz <= 1.0 Then Return New System.Windows.Point(-100.0, -100.0)
         Dim cx = Vector3D.DotProduct(tSV, ri), cy = Vector3D.DotProduct(tSV, u)
         Dim fT = Math.Tan(cam.FieldOfView * Math.PI / 180.0 / 2.0), aR = width / Math.Max(1.0, height)
         ' WPF's FieldOfView is horizontal, so the vertical coordinate is scaled by the aspect
         ' ratio. Example: 800×600 gives 1.333.
         Dim nX = cx / (cz * fT), nY = cy * aR / (cz * fT)
-        Return New Windows.Point((nX + 1.0) * 0.5 * width, (1.0 - nY) * 0.5 * height)
+        Return New System.Windows.Point((nX + 1.0) * 0.5 * width, (1.0 - nY) * 0.5 * height)
     End Function
 
     ' ===================== DIAMOND SPARKLE DRAWERS =====================
-    Public Shared Sub DrawDiamondSparkle(dc As DrawingContext, center As Windows.Point, radius As Double, includeDiagonalRays As Boolean)
+    Public Shared Sub DrawDiamondSparkle(dc As DrawingContext, center As System.Windows.Point, radius As Double, includeDiagonalRays As Boolean)
         ' Sparkles under radius 3 are not drawn.
         If radius < 3.0 Then Return
         Dim bB = New RadialGradientBrush()
@@ -1563,12 +1563,12 @@ Public Class MfgStlProcessor
         dc.DrawEllipse(Brushes.White, Nothing, center, Math.Max(1.5, radius * 0.11), Math.Max(1.5, radius * 0.11))
     End Sub
 
-    Private Shared Sub DrawStarRay(dc As DrawingContext, center As Windows.Point, halfLen As Double, angleRad As Double, halfThick As Double)
+    Private Shared Sub DrawStarRay(dc As DrawingContext, center As System.Windows.Point, halfLen As Double, angleRad As Double, halfThick As Double)
         ' Draws a four-point, diamond-shaped ray with tips halfLen along the angle and halfThick
         ' across it.
         Dim c = Math.Cos(angleRad), s = Math.Sin(angleRad), pdx = -s, pdy = c
-        Dim t1 = New Windows.Point(center.X + c * halfLen, center.Y + s * halfLen), t2 = New Windows.Point(center.X - c * halfLen, center.Y - s * halfLen)
-        Dim oy1 = New Windows.Point(center.X + pdx * halfThick, center.Y + pdy * halfThick), oy2 = New Windows.Point(center.X - pdx * halfThick, center.Y - pdy * halfThick)
+        Dim t1 = New System.Windows.Point(center.X + c * halfLen, center.Y + s * halfLen), t2 = New System.Windows.Point(center.X - c * halfLen, center.Y - s * halfLen)
+        Dim oy1 = New System.Windows.Point(center.X + pdx * halfThick, center.Y + pdy * halfThick), oy2 = New System.Windows.Point(center.X - pdx * halfThick, center.Y - pdy * halfThick)
         Dim sg = New StreamGeometry()
         Using sgc = sg.Open()
             sgc.BeginFigure(t1, True, True) : sgc.LineTo(oy1, False, False) : sgc.LineTo(t2, False, False) : sgc.LineTo(oy2, False, False)
@@ -1588,58 +1588,58 @@ Public Class MfgStlProcessor
         Dim dv = New DrawingVisual()
         Using dc = dv.RenderOpen()
             Dim bgB = New SolidColorBrush(Color.FromRgb(15, 23, 42))
-            dc.DrawRectangle(bgB, Nothing, New Windows.Rect(0, 0, width, height))
+            dc.DrawRectangle(bgB, Nothing, New System.Windows.Rect(0, 0, width, height))
             Dim gPn = New Pen(New SolidColorBrush(Color.FromArgb(35, 148, 163, 184)), 1.0) : gPn.Freeze()
-            For x = 20 To width - 20 Step 30 : dc.DrawLine(gPn, New Windows.Point(x, 20), New Windows.Point(x, height - 20)) : Next
-            For y = 20 To height - 20 Step 30 : dc.DrawLine(gPn, New Windows.Point(20, y), New Windows.Point(width - 20, y)) : Next
+            For x = 20 To width - 20 Step 30 : dc.DrawLine(gPn, New System.Windows.Point(x, 20), New System.Windows.Point(x, height - 20)) : Next
+            For y = 20 To height - 20 Step 30 : dc.DrawLine(gPn, New System.Windows.Point(20, y), New System.Windows.Point(width - 20, y)) : Next
             Dim bdP = New Pen(New SolidColorBrush(Color.FromRgb(56, 189, 248)), 1.5) : bdP.Freeze()
-            dc.DrawRectangle(Nothing, bdP, New Windows.Rect(15, 15, width - 30, height - 30))
-            Dim hR = New Windows.Rect(20, 20, width - 40, 60) : dc.DrawRectangle(New SolidColorBrush(Color.FromRgb(30, 41, 59)), Nothing, hR) : dc.DrawRectangle(Nothing, bdP, hR)
+            dc.DrawRectangle(Nothing, bdP, New System.Windows.Rect(15, 15, width - 30, height - 30))
+            Dim hR = New System.Windows.Rect(20, 20, width - 40, 60) : dc.DrawRectangle(New SolidColorBrush(Color.FromRgb(30, 41, 59)), Nothing, hR) : dc.DrawRectangle(Nothing, bdP, hR)
             Dim bF = New Typeface(New FontFamily("Segoe UI"), FontStyles.Normal, FontWeights.Bold, FontStretches.Normal)
             Dim mF = New Typeface(New FontFamily("Segoe UI"), FontStyles.Normal, FontWeights.Normal, FontStretches.Normal)
             Dim mnF = New Typeface(New FontFamily("Consolas"), FontStyles.Normal, FontWeights.SemiBold, FontStretches.Normal)
-            dc.DrawText(New FormattedText("JEWELLERY CAD / CAM SPECIFICATION BLUEPRINT", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, bF, 16, New SolidColorBrush(Color.FromRgb(248, 250, 252)), 96), New Windows.Point(35, 30))
-            dc.DrawText(New FormattedText($"Design: {designCode}  •  QrID: {qrId}  •  Item: {itemName}  •  CAD File: {fileName}", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, mF, 11, New SolidColorBrush(Color.FromRgb(148, 163, 184)), 96), New Windows.Point(35, 54))
+            dc.DrawText(New FormattedText("JEWELLERY CAD / CAM SPECIFICATION BLUEPRINT", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, bF, 16, New SolidColorBrush(Color.FromRgb(248, 250, 252)), 96), New System.Windows.Point(35, 30))
+            dc.DrawText(New FormattedText($"Design: {designCode}  •  QrID: {qrId}  •  Item: {itemName}  •  CAD File: {fileName}", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, mF, 11, New SolidColorBrush(Color.FromRgb(148, 163, 184)), 96), New System.Windows.Point(35, 54))
             ' Local machine time.
-            dc.DrawText(New FormattedText($"Generated: {DateTime.Now:yyyy-MM-dd HH:mm}", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, mnF, 11, New SolidColorBrush(Color.FromRgb(56, 189, 248)), 96), New Windows.Point(width - 260, 42))
-            Dim rR = New Windows.Rect(30, 95, 480, 480) : dc.DrawRectangle(Brushes.White, Nothing, rR) : dc.DrawImage(rendered3d, rR) : dc.DrawRectangle(Nothing, bdP, rR)
-            dc.DrawText(New FormattedText("REALISTIC STUDIO RENDER (GOLD REFLECTIONS, DIAMONDS & SHADOWS)", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, mnF, 10.5, New SolidColorBrush(Color.FromRgb(56, 189, 248)), 96), New Windows.Point(52, 582))
+            dc.DrawText(New FormattedText($"Generated: {DateTime.Now:yyyy-MM-dd HH:mm}", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, mnF, 11, New SolidColorBrush(Color.FromRgb(56, 189, 248)), 96), New System.Windows.Point(width - 260, 42))
+            Dim rR = New System.Windows.Rect(30, 95, 480, 480) : dc.DrawRectangle(Brushes.White, Nothing, rR) : dc.DrawImage(rendered3d, rR) : dc.DrawRectangle(Nothing, bdP, rR)
+            dc.DrawText(New FormattedText("REALISTIC STUDIO RENDER (GOLD REFLECTIONS, DIAMONDS & SHADOWS)", Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, mnF, 10.5, New SolidColorBrush(Color.FromRgb(56, 189, 248)), 96), New System.Windows.Point(52, 582))
             Dim mX As Double = 530, cW = width - mX - 30
-            Dim dRct1 = New Windows.Rect(mX, 95, cW, 180) : DrawCadCard(dc, dRct1, "1. OVERALL BOUNDING DIMENSIONS (mm)", bdP)
+            Dim dRct1 = New System.Windows.Rect(mX, 95, cW, 180) : DrawCadCard(dc, dRct1, "1. OVERALL BOUNDING DIMENSIONS (mm)", bdP)
             DrawDataRow(dc, mX + 20, 135, "Overall Length (X):", $"{data.SizeX:F2} mm", mnF, Color.FromRgb(248, 250, 252))
             DrawDataRow(dc, mX + 20, 162, "Overall Width (Y):", $"{data.SizeY:F2} mm", mnF, Color.FromRgb(248, 250, 252))
             DrawDataRow(dc, mX + 20, 189, "Overall Height (Z):", $"{data.SizeZ:F2} mm", mnF, Color.FromRgb(248, 250, 252))
             Dim dg = Math.Sqrt(Convert.ToDouble(data.SizeX * data.SizeX + data.SizeY * data.SizeY + data.SizeZ * data.SizeZ))
             DrawDataRow(dc, mX + 20, 216, "Diagonal Span:", $"{dg:F2} mm", mnF, Color.FromRgb(56, 189, 248)) : DrawDataRow(dc, mX + 20, 243, "Surface Facets:", $"{data.TriangleCount:N0} Triangles", mnF, Color.FromRgb(148, 163, 184))
-            Dim dRct2 = New Windows.Rect(mX, 290, cW, 215) : DrawCadCard(dc, dRct2, "2. ESTIMATED METAL CASTING WEIGHTS", bdP)
+            Dim dRct2 = New System.Windows.Rect(mX, 290, cW, 215) : DrawCadCard(dc, dRct2, "2. ESTIMATED METAL CASTING WEIGHTS", bdP)
             ' The shrinkage row is fixed text. The weights listed are the plain volume × factor
             ' values.
             DrawDataRow(dc, mX + 20, 330, "Calculated 3D Volume:", $"{data.VolumeMm3:F2} mm³", mnF, Color.FromRgb(56, 189, 248)) : DrawDataRow(dc, mX + 20, 360, "Gold 18K (750):", $"{data.EstWeight18k:F3} grams", mnF, Color.FromRgb(250, 204, 21)) : DrawDataRow(dc, mX + 20, 390, "Gold 22K (916):", $"{data.EstWeight22k:F3} grams", mnF, Color.FromRgb(234, 179, 8)) : DrawDataRow(dc, mX + 20, 420, "Silver 925:", $"{data.EstWeightSilver:F3} grams", mnF, Color.FromRgb(226, 232, 240)) : DrawDataRow(dc, mX + 20, 450, "Platinum 950:", $"{data.EstWeightPlatinum:F3} grams", mnF, Color.FromRgb(192, 132, 252)) : DrawDataRow(dc, mX + 20, 477, "Shrinkage Factor:", "+1.5% Standard Allowance", mnF, Color.FromRgb(148, 163, 184))
-            Dim cRct = New Windows.Rect(30, 615, width - 60, 100) : DrawCadCard(dc, cRct, "3. CAM PRODUCTION & RAPID PROTOTYPING NOTES", bdP)
+            Dim cRct = New System.Windows.Rect(30, 615, width - 60, 100) : DrawCadCard(dc, cRct, "3. CAM PRODUCTION & RAPID PROTOTYPING NOTES", bdP)
             Dim cNt = $"• Ready for Wax 3D Printing (SLA / DLP / EnvisionTEC) with 25-35 micron layer height.{Environment.NewLine}" & $"• Spruing Recommendation: Place main sprue along heaviest junction (Net Vol: {data.VolumeMm3:F1} mm³).{Environment.NewLine}" & "• Realistic Gold & Diamond Studio Render embedded from verified master CAD STL."
-            dc.DrawText(New FormattedText(cNt, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, mF, 11.5, New SolidColorBrush(Color.FromRgb(203, 213, 225)), 96), New Windows.Point(45, 645))
+            dc.DrawText(New FormattedText(cNt, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, mF, 11.5, New SolidColorBrush(Color.FromRgb(203, 213, 225)), 96), New System.Windows.Point(45, 645))
         End Using
-        Dim rtb = New RenderTargetBitmap(width, height, 96, 96, Windows.Media.PixelFormats.Pbgra32)
+        Dim rtb = New RenderTargetBitmap(width, height, 96, 96, System.Windows.Media.PixelFormats.Pbgra32)
         rtb.Render(dv) : Return rtb
     End Function
 
-    Private Shared Sub DrawCadCard(dc As DrawingContext, rect As Windows.Rect, title As String, borderPen As Pen)
+    Private Shared Sub DrawCadCard(dc As DrawingContext, rect As System.Windows.Rect, title As String, borderPen As Pen)
         dc.DrawRectangle(New SolidColorBrush(Color.FromRgb(30, 41, 59)), Nothing, rect)
         Dim bdrPn = New Pen(New SolidColorBrush(Color.FromRgb(71, 85, 105)), 1.0) : dc.DrawRectangle(Nothing, bdrPn, rect)
-        Dim tHd = New Windows.Rect(rect.X, rect.Y, rect.Width, 26) : dc.DrawRectangle(New SolidColorBrush(Color.FromRgb(51, 65, 85)), Nothing, tHd)
+        Dim tHd = New System.Windows.Rect(rect.X, rect.Y, rect.Width, 26) : dc.DrawRectangle(New SolidColorBrush(Color.FromRgb(51, 65, 85)), Nothing, tHd)
         Dim bT = New Typeface(New FontFamily("Segoe UI"), FontStyles.Normal, FontWeights.Bold, FontStretches.Normal)
-        dc.DrawText(New FormattedText(title, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, bT, 10.5, New SolidColorBrush(Color.FromRgb(56, 189, 248)), 96), New Windows.Point(rect.X + 12, rect.Y + 6))
+        dc.DrawText(New FormattedText(title, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, bT, 10.5, New SolidColorBrush(Color.FromRgb(56, 189, 248)), 96), New System.Windows.Point(rect.X + 12, rect.Y + 6))
     End Sub
 
     Private Shared Sub DrawDataRow(dc As DrawingContext, x As Double, y As Double, label As String, val As String, monoFont As Typeface, valColor As Color)
-        dc.DrawText(New FormattedText(label, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, monoFont, 11, New SolidColorBrush(Color.FromRgb(148, 163, 184)), 96), New Windows.Point(x, y))
-        dc.DrawText(New FormattedText(val, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, monoFont, 12, New SolidColorBrush(valColor), 96), New Windows.Point(x + 220, y))
+        dc.DrawText(New FormattedText(label, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, monoFont, 11, New SolidColorBrush(Color.FromRgb(148, 163, 184)), 96), New System.Windows.Point(x, y))
+        dc.DrawText(New FormattedText(val, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, monoFont, 12, New SolidColorBrush(valColor), 96), New System.Windows.Point(x + 220, y))
     End Sub
 
     ' ===================== THUMBNAIL CONVERTERS =====================
     Public Shared Function BitmapSourceToPngByteArray(bmp As BitmapSource) As Byte()
         Using ms = New MemoryStream()
-            Dim enc = New Windows.Media.Imaging.PngBitmapEncoder()
+            Dim enc = New System.Windows.Media.Imaging.PngBitmapEncoder()
             enc.Frames.Add(BitmapFrame.Create(bmp)) : enc.Save(ms) : Return ms.ToArray()
         End Using
     End Function
@@ -1693,11 +1693,11 @@ Public Class MfgStlProcessor
         Next
 
         ' Plain gradient background fallback if disk assets are missing
-        Dim bmp = New RenderTargetBitmap(800, 800, 96, 96, Windows.Media.PixelFormats.Pbgra32)
+        Dim bmp = New RenderTargetBitmap(800, 800, 96, 96, System.Windows.Media.PixelFormats.Pbgra32)
         Dim dv = New DrawingVisual()
         Using dc = dv.RenderOpen()
             Dim bg = New RadialGradientBrush(Color.FromRgb(236, 220, 202), Color.FromRgb(186, 158, 132))
-            dc.DrawRectangle(bg, Nothing, New Windows.Rect(0, 0, 800, 800))
+            dc.DrawRectangle(bg, Nothing, New System.Windows.Rect(0, 0, 800, 800))
         End Using
         bmp.Render(dv)
         Return ByteArrayToBitmapImage(BitmapSourceToPngByteArray(bmp))
@@ -1714,11 +1714,11 @@ Public Class MfgStlProcessor
             ' Draw the model photo or a gradient fallback scene
             If modelPhoto IsNot Nothing Then
                 ' The photo is stretched to 860×860 whatever its aspect ratio.
-                dc.DrawImage(modelPhoto, New Windows.Rect(0, 0, 860, 860))
+                dc.DrawImage(modelPhoto, New System.Windows.Rect(0, 0, 860, 860))
             Else
                 ' Skin-tone gradient fallback
                 Dim bg = New RadialGradientBrush(Color.FromRgb(242, 230, 216), Color.FromRgb(198, 174, 150))
-                dc.DrawRectangle(bg, Nothing, New Windows.Rect(0, 0, 860, 860))
+                dc.DrawRectangle(bg, Nothing, New System.Windows.Rect(0, 0, 860, 860))
             End If
 
             If jewelleryRender IsNot Nothing Then
@@ -1744,7 +1744,7 @@ Public Class MfgStlProcessor
                     gGlow.GradientStops.Add(New GradientStop(Color.FromArgb(CByte(Math.Min(55, 32 * ctI)), 218, 158, 42), 0.55))
                     gGlow.GradientStops.Add(New GradientStop(Color.FromArgb(0, 218, 158, 42), 1.0))
                     gGlow.Freeze()
-                    dc.DrawEllipse(gGlow, Nothing, New Windows.Point(cX, cY + jH * 0.04), jW * 0.46, jH * 0.42)
+                    dc.DrawEllipse(gGlow, Nothing, New System.Windows.Point(cX, cY + jH * 0.04), jW * 0.46, jH * 0.42)
                 End If
 
                 ' --- Layer 2: Tighter triple-layer Soft Realistic Contact Shadow (Blur Model) ---
@@ -1758,16 +1758,16 @@ Public Class MfgStlProcessor
                     gSh.GradientStops.Add(New GradientStop(Color.FromArgb(shaEdgeF, 52, 28, 14), 0.48))
                     gSh.GradientStops.Add(New GradientStop(Color.FromArgb(0, 52, 28, 14), 1.0))
                     gSh.Freeze()
-                    dc.DrawEllipse(gSh, Nothing, New Windows.Point(cX + jW * 0.025, cY + jH * 0.055), jW * 0.36, jH * 0.28)
+                    dc.DrawEllipse(gSh, Nothing, New System.Windows.Point(cX + jW * 0.025, cY + jH * 0.055), jW * 0.36, jH * 0.28)
                 End If
 
-                Dim rectJ = New Windows.Rect(cX - jW * 0.5, cY - jH * 0.5, jW, jH)
+                Dim rectJ = New System.Windows.Rect(cX - jW * 0.5, cY - jH * 0.5, jW, jH)
 
                 Dim chkPos = If(wearingPosition, "").ToUpperInvariant()
                 If ctI > 0.25 AndAlso (chkPos.Contains("RING") OrElse chkPos.Contains("FINGER") OrElse chkPos.Contains("BANGLE") OrElse chkPos.Contains("WRIST")) Then
                     Dim gMask = New LinearGradientBrush() With {
-                        .StartPoint = New Windows.Point(0.5, 0.0),
-                        .EndPoint = New Windows.Point(0.5, 1.0)
+                        .StartPoint = New System.Windows.Point(0.5, 0.0),
+                        .EndPoint = New System.Windows.Point(0.5, 1.0)
                     }
                     gMask.GradientStops.Add(New GradientStop(Color.FromArgb(255, 255, 255, 255), 0.0))
                     gMask.GradientStops.Add(New GradientStop(Color.FromArgb(255, 255, 255, 255), 0.72))
@@ -1789,9 +1789,9 @@ Public Class MfgStlProcessor
 
                 ' Diamond sparkles
                 Dim sSiz = Math.Max(8.0, jW * 0.095)
-                DrawDiamondSparkle(dc, New Windows.Point(cX - jW * 0.06, cY - jH * 0.18), sSiz, True)
-                DrawDiamondSparkle(dc, New Windows.Point(cX + jW * 0.09, cY - jH * 0.14), sSiz * 0.72, False)
-                DrawDiamondSparkle(dc, New Windows.Point(cX + jW * 0.01, cY - jH * 0.23), sSiz * 0.65, False)
+                DrawDiamondSparkle(dc, New System.Windows.Point(cX - jW * 0.06, cY - jH * 0.18), sSiz, True)
+                DrawDiamondSparkle(dc, New System.Windows.Point(cX + jW * 0.09, cY - jH * 0.14), sSiz * 0.72, False)
+                DrawDiamondSparkle(dc, New System.Windows.Point(cX + jW * 0.01, cY - jH * 0.23), sSiz * 0.65, False)
 
                 dc.Pop()
             End If
@@ -1800,16 +1800,16 @@ Public Class MfgStlProcessor
             If Not String.IsNullOrWhiteSpace(designCode) OrElse Not String.IsNullOrWhiteSpace(dimensionsText) Then
                 ' The caption bar sits in the bottom 46 px and appears only if design code or
                 ' dimensions are given.
-                Dim lR = New Windows.Rect(18, 814, 430, 30)
+                Dim lR = New System.Windows.Rect(18, 814, 430, 30)
                 dc.DrawRoundedRectangle(New SolidColorBrush(Color.FromArgb(165, 15, 23, 42)), New Pen(New SolidColorBrush(Color.FromArgb(90, 250, 204, 21)), 1), lR, 6, 6)
                 Dim lbFont = New Typeface(New FontFamily("Segoe UI"), FontStyles.Normal, FontWeights.SemiBold, FontStretches.Normal)
                 Dim statusLabel = $"VIRTUAL TRY-ON • {wearingPosition} • {designCode}"
                 If Not String.IsNullOrWhiteSpace(dimensionsText) Then statusLabel &= $" ({dimensionsText})"
-                dc.DrawText(New FormattedText(statusLabel, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, lbFont, 11, New SolidColorBrush(Color.FromRgb(248, 250, 252)), 96), New Windows.Point(30, 822))
+                dc.DrawText(New FormattedText(statusLabel, Globalization.CultureInfo.InvariantCulture, FlowDirection.LeftToRight, lbFont, 11, New SolidColorBrush(Color.FromRgb(248, 250, 252)), 96), New System.Windows.Point(30, 822))
             End If
         End Using
 
-        Dim imgRTB = New RenderTargetBitmap(860, 860, 96, 96, Windows.Media.PixelFormats.Pbgra32)
+        Dim imgRTB = New RenderTargetBitmap(860, 860, 96, 96, System.Windows.Media.PixelFormats.Pbgra32)
         imgRTB.Render(dv)
         Dim bytes = BitmapSourceToPngByteArray(imgRTB)
         Return (ByteArrayToBitmapImage(bytes), Convert.ToBase64String(bytes))

@@ -453,7 +453,7 @@ SkipWeightValidation:
             ' Editable means not read-only and visible. This skips Ntwt, Pure and Mat.Cost, which
             ' are read-only in the XAML, and any column hidden for the category.
             For i As Integer = currentColIdx + 1 To grid.Columns.Count - 1
-                If Not grid.Columns(i).IsReadOnly AndAlso grid.Columns(i).Visibility = Windows.Visibility.Visible Then
+                If Not grid.Columns(i).IsReadOnly AndAlso grid.Columns(i).Visibility = System.Windows.Visibility.Visible Then
                     nextCol = grid.Columns(i)
                     Exit For
                 End If
@@ -477,7 +477,7 @@ SkipWeightValidation:
                         ' Move to next row, first column
                         Dim firstCol As System.Windows.Controls.DataGridColumn = Nothing
                         For Each col As System.Windows.Controls.DataGridColumn In grid.Columns
-                            If Not col.IsReadOnly AndAlso col.Visibility = Windows.Visibility.Visible Then
+                            If Not col.IsReadOnly AndAlso col.Visibility = System.Windows.Visibility.Visible Then
                                 firstCol = col
                                 Exit For
                             End If
@@ -521,7 +521,7 @@ SkipWeightValidation:
                                 If newRowIdx >= 0 Then
                                     Dim firstColOfNewRow As System.Windows.Controls.DataGridColumn = Nothing
                                     For Each col As System.Windows.Controls.DataGridColumn In grid.Columns
-                                        If Not col.IsReadOnly AndAlso col.Visibility = Windows.Visibility.Visible Then
+                                        If Not col.IsReadOnly AndAlso col.Visibility = System.Windows.Visibility.Visible Then
                                             firstColOfNewRow = col
                                             Exit For
                                         End If
@@ -550,7 +550,7 @@ SkipWeightValidation:
                             If newRowIdx >= 0 Then
                                 Dim firstColOfNewRow As System.Windows.Controls.DataGridColumn = Nothing
                                 For Each col As System.Windows.Controls.DataGridColumn In grid.Columns
-                                    If Not col.IsReadOnly AndAlso col.Visibility = Windows.Visibility.Visible Then
+                                    If Not col.IsReadOnly AndAlso col.Visibility = System.Windows.Visibility.Visible Then
                                         firstColOfNewRow = col
                                         Exit For
                                     End If
@@ -595,7 +595,7 @@ SkipWeightValidation:
             ' remains.
             While prevColIdx >= 0
                 Dim col As System.Windows.Controls.DataGridColumn = grid.Columns(prevColIdx)
-                If Not col.IsReadOnly AndAlso col.Visibility = Windows.Visibility.Visible Then
+                If Not col.IsReadOnly AndAlso col.Visibility = System.Windows.Visibility.Visible Then
                     prevCol = col
                     Exit While
                 End If
@@ -631,7 +631,7 @@ SkipWeightValidation:
                         Dim lastCol As System.Windows.Controls.DataGridColumn = Nothing
                         For i As Integer = grid.Columns.Count - 1 To 0 Step -1
                             Dim col As System.Windows.Controls.DataGridColumn = grid.Columns(i)
-                            If Not col.IsReadOnly AndAlso col.Visibility = Windows.Visibility.Visible Then
+                            If Not col.IsReadOnly AndAlso col.Visibility = System.Windows.Visibility.Visible Then
                                 lastCol = col
                                 Exit For
                             End If
@@ -704,7 +704,7 @@ SkipWeightValidation:
 
             ' Find the first EDITABLE column (not IsReadOnly and visibility visible)
             For Each col As System.Windows.Controls.DataGridColumn In grid.Columns
-                If Not col.IsReadOnly AndAlso col.Visibility = Windows.Visibility.Visible Then
+                If Not col.IsReadOnly AndAlso col.Visibility = System.Windows.Visibility.Visible Then
                     firstCol = col
                     Exit For
                 End If
@@ -935,7 +935,7 @@ SkipWeightValidation:
                     While parent IsNot Nothing
                         If TypeOf parent Is FrameworkElement Then
                             Dim fe = CType(parent, FrameworkElement)
-                            If fe.Name = "cboBillPurity" OrElse (fe.Name = "cboBillMode" AndAlso txtBillRate.Visibility = Windows.Visibility.Collapsed) Then
+                            If fe.Name = "cboBillPurity" OrElse (fe.Name = "cboBillMode" AndAlso txtBillRate.Visibility = System.Windows.Visibility.Collapsed) Then
                                 e.Handled = True
                                 ' If loaded, try move to grid
                                 If IsLoaded AndAlso ItemGrid IsNot Nothing Then
@@ -1024,12 +1024,12 @@ SkipWeightValidation:
                 ' IsOldPurchaseOnly takes precedence over IsSpecialGridCategory, because this
                 ' branch returns first. Every branch sets each column it governs, so nothing
                 ' carries over from a previous category. colCategory is never changed.
-                colUnit.Visibility = Windows.Visibility.Collapsed
-                colGrwt.Visibility = Windows.Visibility.Visible
-                colStwt.Visibility = Windows.Visibility.Visible
+                colUnit.Visibility = System.Windows.Visibility.Collapsed
+                colGrwt.Visibility = System.Windows.Visibility.Visible
+                colStwt.Visibility = System.Windows.Visibility.Visible
 
                 ' Dwt: Show if Diamond category, else hide
-                Dim dwtVisibility = If(vm.IsDiamondVisible OrElse (Not String.IsNullOrEmpty(vm.BillCategory) AndAlso vm.BillCategory.ToUpper().Contains("DIAMOND")), Windows.Visibility.Visible, Windows.Visibility.Collapsed)
+                Dim dwtVisibility = If(vm.IsDiamondVisible OrElse (Not String.IsNullOrEmpty(vm.BillCategory) AndAlso vm.BillCategory.ToUpper().Contains("DIAMOND")), System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
                 ' Dwt shows for the diamond flag, or for any category name containing DIAMOND in
                 ' any letter case.
                 colDwt.Visibility = dwtVisibility
@@ -1038,34 +1038,34 @@ SkipWeightValidation:
                 colTotalDchg.Visibility = dwtVisibility
 
                 ' Hide Adwt, Touch, Pure, Achg, Mchg, MtlCost; show Ntwt, Purity, Rate, Schg
-                colAdwt.Visibility = Windows.Visibility.Collapsed
-                colNtwt.Visibility = Windows.Visibility.Visible
-                colPurity.Visibility = Windows.Visibility.Visible
-                colTouch.Visibility = Windows.Visibility.Collapsed
-                colPure.Visibility = Windows.Visibility.Collapsed
-                colRate.Visibility = Windows.Visibility.Visible
-                colSchg.Visibility = Windows.Visibility.Visible
-                colAchg.Visibility = Windows.Visibility.Collapsed
-                colMchg.Visibility = Windows.Visibility.Collapsed
-                colMtlCost.Visibility = Windows.Visibility.Collapsed
+                colAdwt.Visibility = System.Windows.Visibility.Collapsed
+                colNtwt.Visibility = System.Windows.Visibility.Visible
+                colPurity.Visibility = System.Windows.Visibility.Visible
+                colTouch.Visibility = System.Windows.Visibility.Collapsed
+                colPure.Visibility = System.Windows.Visibility.Collapsed
+                colRate.Visibility = System.Windows.Visibility.Visible
+                colSchg.Visibility = System.Windows.Visibility.Visible
+                colAchg.Visibility = System.Windows.Visibility.Collapsed
+                colMchg.Visibility = System.Windows.Visibility.Collapsed
+                colMtlCost.Visibility = System.Windows.Visibility.Collapsed
 
-                colTotalAmount.Visibility = Windows.Visibility.Visible
-                colTotalUnit.Visibility = Windows.Visibility.Collapsed
+                colTotalAmount.Visibility = System.Windows.Visibility.Visible
+                colTotalUnit.Visibility = System.Windows.Visibility.Collapsed
 
                 ' Total Columns
-                colTotalGrwt.Visibility = Windows.Visibility.Visible
-                colTotalStwt.Visibility = Windows.Visibility.Visible
+                colTotalGrwt.Visibility = System.Windows.Visibility.Visible
+                colTotalStwt.Visibility = System.Windows.Visibility.Visible
                 ' colTotalDwt matches Dwt
-                colTotalAdwt.Visibility = Windows.Visibility.Collapsed
-                colTotalNtwt.Visibility = Windows.Visibility.Visible
-                colTotalPurity.Visibility = Windows.Visibility.Visible
-                colTotalTouch.Visibility = Windows.Visibility.Collapsed
-                colTotalPure.Visibility = Windows.Visibility.Collapsed
-                colTotalRate.Visibility = Windows.Visibility.Visible
-                colTotalSchg.Visibility = Windows.Visibility.Visible
-                colTotalAchg.Visibility = Windows.Visibility.Collapsed
-                colTotalMchg.Visibility = Windows.Visibility.Collapsed
-                colTotalMtlCost.Visibility = Windows.Visibility.Collapsed
+                colTotalAdwt.Visibility = System.Windows.Visibility.Collapsed
+                colTotalNtwt.Visibility = System.Windows.Visibility.Visible
+                colTotalPurity.Visibility = System.Windows.Visibility.Visible
+                colTotalTouch.Visibility = System.Windows.Visibility.Collapsed
+                colTotalPure.Visibility = System.Windows.Visibility.Collapsed
+                colTotalRate.Visibility = System.Windows.Visibility.Visible
+                colTotalSchg.Visibility = System.Windows.Visibility.Visible
+                colTotalAchg.Visibility = System.Windows.Visibility.Collapsed
+                colTotalMchg.Visibility = System.Windows.Visibility.Collapsed
+                colTotalMtlCost.Visibility = System.Windows.Visibility.Collapsed
 
                 Return
             End If
@@ -1077,86 +1077,86 @@ SkipWeightValidation:
                 Dim isCopperOrAlloy As Boolean = vm.IsCopperOrAlloyCategory
 
                 ' Hide Unit Column entirely
-                colUnit.Visibility = Windows.Visibility.Collapsed
+                colUnit.Visibility = System.Windows.Visibility.Collapsed
 
                 ' Specific Weight Visibilities
                 ' GRWT: Visible if Copper/Alloy, else hidden.
-                colGrwt.Visibility = If(isCopperOrAlloy, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
+                colGrwt.Visibility = If(isCopperOrAlloy, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
                 ' This matches ValidateRow: diamond and stone categories have no Grwt column and
                 ' are checked on Dwt or Stwt instead.
-                colStwt.Visibility = If(isStones, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
-                colDwt.Visibility = If(isDiamonds, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
+                colStwt.Visibility = If(isStones, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
+                colDwt.Visibility = If(isDiamonds, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
 
                 ' Hide Purity/Pure/Touch in these special modes
-                colAdwt.Visibility = Windows.Visibility.Collapsed
-                colNtwt.Visibility = Windows.Visibility.Collapsed
-                colPurity.Visibility = Windows.Visibility.Collapsed
-                colTouch.Visibility = Windows.Visibility.Collapsed
-                colPure.Visibility = Windows.Visibility.Collapsed
+                colAdwt.Visibility = System.Windows.Visibility.Collapsed
+                colNtwt.Visibility = System.Windows.Visibility.Collapsed
+                colPurity.Visibility = System.Windows.Visibility.Collapsed
+                colTouch.Visibility = System.Windows.Visibility.Collapsed
+                colPure.Visibility = System.Windows.Visibility.Collapsed
 
                 ' Rate stays visible in special modes
-                colRate.Visibility = Windows.Visibility.Visible
+                colRate.Visibility = System.Windows.Visibility.Visible
 
                 ' Charges
-                colSchg.Visibility = Windows.Visibility.Collapsed
-                colDchg.Visibility = Windows.Visibility.Collapsed
-                colAchg.Visibility = Windows.Visibility.Collapsed
-                colMchg.Visibility = Windows.Visibility.Collapsed
-                colMtlCost.Visibility = Windows.Visibility.Collapsed
+                colSchg.Visibility = System.Windows.Visibility.Collapsed
+                colDchg.Visibility = System.Windows.Visibility.Collapsed
+                colAchg.Visibility = System.Windows.Visibility.Collapsed
+                colMchg.Visibility = System.Windows.Visibility.Collapsed
+                colMtlCost.Visibility = System.Windows.Visibility.Collapsed
 
                 ' Total Columns Visibility Logic
-                colTotalAmount.Visibility = Windows.Visibility.Visible ' Total Amount always visible
-                colTotalUnit.Visibility = Windows.Visibility.Collapsed ' Unit total hidden
+                colTotalAmount.Visibility = System.Windows.Visibility.Visible ' Total Amount always visible
+                colTotalUnit.Visibility = System.Windows.Visibility.Collapsed ' Unit total hidden
 
                 ' Show weight totals that have corresponding columns
-                colTotalGrwt.Visibility = If(isCopperOrAlloy, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
-                colTotalStwt.Visibility = If(isStones, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
-                colTotalDwt.Visibility = If(isDiamonds, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
+                colTotalGrwt.Visibility = If(isCopperOrAlloy, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
+                colTotalStwt.Visibility = If(isStones, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
+                colTotalDwt.Visibility = If(isDiamonds, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
 
                 ' Hide other total columns in these modes
-                colTotalAdwt.Visibility = Windows.Visibility.Collapsed
-                colTotalNtwt.Visibility = Windows.Visibility.Collapsed
-                colTotalPurity.Visibility = Windows.Visibility.Collapsed
-                colTotalTouch.Visibility = Windows.Visibility.Collapsed
-                colTotalPure.Visibility = Windows.Visibility.Collapsed
-                colTotalRate.Visibility = Windows.Visibility.Collapsed
-                colTotalSchg.Visibility = Windows.Visibility.Collapsed
-                colTotalDchg.Visibility = Windows.Visibility.Collapsed
-                colTotalAchg.Visibility = Windows.Visibility.Collapsed
-                colTotalMchg.Visibility = Windows.Visibility.Collapsed
-                colTotalMtlCost.Visibility = Windows.Visibility.Collapsed
+                colTotalAdwt.Visibility = System.Windows.Visibility.Collapsed
+                colTotalNtwt.Visibility = System.Windows.Visibility.Collapsed
+                colTotalPurity.Visibility = System.Windows.Visibility.Collapsed
+                colTotalTouch.Visibility = System.Windows.Visibility.Collapsed
+                colTotalPure.Visibility = System.Windows.Visibility.Collapsed
+                colTotalRate.Visibility = System.Windows.Visibility.Collapsed
+                colTotalSchg.Visibility = System.Windows.Visibility.Collapsed
+                colTotalDchg.Visibility = System.Windows.Visibility.Collapsed
+                colTotalAchg.Visibility = System.Windows.Visibility.Collapsed
+                colTotalMchg.Visibility = System.Windows.Visibility.Collapsed
+                colTotalMtlCost.Visibility = System.Windows.Visibility.Collapsed
             Else
                 ' Standard Gold/Silver Category (Non-Special)
 
                 ' Restore standard columns
-                colUnit.Visibility = Windows.Visibility.Visible
-                colGrwt.Visibility = Windows.Visibility.Visible
-                colStwt.Visibility = Windows.Visibility.Visible
-                colNtwt.Visibility = Windows.Visibility.Visible
-                colPurity.Visibility = Windows.Visibility.Visible
-                colTouch.Visibility = Windows.Visibility.Visible
-                colPure.Visibility = Windows.Visibility.Visible
-                colRate.Visibility = Windows.Visibility.Visible
-                colSchg.Visibility = Windows.Visibility.Visible
-                colMchg.Visibility = Windows.Visibility.Visible
-                colMtlCost.Visibility = Windows.Visibility.Visible
+                colUnit.Visibility = System.Windows.Visibility.Visible
+                colGrwt.Visibility = System.Windows.Visibility.Visible
+                colStwt.Visibility = System.Windows.Visibility.Visible
+                colNtwt.Visibility = System.Windows.Visibility.Visible
+                colPurity.Visibility = System.Windows.Visibility.Visible
+                colTouch.Visibility = System.Windows.Visibility.Visible
+                colPure.Visibility = System.Windows.Visibility.Visible
+                colRate.Visibility = System.Windows.Visibility.Visible
+                colSchg.Visibility = System.Windows.Visibility.Visible
+                colMchg.Visibility = System.Windows.Visibility.Visible
+                colMtlCost.Visibility = System.Windows.Visibility.Visible
 
                 ' Show all total columns
-                colTotalAmount.Visibility = Windows.Visibility.Visible
-                colTotalUnit.Visibility = Windows.Visibility.Visible
-                colTotalGrwt.Visibility = Windows.Visibility.Visible
-                colTotalStwt.Visibility = Windows.Visibility.Visible
-                colTotalNtwt.Visibility = Windows.Visibility.Visible
-                colTotalPurity.Visibility = Windows.Visibility.Visible
-                colTotalTouch.Visibility = Windows.Visibility.Visible
-                colTotalPure.Visibility = Windows.Visibility.Visible
-                colTotalRate.Visibility = Windows.Visibility.Visible
-                colTotalSchg.Visibility = Windows.Visibility.Visible
-                colTotalMchg.Visibility = Windows.Visibility.Visible
-                colTotalMtlCost.Visibility = Windows.Visibility.Visible
+                colTotalAmount.Visibility = System.Windows.Visibility.Visible
+                colTotalUnit.Visibility = System.Windows.Visibility.Visible
+                colTotalGrwt.Visibility = System.Windows.Visibility.Visible
+                colTotalStwt.Visibility = System.Windows.Visibility.Visible
+                colTotalNtwt.Visibility = System.Windows.Visibility.Visible
+                colTotalPurity.Visibility = System.Windows.Visibility.Visible
+                colTotalTouch.Visibility = System.Windows.Visibility.Visible
+                colTotalPure.Visibility = System.Windows.Visibility.Visible
+                colTotalRate.Visibility = System.Windows.Visibility.Visible
+                colTotalSchg.Visibility = System.Windows.Visibility.Visible
+                colTotalMchg.Visibility = System.Windows.Visibility.Visible
+                colTotalMtlCost.Visibility = System.Windows.Visibility.Visible
 
                 ' Dwt/Dchg/TotalDwt Visibility
-                Dim dwtVis As Windows.Visibility = If(vm.IsDiamondVisible, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
+                Dim dwtVis As System.Windows.Visibility = If(vm.IsDiamondVisible, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
                 ' Dchg and both totals follow Dwt, so diamond charges are shown only together with
                 ' diamond weight.
                 colDwt.Visibility = dwtVis
@@ -1165,7 +1165,7 @@ SkipWeightValidation:
                 colTotalDchg.Visibility = dwtVis
 
                 ' Adwt/Achg/TotalAdwt/TotalAchg Visibility
-                Dim adwtVis As Windows.Visibility = If(vm.IsAlloyVisible, Windows.Visibility.Visible, Windows.Visibility.Collapsed)
+                Dim adwtVis As System.Windows.Visibility = If(vm.IsAlloyVisible, System.Windows.Visibility.Visible, System.Windows.Visibility.Collapsed)
                 colAdwt.Visibility = adwtVis
                 colAchg.Visibility = adwtVis
                 colTotalAdwt.Visibility = adwtVis
@@ -1198,7 +1198,7 @@ SkipWeightValidation:
                 Dim gridColWidth As Double = 0
                 ' A hidden grid column gives width 0, so the matching totals column collapses with
                 ' it.
-                If gridCol.Visibility = Windows.Visibility.Visible Then
+                If gridCol.Visibility = System.Windows.Visibility.Visible Then
                     gridColWidth = gridCol.ActualWidth
                 End If
 
@@ -1222,7 +1222,7 @@ SkipWeightValidation:
 
                 ' Get the actual width of the grid column (use 0 if hidden)
                 Dim gridColWidth As Double = 0
-                If gridCol.Visibility = Windows.Visibility.Visible Then
+                If gridCol.Visibility = System.Windows.Visibility.Visible Then
                     gridColWidth = gridCol.ActualWidth
                 End If
 

@@ -39,7 +39,7 @@ Partial Public Class ReceiptEntryView
                                          Else
                                              FocusSummaryGridAndEdit()
                                          End If
-                                     End Sub, Action), Windows.Threading.DispatcherPriority.Input)
+                                     End Sub, Action), System.Windows.Threading.DispatcherPriority.Input)
     End Sub
 
     ''' <summary>
@@ -54,7 +54,7 @@ Partial Public Class ReceiptEntryView
                                              Else
                                                  FocusSummaryGridAndEdit()
                                              End If
-                                         End Sub, Action), Windows.Threading.DispatcherPriority.Input)
+                                         End Sub, Action), System.Windows.Threading.DispatcherPriority.Input)
         End If
     End Sub
 
@@ -135,7 +135,7 @@ Partial Public Class ReceiptEntryView
                     grid.BeginEdit()
                     ' Deferred because the editing element exists only after BeginEdit has applied
                     ' the editing template. A ComboBox found here is opened straight away.
-                    Dispatcher.BeginInvoke(Windows.Threading.DispatcherPriority.Input,
+                    Dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Input,
                         CType(Sub()
                                   Dim tb = FindVisualChild(Of TextBox)(cell)
                                   If tb IsNot Nothing AndAlso Not tb.IsReadOnly Then
@@ -171,7 +171,7 @@ Partial Public Class ReceiptEntryView
                                              Dim cb = FindVisualChild(Of ComboBox)(e.EditingElement)
                                              If cb IsNot Nothing Then cb.Focus()
                                          End If
-                                     End Sub, Action), Windows.Threading.DispatcherPriority.Input)
+                                     End Sub, Action), System.Windows.Threading.DispatcherPriority.Input)
     End Sub
 
     ''' <summary>
@@ -369,7 +369,7 @@ Partial Public Class ReceiptEntryView
                                                          End If
                                                      Next
                                                  End If
-                                             End Sub, Action), Windows.Threading.DispatcherPriority.Input)
+                                             End Sub, Action), System.Windows.Threading.DispatcherPriority.Input)
             Else
                 ' Without a ReceiptEntryViewModel, the last row is only committed and focus stays
                 ' put.
@@ -501,10 +501,10 @@ Partial Public Class ReceiptEntryView
                                                                                       Dim cb = FindVisualChild(Of ComboBox)(cell)
                                                                                       If cb IsNot Nothing Then cb.Focus()
                                                                                   End If
-                                                                          End Sub, Action), Windows.Threading.DispatcherPriority.Input)
+                                                                          End Sub, Action), System.Windows.Threading.DispatcherPriority.Input)
                                              End If
                                          End If
-                                     End Sub, Action), Windows.Threading.DispatcherPriority.Background)
+                                     End Sub, Action), System.Windows.Threading.DispatcherPriority.Background)
     End Sub
 
     ''' <summary>

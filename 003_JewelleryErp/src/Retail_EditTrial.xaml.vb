@@ -16,7 +16,7 @@ Partial Public Class Retail_EditTrial
 
 #Region "Focus Management"
 
-    Private Sub Retail_EditTrial_Loaded(sender As Object, e As Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub Retail_EditTrial_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         FocusInitialElement()
     End Sub
 

@@ -138,7 +138,7 @@ Public Class Retail_Master
             ' the rows intact.
             If vm.SaveTrialData() Then
                 vm.SetState(Retail_MasterViewModel.POSState.MainMenu)
-                Dispatcher.BeginInvoke(Sub() btnMenu1.Focus(), Windows.Threading.DispatcherPriority.Input)
+                Dispatcher.BeginInvoke(Sub() btnMenu1.Focus(), System.Windows.Threading.DispatcherPriority.Input)
             End If
             Return
         End If
@@ -171,20 +171,20 @@ Public Class Retail_Master
                     vm.SetState(Retail_MasterViewModel.POSState.EditPrompt)
                 Else
                     vm.SetState(Retail_MasterViewModel.POSState.MainMenu)
-                    Dispatcher.BeginInvoke(Sub() btnMenu1.Focus(), Windows.Threading.DispatcherPriority.Input)
+                    Dispatcher.BeginInvoke(Sub() btnMenu1.Focus(), System.Windows.Threading.DispatcherPriority.Input)
                 End If
                 Return
             ElseIf vm.IsEditPromptVisible Then
                 e.Handled = True
                 vm.SetState(Retail_MasterViewModel.POSState.MainMenu)
-                Dispatcher.BeginInvoke(Sub() btnMenu1.Focus(), Windows.Threading.DispatcherPriority.Input)
+                Dispatcher.BeginInvoke(Sub() btnMenu1.Focus(), System.Windows.Threading.DispatcherPriority.Input)
                 Return
             ElseIf Not vm.IsMainMenuVisible Then
                 e.Handled = True
                 ' Focus moves to the menu only when the close succeeded and actually landed on the
                 ' main menu.
                 If vm.CloseCurrentTransactionScreen() AndAlso vm.IsMainMenuVisible Then
-                    Dispatcher.BeginInvoke(Sub() btnMenu1.Focus(), Windows.Threading.DispatcherPriority.Input)
+                    Dispatcher.BeginInvoke(Sub() btnMenu1.Focus(), System.Windows.Threading.DispatcherPriority.Input)
                 End If
                 Return
             ElseIf Not String.IsNullOrEmpty(vm.SmanId) Then

@@ -173,22 +173,22 @@ Partial Public Class ScaleSettingsViewModel
     End Property
 
     ' WPF Brushes for the visual indicators
-    Private _connectionLightColor As Windows.Media.Brush
-    Public Property ConnectionLightColor As Windows.Media.Brush
+    Private _connectionLightColor As System.Windows.Media.Brush
+    Public Property ConnectionLightColor As System.Windows.Media.Brush
         Get
             Return _connectionLightColor
         End Get
-        Set(value As Windows.Media.Brush)
+        Set(value As System.Windows.Media.Brush)
             SetProperty(_connectionLightColor, value, NameOf(ConnectionLightColor))
         End Set
     End Property
 
-    Private _stabilityTextColor As Windows.Media.Brush
-    Public Property StabilityTextColor As Windows.Media.Brush
+    Private _stabilityTextColor As System.Windows.Media.Brush
+    Public Property StabilityTextColor As System.Windows.Media.Brush
         Get
             Return _stabilityTextColor
         End Get
-        Set(value As Windows.Media.Brush)
+        Set(value As System.Windows.Media.Brush)
             SetProperty(_stabilityTextColor, value, NameOf(StabilityTextColor))
         End Set
     End Property
@@ -256,7 +256,7 @@ Partial Public Class ScaleSettingsViewModel
             StatusText = "Connecting..."
             ' "0.000" matches the three-decimal format that readings use.
             LiveWeight = "0.000"
-            ConnectionLightColor = New Windows.Media.SolidColorBrush(Windows.Media.Colors.Orange)
+            ConnectionLightColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Colors.Orange)
 
             ' IsTesting is set only after Start returns. If Start throws, IsTesting stays False,
             ' so the toggle offers Start again and StopTesting will not call Stop.
@@ -278,9 +278,9 @@ Partial Public Class ScaleSettingsViewModel
             StatusText = "Disconnected"
             ' The same grey marks both the light and the stability text as offline after a user
             ' stop.
-            ConnectionLightColor = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromRgb(161, 159, 159))
+            ConnectionLightColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromRgb(161, 159, 159))
             StabilityText = "Offline"
-            StabilityTextColor = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromRgb(161, 159, 159))
+            StabilityTextColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromRgb(161, 159, 159))
         End If
     End Sub
 
@@ -300,11 +300,11 @@ Partial Public Class ScaleSettingsViewModel
                                If isStable Then
                                    StabilityText = "Stable"
                                    ' Green for stable
-                                   StabilityTextColor = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromRgb(46, 125, 50))
+                                   StabilityTextColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromRgb(46, 125, 50))
                                Else
                                    StabilityText = "Unstable"
                                    ' Amber for unstable
-                                   StabilityTextColor = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromRgb(230, 81, 0))
+                                   StabilityTextColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromRgb(230, 81, 0))
                                End If
                            End Sub)
     End Sub
@@ -314,12 +314,12 @@ Partial Public Class ScaleSettingsViewModel
                                If isConnected Then
                                    StatusText = "Connected"
                                    ' Same green as the stable indicator
-                                   ConnectionLightColor = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromRgb(46, 125, 50))
+                                   ConnectionLightColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromRgb(46, 125, 50))
                                Else
                                    StatusText = "Disconnected"
                                    ' Red means the scale dropped while a test was running. Grey is
                                    ' used after the user stops the test.
-                                   ConnectionLightColor = New Windows.Media.SolidColorBrush(Windows.Media.Colors.Red)
+                                   ConnectionLightColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Colors.Red)
                                End If
                            End Sub)
     End Sub
@@ -331,7 +331,7 @@ Partial Public Class ScaleSettingsViewModel
     Private Sub _scaleService_ErrorOccurred(message As String) Handles _scaleService.ErrorOccurred
         _dispatcher.Invoke(Sub()
                                StatusText = "Error"
-                               ConnectionLightColor = New Windows.Media.SolidColorBrush(Windows.Media.Colors.Red)
+                               ConnectionLightColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Colors.Red)
                                LiveWeight = "Error"
                            End Sub)
     End Sub

@@ -804,7 +804,7 @@ Public Class StonesViewModel
         End Set
     End Property
 
-    Public ReadOnly Property SelectedStoneClassificationBrush As Windows.Media.Brush
+    Public ReadOnly Property SelectedStoneClassificationBrush As System.Windows.Media.Brush
         Get
             Return StoneNameCatalogService.HexToBrush(StoneNameCatalogService.GetClassificationBadgeHex(_selectedStoneClassification), "#19B56B")
         End Get
@@ -823,7 +823,7 @@ Public Class StonesViewModel
         End Set
     End Property
 
-    Public ReadOnly Property SelectedStoneColorBrush As Windows.Media.Brush
+    Public ReadOnly Property SelectedStoneColorBrush As System.Windows.Media.Brush
         Get
             Return StoneNameCatalogService.HexToBrush(_selectedStoneColorHex, "#E0F2FE")
         End Get
@@ -1096,7 +1096,7 @@ Public Class StonesViewModel
         End Set
     End Property
 
-    Public ReadOnly Property NewMasterClassificationBrush As Windows.Media.Brush
+    Public ReadOnly Property NewMasterClassificationBrush As System.Windows.Media.Brush
         Get
             Return StoneNameCatalogService.HexToBrush(StoneNameCatalogService.GetClassificationBadgeHex(_newMasterClassification), "#19B56B")
         End Get
@@ -1140,7 +1140,7 @@ Public Class StonesViewModel
         End Get
     End Property
 
-    Public ReadOnly Property NewMasterStoneNoRequiredBadgeBrush As Windows.Media.Brush
+    Public ReadOnly Property NewMasterStoneNoRequiredBadgeBrush As System.Windows.Media.Brush
         Get
             Return StoneNameCatalogService.HexToBrush(If(_newMasterIsStoneNoRequired, "#0284C7", "#64748B"), "#64748B")
         End Get
@@ -1172,7 +1172,7 @@ Public Class StonesViewModel
         End Set
     End Property
 
-    Public ReadOnly Property NewMasterColorBrush As Windows.Media.Brush
+    Public ReadOnly Property NewMasterColorBrush As System.Windows.Media.Brush
         Get
             Return StoneNameCatalogService.HexToBrush(_newMasterColorHex, "#E0F2FE")
         End Get
