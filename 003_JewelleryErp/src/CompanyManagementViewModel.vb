@@ -759,7 +759,7 @@ Public Class CompanyManagementViewModel
         Try
             ' Every call to sp_Ctrl_ManageCompanies sends the same eleven keys. For this mode only
             ' p_OpMode carries a meaningful value; the rest are blank or zero.
-            Dim jsonParams = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+            Dim jsonParams = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
                 {"p_OpMode", "GET_COMPANIES"},
                 {"p_CompanyId", 0},
                 {"p_CompanyCode", ""},
@@ -1107,7 +1107,7 @@ Public Class CompanyManagementViewModel
         ' step, including when provisioning never ran.
         Try
             Try
-                Dim jsonParams = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+                Dim jsonParams = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
                     {"p_OpMode", "SAVE_COMPANY"},
                     {"p_CompanyId", EditCompanyId},
                     {"p_CompanyCode", EditCompanyCode.Trim().ToUpper()},
@@ -1197,7 +1197,7 @@ Public Class CompanyManagementViewModel
         ' Only an explicit Yes proceeds. A result without rows shows nothing.
         If answer = MsgBoxResult.Yes Then
             Try
-                Dim jsonParams = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+                Dim jsonParams = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
                     {"p_OpMode", "DELETE_COMPANY"},
                     {"p_CompanyId", EditCompanyId},
                     {"p_CompanyCode", ""},

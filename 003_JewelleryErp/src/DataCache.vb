@@ -1336,8 +1336,8 @@ Public Class DataCache
             ' An unresolved metal passes "", so only purities stored under an empty metal key are
             ' returned.
             Dim metalPurities As List(Of String) = GetPuritiesByMetal(If(metalId > 0, ResolveMetalCode(metalId), ""))
-            For Each val In metalPurities
-                Dim formatted = FormatPurityNumber(val)
+            For Each purityVal In metalPurities
+                Dim formatted = FormatPurityNumber(purityVal)
                 If Not String.IsNullOrWhiteSpace(formatted) AndAlso Not purities.Contains(formatted) Then purities.Add(formatted)
             Next
         Catch ex As Exception

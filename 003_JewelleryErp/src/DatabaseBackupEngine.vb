@@ -133,7 +133,7 @@ Public Class DatabaseBackupEngine
                         {"p_CanRefining", 1}, {"p_CanSettings", 1}, {"p_CanUserMgmt", 1}, {"p_CanGeneralSettings", 1},
                         {"p_PasswordHash", ""}, {"p_PasswordSalt", ""}
                     }
-                    Dim ds = db.MySelectSP_mysql("COMMON", "sp_Ctrl_ManageUsers", Utilities.SerializeJson(params))
+                    Dim ds = db.MySelectSP_mysql("COMMON", "sp_Ctrl_ManageUsers", GarsaVia.Utilities.SerializeJson(params))
                     If ds IsNot Nothing AndAlso ds.Tables.Count > 0 Then
                         Dim assignedCompanyIds As String = ""
                         For Each row As DataRow In ds.Tables(0).Rows

@@ -270,7 +270,7 @@ Partial Public Class LoginWindow
                                    DeviceIdentityService.SignChallenge(Convert.ToString(bootstrapRegistration("ChallengeNonce")))
                                End If
                                Dim db As New DBHelper()
-                               Dim authJson = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+                               Dim authJson = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
                                    {"p_UserName", username},
                                     {"p_Password", password},
                                     {"p_DeviceId", currentDeviceId},
@@ -289,7 +289,7 @@ Partial Public Class LoginWindow
                                        ' Main user row found
                                        Dim userId As Integer = If(loggedUserRow.Table.Columns.Contains("UserId") AndAlso Not IsDBNull(loggedUserRow("UserId")), Convert.ToInt32(loggedUserRow("UserId")), 0)
 
-                                       Dim compJson = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+                                       Dim compJson = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
                                            {"p_UserId", userId},
                                            {"p_DeviceId", currentDeviceId},
                                            {"p_Password", password}

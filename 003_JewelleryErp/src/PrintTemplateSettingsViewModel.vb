@@ -142,7 +142,7 @@ Partial Public Class PrintTemplateSettingsViewModel
                     {"p_EndDate", ""},
                     {"p_IsCurrentSession", 0}
                 }
-                Dim jsonReq As String = Utilities.SerializeJson(reqData)
+                Dim jsonReq As String = GarsaVia.Utilities.SerializeJson(reqData)
                 Dim ds = DBHelper.SelectSP("COMMON", "sp_Ctrl_ManageCompanies", jsonReq)
 
                 If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
@@ -222,7 +222,7 @@ Partial Public Class PrintTemplateSettingsViewModel
 
     Private Function GetMappedCode(companyId As Integer, docType As String, defaultCode As String) As String
         Try
-            Dim req As String = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+            Dim req As String = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
                 {"p_OpMode", "RESOLVE_STYLE"},
                 {"p_CompanyId", companyId},
                 {"p_CompanyCode", If(SelectedCompany IsNot Nothing, SelectedCompany.BranchCode, DBHelper.CurrentCompany)},
@@ -283,7 +283,7 @@ Partial Public Class PrintTemplateSettingsViewModel
     End Sub
 
     Private Sub SaveSingleDocMapping(companyId As Integer, docType As String, styleCode As String, options As ObservableCollection(Of TemplateOptionItem))
-        Dim req As String = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+        Dim req As String = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
             {"p_OpMode", "SAVE_MAPPING"},
             {"p_CompanyId", companyId},
             {"p_CompanyCode", If(SelectedCompany IsNot Nothing, SelectedCompany.BranchCode, DBHelper.CurrentCompany)},

@@ -3377,8 +3377,8 @@ Public Class PurchaseEntryViewModel
 
         ' Add default universal entries
         Dim fixedVals As String() = {"99.5", "99.9", "99.99"}
-        For Each fv In fixedVals
-            If Not BillPuritiesList.Contains(fv) Then BillPuritiesList.Add(fv)
+        For Each fixedVal In fixedVals
+            If Not BillPuritiesList.Contains(fixedVal) Then BillPuritiesList.Add(fixedVal)
         Next
 
         ' Defaulting BillPurity runs its setter, which pushes the purity into rows that have none.

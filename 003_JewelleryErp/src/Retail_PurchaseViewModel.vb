@@ -89,8 +89,8 @@ Public Class Retail_PurchaseViewModel
         End If
         ' Rebuild only when something actually changed
         targetList.Clear()
-        For Each item In newList
-            targetList.Add(item)
+        For Each newItem In newList
+            targetList.Add(newItem)
         Next
     End Sub
 

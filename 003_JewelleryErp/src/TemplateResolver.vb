@@ -104,7 +104,7 @@ Public Class TemplateResolver
                 {"p_TemplateCode", ""},
                 {"p_data", ""}
             }
-            Dim jsonData = Utilities.SerializeJson(searchKeys)
+            Dim jsonData = GarsaVia.Utilities.SerializeJson(searchKeys)
             Dim ds = DBHelper.SelectSP("COMMON", "sp_PdfMapping", jsonData)
             
             If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then

@@ -868,7 +868,7 @@ Public Class UserManagementSettingsViewModel
                 companyList = _userSectionsList.ToList()
             End If
             Dim total As Integer = companyList.Count
-            Dim allowed As Integer = companyList.Count(Function(s) s.IsEnabled AndAlso s.IsCompanyAvailable)
+            Dim allowed As Integer = companyList.Where(Function(s) s.IsEnabled AndAlso s.IsCompanyAvailable).Count()
             Return $"{allowed} / {total} Modules Allowed"
         End Get
     End Property
