@@ -41,6 +41,15 @@ Public Class DataCache
     End Property
 
     ''' <summary>
+    ''' Connection string of the open company's database, built from the DBHelper settings.
+    ''' </summary>
+    Public Shared ReadOnly Property ConnectionString As String
+        Get
+            Return GarsaVia.DBHelper.GetConnectionString()
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Unlike SuppliersTable and MetalsTable, this getter and the other plain table getters never
     ''' load anything. They return Nothing until initialization or a Refresh has filled the field.
     ''' </summary>

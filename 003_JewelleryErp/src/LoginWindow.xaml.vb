@@ -108,6 +108,15 @@ Partial Public Class LoginWindow
         txtUsername.SelectAll()
     End Sub
 
+    ''' <summary>
+    ''' The company list is fetched at sign-in from the database in use, so after the database
+    ''' settings change the window goes back to the sign-in step and the next sign-in lists the
+    ''' companies of the new database.
+    ''' </summary>
+    Public Sub InitializeCompanyList()
+        btnBackToLogin_Click(Nothing, Nothing)
+    End Sub
+
     Private Sub cmbAuthorizedCompany_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         UpdateAuthenticatedUserRoleDisplay()
     End Sub

@@ -165,7 +165,7 @@ Partial Public Class Retail_SalesViewModel
             End If
 
             ' Check if item can be edited based on DisableEdit flag
-            Dim curBranchId As Integer = GarsaVia.BranchHelper.GetCurrentBranchId()
+            Dim curBranchId As Integer = BranchHelper.GetCurrentBranchId()
             Return DataCache.CanEditSetItem(Me.Metal, Me.ItemName, Me.Make, curBranchId)
         Catch ex As Exception
             Return False
@@ -738,7 +738,7 @@ Partial Public Class Retail_SalesViewModel
                         existingTid = Convert.ToInt64(row("Tid"))
                     Else
                         ' Fallback: SP returns only stock definition (no TempTran duplicate lookup).
-                        existingTid = GarsaVia.BranchHelper.GetTidForBarcodeInTempSales(bc, currentTid)
+                        existingTid = BranchHelper.GetTidForBarcodeInTempSales(bc, currentTid)
                     End If
 
                     If existingTid > 0 Then
@@ -1012,7 +1012,7 @@ Partial Public Class Retail_SalesViewModel
         End If
         Try
             ' Get current branch ID for proper Setitem lookup
-            Dim curBranchId As Integer = GarsaVia.BranchHelper.GetCurrentBranchId()
+            Dim curBranchId As Integer = BranchHelper.GetCurrentBranchId()
 
             ' First try to get item-specific settings
             Dim itemRow As DataRow = DataCache.GetSetItemRow(Metal, ItemName, Make, curBranchId)
@@ -1649,7 +1649,7 @@ Partial Public Class Retail_SalesViewModel
             Return False
         End If
         Try
-            Dim curBranchId As Integer = GarsaVia.BranchHelper.GetCurrentBranchId()
+            Dim curBranchId As Integer = BranchHelper.GetCurrentBranchId()
             Return DataCache.CanEditSetItem(Me.Metal, Me.ItemName, Me.Make, curBranchId)
         Catch
             Return False

@@ -1,0 +1,15 @@
+''' <summary>
+''' The financial year runs from 1 April to 31 March. Without a date, today's year is used.
+''' </summary>
+Public Class FinancialYearHelper
+
+    Public Shared Function GetCurFinYearStartDate(Optional refDate As Date? = Nothing) As Date
+        Dim d As Date = If(refDate, Date.Today)
+        Return New Date(If(d.Month >= 4, d.Year, d.Year - 1), 4, 1)
+    End Function
+
+    Public Shared Function GetCurFinYearEndDate(Optional refDate As Date? = Nothing) As Date
+        Return GetCurFinYearStartDate(refDate).AddYears(1).AddDays(-1)
+    End Function
+
+End Class
