@@ -130,6 +130,16 @@ Partial Public Class SalesEntryViewModel
     Private _editingSalesId As Long = 0   ' Non-zero when editing an existing sales invoice
     Private _editingIssueId As Long = 0   ' Non-zero when editing an existing sales issue
 
+    ''' <summary>
+    ''' The sales issue being edited, the parent of the item lines saved through ViewModelSales;
+    ''' 0 for a new entry.
+    ''' </summary>
+    Public ReadOnly Property IssueId As Long
+        Get
+            Return _editingIssueId
+        End Get
+    End Property
+
     Public Sub New()
         Try
             SuppliersList = New List(Of SupplierItem)()

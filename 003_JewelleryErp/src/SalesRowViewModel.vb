@@ -441,6 +441,13 @@ Partial Public Class SalesRowViewModel
         End Set
     End Property
 
+    ' Carried into the saved item line (SalesItems); not shown in the grid.
+    Public Property Rdate As Date?
+    Public Property TransNo As String = ""
+    Public Property Stones As String = ""
+    Public Property Diamond As String = ""
+    Public Property Category As String = ""
+
 #End Region
 
 #Region "Public Methods"
