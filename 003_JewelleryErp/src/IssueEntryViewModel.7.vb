@@ -215,6 +215,9 @@ Partial Public Class IssueEntryViewModel
             End If
         Next
 
+        ' SaveIssueVoucher reads the rows to save from ItemRows.
+        ItemRows = finalIssues
+
         ' SHOW PROGRESS BAR - Show saving status to user before DB operations
         IsSaving = True
         ' The status is set before the deferred save so the bound progress display can render
