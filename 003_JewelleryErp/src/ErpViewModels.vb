@@ -270,6 +270,12 @@ Public Class IssueTypeItem
         Me.IssueTypeId = id
         Me.IssueTypeName = name
     End Sub
+    ' The id under the name the voucher recall matches types by (PurposeItem.Type).
+    Public ReadOnly Property Type As Integer
+        Get
+            Return Me.IssueTypeId
+        End Get
+    End Property
     Public Overrides Function ToString() As String
         Return Me.IssueTypeName
     End Function
@@ -296,6 +302,33 @@ Public Class PurposeItem
         Me.FromCategory = fromCat
         Me.ToCategory = toCat
     End Sub
+    ' The fields above under the names the voucher recall matches by. SystemName is the purpose as
+    ' a saved voucher stores it (trimmed, upper case); Type and PurposeTypeId are the issue type id.
+    Public ReadOnly Property SystemName As String
+        Get
+            Return AppUtils.SafeToUpper(Me.PurposeName)
+        End Get
+    End Property
+    Public ReadOnly Property Text As String
+        Get
+            Return Me.PurposeName
+        End Get
+    End Property
+    Public ReadOnly Property Description As String
+        Get
+            Return Me.PurposeName
+        End Get
+    End Property
+    Public ReadOnly Property Type As Integer
+        Get
+            Return Me.IssueTypeId
+        End Get
+    End Property
+    Public ReadOnly Property PurposeTypeId As Integer
+        Get
+            Return Me.IssueTypeId
+        End Get
+    End Property
     Public Overrides Function ToString() As String
         Return Me.PurposeName
     End Function

@@ -23,6 +23,14 @@ Partial Public Class GeneralSettingsViewModel
     Private _bankApiEndpoint As String = "https://api.bankgateway.local/v1/verify"
     Private _deviceStatusMessage As String = ""
 
+    ' Commands, created on first use by their properties
+    Private _saveUserCommand As ICommand
+    Private _deleteUserCommand As ICommand
+    Private _newUserCommand As ICommand
+    Private _setThemeColorCommand As ICommand
+    Private _savePaymentDeviceCommand As ICommand
+    Private _testPaymentDeviceCommand As ICommand
+
     Public ReadOnly Property CardProvidersList As List(Of String) = New List(Of String) From {
         "PINE LABS (PLUTUS)",
         "PAYTM EDC TERMINAL",

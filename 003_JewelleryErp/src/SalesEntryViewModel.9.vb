@@ -283,6 +283,12 @@ Public Class SalesTypeItem
         IssueTypeId = id
         IssueTypeName = name
     End Sub
+    ' The type's code as purposes refer to it (SalesPurposeItem.BillCategory).
+    Public ReadOnly Property Code As Integer
+        Get
+            Return IssueTypeId
+        End Get
+    End Property
 End Class
 
 ''' <summary>
@@ -299,4 +305,21 @@ Public Class SalesPurposeItem
         TransactionNature = nature
         IssueTypeId = typeId
     End Sub
+    ' The fields above under the names the voucher recall and defaults use. BillCategory is the
+    ' code of the purpose's issue type (SalesTypeItem.Code).
+    Public ReadOnly Property SalesPurposeId As Integer
+        Get
+            Return PurposeId
+        End Get
+    End Property
+    Public ReadOnly Property Name As String
+        Get
+            Return PurposeName
+        End Get
+    End Property
+    Public ReadOnly Property BillCategory As Integer
+        Get
+            Return IssueTypeId
+        End Get
+    End Property
 End Class
