@@ -49,7 +49,7 @@ Public Class DBHelper
         Dim connStr As String = $"Server={Server};Port={Port};Database={database};" &
                                 $"User Id={UserId};Password={Password};" &
                                 "Convert Zero Datetime=True;AllowUserVariables=True;" &
-                                "KeepAlive=30;Connection Timeout=15;"
+                                If(OperatingSystem.IsWindows(), "KeepAlive=30;", "") & "Connection Timeout=15;"
 
 
         Return connStr

@@ -1,0 +1,47 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports MySql.Data.MySqlClient
+
+''' <summary>
+''' Points GarsaVia.DBHelper at the local MariaDB (ERP_DB_HOST / ERP_DB_PORT / ERP_DB_USER / ERP_DB_PASSWORD)
+''' and makes a company database of the tests' own with database/install.sh, then loads the named test data.
+''' </summary>
+Public Class DatabaseFixture
+
+    Public Shared ReadOnly RepoRoot As String = FindRepoRoot()
+
+    Public Shared Sub Prepare(company As String, ParamArray dataFiles As String())
+        GarsaVia.DBHelper.Server = Env("ERP_DB_HOST", "127.0.0.1")
+        GarsaVia.DBHelper.Port = CInt(Env("ERP_DB_PORT", "3306"))
+        GarsaVia.DBHelper.UserId = Env("ERP_DB_USER", "root")
+        GarsaVia.DBHelper.Password = Env("ERP_DB_PASSWORD", "")
+        GarsaVia.DBHelper.CurrentCompany = company
+
+        Dim psi As New ProcessStartInfo("bash", $"database/install.sh {company}") With {
+            .WorkingDirectory = RepoRoot, .RedirectStandardError = True, .UseShellExecute = False}
+        Using p = Process.Start(psi)
+            Dim err = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            If p.ExitCode <> 0 Then Throw New InvalidOperationException("install.sh failed: " & err)
+        End Using
+
+        Using cn = GarsaVia.DBHelper.CreateConnection(company)
+            For Each f In dataFiles
+                Call New MySqlScript(cn, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Data", f))).Execute()
+            Next
+        End Using
+    End Sub
+
+    Private Shared Function Env(name As String, fallback As String) As String
+        Dim v = Environment.GetEnvironmentVariable(name)
+        Return If(String.IsNullOrEmpty(v), fallback, v)
+    End Function
+
+    Private Shared Function FindRepoRoot() As String
+        Dim dir = New DirectoryInfo(AppContext.BaseDirectory)
+        While dir IsNot Nothing AndAlso Not File.Exists(Path.Combine(dir.FullName, "database", "install.sh"))
+            dir = dir.Parent
+        End While
+        Return dir.FullName
+    End Function
+End Class
