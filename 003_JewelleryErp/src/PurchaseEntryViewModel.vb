@@ -2969,8 +2969,8 @@ Public Class PurchaseEntryViewModel
                     ' the purchase id.
                     Dim pdfFilePath As String = Path.Combine(vouchersDir, $"PurchaseVoucher_{If(String.IsNullOrWhiteSpace(Me.BillInvoiceNo), resolvedPurchaseId.ToString(), Me.BillInvoiceNo.Replace("/", "_"))}.pdf")
                     ' Generate PDF
-                    Dim voucherPrintData = BizObjs.PrintDataService.MapFromPurchaseVoucherData(headerData, rowDetails, servicesDetails, "PURCHASE_VOUCHER")
-                    BizObjs.TemplateResolver.ResolveTemplate(headerData.BranchId, "PURCHASE_VOUCHER").GeneratePdf(pdfFilePath, voucherPrintData)
+                    Dim voucherPrintData = PrintDataService.MapFromPurchaseVoucherData(headerData, rowDetails, servicesDetails, "PURCHASE_VOUCHER")
+                    TemplateResolver.ResolveTemplate(headerData.BranchId, "PURCHASE_VOUCHER").GeneratePdf(pdfFilePath, voucherPrintData)
                     ' Print unless suppressed in printer settings
                     If Not PrinterSettingsManager.GetSettings().SuppressPurchasePrint Then
                         ' Printing is skipped when the printer settings suppress purchase prints;
