@@ -1,0 +1,11 @@
+-- The company list for user assignment and backups (User Management, DatabaseBackupEngine).
+-- No parameters. -> CompanyId, CompanyCode, CompanyName, DatabaseName, IsActive.
+DROP PROCEDURE IF EXISTS sp_Ctrl_GetMetadata;
+DELIMITER $$
+CREATE PROCEDURE sp_Ctrl_GetMetadata()
+BEGIN
+    SELECT CompanyId, CompanyCode, CompanyName, DatabaseName, IsActive
+      FROM companies
+     ORDER BY CompanyName;
+END$$
+DELIMITER ;
