@@ -15,7 +15,7 @@ Public Class DeviceIdentityService
     Private Const NodesProcedure As String = "sp_Ctrl_ManageNodes"
 
     Public Shared Function GetDeviceId() As String
-        Return "DEV-" & GetDeviceKeyHash().Substring(0, 8)
+        Return "DEV-" & GetDeviceKeyHash().Substring(0, 8).ToUpperInvariant()
     End Function
 
     Public Shared Function GetDeviceName() As String
@@ -23,7 +23,7 @@ Public Class DeviceIdentityService
     End Function
 
     Public Shared Function GetDeviceKeyHash() As String
-        Return Convert.ToHexString(SHA256.HashData(GetDeviceKey()))
+        Return Convert.ToHexString(SHA256.HashData(GetDeviceKey())).ToLowerInvariant()
     End Function
 
     ''' <summary>
@@ -48,11 +48,12 @@ Public Class DeviceIdentityService
     ''' by the device key hash, which the procedure can check against the hash it holds.
     ''' </summary>
     Public Shared Sub SignChallenge(nonce As String)
-        Dim signature As String = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(nonce & GetDeviceKeyHash())))
+        Dim signature As String = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(nonce & GetDeviceKeyHash()))).ToLowerInvariant()
         CallManageNodesSp(New Dictionary(Of String, Object) From {
             {"OpMode", "VERIFY_CHALLENGE"},
             {"DeviceId", GetDeviceId()},
-            {"Nonce", nonce},
+            {"DeviceKeyHash", GetDeviceKeyHash()},
+            {"ChallengeNonce", nonce},
             {"Signature", signature}
         })
     End Sub
