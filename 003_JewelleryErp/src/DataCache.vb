@@ -41,6 +41,15 @@ Public Class DataCache
     End Property
 
     ''' <summary>
+    ''' Connection string of the open company's database, built from the DBHelper settings.
+    ''' </summary>
+    Public Shared ReadOnly Property ConnectionString As String
+        Get
+            Return GarsaVia.DBHelper.GetConnectionString()
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Unlike SuppliersTable and MetalsTable, this getter and the other plain table getters never
     ''' load anything. They return Nothing until initialization or a Refresh has filled the field.
     ''' </summary>
@@ -1336,8 +1345,8 @@ Public Class DataCache
             ' An unresolved metal passes "", so only purities stored under an empty metal key are
             ' returned.
             Dim metalPurities As List(Of String) = GetPuritiesByMetal(If(metalId > 0, ResolveMetalCode(metalId), ""))
-            For Each val In metalPurities
-                Dim formatted = FormatPurityNumber(val)
+            For Each purityVal In metalPurities
+                Dim formatted = FormatPurityNumber(purityVal)
                 If Not String.IsNullOrWhiteSpace(formatted) AndAlso Not purities.Contains(formatted) Then purities.Add(formatted)
             Next
         Catch ex As Exception
