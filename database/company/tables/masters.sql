@@ -480,7 +480,8 @@ WHERE NOT EXISTS (SELECT 1 FROM tbl_Metals);
 -- Issue types: the entry screens fall back to OUTWARD = 1.
 INSERT IGNORE INTO tbl_Issue_Types (IssueTypeId, IssueTypeName) VALUES (1, 'OUTWARD'), (2, 'INWARD');
 
--- Workflow rules offered on the Issue Types screen (codes the issue / receipt screens test for).
+-- Workflow rules offered on the Issue Types screen (codes and natures the issue / receipt screens
+-- test for; the entry screens treat TransactionNature SALE as a sale).
 INSERT IGNORE INTO tbl_Workflow_Rules
     (RuleCode, DisplayName, Description, DefaultIssueLabel, DefaultReceiptLabel, IssueTypeId, TransactionNature,
      DefaultFromCategory, DefaultToCategory, IsReceiptApplicable, SortOrder)
@@ -493,8 +494,8 @@ VALUES
      'FOR MELTING', 'FROM MELTING', 1, 'MELTING', '[ALL CATEGORIES]', '[ALL CATEGORIES]', 1, 3),
     ('REFINING', 'Refining', 'Metal goes to a refiner and comes back as standard (refined) metal.',
      'FOR REFINING', 'FROM REFINING', 1, 'REFINING', '[ALL CATEGORIES]', '[ALL CATEGORIES]', 1, 4),
-    ('CASH_SETTLEMENT', 'Cash Settlement', 'Goods go out and are settled in money; nothing comes back.',
-     'FOR SALE', 'NOT APPLICABLE', 1, 'CASH_SETTLEMENT', '[ALL CATEGORIES]', '[NOT APPLICABLE]', 0, 5);
+    ('CASH_SETTLEMENT', 'Sale / Cash Settlement', 'Goods go out and are settled in money (a sale); nothing comes back.',
+     'FOR SALE', 'NOT APPLICABLE', 1, 'SALE', '[ALL CATEGORIES]', '[NOT APPLICABLE]', 0, 5);
 
 -- Default account groups (system groups). The codes E5110, I4110 and L2120 are the groups the
 -- Categories screen files its purchase, sales and GST heads under.
