@@ -1174,7 +1174,7 @@ BEGIN
                 UPDATE tbl_Gst_Api_Settings
                 SET ClientId = IFNULL(JSON_VALUE(p_data, '$.ClientId'), ''),
                     ClientSecret = IFNULL(JSON_VALUE(p_data, '$.ClientSecret'), ''),
-                    Gstin = UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.Gstin'), ''))),
+                    Gstin = IFNULL(JSON_VALUE(p_data, '$.Gstin'), ''),
                     Username = IFNULL(JSON_VALUE(p_data, '$.Username'), ''),
                     Password = IFNULL(JSON_VALUE(p_data, '$.Password'), ''),
                     AuthKey = IFNULL(JSON_VALUE(p_data, '$.AuthKey'), ''),
