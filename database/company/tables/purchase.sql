@@ -378,3 +378,7 @@ CREATE TABLE IF NOT EXISTS ai_invoice_corrections (
     PRIMARY KEY (CorrectionId),
     UNIQUE KEY uq_AiCorrections (SupplierId, FieldName, WrongValue)
 );
+
+-- The address of the association board-rate feed (sp_KeralaBoardRate GET_SETTINGS); empty until set.
+INSERT IGNORE INTO tbl_System_Settings (SettingKey, SettingValue, Description)
+VALUES ('BOARD_RATE_FEED_URL', '', 'Address of the association board-rate feed (JSON) the Daily Rate screen watches');
