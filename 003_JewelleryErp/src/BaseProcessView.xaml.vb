@@ -9,7 +9,7 @@ Public Class BaseProcessView
     Private Sub Form_PreviewKeyDown(sender As Object, e As Input.KeyEventArgs)
         If e.Key = Key.Enter Then
             Dim focusedElement = TryCast(Keyboard.FocusedElement, UIElement)
-            If focusedElement IsNot Nothing AndAlso Not TypeOf focusedElement Is Controls.Button Then
+            If focusedElement IsNot Nothing AndAlso Not TypeOf focusedElement Is System.Windows.Controls.Button Then
                 Dim request = New TraversalRequest(FocusNavigationDirection.Next)
                 focusedElement.MoveFocus(request)
                 e.Handled = True

@@ -8,7 +8,7 @@ Public Class BillPuritiesView
     Private Sub Form_PreviewKeyDown(sender As Object, e As Input.KeyEventArgs)
         If e.Key = Input.Key.Enter Then
             Dim element = TryCast(Input.Keyboard.FocusedElement, UIElement)
-            If element IsNot Nothing AndAlso Not TypeOf element Is Controls.Button Then
+            If element IsNot Nothing AndAlso Not TypeOf element Is System.Windows.Controls.Button Then
                 Dim request As New Input.TraversalRequest(Input.FocusNavigationDirection.Next)
                 element.MoveFocus(request)
                 e.Handled = True

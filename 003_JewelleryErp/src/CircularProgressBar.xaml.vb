@@ -81,6 +81,18 @@ Partial Public Class CircularProgressBar
             GetType(CircularProgressBar),
             New FrameworkPropertyMetadata(New SolidColorBrush(Color.FromRgb(225, 223, 221))))
 
+    ''' <summary>
+    ''' Gets or sets whether the bar shows work of unknown length: a quarter arc turning round
+    ''' instead of Value.
+    ''' </summary>
+    ''' <remarks>Default is False.</remarks>
+    Public Shared ReadOnly IsIndeterminateProperty As DependencyProperty =
+        DependencyProperty.Register(
+            NameOf(CircularProgressBar.IsIndeterminate),
+            GetType(Boolean),
+            GetType(CircularProgressBar),
+            New FrameworkPropertyMetadata(False, AddressOf OnIsIndeterminateChanged))
+
 #End Region
 
 #Region "Property Accessors"
@@ -165,6 +177,18 @@ Partial Public Class CircularProgressBar
         End Set
     End Property
 
+    ''' <summary>
+    ''' Gets or sets whether the bar shows work of unknown length.
+    ''' </summary>
+    Public Property IsIndeterminate As Boolean
+        Get
+            Return CBool(Me.GetValue(IsIndeterminateProperty))
+        End Get
+        Set(ByVal value As Boolean)
+            Me.SetValue(IsIndeterminateProperty, value)
+        End Set
+    End Property
+
 #End Region
 
 #Region "Constructors"
@@ -206,6 +230,24 @@ Partial Public Class CircularProgressBar
     Private Shared Sub OnGeometryChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
         Dim progress = TryCast(d, CircularProgressBar)
         If progress IsNot Nothing Then progress.UpdateProgress()
+    End Sub
+
+    ''' <summary>
+    ''' Starts or stops the endless turn of the arc (one turn a second) around the ring's centre.
+    ''' </summary>
+    Private Shared Sub OnIsIndeterminateChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
+        Dim progress = TryCast(d, CircularProgressBar)
+        If progress Is Nothing OrElse progress.pathProgress Is Nothing Then Return
+
+        Dim spin As New RotateTransform()
+        progress.pathProgress.RenderTransformOrigin = New Point(0.5, 0.5)
+        progress.pathProgress.RenderTransform = spin
+        If CBool(e.NewValue) Then
+            spin.BeginAnimation(RotateTransform.AngleProperty,
+                               New Animation.DoubleAnimation(0, 360, New Duration(TimeSpan.FromSeconds(1))) With {
+                                   .RepeatBehavior = Animation.RepeatBehavior.Forever})
+        End If
+        progress.UpdateProgress()
     End Sub
 
     ''' <summary>
@@ -255,6 +297,8 @@ Partial Public Class CircularProgressBar
         ' Minimum = Maximum = 50 with Value = 75 gives ratio 0.25.
         If range <= 0 Then range = 100
         Dim ratio = (Value - Minimum) / range
+        ' An indeterminate bar always draws a quarter arc, turned by OnIsIndeterminateChanged.
+        If IsIndeterminate Then ratio = 0.25
         If ratio < 0 Then ratio = 0
         If ratio > 1 Then ratio = 1
 

@@ -70,7 +70,7 @@ Public Class FontScaleHelper
             ' Progressive Scaling: When a VISUAL CONTAINER (UserControl, Window, ContentControl) loads,
             ' we scan its VISUAL CHILDREN (without triggering their logical templates).
             ' This forces controls like DatePicker (inside a UserControl) to scale immediately without lag.
-            If TypeOf sender Is System.Windows.Controls.UserControl OrElse TypeOf sender Is Window OrElse TypeOf sender Is Controls.ContentControl Then
+            If TypeOf sender Is System.Windows.Controls.UserControl OrElse TypeOf sender Is Window OrElse TypeOf sender Is System.Windows.Controls.ContentControl Then
                 ApplyScaleToSubtree(el)
             End If
         End If

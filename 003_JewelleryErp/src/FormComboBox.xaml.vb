@@ -69,6 +69,13 @@ Partial Public Class FormComboBox
         DependencyProperty.Register("ComboBoxStyle", GetType(Style), GetType(FormComboBox),
         New PropertyMetadata(Nothing))
 
+    ''' <summary>
+    ''' Width of the label; the default NaN sizes it to its text.
+    ''' </summary>
+    Public Shared ReadOnly LabelWidthProperty As DependencyProperty =
+        DependencyProperty.Register("LabelWidth", GetType(Double), GetType(FormComboBox),
+        New PropertyMetadata(Double.NaN))
+
     ' --- Properties ---
 
     Public Property LabelText As String
@@ -79,6 +86,15 @@ Partial Public Class FormComboBox
         End Get
         Set(value As String)
             SetValue(LabelTextProperty, value)
+        End Set
+    End Property
+
+    Public Property LabelWidth As Double
+        Get
+            Return GetValue(LabelWidthProperty)
+        End Get
+        Set(value As Double)
+            SetValue(LabelWidthProperty, value)
         End Set
     End Property
 

@@ -54,6 +54,25 @@ Partial Public Class FormTextBox
             DependencyProperty.Register("CharacterCasing", GetType(CharacterCasing),
             GetType(FormTextBox), New PropertyMetadata(CharacterCasing.Normal))
 
+    ''' <summary>
+    ''' When True, only a number can be typed: digits and one decimal separator, with a leading
+    ''' minus sign if NegativeValues allows it.
+    ''' </summary>
+    Public Shared ReadOnly DecimalProperty As DependencyProperty =
+        DependencyProperty.Register("Decimal", GetType(Boolean), GetType(FormTextBox),
+        New PropertyMetadata(False))
+
+    Public Shared ReadOnly NegativeValuesProperty As DependencyProperty =
+        DependencyProperty.Register("NegativeValues", GetType(Boolean), GetType(FormTextBox),
+        New PropertyMetadata(True))
+
+    ''' <summary>
+    ''' Passed to the inner TextBox; 0 means no limit.
+    ''' </summary>
+    Public Shared ReadOnly MaxLengthProperty As DependencyProperty =
+        DependencyProperty.Register("MaxLength", GetType(Integer), GetType(FormTextBox),
+        New PropertyMetadata(0))
+
     ' --- Properties ---
 
     Public Property ShowAsterisk As Boolean
@@ -141,6 +160,33 @@ Partial Public Class FormTextBox
         End Set
     End Property
 
+    Public Property [Decimal] As Boolean
+        Get
+            Return GetValue(DecimalProperty)
+        End Get
+        Set(value As Boolean)
+            SetValue(DecimalProperty, value)
+        End Set
+    End Property
+
+    Public Property NegativeValues As Boolean
+        Get
+            Return GetValue(NegativeValuesProperty)
+        End Get
+        Set(value As Boolean)
+            SetValue(NegativeValuesProperty, value)
+        End Set
+    End Property
+
+    Public Property MaxLength As Integer
+        Get
+            Return GetValue(MaxLengthProperty)
+        End Get
+        Set(value As Integer)
+            SetValue(MaxLengthProperty, value)
+        End Set
+    End Property
+
     ' --- Constructor ---
 
     Public Sub New()
@@ -183,6 +229,18 @@ Partial Public Class FormTextBox
         If e.Key = Key.Enter Then
             UpdateBinding()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' With Decimal set, typing that would not leave a number (as far as typed) is refused.
+    ''' </summary>
+    Private Sub InnerTextBox_PreviewTextInput(sender As Object, e As TextCompositionEventArgs)
+        If Not [Decimal] Then Return
+        Dim txt = DirectCast(sender, TextBox)
+        Dim proposed = txt.Text.Remove(txt.SelectionStart, txt.SelectionLength).Insert(txt.SelectionStart, e.Text)
+        Dim separator = System.Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator
+        Dim pattern = "^" & If(NegativeValues, "-?", "") & "\d*(" & System.Text.RegularExpressions.Regex.Escape(separator) & "\d*)?$"
+        e.Handled = Not System.Text.RegularExpressions.Regex.IsMatch(proposed, pattern)
     End Sub
 
 End Class

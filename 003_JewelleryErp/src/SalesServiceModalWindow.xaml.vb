@@ -129,7 +129,7 @@ Public Class SalesServiceModalWindow
         ' pending edit is cancelled. It is left set because the window is closing.
         _isCancellingOrDeleting = True
         Try
-            ServiceGrid.CancelEdit(Controls.DataGridEditingUnit.Row)
+            ServiceGrid.CancelEdit(System.Windows.Controls.DataGridEditingUnit.Row)
         Catch : End Try
 
         Try
@@ -264,7 +264,7 @@ Public Class SalesServiceModalWindow
         If e.Key = Key.Add OrElse e.Key = Key.OemPlus Then
             e.Handled = True
             Try
-                grid.CommitEdit(Controls.DataGridEditingUnit.Row, True)
+                grid.CommitEdit(System.Windows.Controls.DataGridEditingUnit.Row, True)
             Catch
             End Try
 
@@ -301,7 +301,7 @@ Public Class SalesServiceModalWindow
     Private Sub ServiceGrid_CellEditEnding(sender As Object, e As DataGridCellEditEndingEventArgs)
         ' Cancelled edits, edits ended by cancel or delete, and re-entrant calls are not
         ' validated.
-        If _isCancellingOrDeleting OrElse _isHandlingCellEditEnding OrElse e.EditAction = Controls.DataGridEditAction.Cancel Then Return
+        If _isCancellingOrDeleting OrElse _isHandlingCellEditEnding OrElse e.EditAction = System.Windows.Controls.DataGridEditAction.Cancel Then Return
 
         Dim rowItem = TryCast(e.Row.Item, SalesServiceRowViewModel)
         If rowItem Is Nothing Then Return
@@ -436,7 +436,7 @@ Public Class SalesServiceModalWindow
 
         ' Commits the cell so bindings push the edit into the row model before the checks. Any
         ' TextBox or ComboBox still in the cell is read again afterwards.
-        Try : grid.CommitEdit(Controls.DataGridEditingUnit.Cell, True) : Catch : End Try
+        Try : grid.CommitEdit(System.Windows.Controls.DataGridEditingUnit.Cell, True) : Catch : End Try
 
         If colHeader.Contains("Services") OrElse colIdx = 0 Then
             Dim cell = GetCell(grid, grid.SelectedIndex, 0)

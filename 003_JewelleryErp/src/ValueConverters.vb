@@ -1,0 +1,136 @@
+Imports System.Globalization
+Imports System.Windows
+Imports System.Windows.Data
+
+''' <summary>
+''' Converts a Boolean selection flag to the text shown for it: True gives "Selected", anything
+''' else "Not Selected".
+''' </summary>
+Public Class BoolToSelectionTextConverter
+    Implements IValueConverter
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+        Return If(TypeOf value Is Boolean AndAlso CBool(value), "Selected", "Not Selected")
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+''' <summary>
+''' True when the value is Nothing, DBNull or empty text. ConverterParameter="Inverse" flips the
+''' result. Bound to a Visibility, True gives Visible and False Collapsed: the clear-search button
+''' uses it with "Inverse" to show only while there is search text.
+''' </summary>
+Public Class EmptyToBoolConverter
+    Implements IValueConverter
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+        Dim result = value Is Nothing OrElse IsDBNull(value) OrElse String.IsNullOrEmpty(value.ToString())
+        If parameter IsNot Nothing AndAlso parameter.ToString() = "Inverse" Then result = Not result
+        If targetType Is GetType(Visibility) Then Return If(result, Visibility.Visible, Visibility.Collapsed)
+        Return result
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+''' <summary>
+''' True when the value is a number greater than zero; Nothing, DBNull and text that is not a
+''' number give False.
+''' </summary>
+Public Class IsGreaterThanZeroToBoolConverter
+    Implements IValueConverter
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+        Dim number As Decimal
+        If value Is Nothing OrElse IsDBNull(value) Then Return False
+        Return Decimal.TryParse(value.ToString(), NumberStyles.Any, culture, number) AndAlso number > 0
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+''' <summary>
+''' True when the value holds text: Nothing, DBNull and empty text give False.
+''' </summary>
+Public Class IsNotNullOrEmptyConverter
+    Implements IValueConverter
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+        Return value IsNot Nothing AndAlso Not IsDBNull(value) AndAlso Not String.IsNullOrEmpty(value.ToString())
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+''' <summary>
+''' True when every bound value equals the first one (compared with Object.Equals); no values
+''' give False.
+''' </summary>
+Public Class MultiValueEqualityConverter
+    Implements IMultiValueConverter
+
+    Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
+        If values Is Nothing OrElse values.Length = 0 Then Return False
+        Return values.All(Function(v) Object.Equals(v, values(0)))
+    End Function
+
+    Public Function ConvertBack(value As Object, targetTypes() As Type, parameter As Object, culture As CultureInfo) As Object() Implements IMultiValueConverter.ConvertBack
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+''' <summary>
+''' Nothing (or DBNull) gives True and any value False. The shared Invert instance gives the
+''' reverse, e.g. enabling a button only while something is selected.
+''' </summary>
+Public Class NullToBoolConverter
+    Implements IValueConverter
+
+    Public Shared ReadOnly Invert As New NullToBoolConverter(True)
+
+    Private ReadOnly _invert As Boolean
+
+    Private Sub New(invert As Boolean)
+        _invert = invert
+    End Sub
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+        Dim isNull = value Is Nothing OrElse IsDBNull(value)
+        Return If(_invert, Not isNull, isNull)
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Throw New NotImplementedException()
+    End Function
+End Class
+
+''' <summary>
+''' Turns the document viewer's ZoomLevel (1.0 = 100%) into the image height. Stored images are
+''' at most 1920 pixels on their longer side (DocumentUploadViewModel.CompressImageStream), so a
+''' full page at 100% is 1920 units high.
+''' </summary>
+Public Class ZoomToHeightConverter
+    Implements IValueConverter
+
+    Public Shared ReadOnly Instance As New ZoomToHeightConverter()
+
+    Private Const FullPageHeight As Double = 1920
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+        If value Is Nothing Then Return Double.NaN
+        Return System.Convert.ToDouble(value, CultureInfo.InvariantCulture) * FullPageHeight
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Throw New NotImplementedException()
+    End Function
+End Class
