@@ -108,6 +108,15 @@ Partial Public Class LoginWindow
         txtUsername.SelectAll()
     End Sub
 
+    ''' <summary>
+    ''' The company list is fetched at sign-in from the database in use, so after the database
+    ''' settings change the window goes back to the sign-in step and the next sign-in lists the
+    ''' companies of the new database.
+    ''' </summary>
+    Public Sub InitializeCompanyList()
+        btnBackToLogin_Click(Nothing, Nothing)
+    End Sub
+
     Private Sub cmbAuthorizedCompany_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         UpdateAuthenticatedUserRoleDisplay()
     End Sub
@@ -270,7 +279,7 @@ Partial Public Class LoginWindow
                                    DeviceIdentityService.SignChallenge(Convert.ToString(bootstrapRegistration("ChallengeNonce")))
                                End If
                                Dim db As New DBHelper()
-                               Dim authJson = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+                               Dim authJson = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
                                    {"p_UserName", username},
                                     {"p_Password", password},
                                     {"p_DeviceId", currentDeviceId},
@@ -289,7 +298,7 @@ Partial Public Class LoginWindow
                                        ' Main user row found
                                        Dim userId As Integer = If(loggedUserRow.Table.Columns.Contains("UserId") AndAlso Not IsDBNull(loggedUserRow("UserId")), Convert.ToInt32(loggedUserRow("UserId")), 0)
 
-                                       Dim compJson = Utilities.SerializeJson(New Dictionary(Of String, Object) From {
+                                       Dim compJson = GarsaVia.Utilities.SerializeJson(New Dictionary(Of String, Object) From {
                                            {"p_UserId", userId},
                                            {"p_DeviceId", currentDeviceId},
                                            {"p_Password", password}
