@@ -2,6 +2,9 @@ Imports System.Diagnostics
 Imports System.IO
 Imports MySql.Data.MySqlClient
 
+' The tests share one MariaDB and its `common` database: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Points GarsaVia.DBHelper at the local MariaDB (ERP_DB_HOST / ERP_DB_PORT / ERP_DB_USER / ERP_DB_PASSWORD)
 ''' and makes a company database of the tests' own with database/install.sh, then loads the named test data.
@@ -9,6 +12,7 @@ Imports MySql.Data.MySqlClient
 Public Class DatabaseFixture
 
     Public Shared ReadOnly RepoRoot As String = FindRepoRoot()
+    Private Shared ReadOnly Installed As New HashSet(Of String)
 
     Public Shared Sub Prepare(company As String, ParamArray dataFiles As String())
         GarsaVia.DBHelper.Server = Env("ERP_DB_HOST", "127.0.0.1")
@@ -17,18 +21,22 @@ Public Class DatabaseFixture
         GarsaVia.DBHelper.Password = Env("ERP_DB_PASSWORD", "")
         GarsaVia.DBHelper.CurrentCompany = company
 
+        If Installed.Add(company) Then Install(company)
+
+        Using cn = GarsaVia.DBHelper.CreateConnection(company)
+            For Each f In dataFiles
+                Call New MySqlScript(cn, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Data", f))).Execute()
+            Next
+        End Using
+    End Sub
+
+    Private Shared Sub Install(company As String)
         Dim psi As New ProcessStartInfo("bash", $"database/install.sh {company}") With {
             .WorkingDirectory = RepoRoot, .RedirectStandardError = True, .UseShellExecute = False}
         Using p = Process.Start(psi)
             Dim err = p.StandardError.ReadToEnd()
             p.WaitForExit()
             If p.ExitCode <> 0 Then Throw New InvalidOperationException("install.sh failed: " & err)
-        End Using
-
-        Using cn = GarsaVia.DBHelper.CreateConnection(company)
-            For Each f In dataFiles
-                Call New MySqlScript(cn, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "Data", f))).Execute()
-            Next
         End Using
     End Sub
 
