@@ -62,7 +62,7 @@ BEGIN
 
     ELSEIF v_op = 'SAVE_VOUCHER' THEN
         BEGIN
-            DECLARE v_no VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.VoucherNo'), '')));
+            DECLARE v_no VARCHAR(50) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.VoucherNo'), ''));
             DECLARE v_type VARCHAR(20) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.VoucherType'), '')));
             DECLARE v_date DATE DEFAULT IFNULL(CAST(LEFT(JSON_VALUE(p_data, '$.VoucherDate'), 10) AS DATE), CURDATE());
             DECLARE v_lines INT;
