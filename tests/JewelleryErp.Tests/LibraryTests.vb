@@ -25,16 +25,16 @@ Public Class LibraryTests
 
     <Fact>
     Public Sub FLormevik_CompressedInputAndReply()
-        Dim reply = New BizObjs.BO.FLormevik().GetData(Company, "sp_test_items", Utilities.Compress("{""p_MinQty"":5}"), "S", 1, iscomp:=True)
-        Assert.Contains("<ItemName>Chain</ItemName>", Utilities.Decompress(reply))
-        Assert.DoesNotContain("Ring", Utilities.Decompress(reply))
+        Dim reply = New BizObjs.BO.FLormevik().GetData(Company, "sp_test_items", GarsaVia.Utilities.Compress("{""p_MinQty"":5}"), "S", 1, iscomp:=True)
+        Assert.Contains("<ItemName>Chain</ItemName>", GarsaVia.Utilities.Decompress(reply))
+        Assert.DoesNotContain("Ring", GarsaVia.Utilities.Decompress(reply))
     End Sub
 
     <Fact>
     Public Sub FLormevik_ShortenedColumnReply_FormatsBack()
         Dim reply = New BizObjs.BO.FLormevik().GetData(Company, "sp_test_items", "{""p_MinQty"":5}", "S", 1, isdec:=True)
         Assert.DoesNotContain("<ItemName>", reply)
-        Dim ds = Utilities.CnvXMLToDataSet(Utilities.FormatDataSet(reply))
+        Dim ds = GarsaVia.Utilities.CnvXMLToDataSet(GarsaVia.Utilities.FormatDataSet(reply))
         Assert.Equal("Chain", ds.Tables(0).Rows(0)("ItemName").ToString())
         Assert.Equal("5", ds.Tables(0).Rows(0)("Qty").ToString())
     End Sub
@@ -42,13 +42,13 @@ Public Class LibraryTests
     <Fact>
     Public Sub GetOnlinedata_GetDataJson_ReturnsTablesOfRows()
         Dim json = New GetOnlinedata().GetDataJson(Company, "sp_test_items", "{""p_MinQty"":2}", "S")
-        Dim rows = DirectCast(Utilities.DeserializeJsonToDict(json)("Table"), List(Of Object))
+        Dim rows = DirectCast(GarsaVia.Utilities.DeserializeJsonToDict(json)("Table"), List(Of Object))
         Assert.Equal(2, rows.Count)
         Dim first = DirectCast(rows(0), Dictionary(Of String, Object))
         Assert.Equal("Ring", first("ItemName").ToString())
         Assert.Equal(2L, first("Qty"))
 
-        Dim err = Utilities.DeserializeJsonToDict(New GetOnlinedata().GetDataJson(Company, "sp_missing", "{}", "S"))
+        Dim err = GarsaVia.Utilities.DeserializeJsonToDict(New GetOnlinedata().GetDataJson(Company, "sp_missing", "{}", "S"))
         Assert.True(err.ContainsKey("error"))
     End Sub
 

@@ -5,9 +5,9 @@ Public Class UtilitiesTests
     <Fact>
     Public Sub Compress_Decompress_RoundTrip()
         Dim text = "<root><row><val>₹ 22K ring</val></row></root>"
-        Dim packed = Utilities.Compress(text)
+        Dim packed = GarsaVia.Utilities.Compress(text)
         Assert.NotEqual(text, packed)
-        Assert.Equal(text, Utilities.Decompress(packed))
+        Assert.Equal(text, GarsaVia.Utilities.Decompress(packed))
     End Sub
 
     <Fact>
@@ -17,10 +17,10 @@ Public Class UtilitiesTests
         t.Columns.Add("ItemName")
         t.Columns.Add("NetWeight")
         t.Rows.Add("Ring", "4.250")
-        Dim shortened = Utilities.MinDataSet(ds, False)
+        Dim shortened = GarsaVia.Utilities.MinDataSet(ds, False)
         Assert.DoesNotContain("NetWeight", shortened.Split("<Table1>")(0))
 
-        Dim back = Utilities.CnvXMLToDataSet(Utilities.FormatDataSet(shortened))
+        Dim back = GarsaVia.Utilities.CnvXMLToDataSet(GarsaVia.Utilities.FormatDataSet(shortened))
         Assert.Equal(1, back.Tables.Count)
         Assert.Equal("4.250", back.Tables("Table").Rows(0)("NetWeight").ToString())
     End Sub

@@ -10,7 +10,7 @@
 -- Every attempt is written to node_login_history.
 DROP PROCEDURE IF EXISTS sp_Ctrl_Authenticate;
 DELIMITER $$
-CREATE PROCEDURE sp_Ctrl_Authenticate(
+CREATE OR REPLACE PROCEDURE sp_Ctrl_Authenticate(
     IN p_UserName      VARCHAR(100),
     IN p_Password      VARCHAR(255),
     IN p_DeviceId      VARCHAR(100),

@@ -2,7 +2,7 @@
 -- No parameters. -> CompanyId, CompanyCode, CompanyName, DatabaseName, IsActive.
 DROP PROCEDURE IF EXISTS sp_Ctrl_GetMetadata;
 DELIMITER $$
-CREATE PROCEDURE sp_Ctrl_GetMetadata()
+CREATE OR REPLACE PROCEDURE sp_Ctrl_GetMetadata()
 BEGIN
     SELECT CompanyId, CompanyCode, CompanyName, DatabaseName, IsActive
       FROM companies

@@ -5,7 +5,7 @@
 -- section flags and menu permissions, which the session applies.
 DROP PROCEDURE IF EXISTS sp_Ctrl_GetUserCompanies;
 DELIMITER $$
-CREATE PROCEDURE sp_Ctrl_GetUserCompanies(
+CREATE OR REPLACE PROCEDURE sp_Ctrl_GetUserCompanies(
     IN p_UserId   INT,
     IN p_DeviceId VARCHAR(100),
     IN p_Password VARCHAR(255))

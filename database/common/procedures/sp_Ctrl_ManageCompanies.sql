@@ -11,7 +11,7 @@
 --                      company database itself is not dropped.
 DROP PROCEDURE IF EXISTS sp_Ctrl_ManageCompanies;
 DELIMITER $$
-CREATE PROCEDURE sp_Ctrl_ManageCompanies(
+CREATE OR REPLACE PROCEDURE sp_Ctrl_ManageCompanies(
     IN p_OpMode           VARCHAR(50),
     IN p_CompanyId        INT,
     IN p_CompanyCode      VARCHAR(50),

@@ -8,7 +8,7 @@
 --   SAVE_USER_PERMS        p_UserId (or p_UserName), p_MenuPermissions
 DROP PROCEDURE IF EXISTS sp_Ctrl_ManageCompanySections;
 DELIMITER $$
-CREATE PROCEDURE sp_Ctrl_ManageCompanySections(
+CREATE OR REPLACE PROCEDURE sp_Ctrl_ManageCompanySections(
     IN p_OpMode             VARCHAR(50),
     IN p_CompanyId          INT,
     IN p_CanRetail          TINYINT,

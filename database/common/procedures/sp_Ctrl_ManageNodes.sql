@@ -25,7 +25,7 @@
 --                     UserName, CompanyName, LoginTime, AuthStatus.
 DROP PROCEDURE IF EXISTS sp_Ctrl_ManageNodes;
 DELIMITER $$
-CREATE PROCEDURE sp_Ctrl_ManageNodes(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Ctrl_ManageNodes(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op          VARCHAR(50)  DEFAULT UPPER(COALESCE(JSON_VALUE(p_data, '$.OpMode'), ''));
     DECLARE v_node_id     INT          DEFAULT COALESCE(JSON_VALUE(p_data, '$.NodeId'), 0);

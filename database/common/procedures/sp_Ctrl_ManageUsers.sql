@@ -10,7 +10,7 @@
 --   DELETE_USER   p_UserId -> Status, Message. Refuses the super admin.
 DROP PROCEDURE IF EXISTS sp_Ctrl_ManageUsers;
 DELIMITER $$
-CREATE PROCEDURE sp_Ctrl_ManageUsers(
+CREATE OR REPLACE PROCEDURE sp_Ctrl_ManageUsers(
     IN p_OpMode             VARCHAR(50),
     IN p_UserId             INT,
     IN p_UserName           VARCHAR(100),

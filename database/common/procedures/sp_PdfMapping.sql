@@ -6,7 +6,7 @@
 --   SAVE_MAPPING   upserts the company's template for the document type.
 DROP PROCEDURE IF EXISTS sp_PdfMapping;
 DELIMITER $$
-CREATE PROCEDURE sp_PdfMapping(
+CREATE OR REPLACE PROCEDURE sp_PdfMapping(
     IN p_OpMode       VARCHAR(50),
     IN p_CompanyId    INT,
     IN p_CompanyCode  VARCHAR(50),

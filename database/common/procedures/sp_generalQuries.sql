@@ -3,7 +3,7 @@
 --   GET_USERS -> UserId, UserName, UserRole, IsActive, CreatedAt
 DROP PROCEDURE IF EXISTS sp_generalQuries;
 DELIMITER $$
-CREATE PROCEDURE sp_generalQuries(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_generalQuries(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(COALESCE(JSON_VALUE(p_data, '$.OpMode'), ''));
 

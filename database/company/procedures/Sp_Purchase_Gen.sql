@@ -22,7 +22,7 @@
 --   SAVE_AI_CORRECTION          records a correction (SupplierId, FieldName, WrongValue, CorrectValue)
 DROP PROCEDURE IF EXISTS Sp_Purchase_Gen;
 DELIMITER $$
-CREATE PROCEDURE Sp_Purchase_Gen(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE Sp_Purchase_Gen(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_sup VARCHAR(30) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.SupplierId'), ''));

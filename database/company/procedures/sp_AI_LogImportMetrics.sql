@@ -3,7 +3,7 @@
 -- the new LogId, to which the extracted fields are then attached.
 DROP PROCEDURE IF EXISTS sp_AI_LogImportMetrics;
 DELIMITER $$
-CREATE PROCEDURE sp_AI_LogImportMetrics(
+CREATE OR REPLACE PROCEDURE sp_AI_LogImportMetrics(
     IN p_FileName VARCHAR(260),
     IN p_SupplierName VARCHAR(200),
     IN p_InvoiceNo VARCHAR(100),

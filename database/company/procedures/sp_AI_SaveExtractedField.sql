@@ -4,7 +4,7 @@
 -- again replaces it.
 DROP PROCEDURE IF EXISTS sp_AI_SaveExtractedField;
 DELIMITER $$
-CREATE PROCEDURE sp_AI_SaveExtractedField(
+CREATE OR REPLACE PROCEDURE sp_AI_SaveExtractedField(
     IN p_LogId BIGINT,
     IN p_FieldName VARCHAR(100),
     IN p_ExtractedValue TEXT,

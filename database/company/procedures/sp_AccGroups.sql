@@ -8,7 +8,7 @@
 --                 with sub-groups or with ledgers.
 DROP PROCEDURE IF EXISTS sp_AccGroups;
 DELIMITER $$
-CREATE PROCEDURE sp_AccGroups(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_AccGroups(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_gid VARCHAR(20) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.Gid'), '')));

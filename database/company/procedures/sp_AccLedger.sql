@@ -16,7 +16,7 @@
 --   GET_BY_GSTIN  the ledgers registered under GSTIN (the caller leaves out its own AcCode).
 DROP PROCEDURE IF EXISTS sp_AccLedger;
 DELIMITER $$
-CREATE PROCEDURE sp_AccLedger(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_AccLedger(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_code VARCHAR(30) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.AcCode'), ''));

@@ -22,7 +22,7 @@
 --                          and marks the purchase finalised
 DROP PROCEDURE IF EXISTS sp_Barcoding;
 DELIMITER $$
-CREATE PROCEDURE sp_Barcoding(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Barcoding(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_cat VARCHAR(100) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.CategoryName'), ''));

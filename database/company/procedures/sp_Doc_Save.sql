@@ -9,7 +9,7 @@
 -- Each answers Status (SUCCESS / FAILED) and Message; SAVE_DOC also DocId.
 DROP PROCEDURE IF EXISTS sp_Doc_Save;
 DELIMITER $$
-CREATE PROCEDURE sp_Doc_Save(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Doc_Save(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(IFNULL(JSON_VALUE(p_data, '$.OpMode'), JSON_VALUE(p_data, '$.op_mode')), '')));
     DECLARE v_type VARCHAR(20) DEFAULT UPPER(TRIM(IFNULL(NULLIF(JSON_VALUE(p_data, '$.doc_type'), ''), 'PURCHASE')));

@@ -10,7 +10,7 @@
 --                   Purity, DisplayName, PublishedRate, CurrentErpRate)
 DROP PROCEDURE IF EXISTS sp_KeralaBoardRate;
 DELIMITER $$
-CREATE PROCEDURE sp_KeralaBoardRate(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_KeralaBoardRate(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_rates LONGTEXT DEFAULT JSON_EXTRACT(p_data, '$.Rates');

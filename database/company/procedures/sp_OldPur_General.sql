@@ -5,7 +5,7 @@
 -- reads this screen's CurrentPurchaseId and StartDate / EndDate keys.
 DROP PROCEDURE IF EXISTS sp_OldPur_General;
 DELIMITER $$
-CREATE PROCEDURE sp_OldPur_General(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_OldPur_General(IN p_data LONGTEXT)
 BEGIN
     CALL Sp_Purchase_Gen(p_data);
 END$$

@@ -4,7 +4,7 @@
 -- BillInvoiceNo, Status, Message.
 DROP PROCEDURE IF EXISTS sp_OldPurchase;
 DELIMITER $$
-CREATE PROCEDURE sp_OldPurchase(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_OldPurchase(IN p_data LONGTEXT)
 BEGIN
     CALL sp_Purchase(p_data);
 END$$

@@ -12,7 +12,7 @@
 -- which the screens show.
 DROP PROCEDURE IF EXISTS sp_Purchase;
 DELIMITER $$
-CREATE PROCEDURE sp_Purchase(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Purchase(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_id BIGINT DEFAULT IFNULL(JSON_VALUE(p_data, '$.PurchaseId'), 0);

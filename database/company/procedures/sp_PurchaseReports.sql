@@ -22,7 +22,7 @@
 -- Deletes answer Status (SUCCESS or the reason's code) and Message.
 DROP PROCEDURE IF EXISTS sp_PurchaseReports;
 DELIMITER $$
-CREATE PROCEDURE sp_PurchaseReports(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_PurchaseReports(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_id BIGINT DEFAULT IFNULL(JSON_VALUE(p_data, '$.PurchaseId'), 0);

@@ -13,7 +13,7 @@
 -- party's net debit on its other vouchers (payments, returns).
 DROP PROCEDURE IF EXISTS sp_PurchaseReports_Accounts;
 DELIMITER $$
-CREATE PROCEDURE sp_PurchaseReports_Accounts(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_PurchaseReports_Accounts(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_type VARCHAR(20) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.ReportType'), 'SALES')));

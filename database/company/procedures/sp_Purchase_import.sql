@@ -10,7 +10,7 @@
 -- BillInvoiceNo, Status, Message.
 DROP PROCEDURE IF EXISTS sp_Purchase_import;
 DELIMITER $$
-CREATE PROCEDURE sp_Purchase_import(IN p_master LONGTEXT, IN p_detail LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Purchase_import(IN p_master LONGTEXT, IN p_detail LONGTEXT)
 BEGIN
     DECLARE v_branch INT DEFAULT IFNULL(JSON_VALUE(p_master, '$.BranchId'), 1);
     DECLARE v_bill VARCHAR(60) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_master, '$.BillNo'), '')));

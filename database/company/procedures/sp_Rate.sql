@@ -7,7 +7,7 @@
 --               PurityId. Every row is also kept in DailyRates under today's date.
 DROP PROCEDURE IF EXISTS sp_Rate;
 DELIMITER $$
-CREATE PROCEDURE sp_Rate(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Rate(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_rates LONGTEXT DEFAULT JSON_EXTRACT(p_data, '$.Rates');

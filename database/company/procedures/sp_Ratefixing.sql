@@ -14,7 +14,7 @@
 --                           Message.
 DROP PROCEDURE IF EXISTS sp_Ratefixing;
 DELIMITER $$
-CREATE PROCEDURE sp_Ratefixing(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Ratefixing(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_prefix VARCHAR(20) DEFAULT CONCAT('PF-', YEAR(CURDATE()), '-');

@@ -17,7 +17,7 @@
 -- AcCode, AccHead, Narration, Debit, Credit, DaybookName.
 DROP PROCEDURE IF EXISTS sp_accReports;
 DELIMITER $$
-CREATE PROCEDURE sp_accReports(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_accReports(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_from DATE DEFAULT IFNULL(CAST(LEFT(JSON_VALUE(p_data, '$.FromDate'), 10) AS DATE), '1900-01-01');

@@ -9,7 +9,7 @@
 --                    (metal opening plus the lines' GoldWt / SilverWt).
 DROP PROCEDURE IF EXISTS sp_accbalancesheet;
 DELIMITER $$
-CREATE PROCEDURE sp_accbalancesheet(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_accbalancesheet(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_ason DATE DEFAULT IFNULL(CAST(LEFT(JSON_VALUE(p_data, '$.AsOnDate'), 10) AS DATE), CURDATE());

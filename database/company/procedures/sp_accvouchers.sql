@@ -23,7 +23,7 @@
 --                             is what receipts allocated to that SalesId.
 DROP PROCEDURE IF EXISTS sp_accvouchers;
 DELIMITER $$
-CREATE PROCEDURE sp_accvouchers(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_accvouchers(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_prefix VARCHAR(20);

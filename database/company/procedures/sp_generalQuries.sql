@@ -9,7 +9,7 @@
 -- named by Name. (GET_USERS is answered by the procedure of the same name in `common`.)
 DROP PROCEDURE IF EXISTS sp_generalQuries;
 DELIMITER $$
-CREATE PROCEDURE sp_generalQuries(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_generalQuries(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_all TINYINT DEFAULT (v_op = 'GET_ALL_BASIC_DATA');

@@ -6,7 +6,7 @@
 -- screens show; REGISTER_MASTER answers with a Status / Message row instead, as its screen reads.
 DROP PROCEDURE IF EXISTS sp_settings_advanced;
 DELIMITER $$
-CREATE PROCEDURE sp_settings_advanced(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_settings_advanced(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_section VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.Section'), '')));
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
