@@ -1478,7 +1478,9 @@ Public Class CategoriesViewModel
                 {"BillMode", BillMode},
                 {"ReceiptType", receiptTypeStr},
                 {"IsActive", If(IsActive, 1, 0)},
-                {"TaxId", If(HsnId > 0, HsnId, 0)}
+                {"TaxId", If(HsnId > 0, HsnId, 0)},
+                {"LogoBase64", LogoBase64},
+                {"SignatureBase64", SignatureBase64}
             }
 
             Try

@@ -294,7 +294,7 @@ Public Class ItemsViewModel
 
     Private Sub ExecuteItemOperation(opMode As String)
         If opMode = "SAVE" Then
-            ' ItemCode is 0 when no row is selected, so saving needs a row picked from the list.
+            ' ItemCode is 0 after Clear until a code is typed in, so a new item needs its code entered.
             If ItemCode <= 0 OrElse String.IsNullOrWhiteSpace(ItemName) Then
                 MessageBoxHelper.MsgBox("Please enter a valid Item Code and Item Name.", MsgBoxStyle.Exclamation, "Validation Error")
                 Return

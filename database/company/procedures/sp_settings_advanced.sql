@@ -244,7 +244,7 @@ BEGIN
                      RegisterName, BillStartNo, RetailStartNo, IssueStartNo, BosStartNo,
                      PurIntraAcCode, PurInterAcCode, PurCgstAcCode, PurSgstAcCode, PurIgstAcCode,
                      SaleIntraAcCode, SaleInterAcCode, SaleCgstAcCode, SaleSgstAcCode, SaleIgstAcCode,
-                     BillMode, ReceiptType, IsActive)
+                     BillMode, ReceiptType, IsActive, LogoBase64, SignatureBase64)
                 VALUES
                     (v_id, v_name,
                      UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.CategoryType'), 'NEW'))),
@@ -281,7 +281,8 @@ BEGIN
                      IFNULL(JSON_VALUE(p_data, '$.SaleIgstAcCode'), ''),
                      IFNULL(NULLIF(TRIM(JSON_VALUE(p_data, '$.BillMode')), ''), 'BOTH'),
                      IFNULL(NULLIF(TRIM(JSON_VALUE(p_data, '$.ReceiptType')), ''), 'TAX_INVOICE'),
-                     IF(IFNULL(JSON_VALUE(p_data, '$.IsActive'), '1') IN ('1', 'true'), 1, 0))
+                     IF(IFNULL(JSON_VALUE(p_data, '$.IsActive'), '1') IN ('1', 'true'), 1, 0),
+                     NULLIF(JSON_VALUE(p_data, '$.LogoBase64'), ''), NULLIF(JSON_VALUE(p_data, '$.SignatureBase64'), ''))
                 ON DUPLICATE KEY UPDATE
                     CategoryName = VALUES(CategoryName), CategoryType = VALUES(CategoryType), MetalId = VALUES(MetalId),
                     HSNID = VALUES(HSNID), IsDiamond = VALUES(IsDiamond), AllowAddWeight = VALUES(AllowAddWeight),
@@ -298,7 +299,8 @@ BEGIN
                     PurIgstAcCode = VALUES(PurIgstAcCode), SaleIntraAcCode = VALUES(SaleIntraAcCode),
                     SaleInterAcCode = VALUES(SaleInterAcCode), SaleCgstAcCode = VALUES(SaleCgstAcCode),
                     SaleSgstAcCode = VALUES(SaleSgstAcCode), SaleIgstAcCode = VALUES(SaleIgstAcCode),
-                    BillMode = VALUES(BillMode), ReceiptType = VALUES(ReceiptType), IsActive = VALUES(IsActive);
+                    BillMode = VALUES(BillMode), ReceiptType = VALUES(ReceiptType), IsActive = VALUES(IsActive),
+                    LogoBase64 = VALUES(LogoBase64), SignatureBase64 = VALUES(SignatureBase64);
 
             ELSEIF v_op = 'DELETE' THEN
                 IF EXISTS (SELECT 1 FROM tbl_Item_Categories WHERE CategoryId = v_id)
