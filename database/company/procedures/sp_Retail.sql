@@ -117,10 +117,10 @@ BEGIN
 
             DELETE FROM tbl_Trial_Order WHERE Tid = v_tid;
             INSERT INTO tbl_Trial_Order (Tid, Slno, OrdNo, Amount, Remarks)
-            SELECT v_tid, j.rn, IFNULL(j.OrdNo, ''), IFNULL(j.Amount, 0), IFNULL(j.Remarks, '')
+            SELECT v_tid, j.rn, IFNULL(j.OrdNo, 0), IFNULL(j.Amount, 0), IFNULL(j.Remarks, '')
             FROM JSON_TABLE(p_data, '$.Order[*]' COLUMNS (
                     rn FOR ORDINALITY,
-                    OrdNo VARCHAR(30) PATH '$.OrdNo', Amount DECIMAL(16,2) PATH '$.Amount',
+                    OrdNo INT PATH '$.OrdNo', Amount DECIMAL(16,2) PATH '$.Amount',
                     Remarks VARCHAR(500) PATH '$.Remarks')) j
             ORDER BY j.rn;
 

@@ -404,7 +404,7 @@ CREATE TABLE IF NOT EXISTS tbl_Trial_Order (
     OrdRowId    BIGINT NOT NULL AUTO_INCREMENT,
     Tid         INT NOT NULL,
     Slno        INT NOT NULL DEFAULT 0,
-    OrdNo       VARCHAR(30) NOT NULL DEFAULT '',
+    OrdNo       INT NOT NULL DEFAULT 0,
     AdvType     VARCHAR(20) NOT NULL DEFAULT '',
     Amount      DECIMAL(16,2) NOT NULL DEFAULT 0,
     BPer        DECIMAL(8,3) NOT NULL DEFAULT 0,
