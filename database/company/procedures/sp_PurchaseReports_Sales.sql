@@ -7,7 +7,8 @@
 --                    purity percent, Pure the pure weight, RowAmount the line value)
 --   SALES_EDIT_INFO  SalesId -> the bill number and the customer's ledger details
 --   SALES_DELETE     SalesId (BillInvoiceNo) -> deletes the invoice with its lines and services
---                    (its tags go back to stock); Status SUCCESS / NOT_FOUND and Message
+--                    (its stock posting taken back: tags IN_STOCK again); Status SUCCESS /
+--                    NOT_FOUND and Message
 DROP PROCEDURE IF EXISTS sp_PurchaseReports_Sales;
 DELIMITER $$
 CREATE PROCEDURE sp_PurchaseReports_Sales(IN p_data LONGTEXT)
@@ -81,6 +82,7 @@ BEGIN
                    CONCAT('Sales invoice ', IFNULL(JSON_VALUE(p_data, '$.BillInvoiceNo'), v_salesId), ' was not found.') AS Message;
         ELSE
             START TRANSACTION;
+            CALL sp_Sales_PostStock('SALES_INV', v_salesId, 0);
             DELETE FROM tbl_Sales_Services WHERE TransType = 'SALES' AND TransId = v_salesId;
             DELETE FROM tbl_Sales_Items WHERE SalesId = v_salesId;
             DELETE FROM tbl_Sales WHERE SalesId = v_salesId;

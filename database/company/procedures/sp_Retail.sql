@@ -4,7 +4,8 @@
 --                          Return[], Order[] -> writes the trial (its lines replaced), Status / Message;
 --                          a confirmed trial is not changed (Status ERROR)
 --   CONFIRM_TRIAL          Tid, CustomerId, SchemeId, SchemeAmount -> the trial becomes a completed
---                          sale (its tags leave stock); refused when a tag of it is no longer in stock
+--                          sale, posted to stock (sp_Sales_PostStock POS); refused when a tag it sells
+--                          is no longer in stock
 --   LOAD_MASTER            Tid -> the trial's master row (salesmen, customer, scheme, GrossAmt,
 --                          Discount, SplDiscount, NetAmt)
 --   LOAD_SALES / LOAD_PURCHASE / LOAD_RETURN / LOAD_ORDER   Tid -> the trial's lines
@@ -150,12 +151,15 @@ BEGIN
             SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = v_msg;
         END IF;
 
+        START TRANSACTION;
         UPDATE tbl_Trial_Master
         SET IsConfirmed = 1, ConfirmedAt = NOW(),
             CustomerId = IFNULL(NULLIF(JSON_VALUE(p_data, '$.CustomerId'), ''), CustomerId),
             SchemeId = IFNULL(JSON_VALUE(p_data, '$.SchemeId'), SchemeId),
             SchemeAmount = IFNULL(JSON_VALUE(p_data, '$.SchemeAmount'), SchemeAmount)
         WHERE Tid = v_tid;
+        CALL sp_Sales_PostStock('POS', v_tid, 1);
+        COMMIT;
         SELECT 'SUCCESS' AS Status, CONCAT('Trial ', v_tid, ' confirmed.') AS Message;
 
     ELSEIF v_op = 'LOAD_MASTER' THEN
@@ -183,8 +187,8 @@ BEGIN
         FROM tbl_Trial_Order WHERE Tid = v_tid ORDER BY Slno, OrdRowId;
 
     ELSEIF v_op = 'LOOKUP_TEMP_BARCODE' THEN
-        SELECT b.Barcode, b.Metal, b.Item, b.Make, b.Grwt, b.Stwt, b.Ntwt, b.Purity
-        FROM tbl_Barcodes b
+        SELECT b.Barcode, b.Metal, b.Item, b.Make, b.Grwt, b.Stwt, b.Ntwt
+        FROM tbl_Barcode_Stock b
         WHERE b.Barcode = v_barcode AND fn_Sales_BarcodeInStock(b.Barcode) = 1;
 
     ELSEIF v_op = 'GET_TID_FOR_BARCODE' THEN

@@ -14,7 +14,8 @@
 -- A new document is numbered through sp_GetNextSequenceNumber (type SALES or ISSUE, the branch's
 -- code unless the category allows no branch prefix, FinYear, SalesPrefix - the category's prefix,
 -- else WIS / WIC, when not sent), the number the screen previewed with PEEK:. An edit (SalesId /
--- IssueId > 0) keeps its number and replaces the lines and services.
+-- IssueId > 0) keeps its number and replaces the lines and services. The document is posted to
+-- stock through sp_Sales_PostStock (lines out of their registers, tags SOLD / ISSUED).
 -- Answers one row: SalesId (NULL for an issue), IssueId (NULL for a sale), BillInvoiceNo,
 -- DocumentNo, Status, Message. Refusals (no lines, a sale without a party, an edited document that
 -- does not exist) are errors, which the screen shows.
@@ -263,6 +264,7 @@ BEGIN
                 BranchId = IFNULL(NULLIF(v_branch, 0), BranchId),
                 EntryMode = IFNULL(JSON_VALUE(p_data, '$.EntryMode'), EntryMode)
             WHERE SalesId = v_id;
+            CALL sp_Sales_PostStock('SALES_INV', v_id, 0);
             DELETE FROM tbl_Sales_Items WHERE SalesId = v_id;
             DELETE FROM tbl_Sales_Services WHERE TransType = 'SALES' AND TransId = v_id;
         END IF;
@@ -284,6 +286,7 @@ BEGIN
         FROM tmp_sales_services ORDER BY SlNo;
 
         SELECT BillInvoiceNo INTO v_billNo FROM tbl_Sales WHERE SalesId = v_id;
+        CALL sp_Sales_PostStock('SALES_INV', v_id, 1);
     ELSE
         IF v_isNew = 1 THEN
             INSERT INTO tbl_Sales_Issues (BillInvoiceNo, BillDate, BillCategory, SupplierId, BillingAddress, BillingGSTIN,
@@ -342,6 +345,7 @@ BEGIN
                 BranchId = IFNULL(NULLIF(v_branch, 0), BranchId),
                 EntryMode = IFNULL(JSON_VALUE(p_data, '$.EntryMode'), EntryMode)
             WHERE IssueId = v_id;
+            CALL sp_Sales_PostStock('SALES_ISS', v_id, 0);
             DELETE FROM tbl_Sales_Issue_Items WHERE IssueId = v_id;
             DELETE FROM tbl_Sales_Services WHERE TransType = 'ISSUE' AND TransId = v_id;
         END IF;
@@ -363,6 +367,7 @@ BEGIN
         FROM tmp_sales_services ORDER BY SlNo;
 
         SELECT BillInvoiceNo INTO v_billNo FROM tbl_Sales_Issues WHERE IssueId = v_id;
+        CALL sp_Sales_PostStock('SALES_ISS', v_id, 1);
     END IF;
 
     COMMIT;

@@ -164,10 +164,12 @@ BEGIN
 
     ELSEIF v_op = 'GET_BARCODE_INFO' THEN
         -- No client is recorded on a stock tag, so ClientCode / ClientName stay empty.
+        -- Purity as text without trailing zeros ("22", "91.6"), as the rows list purities.
         SELECT b.Barcode, b.Huid, b.Metal, b.Item, b.Make, b.Grwt, b.Stwt, b.Dno, b.Dwt, b.Adwt, b.Ntwt, b.Tagwt,
-               b.Purity, b.P_Rate, b.P_Schg, b.P_Dchg, b.P_Mchg, b.S_Schg, b.S_Dchg, b.S_Mchg, b.Supplier,
+               IF(LOCATE('.', b.Purity) > 0, TRIM(TRAILING '.' FROM TRIM(TRAILING '0' FROM b.Purity)), b.Purity) AS Purity,
+               b.P_Rate, b.P_Schg, b.P_Dchg, b.P_Mchg, b.S_Schg, b.S_Dchg, b.S_Mchg, b.Supplier,
                CAST(NULL AS CHAR(30)) AS ClientCode, CAST(NULL AS CHAR(200)) AS ClientName
-        FROM tbl_Barcodes b
+        FROM tbl_Barcode_Stock b
         WHERE b.Barcode = v_barcode AND fn_Sales_BarcodeInStock(b.Barcode) = 1;
 
     ELSEIF v_op = 'GET_TRANSACTION_FOR_EDIT' THEN

@@ -1,9 +1,14 @@
--- Sales tables of a company database: document number counters, the barcoded tags in stock as the
--- sales screens read them, wholesale sales (invoices) and consignment issues made from the Sales
--- entry screen with their item lines and service charges, and the retail point-of-sale trials
--- (master, sales lines "TempTran", old-gold purchase, sales return and advance/order lines).
+-- Sales tables of a company database: document number counters, wholesale sales (invoices) and
+-- consignment issues made from the Sales entry screen with their item lines and service charges,
+-- and the retail point-of-sale trials (master, sales lines "TempTran", old-gold purchase, sales
+-- return and advance/order lines).
 -- Amounts, taxes, making charges, stone values and round-off are computed by the program and stored
 -- as it sends them. Flags are plain TINYINT, as in masters.sql.
+-- The sales procedures also use two tables declared by other modules: the barcode stock
+-- tbl_Barcode_Stock / tbl_Barcode_Stock_Stones (purchase.sql: purchase barcoding writes the tags;
+-- a sale sets a tag's Status to SOLD or ISSUED and back to IN_STOCK) and tbl_Stock_Movements
+-- (issue.sql: the stock register and live stock add it up; every sales document posts its lines
+-- there). Both are touched only in sp_Sales_PostStock and fn_Sales_BarcodeInStock.
 -- Loaded by database/install.sh; safe to run again.
 
 -- Counters behind sp_GetNextSequenceNumber: one row per document type, branch code, financial year
@@ -16,59 +21,6 @@ CREATE TABLE IF NOT EXISTS tbl_Doc_Sequences (
     LastNo      INT NOT NULL DEFAULT 0,
     UpdatedAt   DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP,
     PRIMARY KEY (DocType, BranchCode, FinYear, Prefix)
-);
-
--- Barcoded tags (one piece each) as purchase barcoding leaves them when a lot is finalised
--- (sp_Barcoding FINALISE_PURCHASE); the columns are the keys barcoding saves a tag with
--- (SAVE_TEMP_BARCODE). Purchase barcoding writes this table; the sales procedures only read it.
--- A tag is in stock while no sale holds it (see fn_Sales_BarcodeInStock).
-CREATE TABLE IF NOT EXISTS tbl_Barcodes (
-    Barcode             VARCHAR(50) NOT NULL,
-    BranchId            INT NOT NULL DEFAULT 1,
-    TerNo               INT NOT NULL DEFAULT 0,
-    PurchaseId          BIGINT NULL,
-    PurchaseDetailSlNo  INT NULL,
-    Huid                VARCHAR(20) NOT NULL DEFAULT '',
-    Supplier            VARCHAR(30) NOT NULL DEFAULT '',
-    Metal               VARCHAR(50) NOT NULL DEFAULT '',
-    Item                VARCHAR(100) NOT NULL DEFAULT '',
-    Make                VARCHAR(100) NOT NULL DEFAULT '',
-    Grwt                DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Stwt                DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Dno                 INT NOT NULL DEFAULT 0,
-    Dwt                 DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Adwt                DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Ntwt                DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Tagwt               DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Purity              VARCHAR(20) NOT NULL DEFAULT '',
-    McPer               DECIMAL(10,3) NOT NULL DEFAULT 0,
-    LessPer             DECIMAL(10,3) NOT NULL DEFAULT 0,
-    UnitPrice           DECIMAL(14,2) NOT NULL DEFAULT 0,
-    GramRs              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    S_Schg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    S_Dchg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    S_Mchg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    P_Rate              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    P_Schg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    P_Dchg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    P_Mchg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    DesignId            INT NOT NULL DEFAULT 0,
-    CreatedAt           DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
-    PRIMARY KEY (Barcode),
-    KEY ix_Barcodes_Purchase (PurchaseId)
-);
-
--- The stones of a tag (barcoding's StoneDetails): PChg the purchase value, SChg the sale value.
-CREATE TABLE IF NOT EXISTS tbl_Barcode_Stones (
-    StoneRowId  BIGINT NOT NULL AUTO_INCREMENT,
-    Barcode     VARCHAR(50) NOT NULL,
-    StoneName   VARCHAR(100) NOT NULL DEFAULT '',
-    Nos         INT NOT NULL DEFAULT 0,
-    Cts         DECIMAL(10,3) NOT NULL DEFAULT 0,
-    PChg        DECIMAL(14,2) NOT NULL DEFAULT 0,
-    SChg        DECIMAL(14,2) NOT NULL DEFAULT 0,
-    PRIMARY KEY (StoneRowId),
-    KEY ix_BarcodeStones_Barcode (Barcode)
 );
 
 -- Wholesale sales invoices (Sales entry with a purpose of nature SALE). CustomerId is the party's
@@ -287,7 +239,7 @@ CREATE TABLE IF NOT EXISTS tbl_Sales_Services (
 -- Retail point-of-sale trials. Tid is the trial number the terminal hands out (terminal n uses
 -- n001..n999). Sman / AP / SP are the salesman codes. GrossAmt is the trial's sales value (the sum
 -- of its sales line amounts); Discount and SplDiscount are the counter's discounts. A confirmed
--- trial (IsConfirmed 1) is a completed retail sale: its sales lines leave stock.
+-- trial (IsConfirmed 1) is a completed retail sale: its tags are sold and its lines posted to stock.
 CREATE TABLE IF NOT EXISTS tbl_Trial_Master (
     Tid             INT NOT NULL,
     Sman            VARCHAR(20) NOT NULL DEFAULT '00',
@@ -371,7 +323,7 @@ CREATE TABLE IF NOT EXISTS tbl_Trial_Purchase (
     KEY ix_TrialPurchase_Tid (Tid)
 );
 
--- Sales-return lines of a trial; a confirmed trial's returned tags come back to stock.
+-- Sales-return lines of a trial; a confirmed trial's returned tags come back into stock.
 CREATE TABLE IF NOT EXISTS tbl_Trial_Return (
     RtnRowId    BIGINT NOT NULL AUTO_INCREMENT,
     Tid         INT NOT NULL,
