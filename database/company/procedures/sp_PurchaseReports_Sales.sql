@@ -6,9 +6,10 @@
 --                    round-off) and its lines (BillCategory is the line's category, Touch the
 --                    purity percent, Pure the pure weight, RowAmount the line value)
 --   SALES_EDIT_INFO  SalesId -> the bill number and the customer's ledger details
---   SALES_DELETE     SalesId (BillInvoiceNo) -> deletes the invoice with its lines and services
---                    (its stock posting taken back: tags IN_STOCK again); Status SUCCESS /
---                    NOT_FOUND and Message
+--   SALES_DELETE     SalesId (BillInvoiceNo) -> deletes the invoice with its lines and services,
+--                    taking back its stock posting (tags IN_STOCK again) and its SALES voucher;
+--                    refused while receipts are settled against it. Status SUCCESS / NOT_FOUND /
+--                    IN_USE and Message
 DROP PROCEDURE IF EXISTS sp_PurchaseReports_Sales;
 DELIMITER $$
 CREATE PROCEDURE sp_PurchaseReports_Sales(IN p_data LONGTEXT)
@@ -80,9 +81,13 @@ BEGIN
         IF v_billNo IS NULL THEN
             SELECT 'NOT_FOUND' AS Status,
                    CONCAT('Sales invoice ', IFNULL(JSON_VALUE(p_data, '$.BillInvoiceNo'), v_salesId), ' was not found.') AS Message;
+        ELSEIF EXISTS (SELECT 1 FROM tbl_Acc_Bill_Allocations WHERE SalesId = v_salesId) THEN
+            SELECT 'IN_USE' AS Status,
+                   CONCAT('Receipts are settled against sales invoice ', v_billNo, '; it cannot be deleted.') AS Message;
         ELSE
             START TRANSACTION;
             CALL sp_Sales_PostStock('SALES_INV', v_salesId, 0);
+            CALL sp_Sales_PostVoucher(v_salesId, 0);
             DELETE FROM tbl_Sales_Services WHERE TransType = 'SALES' AND TransId = v_salesId;
             DELETE FROM tbl_Sales_Items WHERE SalesId = v_salesId;
             DELETE FROM tbl_Sales WHERE SalesId = v_salesId;

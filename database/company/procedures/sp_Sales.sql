@@ -15,7 +15,8 @@
 -- code unless the category allows no branch prefix, FinYear, SalesPrefix - the category's prefix,
 -- else WIS / WIC, when not sent), the number the screen previewed with PEEK:. An edit (SalesId /
 -- IssueId > 0) keeps its number and replaces the lines and services. The document is posted to
--- stock through sp_Sales_PostStock (lines out of their registers, tags SOLD / ISSUED).
+-- stock through sp_Sales_PostStock (lines out of their registers, tags SOLD / ISSUED), and a sales
+-- invoice to the accounts through sp_Sales_PostVoucher (its SALES voucher).
 -- Answers one row: SalesId (NULL for an issue), IssueId (NULL for a sale), BillInvoiceNo,
 -- DocumentNo, Status, Message. Refusals (no lines, a sale without a party, an edited document that
 -- does not exist) are errors, which the screen shows.
@@ -287,6 +288,7 @@ BEGIN
 
         SELECT BillInvoiceNo INTO v_billNo FROM tbl_Sales WHERE SalesId = v_id;
         CALL sp_Sales_PostStock('SALES_INV', v_id, 1);
+        CALL sp_Sales_PostVoucher(v_id, 1);
     ELSE
         IF v_isNew = 1 THEN
             INSERT INTO tbl_Sales_Issues (BillInvoiceNo, BillDate, BillCategory, SupplierId, BillingAddress, BillingGSTIN,

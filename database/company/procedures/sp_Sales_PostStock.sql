@@ -3,9 +3,10 @@
 -- none of its own). p_DocType / p_DocId:
 --   SALES_INV  a sales invoice (tbl_Sales.SalesId): its lines go out of stock, its tags become SOLD
 --   SALES_ISS  a consignment issue (tbl_Sales_Issues.IssueId): lines out, tags ISSUED
---   POS        a confirmed retail trial (tbl_Trial_Master.Tid): its sales lines (TempTran) go out
---              (POS_SALE rows) and its tags become SOLD; its returns (POS_RETURN) and old-gold
---              purchases (POS_PURCHASE) come in, returned tags back to IN_STOCK
+--   POS        a confirmed retail trial (tbl_Trial_Master.Tid), posted once when confirmed: its
+--              sales lines (TempTran) go out (POS_SALE rows) and its tags become SOLD; its returns
+--              (POS_RETURN) and old-gold purchases (POS_PURCHASE) come in, returned tags back to
+--              IN_STOCK
 -- It always removes the document's earlier posting first (its tbl_Stock_Movements rows, and the
 -- tags it had marked go back to IN_STOCK); p_Post 1 then posts the document as it now stands, 0
 -- leaves it unposted (before an edit replaces the lines, or a delete).
