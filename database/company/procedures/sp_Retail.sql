@@ -1,5 +1,6 @@
 -- sp_Retail (company database): the retail point-of-sale trials and counter billing.
---   GET_MAX_TID            StartId, EndId -> the highest trial number in that range (one value, NULL if none)
+--   GET_MAX_TID            StartId, EndId -> the highest trial number in that range, counting the
+--                          scheme trials too (one value, NULL if none)
 --   SAVE_ALL               Tid, Sman, AP, SP, CustomerId, SchemeId, SchemeAmount, Sales[], Purchase[],
 --                          Return[], Order[] -> writes the trial (its lines replaced), Status / Message;
 --                          a confirmed trial is not changed (Status ERROR)
@@ -33,9 +34,10 @@ BEGIN
     END;
 
     IF v_op = 'GET_MAX_TID' THEN
-        SELECT MAX(Tid) AS MaxTid
-        FROM tbl_Trial_Master
-        WHERE Tid BETWEEN IFNULL(JSON_VALUE(p_data, '$.StartId'), 0) AND IFNULL(JSON_VALUE(p_data, '$.EndId'), 0);
+        -- Trial numbers are shared with the scheme trials (SCHEME_TRIAL of the schemes module).
+        SELECT MAX(t.Tid) AS MaxTid
+        FROM (SELECT Tid FROM tbl_Trial_Master UNION ALL SELECT Tid FROM SCHEME_TRIAL) t
+        WHERE t.Tid BETWEEN IFNULL(JSON_VALUE(p_data, '$.StartId'), 0) AND IFNULL(JSON_VALUE(p_data, '$.EndId'), 0);
 
     ELSEIF v_op = 'SAVE_ALL' THEN
         IF v_tid <= 0 THEN
