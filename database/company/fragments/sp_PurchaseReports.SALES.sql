@@ -5,6 +5,7 @@
 -- (database/company/procedures/sp_PurchaseReports_Sales.sql), whose result sets reach the caller as
 -- they are: SALES_PRINT gives 2 result sets (header, lines), the others one.
 -- GET_SUPPLIERS, which the Sales report also sends, is shared with the Issue report and is not here.
+-- (sp_PurchaseReports on main already carries this branch, as IF v_op LIKE 'SALES\_%'.)
 -- This file holds only comments, so install.sh (which loads every .sql outside procedures/) runs
 -- it as a no-op.
 /*
