@@ -16,7 +16,7 @@
 -- Matured when its last installment is paid.
 DROP PROCEDURE IF EXISTS sp_Schemes;
 DELIMITER $$
-CREATE PROCEDURE sp_Schemes(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Schemes(IN p_data LONGTEXT)
 main: BEGIN
     DECLARE v_op        VARCHAR(50)  DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_kw        VARCHAR(200) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.keyword'), ''));
@@ -619,6 +619,10 @@ main: BEGIN
                 SELECT 'ERROR' AS Status, 'Trial id is required.' AS Message;
                 LEAVE main;
             END IF;
+            IF EXISTS (SELECT 1 FROM SCHEME_TRIAL WHERE Tid = v_id AND IsConfirmed = 1) THEN
+                SELECT 'ERROR' AS Status, CONCAT('Scheme trial ', v_id, ' is already confirmed.') AS Message;
+                LEAVE main;
+            END IF;
             START TRANSACTION;
             INSERT INTO SCHEME_TRIAL (Tid, Branch, CreatedBy, Sman, SmanCode, SmanName, AgentCode, AgentName)
             VALUES (v_id,
@@ -665,20 +669,29 @@ main: BEGIN
             COMMIT;
             SELECT 'SUCCESS' AS Status, 'Scheme trial saved.' AS Message, v_id AS Tid;
         ELSEIF v_op = 'LOAD_SCHEME_TRIAL' THEN
-            SELECT Sl, IsNewJoin, Schno, Chitno, Name, Mobile, EgCode, SchemeName, InstNo, Emi, PaymentMode,
-                   PaymentDetails, TransactionId, Sman, AgentName
-            FROM SCHEME_TRIAL_ITEMS
-            WHERE Tid = v_id
-            ORDER BY Sl, Id;
+            -- Only a trial still open: a confirmed one has become joins and collections.
+            SELECT i.Sl, i.IsNewJoin, i.Schno, i.Chitno, i.Name, i.Mobile, i.EgCode, i.SchemeName, i.InstNo, i.Emi,
+                   i.PaymentMode, i.PaymentDetails, i.TransactionId, i.Sman, i.AgentName
+            FROM SCHEME_TRIAL_ITEMS i
+            JOIN SCHEME_TRIAL t ON t.Tid = i.Tid AND t.IsConfirmed = 0
+            WHERE i.Tid = v_id
+            ORDER BY i.Sl, i.Id;
+        ELSEIF v_op = 'CONFIRM_SCHEME_TRIAL' THEN
+            -- Its joins and collections are saved by now (QUICK_JOIN / COLLECT_EMI); the trial is
+            -- kept, closed, so its number is not given out again.
+            UPDATE SCHEME_TRIAL SET IsConfirmed = 1, ConfirmedAt = NOW() WHERE Tid = v_id AND IsConfirmed = 0;
+            SELECT 'SUCCESS' AS Status, 'Scheme trial confirmed.' AS Message;
         ELSE
-            -- Discarded, or confirmed: by then its joins and collections are saved (QUICK_JOIN /
-            -- COLLECT_EMI), so the batch leaves the trial store either way.
+            -- A discarded trial goes; a confirmed one stays.
+            IF EXISTS (SELECT 1 FROM SCHEME_TRIAL WHERE Tid = v_id AND IsConfirmed = 1) THEN
+                SELECT 'ERROR' AS Status, CONCAT('Scheme trial ', v_id, ' is confirmed; it is kept.') AS Message;
+                LEAVE main;
+            END IF;
             START TRANSACTION;
             DELETE FROM SCHEME_TRIAL_ITEMS WHERE Tid = v_id;
             DELETE FROM SCHEME_TRIAL WHERE Tid = v_id;
             COMMIT;
-            SELECT 'SUCCESS' AS Status,
-                   IF(v_op = 'CONFIRM_SCHEME_TRIAL', 'Scheme trial confirmed.', 'Scheme trial deleted.') AS Message;
+            SELECT 'SUCCESS' AS Status, 'Scheme trial deleted.' AS Message;
         END IF;
         LEAVE main;
     END IF;

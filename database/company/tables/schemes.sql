@@ -176,7 +176,8 @@ CREATE TABLE IF NOT EXISTS scheme_payments (
 );
 
 -- Point-of-sale scheme trial batches, keyed by the trial id (Tid) of the counter screen, and their
--- rows (new joins and EMI collections) until the sale is confirmed.
+-- rows (new joins and EMI collections). A confirmed batch (its rows saved as joins and collections)
+-- is kept with IsConfirmed = 1, so its number is not given out again (sp_Retail GET_MAX_TID counts it).
 CREATE TABLE IF NOT EXISTS SCHEME_TRIAL (
     Tid         INT NOT NULL,
     Branch      VARCHAR(100) NOT NULL DEFAULT '',
@@ -188,6 +189,8 @@ CREATE TABLE IF NOT EXISTS SCHEME_TRIAL (
     AgentName   VARCHAR(150) NOT NULL DEFAULT '',
     CreatedAt   DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
     UpdatedAt   DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    IsConfirmed TINYINT NOT NULL DEFAULT 0,
+    ConfirmedAt DATETIME NULL,
     PRIMARY KEY (Tid)
 );
 
