@@ -8,9 +8,10 @@
 
 -- ---------------------------------------------------------------------------------------------
 -- Issue vouchers. TransType is ISSUE (delivery challan, SAVE_ISSUE) or SALES (a purpose of nature
--- SALE, SAVE_SALES: a tax invoice). BillInvoiceNo is made by sp_Issue from SalesPrefix, the
--- branch code (when the category allows it) and FinYear. A voucher stays pending for the Receipt
--- screen until a receipt names it (tbl_Receipt_Header.IssueID).
+-- SALE, SAVE_SALES: a tax invoice). BillInvoiceNo is made by sp_Issue: Series (SalesPrefix, the
+-- branch code when the category allows it, FinYear) and SeqNo, the next number in that series
+-- (at least the category's start number). A voucher stays pending for the Receipt screen until a
+-- receipt names it (tbl_Receipt_Header.IssueID).
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tbl_Issue_Header (
     IssueId             BIGINT NOT NULL AUTO_INCREMENT,
@@ -19,6 +20,7 @@ CREATE TABLE IF NOT EXISTS tbl_Issue_Header (
     BillInvoiceNo       VARCHAR(50) NOT NULL,
     SalesPrefix         VARCHAR(20) NOT NULL DEFAULT '',
     FinYear             VARCHAR(10) NOT NULL DEFAULT '',
+    Series              VARCHAR(60) NOT NULL DEFAULT '',
     SeqNo               INT NOT NULL DEFAULT 0,
     BillDate            DATE NOT NULL,
     BillCategory        VARCHAR(100) NOT NULL DEFAULT '',
@@ -56,6 +58,7 @@ CREATE TABLE IF NOT EXISTS tbl_Issue_Header (
     UpdatedAt           DATETIME NULL,
     PRIMARY KEY (IssueId),
     UNIQUE KEY uq_IssueHeader_No (BillInvoiceNo),
+    KEY ix_IssueHeader_Series (Series, SeqNo),
     KEY ix_IssueHeader_Party (PartyId),
     KEY ix_IssueHeader_Date (BillDate)
 );
