@@ -1,11 +1,14 @@
 -- sp_Issue (company database): saves an issue voucher from the Issue screen. SAVE_ISSUE saves a
 -- delivery challan (TransType ISSUE), SAVE_SALES a sale of a purpose of nature SALE (TransType
 -- SALES); both take the header, Details[] and Services[] as IssueVoucherDataAccess sends them.
--- IssueId (or SalesId) > 0 replaces that voucher, keeping its number; otherwise a new number is
--- made in the series SalesPrefix / branch code (when the category allows a branch prefix) /
--- FinYear. Every line goes out of its category's register (tbl_Stock_Movements) and a barcoded
--- line's tag is marked ISSUED or SOLD; a "CREATE BUNDLE" voucher only groups tags and moves no
--- stock. Answers IssueId, SalesId (the same id), BillInvoiceNo and DocumentNo.
+-- IssueId (or SalesId) > 0 replaces that voucher, keeping its number; otherwise the voucher takes
+-- the next number of sp_GetNextSequenceNumber, as the screen previewed it: document type ISSUE /
+-- SALES, SalesPrefix, the branch code when the category allows a branch prefix, FinYear (a
+-- "CREATE BUNDLE" voucher: prefix BND, branch code MMC, as the screen previews it).
+-- Every line goes out of its category's register (tbl_Stock_Movements, DocType ISSUE or
+-- ISSUE_SALE) and a barcoded line's tag (tbl_Barcode_Stock) becomes ISSUED or SOLD; a bundle only
+-- groups tags and moves no stock. Answers IssueId, SalesId (the same id), BillInvoiceNo and
+-- DocumentNo.
 DROP PROCEDURE IF EXISTS sp_Issue;
 DELIMITER $$
 CREATE PROCEDURE sp_Issue(IN p_data LONGTEXT)
@@ -22,10 +25,8 @@ BEGIN
     DECLARE v_prefix VARCHAR(20) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.SalesPrefix'), ''));
     DECLARE v_fy VARCHAR(10) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.FinYear'), ''));
     DECLARE v_bcode VARCHAR(20) DEFAULT '';
-    DECLARE v_series VARCHAR(60);
-    DECLARE v_seq INT DEFAULT 0;
-    DECLARE v_start INT DEFAULT 1;
     DECLARE v_moves TINYINT;
+    DECLARE v_mtype VARCHAR(20);
 
     DECLARE EXIT HANDLER FOR SQLEXCEPTION
     BEGIN
@@ -45,6 +46,7 @@ BEGIN
 
     SET v_type = IF(v_op = 'SAVE_SALES', 'SALES', 'ISSUE');
     SET v_moves = IF(v_purpose = 'CREATE BUNDLE', 0, 1);
+    SET v_mtype = IF(v_type = 'SALES', 'ISSUE_SALE', 'ISSUE');
     SET v_id = IFNULL(NULLIF(JSON_VALUE(p_data, '$.IssueId'), '0'), IFNULL(JSON_VALUE(p_data, '$.SalesId'), 0));
     IF v_id > 0 AND NOT EXISTS (SELECT 1 FROM tbl_Issue_Header WHERE IssueId = v_id) THEN
         SET v_id = 0;
@@ -54,36 +56,34 @@ BEGIN
 
     IF v_id > 0 THEN
         -- Edit: undo what the voucher did (tags back in stock, its stock rows), then rewrite it.
+        SELECT BillInvoiceNo INTO v_no FROM tbl_Issue_Header WHERE IssueId = v_id;
         UPDATE tbl_Barcode_Stock b
         JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_id
-        SET b.StockStatus = 'AVAILABLE'
-        WHERE d.Barcode <> '' AND b.StockStatus IN ('ISSUED', 'SOLD');
-        DELETE FROM tbl_Stock_Movements WHERE DocType IN ('ISSUE', 'SALES') AND DocId = v_id;
+        SET b.Status = 'IN_STOCK', b.StatusRef = ''
+        WHERE d.Barcode <> '' AND b.Status IN ('ISSUED', 'SOLD') AND b.StatusRef = v_no;
+        DELETE FROM tbl_Stock_Movements WHERE DocType IN ('ISSUE', 'ISSUE_SALE') AND DocId = v_id;
         DELETE FROM tbl_Issue_Details WHERE IssueId = v_id;
         DELETE FROM tbl_Issue_Services WHERE IssueId = v_id;
-        SELECT BillInvoiceNo INTO v_no FROM tbl_Issue_Header WHERE IssueId = v_id;
     ELSE
-        -- New number in the series prefix / branch code / financial year.
-        SELECT IF(IFNULL(c.AllowBranchPrefix, 1) = 1, IFNULL(b.BranchCode, ''), ''),
-               GREATEST(1, CAST(IFNULL(NULLIF(IF(v_type = 'SALES', c.BillStartNo, c.IssueStartNo), ''), '1') AS UNSIGNED))
-          INTO v_bcode, v_start
+        -- The next number of the series the screen previewed.
+        SELECT IF(IFNULL(c.AllowBranchPrefix, 1) = 1, IFNULL(b.BranchCode, ''), '') INTO v_bcode
         FROM (SELECT 1 AS one) x
         LEFT JOIN tbl_Categories c ON c.CategoryName = v_cat
         LEFT JOIN tbl_Branches b ON b.BranchId = v_branch;
         IF v_prefix = '' THEN
             SET v_prefix = IF(v_type = 'SALES', 'NGS', 'DLNG');
         END IF;
-        SET v_series = CONCAT_WS('/', v_prefix, NULLIF(v_bcode, ''), NULLIF(v_fy, ''));
-        SELECT GREATEST(IFNULL(MAX(SeqNo), 0) + 1, v_start) INTO v_seq
-        FROM tbl_Issue_Header WHERE Series = v_series FOR UPDATE;
-        SET v_no = CONCAT(v_series, '/', LPAD(v_seq, 4, '0'));
+        IF v_purpose = 'CREATE BUNDLE' THEN
+            SET v_prefix = 'BND';
+            SET v_bcode = 'MMC';
+        END IF;
+        CALL sp_GetNextSequenceNumber(v_type, v_bcode, v_fy, v_prefix, v_no);
         WHILE EXISTS (SELECT 1 FROM tbl_Issue_Header WHERE BillInvoiceNo = v_no) DO
-            SET v_seq = v_seq + 1;
-            SET v_no = CONCAT(v_series, '/', LPAD(v_seq, 4, '0'));
+            CALL sp_GetNextSequenceNumber(v_type, v_bcode, v_fy, v_prefix, v_no);
         END WHILE;
 
-        INSERT INTO tbl_Issue_Header (TransType, BranchId, BillInvoiceNo, SalesPrefix, FinYear, Series, SeqNo, BillDate)
-        VALUES (v_type, v_branch, v_no, v_prefix, v_fy, v_series, v_seq, v_date);
+        INSERT INTO tbl_Issue_Header (TransType, BranchId, BillInvoiceNo, SalesPrefix, FinYear, BillDate)
+        VALUES (v_type, v_branch, v_no, v_prefix, v_fy, v_date);
         SET v_id = LAST_INSERT_ID();
     END IF;
 
@@ -198,7 +198,7 @@ BEGIN
         INSERT INTO tbl_Stock_Movements
             (BranchId, TrDate, DocType, DocId, DocNo, RegisterId, RegisterName, Category, Metal, Purity,
              PartyCode, PartyName, Barcode, OutPcs, OutGrwt, OutStwt, OutDct, OutAdwt, OutNtwt)
-        SELECT v_branch, v_date, v_type, v_id, v_no, rm.RegisterID, x.RegisterName, x.Category, x.Metal, x.Purity,
+        SELECT v_branch, v_date, v_mtype, v_id, v_no, rm.RegisterID, x.RegisterName, x.Category, x.Metal, x.Purity,
                v_party, IFNULL(l.AcName, ''), x.Barcode, x.Unit, x.Grwt, x.Stwt, x.Dct, x.Adwt, x.Ntwt
         FROM (SELECT d.*, COALESCE(NULLIF(TRIM(c.RegisterName), ''), CONCAT(d.Category, ' REGISTER')) AS RegisterName
               FROM tbl_Issue_Details d
@@ -209,8 +209,8 @@ BEGIN
 
         UPDATE tbl_Barcode_Stock b
         JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_id
-        SET b.StockStatus = IF(v_type = 'SALES', 'SOLD', 'ISSUED')
-        WHERE d.Barcode <> '';
+        SET b.Status = IF(v_type = 'SALES', 'SOLD', 'ISSUED'), b.StatusRef = v_no
+        WHERE d.Barcode <> '' AND b.Status = 'IN_STOCK';
     END IF;
 
     COMMIT;

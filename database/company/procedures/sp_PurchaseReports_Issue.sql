@@ -89,9 +89,9 @@ BEGIN
                 START TRANSACTION;
                 UPDATE tbl_Barcode_Stock b
                 JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_id
-                SET b.StockStatus = 'AVAILABLE'
-                WHERE d.Barcode <> '' AND b.StockStatus IN ('ISSUED', 'SOLD');
-                DELETE FROM tbl_Stock_Movements WHERE DocType IN ('ISSUE', 'SALES') AND DocId = v_id;
+                SET b.Status = 'IN_STOCK', b.StatusRef = ''
+                WHERE d.Barcode <> '' AND b.Status IN ('ISSUED', 'SOLD') AND b.StatusRef = v_no;
+                DELETE FROM tbl_Stock_Movements WHERE DocType IN ('ISSUE', 'ISSUE_SALE') AND DocId = v_id;
                 DELETE FROM tbl_Issue_Services WHERE IssueId = v_id;
                 DELETE FROM tbl_Issue_Details WHERE IssueId = v_id;
                 DELETE FROM tbl_Issue_Header WHERE IssueId = v_id;
@@ -138,8 +138,8 @@ BEGIN
                 JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_issue
                 JOIN tbl_Issue_Header h ON h.IssueId = d.IssueId
                 JOIN tbl_Issue_Purposes p ON p.PurposeName = h.Purpose
-                SET b.StockStatus = 'ISSUED'
-                WHERE v_issue > 0 AND d.Barcode <> '' AND p.RuleCode = 'SAME_STOCK_RETURN' AND b.StockStatus = 'AVAILABLE';
+                SET b.Status = 'ISSUED', b.StatusRef = h.BillInvoiceNo
+                WHERE v_issue > 0 AND d.Barcode <> '' AND p.RuleCode = 'SAME_STOCK_RETURN' AND b.Status = 'IN_STOCK';
                 DELETE FROM tbl_Stock_Movements WHERE DocType = 'RECEIPT' AND DocId = v_id;
                 DELETE FROM tbl_Receipt_Services WHERE ReceiptID = v_id;
                 DELETE FROM tbl_Receipt_Details WHERE ReceiptID = v_id;

@@ -2,7 +2,10 @@
 -- supplier with its SummaryRows[] and Services[] (ReceiptID > 0 replaces that receipt). The
 -- receipt clears the issue voucher it names (IssueID, else the voucher numbered IssueVoucherNo),
 -- which then leaves the pending list; the pieces of a same-stock-return voucher (approval,
--- hallmarking, repair) are back in stock. Every row comes into its category's register
+-- hallmarking, repair) are back in stock. A new receipt numbered as the screen previewed it
+-- takes that number of sp_GetNextSequenceNumber (RECEIPT, the category's prefix, the branch
+-- code, the financial year); a number typed by hand is kept as it is.
+-- Every row comes into its category's register
 -- (tbl_Stock_Movements). Refused, with Status ERROR and a Message: no party, no number, no row,
 -- a number another receipt has, a voucher another receipt has already cleared.
 DROP PROCEDURE IF EXISTS sp_Receipt_Save;
@@ -20,6 +23,10 @@ BEGIN
     DECLARE v_old_issue BIGINT DEFAULT 0;
     DECLARE v_other VARCHAR(50) DEFAULT NULL;
     DECLARE v_msg VARCHAR(500) DEFAULT '';
+    DECLARE v_prefix VARCHAR(20) DEFAULT 'GSR';
+    DECLARE v_bcode VARCHAR(20) DEFAULT '';
+    DECLARE v_fy VARCHAR(10);
+    DECLARE v_next VARCHAR(100);
 
     DECLARE EXIT HANDLER FOR SQLEXCEPTION
     BEGIN
@@ -69,13 +76,30 @@ BEGIN
             JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_old_issue
             JOIN tbl_Issue_Header h ON h.IssueId = d.IssueId
             JOIN tbl_Issue_Purposes p ON p.PurposeName = h.Purpose
-            SET b.StockStatus = 'ISSUED'
+            SET b.Status = 'ISSUED', b.StatusRef = h.BillInvoiceNo
             WHERE v_old_issue > 0 AND d.Barcode <> '' AND p.RuleCode = 'SAME_STOCK_RETURN'
-              AND b.StockStatus = 'AVAILABLE';
+              AND b.Status = 'IN_STOCK';
             DELETE FROM tbl_Stock_Movements WHERE DocType = 'RECEIPT' AND DocId = v_id;
             DELETE FROM tbl_Receipt_Details WHERE ReceiptID = v_id;
             DELETE FROM tbl_Receipt_Services WHERE ReceiptID = v_id;
         ELSE
+            -- The series the screen previews: the category's RetailBillPrefix, else its
+            -- IssueVoucherPrefix + R, else REC (GSR without a category); the branch code unless
+            -- the category refuses a branch prefix.
+            SELECT IF(c.CategoryId IS NULL, 'GSR',
+                      COALESCE(NULLIF(TRIM(c.RetailBillPrefix), ''), CONCAT(NULLIF(TRIM(c.IssueVoucherPrefix), ''), 'R'), 'REC')),
+                   IF(IFNULL(c.AllowBranchPrefix, 1) = 1, IFNULL(b.BranchCode, ''), '')
+              INTO v_prefix, v_bcode
+            FROM (SELECT 1 AS one) x
+            LEFT JOIN tbl_Categories c ON c.CategoryName = TRIM(IFNULL(JSON_VALUE(p_data, '$.Category'), ''))
+            LEFT JOIN tbl_Branches b ON b.BranchId = v_branch;
+            SET v_fy = CONCAT(LPAD(MOD(YEAR(v_date) - IF(MONTH(v_date) < 4, 1, 0), 100), 2, '0'), '-',
+                              LPAD(MOD(YEAR(v_date) + IF(MONTH(v_date) < 4, 0, 1), 100), 2, '0'));
+            CALL sp_GetNextSequenceNumber('PEEK:RECEIPT', v_bcode, v_fy, v_prefix, v_next);
+            IF v_next = v_no THEN
+                CALL sp_GetNextSequenceNumber('RECEIPT', v_bcode, v_fy, v_prefix, v_next);
+            END IF;
+
             INSERT INTO tbl_Receipt_Header (DocumentNo, ReceiptDate) VALUES (v_no, v_date);
             SET v_id = LAST_INSERT_ID();
         END IF;
@@ -197,8 +221,9 @@ BEGIN
         JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_issue
         JOIN tbl_Issue_Header h ON h.IssueId = d.IssueId
         JOIN tbl_Issue_Purposes p ON p.PurposeName = h.Purpose
-        SET b.StockStatus = 'AVAILABLE'
-        WHERE v_issue > 0 AND d.Barcode <> '' AND p.RuleCode = 'SAME_STOCK_RETURN' AND b.StockStatus = 'ISSUED';
+        SET b.Status = 'IN_STOCK', b.StatusRef = ''
+        WHERE v_issue > 0 AND d.Barcode <> '' AND p.RuleCode = 'SAME_STOCK_RETURN' AND b.Status = 'ISSUED'
+          AND b.StatusRef = h.BillInvoiceNo;
 
         COMMIT;
 

@@ -3,8 +3,11 @@
 -- a "CREATE BUNDLE" issue voucher, gives its tags with IsBundle 1), SAVE_TRANSFER moves the
 -- Items[] (each must be AVAILABLE in the source register of the branch), CANCEL_TRANSFER puts
 -- them back, GET_HISTORY lists a branch's transfers and GET_NEXT_TRANSFER_NO previews the next
--- number. Every moved tag goes out of the source register and into the destination one in
--- tbl_Stock_Movements; a cancel removes those rows. Saves and cancels answer Status / Message.
+-- number (sp_GetNextSequenceNumber, TRANSFER, prefix RT, the branch code, the financial year).
+-- A tag (tbl_Barcode_Stock, Status IN_STOCK shown as StockStatus AVAILABLE) is in the register of
+-- its category unless a transfer moved it (tbl_Barcode_Registers). Every moved tag goes out of the
+-- source register and into the destination one in tbl_Stock_Movements; a cancel removes those
+-- rows. Saves and cancels answer Status / Message.
 DROP PROCEDURE IF EXISTS sp_RegTransfer;
 DELIMITER $$
 CREATE PROCEDURE sp_RegTransfer(IN p_data LONGTEXT)
@@ -27,13 +30,14 @@ BEGIN
             SELECT IssueId INTO v_bundle FROM tbl_Issue_Header
             WHERE BillInvoiceNo = v_code AND Purpose = 'CREATE BUNDLE';
 
-            SELECT b.BarcodeId, b.Barcode, b.BranchId, IFNULL(b.RegisterId, IFNULL(rm.RegisterID, 0)) AS RegisterId,
-                   b.StockStatus, b.Category, b.Huid, b.Supplier, b.Metal, b.Item, b.Make, b.Grwt, b.Stwt, b.Dno, b.Dwt,
-                   b.Adwt, b.Ntwt, b.Tagwt, CAST(IFNULL(NULLIF(b.Purity, ''), '0') AS DECIMAL(8,3)) AS Purity,
+            SELECT b.BarcodeId, b.Barcode, b.BranchId, COALESCE(br.RegisterId, rm.RegisterID, 0) AS RegisterId,
+                   IF(b.Status = 'IN_STOCK', 'AVAILABLE', b.Status) AS StockStatus, b.Category, b.Huid, b.Supplier, b.Metal, b.Item, b.Make, b.Grwt, b.Stwt, b.Dno, b.Dwt,
+                   b.Adwt, b.Ntwt, b.Tagwt, b.Purity,
                    b.McPer, b.LessPer, b.UnitPrice, b.GramRs, b.S_Schg, b.S_Dchg, b.S_Mchg,
                    b.P_Rate, b.P_Schg, b.P_Dchg, b.P_Mchg, b.PurchaseDetailSlNo,
-                   IF(v_bundle IS NULL, b.IsBundle, 1) AS IsBundle
+                   IF(v_bundle IS NULL, 0, 1) AS IsBundle
             FROM tbl_Barcode_Stock b
+            LEFT JOIN tbl_Barcode_Registers br ON br.Barcode = b.Barcode
             LEFT JOIN tbl_Categories c ON c.CategoryName = b.Category
             LEFT JOIN tbl_Register_Master rm
                    ON rm.RegisterName = COALESCE(NULLIF(TRIM(c.RegisterName), ''), CONCAT(b.Category, ' REGISTER'))
@@ -46,8 +50,9 @@ BEGIN
     ELSEIF v_op IN ('GET_NEXT_TRANSFER_NO', 'SAVE_TRANSFER') THEN
         BEGIN
             DECLARE v_date DATE DEFAULT DATE(LEFT(IFNULL(NULLIF(JSON_VALUE(p_data, '$.TransferDate'), ''), CURDATE()), 10));
-            DECLARE v_series VARCHAR(60);
-            DECLARE v_seq INT;
+            DECLARE v_bcode VARCHAR(20);
+            DECLARE v_fy VARCHAR(10);
+            DECLARE v_next VARCHAR(100);
             DECLARE v_no VARCHAR(50) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.TransferNo'), ''));
             DECLARE v_from INT DEFAULT IFNULL(JSON_VALUE(p_data, '$.FromRegisterId'), 0);
             DECLARE v_to INT DEFAULT IFNULL(JSON_VALUE(p_data, '$.ToRegisterId'), 0);
@@ -61,14 +66,13 @@ BEGIN
             END;
 
             -- Number series RT / branch code / financial year (April to March).
-            SET v_series = CONCAT_WS('/', 'RT',
-                NULLIF((SELECT BranchCode FROM tbl_Branches WHERE BranchId = v_branch), ''),
-                CONCAT(LPAD(MOD(YEAR(v_date) - IF(MONTH(v_date) < 4, 1, 0), 100), 2, '0'), '-',
-                       LPAD(MOD(YEAR(v_date) + IF(MONTH(v_date) < 4, 0, 1), 100), 2, '0')));
-            SELECT COUNT(*) + 1 INTO v_seq FROM tbl_Register_Transfers WHERE TransferNo LIKE CONCAT(v_series, '/%');
+            SET v_bcode = IFNULL((SELECT BranchCode FROM tbl_Branches WHERE BranchId = v_branch), '');
+            SET v_fy = CONCAT(LPAD(MOD(YEAR(v_date) - IF(MONTH(v_date) < 4, 1, 0), 100), 2, '0'), '-',
+                              LPAD(MOD(YEAR(v_date) + IF(MONTH(v_date) < 4, 0, 1), 100), 2, '0'));
 
             IF v_op = 'GET_NEXT_TRANSFER_NO' THEN
-                SELECT CONCAT(v_series, '/', LPAD(v_seq, 4, '0')) AS TransferNo;
+                CALL sp_GetNextSequenceNumber('PEEK:TRANSFER', v_bcode, v_fy, 'RT', v_next);
+                SELECT v_next AS TransferNo;
             ELSE
                 IF v_from <= 0 OR v_to <= 0 THEN
                     SET v_msg = 'Please select both Source and Destination registers.';
@@ -81,11 +85,12 @@ BEGIN
                     SELECT j.Barcode INTO v_bad
                     FROM JSON_TABLE(p_data, '$.Items[*]' COLUMNS (Barcode VARCHAR(50) PATH '$.Barcode')) j
                     LEFT JOIN tbl_Barcode_Stock b ON b.Barcode = j.Barcode
+                    LEFT JOIN tbl_Barcode_Registers br ON br.Barcode = b.Barcode
                     LEFT JOIN tbl_Categories c ON c.CategoryName = b.Category
                     LEFT JOIN tbl_Register_Master rm
                            ON rm.RegisterName = COALESCE(NULLIF(TRIM(c.RegisterName), ''), CONCAT(b.Category, ' REGISTER'))
-                    WHERE b.BarcodeId IS NULL OR b.StockStatus <> 'AVAILABLE' OR b.BranchId <> v_branch
-                       OR IFNULL(b.RegisterId, IFNULL(rm.RegisterID, 0)) <> v_from
+                    WHERE b.BarcodeId IS NULL OR b.Status <> 'IN_STOCK' OR b.BranchId <> v_branch
+                       OR COALESCE(br.RegisterId, rm.RegisterID, 0) <> v_from
                     LIMIT 1;
                     IF v_bad IS NOT NULL THEN
                         SET v_msg = CONCAT('Barcode ', v_bad, ' is not in stock in the source register of this branch.');
@@ -101,10 +106,9 @@ BEGIN
                 ELSE
                     START TRANSACTION;
                     IF v_no = '' THEN
-                        SET v_no = CONCAT(v_series, '/', LPAD(v_seq, 4, '0'));
+                        CALL sp_GetNextSequenceNumber('TRANSFER', v_bcode, v_fy, 'RT', v_no);
                         WHILE EXISTS (SELECT 1 FROM tbl_Register_Transfers WHERE TransferNo = v_no) DO
-                            SET v_seq = v_seq + 1;
-                            SET v_no = CONCAT(v_series, '/', LPAD(v_seq, 4, '0'));
+                            CALL sp_GetNextSequenceNumber('TRANSFER', v_bcode, v_fy, 'RT', v_no);
                         END WHILE;
                     END IF;
 
@@ -145,7 +149,7 @@ BEGIN
                         (BranchId, TrDate, DocType, DocId, DocNo, RegisterId, RegisterName, Category, Metal, Purity,
                          Barcode, OutPcs, OutGrwt, OutStwt, OutDct, OutAdwt, OutNtwt)
                     SELECT v_branch, v_date, 'TRANSFER', v_id, v_no, rf.RegisterID, rf.RegisterName, b.Category, b.Metal,
-                           b.Purity, b.Barcode, 1, b.Grwt, b.Stwt, b.Dwt, b.Adwt, b.Ntwt
+                           CAST(b.Purity AS DOUBLE), b.Barcode, 1, b.Grwt, b.Stwt, b.Dwt, b.Adwt, b.Ntwt
                     FROM tbl_Register_Transfer_Details d
                     JOIN tbl_Barcode_Stock b ON b.Barcode = d.Barcode
                     JOIN tbl_Register_Master rf ON rf.RegisterID = v_from
@@ -154,15 +158,17 @@ BEGIN
                         (BranchId, TrDate, DocType, DocId, DocNo, RegisterId, RegisterName, Category, Metal, Purity,
                          Barcode, InPcs, InGrwt, InStwt, InDct, InAdwt, InNtwt)
                     SELECT v_branch, v_date, 'TRANSFER', v_id, v_no, rt.RegisterID, rt.RegisterName, b.Category, b.Metal,
-                           b.Purity, b.Barcode, 1, b.Grwt, b.Stwt, b.Dwt, b.Adwt, b.Ntwt
+                           CAST(b.Purity AS DOUBLE), b.Barcode, 1, b.Grwt, b.Stwt, b.Dwt, b.Adwt, b.Ntwt
                     FROM tbl_Register_Transfer_Details d
                     JOIN tbl_Barcode_Stock b ON b.Barcode = d.Barcode
                     JOIN tbl_Register_Master rt ON rt.RegisterID = v_to
                     WHERE d.TransferId = v_id;
 
-                    UPDATE tbl_Barcode_Stock b
-                    JOIN tbl_Register_Transfer_Details d ON d.Barcode = b.Barcode AND d.TransferId = v_id
-                    SET b.RegisterId = v_to;
+                    INSERT INTO tbl_Barcode_Registers (Barcode, RegisterId, TransferId, UpdatedAt)
+                    SELECT d.Barcode, v_to, v_id, NOW()
+                    FROM tbl_Register_Transfer_Details d WHERE d.TransferId = v_id
+                    ON DUPLICATE KEY UPDATE RegisterId = VALUES(RegisterId), TransferId = VALUES(TransferId),
+                                            UpdatedAt = VALUES(UpdatedAt);
 
                     COMMIT;
                     SELECT 'SUCCESS' AS Status, CONCAT('Register Transfer ', v_no, ' saved.') AS Message,
@@ -192,8 +198,9 @@ BEGIN
                 SELECT d.Barcode INTO v_bad
                 FROM tbl_Register_Transfer_Details d
                 LEFT JOIN tbl_Barcode_Stock b ON b.Barcode = d.Barcode
+                LEFT JOIN tbl_Barcode_Registers br ON br.Barcode = d.Barcode
                 WHERE d.TransferId = v_id
-                  AND (b.BarcodeId IS NULL OR b.StockStatus <> 'AVAILABLE' OR IFNULL(b.RegisterId, 0) <> v_to)
+                  AND (b.BarcodeId IS NULL OR b.Status <> 'IN_STOCK' OR IFNULL(br.TransferId, 0) <> v_id)
                 LIMIT 1;
             END IF;
 
@@ -206,9 +213,12 @@ BEGIN
                        CONCAT('Barcode ', v_bad, ' is no longer in stock in the destination register; the transfer cannot be cancelled.') AS Message;
             ELSE
                 START TRANSACTION;
-                UPDATE tbl_Barcode_Stock b
-                JOIN tbl_Register_Transfer_Details d ON d.Barcode = b.Barcode AND d.TransferId = v_id
-                SET b.RegisterId = v_from;
+                -- The pieces are back in the source register.
+                INSERT INTO tbl_Barcode_Registers (Barcode, RegisterId, TransferId, UpdatedAt)
+                SELECT d.Barcode, v_from, 0, NOW()
+                FROM tbl_Register_Transfer_Details d WHERE d.TransferId = v_id
+                ON DUPLICATE KEY UPDATE RegisterId = VALUES(RegisterId), TransferId = VALUES(TransferId),
+                                        UpdatedAt = VALUES(UpdatedAt);
                 DELETE FROM tbl_Stock_Movements WHERE DocType = 'TRANSFER' AND DocId = v_id;
                 UPDATE tbl_Register_Transfers SET Status = 'CANCELLED', CancelledAt = NOW() WHERE TransferId = v_id;
                 COMMIT;

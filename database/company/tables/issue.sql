@@ -8,10 +8,10 @@
 
 -- ---------------------------------------------------------------------------------------------
 -- Issue vouchers. TransType is ISSUE (delivery challan, SAVE_ISSUE) or SALES (a purpose of nature
--- SALE, SAVE_SALES: a tax invoice). BillInvoiceNo is made by sp_Issue: Series (SalesPrefix, the
--- branch code when the category allows it, FinYear) and SeqNo, the next number in that series
--- (at least the category's start number). A voucher stays pending for the Receipt screen until a
--- receipt names it (tbl_Receipt_Header.IssueID).
+-- SALE, SAVE_SALES: a tax invoice). BillInvoiceNo is the next number of sp_GetNextSequenceNumber
+-- for ISSUE / SALES, SalesPrefix, the branch code (when the category allows it) and FinYear, the
+-- number the screen previewed. A voucher stays pending for the Receipt screen until a receipt
+-- names it (tbl_Receipt_Header.IssueID).
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tbl_Issue_Header (
     IssueId             BIGINT NOT NULL AUTO_INCREMENT,
@@ -20,8 +20,6 @@ CREATE TABLE IF NOT EXISTS tbl_Issue_Header (
     BillInvoiceNo       VARCHAR(50) NOT NULL,
     SalesPrefix         VARCHAR(20) NOT NULL DEFAULT '',
     FinYear             VARCHAR(10) NOT NULL DEFAULT '',
-    Series              VARCHAR(60) NOT NULL DEFAULT '',
-    SeqNo               INT NOT NULL DEFAULT 0,
     BillDate            DATE NOT NULL,
     BillCategory        VARCHAR(100) NOT NULL DEFAULT '',
     PartyId             VARCHAR(30) NOT NULL DEFAULT '',
@@ -58,7 +56,6 @@ CREATE TABLE IF NOT EXISTS tbl_Issue_Header (
     UpdatedAt           DATETIME NULL,
     PRIMARY KEY (IssueId),
     UNIQUE KEY uq_IssueHeader_No (BillInvoiceNo),
-    KEY ix_IssueHeader_Series (Series, SeqNo),
     KEY ix_IssueHeader_Party (PartyId),
     KEY ix_IssueHeader_Date (BillDate)
 );
@@ -245,9 +242,7 @@ CREATE TABLE IF NOT EXISTS tbl_Refining_Header (
     PurityLoss          DECIMAL(14,3) NOT NULL DEFAULT 0,
     ProcessLoss         DECIMAL(14,3) NOT NULL DEFAULT 0,
     Salewt              DECIMAL(14,3) NOT NULL DEFAULT 0,
-    SaleInvoiceNo       VARCHAR(50) NOT NULL DEFAULT '',
-    SaleSeqNo           INT NOT NULL DEFAULT 0,
-    FinYear             VARCHAR(10) NOT NULL DEFAULT '',
+    SaleInvoiceNo       VARCHAR(60) NOT NULL DEFAULT '',
     Rate                DECIMAL(14,2) NOT NULL DEFAULT 0,
     PurchaseGstRate     DECIMAL(6,2) NOT NULL DEFAULT 0,
     PurchaseTaxableValue DECIMAL(16,2) NOT NULL DEFAULT 0,
@@ -399,8 +394,9 @@ CREATE TABLE IF NOT EXISTS tbl_Register_Transfer_Details (
 -- it out (Out*). The stock register (sp_register STOCK_REGISTER_DATA) and the live stock report
 -- (LIVE_STOCK_SUMMARY) add these up. RegisterName is the register of the line's category
 -- (tbl_Categories.RegisterName, else "<CATEGORY> REGISTER"); RegisterId the matching
--- tbl_Register_Master row when there is one. DocType names the document (ISSUE, SALES,
--- RECEIPT, REFINING, TRANSFER, NOTE, and PURCHASE / ... for the documents of other modules),
+-- tbl_Register_Master row when there is one. DocType names the document (here ISSUE,
+-- ISSUE_SALE, RECEIPT, REFINING, TRANSFER, NOTE; the sales module writes SALES_INV, SALES_ISS,
+-- POS_*, and purchases are to write theirs),
 -- DocId / DocNo the document and RefNo the document it refers to (the issue voucher of a
 -- receipt, the purchase bill of a refining). LossWt / DiffWt are the refining losses.
 -- A document that is edited or deleted removes its own rows first.
@@ -461,49 +457,13 @@ CREATE TABLE IF NOT EXISTS tbl_Stock_Opening (
 );
 
 -- ---------------------------------------------------------------------------------------------
--- Barcoded stock (tags). Written by purchase barcoding (sp_Barcoding FINALISE_PURCHASE, owned by
--- the purchase module, which declares the same table); read here by the Issue screen's barcode
--- lookup and the register transfer, which move a tag's RegisterId and StockStatus (AVAILABLE,
--- ISSUED, SOLD). RegisterId NULL means the register of the tag's category.
+-- The register a tag (tbl_Barcode_Stock, declared by purchase.sql) was moved to by a register
+-- transfer. A tag without a row here is in the register of its category.
 -- ---------------------------------------------------------------------------------------------
-CREATE TABLE IF NOT EXISTS tbl_Barcode_Stock (
-    BarcodeId           INT NOT NULL AUTO_INCREMENT,
-    Barcode             VARCHAR(50) NOT NULL,
-    BranchId            INT NOT NULL DEFAULT 1,
-    TerNo               INT NOT NULL DEFAULT 0,
-    PurchaseId          BIGINT NOT NULL DEFAULT 0,
-    PurchaseDetailSlNo  INT NOT NULL DEFAULT 0,
-    Category            VARCHAR(100) NOT NULL DEFAULT '',
-    RegisterId          INT NULL,
-    Huid                VARCHAR(30) NOT NULL DEFAULT '',
-    Supplier            VARCHAR(200) NOT NULL DEFAULT '',
-    Metal               VARCHAR(50) NOT NULL DEFAULT '',
-    Item                VARCHAR(100) NOT NULL DEFAULT '',
-    Make                VARCHAR(100) NOT NULL DEFAULT '',
-    Grwt                DECIMAL(14,3) NOT NULL DEFAULT 0,
-    Stwt                DECIMAL(14,3) NOT NULL DEFAULT 0,
-    Dno                 DECIMAL(10,2) NOT NULL DEFAULT 0,
-    Dwt                 DECIMAL(14,3) NOT NULL DEFAULT 0,
-    Adwt                DECIMAL(14,3) NOT NULL DEFAULT 0,
-    Ntwt                DECIMAL(14,3) NOT NULL DEFAULT 0,
-    Tagwt               DECIMAL(14,3) NOT NULL DEFAULT 0,
-    Purity              VARCHAR(20) NOT NULL DEFAULT '',
-    McPer               DECIMAL(10,3) NOT NULL DEFAULT 0,
-    LessPer             DECIMAL(10,3) NOT NULL DEFAULT 0,
-    UnitPrice           DECIMAL(14,2) NOT NULL DEFAULT 0,
-    GramRs              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    S_Schg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    S_Dchg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    S_Mchg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    P_Rate              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    P_Schg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    P_Dchg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    P_Mchg              DECIMAL(14,2) NOT NULL DEFAULT 0,
-    DesignId            VARCHAR(50) NOT NULL DEFAULT '',
-    IsBundle            TINYINT NOT NULL DEFAULT 0,
-    StockStatus         VARCHAR(20) NOT NULL DEFAULT 'AVAILABLE',
-    CreatedAt           DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
-    PRIMARY KEY (BarcodeId),
-    UNIQUE KEY uq_BarcodeStock_Barcode (Barcode),
-    KEY ix_BarcodeStock_Purchase (PurchaseId)
+CREATE TABLE IF NOT EXISTS tbl_Barcode_Registers (
+    Barcode     VARCHAR(50) NOT NULL,
+    RegisterId  INT NOT NULL,
+    TransferId  BIGINT NOT NULL DEFAULT 0,
+    UpdatedAt   DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
+    PRIMARY KEY (Barcode)
 );
