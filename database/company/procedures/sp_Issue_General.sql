@@ -170,7 +170,7 @@ BEGIN
 
     ELSEIF v_op = 'GET_BARCODE_INFO' THEN
         SELECT b.Barcode, b.Huid, b.Metal, b.Item, b.Make, b.Grwt, b.Stwt, b.Dno, b.Dwt, b.Adwt, b.Ntwt,
-               b.Tagwt, b.Purity, b.P_Rate, b.P_Schg, b.P_Dchg, b.P_Mchg, b.Status, b.Category
+               b.Tagwt, CAST(b.Purity AS DOUBLE) AS Purity, b.P_Rate, b.P_Schg, b.P_Dchg, b.P_Mchg, b.Status, b.Category
         FROM tbl_Barcode_Stock b
         WHERE b.Barcode = TRIM(IFNULL(JSON_VALUE(p_data, '$.Barcode'), ''));
 
