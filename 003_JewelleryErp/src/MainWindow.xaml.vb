@@ -402,7 +402,7 @@ Partial Public Class MainWindow
         End If
 
         ' 3. Alt keys or F10 arriving as system keys focus the sidebar menu
-        If actualKey = Key.System Then
+        If e.Key = Key.System Then
             If e.SystemKey = Key.LeftAlt OrElse e.SystemKey = Key.RightAlt OrElse e.SystemKey = Key.F10 Then
                 vm.IsKeyboardNavActive = True
                 FocusSidebarMenu()

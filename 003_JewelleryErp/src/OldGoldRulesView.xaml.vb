@@ -1,0 +1,6 @@
+''' <summary>
+''' Code-behind adds no members of its own.
+''' </summary>
+Public Class OldGoldRulesView
+
+End Class
