@@ -4,9 +4,9 @@ Imports MySql.Data.MySqlClient
 
 ''' <summary>
 ''' Advanced Settings sub-pages (advances, old-gold rules, HSN, services, branches, bill purities,
-''' base processes, issue types) and the start-up cache. Each page is loaded and reloaded through its
-''' own view model; saves and deletes send the view model's payload through the call it makes (its
-''' Save / Delete end in a message box, which needs WPF).
+''' base processes, issue types) and the start-up cache. Each page is opened with the settings window's
+''' own command and loaded and reloaded through its view model; saves and deletes send the view model's
+''' payload through the call it makes (its Save / Delete end in a message box, which needs WPF).
 ''' </summary>
 <Collection("Database")>
 Public Class Masters2Tests
@@ -18,6 +18,13 @@ Public Class Masters2Tests
     Public Sub New()
         DatabaseFixture.Prepare(Company)
     End Sub
+
+    ''' <summary>Opens a page as the settings window's navigation button does.</summary>
+    Private Shared Function Open(Of T)(show As Func(Of SettingsViewModel, RelayCommand)) As T
+        Dim settings As New SettingsViewModel()
+        show(settings).Execute(Nothing)
+        Return CType(CObj(settings.CurrentViewModel), T)
+    End Function
 
     Private Shared Sub Sql(ParamArray statements As String())
         Using cn = GarsaVia.DBHelper.CreateConnection(Company)
@@ -57,7 +64,7 @@ Public Class Masters2Tests
         Advance(AdvanceRow(1, "GOLD BOOKING"))
         Advance(AdvanceRow(2, "SILVER BOOKING"))
 
-        Dim vm As New AdvancesViewModel()
+        Dim vm = Open(Of AdvancesViewModel)(Function(w) w.ShowAdvancesCommand)
         Assert.Equal("2 Advances", vm.RecordCountText)
         ' The first row is selected on load and fills the form.
         Assert.Equal(("GOLD BOOKING", "FIXED", 500D, 90D, 30), (vm.AdvName, vm.AdvType, vm.MinAmount, vm.MaxPercent, vm.ValidDays))
@@ -78,7 +85,7 @@ Public Class Masters2Tests
         Save("OLD_GOLD_RULE", rule("OLD GOLD", "KDM"))
         Save("OLD_GOLD_RULE", rule("OLD GOLD", "HALLMARKED"))
 
-        Dim vm As New OldGoldRulesViewModel()
+        Dim vm = Open(Of OldGoldRulesViewModel)(Function(w) w.ShowOldGoldRulesCommand)
         Assert.Equal({"OLD GOLD"}, vm.CategoriesList.Cast(Of DataRowView).Select(Function(r) r("CategoryName").ToString()))
         Assert.Equal("2 Rules", vm.RecordCountText)
         vm.SelectedRule = vm.RulesList(1)
@@ -103,7 +110,7 @@ Public Class Masters2Tests
         Save("HSN", Hsn("7113", "GOLD JEWELLERY", 3D))
         Save("HSN", Hsn("9985", "MAKING SERVICE", 18D))
 
-        Dim vm As New HsnViewModel()
+        Dim vm = Open(Of HsnViewModel)(Function(w) w.ShowHsnCommand)
         Assert.Equal("-- NO CATEGORY --", vm.CategoriesTable.Rows(0)("CategoryName").ToString())
         Assert.Equal("2 HSN Codes", vm.RecordCountText)
         vm.SelectedHsn = vm.HsnList(0)
@@ -127,7 +134,7 @@ Public Class Masters2Tests
         Save("SERVICE", service("HALLMARKING", hsnId))
         Save("SERVICE", service("POLISHING", 0))
 
-        Dim vm As New ServicesViewModel()
+        Dim vm = Open(Of ServicesViewModel)(Function(w) w.ShowServicesCommand)
         Assert.Equal({"-- NO HSN --", "9988 - JOB WORK"}, vm.HsnTable.Rows.Cast(Of DataRow).Select(Function(r) r("HSNDisplay").ToString()))
         Assert.Equal("2 Services", vm.RecordCountText)
         vm.SelectedService = vm.ServicesList(0)
@@ -155,7 +162,7 @@ Public Class Masters2Tests
         Save("BRANCH", Branch("TSR", "THRISSUR", "32ABCDE1234F1Z5", "C1001"))
         Save("BRANCH", Branch("EKM", "ERNAKULAM", "32ABCDE1234F2Z4", Nothing))
 
-        Dim vm As New BranchesViewModel()
+        Dim vm = Open(Of BranchesViewModel)(Function(w) w.ShowBranchesCommand)
         Assert.Contains(vm.LedgerAccountsList.Rows.Cast(Of DataRow), Function(r) r("DisplayName").ToString() = "C1001 - CASH")
         Assert.Equal("2 Branches", vm.RecordCountText)
         vm.SelectedBranch = vm.BranchesList(0)
@@ -180,7 +187,7 @@ Public Class Masters2Tests
         Save("BILL_PURITY", New With {.BPurityId = 0, .MetalId = 1, .BPurity = 91.6D})
         Save("BILL_PURITY", New With {.BPurityId = 0, .MetalId = 1, .BPurity = 75D})
 
-        Dim vm As New BillPuritiesViewModel()
+        Dim vm = Open(Of BillPuritiesViewModel)(Function(w) w.ShowBillPuritiesCommand)
         Assert.Contains(vm.MetalsList.Cast(Of DataRowView), Function(r) r("MetalName").ToString() = "GOLD")
         Assert.Equal("2 Purities", vm.RecordCountText)
         vm.SelectedPurity = vm.PuritiesList(0)
@@ -202,7 +209,7 @@ Public Class Masters2Tests
         Save("BASE_PROCESS", process("MELTING"))
         Save("BASE_PROCESS", process("REFINING"))
 
-        Dim vm As New BaseProcessViewModel()
+        Dim vm = Open(Of BaseProcessViewModel)(Function(w) w.ShowBaseProcessCommand)
         Assert.Equal("2 Processes", vm.RecordCountText)
         vm.SelectedProcess = vm.ProcessesList(0)
         Assert.Equal(("MELTING", "YES", 2D), (vm.Process, vm.Purity, vm.MaxLPer))
@@ -219,7 +226,7 @@ Public Class Masters2Tests
     Public Sub IssueTypes_SaveReloadDelete_WithWorkflowRules()
         Sql("DELETE FROM tbl_Issue_Purposes", "DELETE FROM tbl_Categories WHERE CategoryId IN (921, 922)",
             "INSERT INTO tbl_Categories (CategoryId, CategoryName) VALUES (921, 'IT RING'), (922, 'IT CHAIN')")
-        Dim vm As New IssueTypesViewModel()
+        Dim vm = Open(Of IssueTypesViewModel)(Function(w) w.ShowIssueTypesCommand)
         Assert.Equal("SAME_STOCK_RETURN", vm.SelectedWorkflowRule.Code)
         Dim sale = vm.WorkflowRulesList.Single(Function(r) r.Code = "CASH_SETTLEMENT")
         Assert.False(sale.IsReceiptApplicable)
