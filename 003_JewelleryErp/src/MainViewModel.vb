@@ -1160,6 +1160,7 @@ Public Class MainViewModel
     Public Property OpenDaybookCommand As RelayCommand
     Public Property OpenJournalBookCommand As RelayCommand
     Public Property OpenCashBookCommand As RelayCommand
+    Public Property OpenLedgerReportCommand As RelayCommand
     Public Property OpenCustomerReceiptFifoCommand As RelayCommand
     Public Property OpenDailyExpenseCommand As RelayCommand
     '----------------------------
@@ -1647,6 +1648,13 @@ Public Class MainViewModel
                                                                                                                                                                 End Sub)
                                                    End If
                                                End Sub)
+        ' The ledger statement is reached beside the cash book, under the same permission.
+        OpenLedgerReportCommand = New RelayCommand(Sub()
+                                                       If CheckUserAccess("CanAccessView_CashBook", "Cash Book") Then
+                                                           ActiveMenuName = "CashBook"
+                                                           NavigateTo(New LedgerReportViewModel())
+                                                       End If
+                                                   End Sub)
         OpenCustomerReceiptFifoCommand = New RelayCommand(Sub()
                                                               If CheckUserAccess("CanAccessView_CustomerReceiptFifo", "Customer Receipt (FIFO)") Then
                                                                   LoadSectionWithWaitOverlay("Loading Customer Receipt...", "Please wait while customer receipt data initializes...", Sub()
