@@ -117,6 +117,8 @@ Public Class AccountsTests
         Assert.Equal({"C1001", "TPTY1", "TPTY1", "C1001"}, Column(daybook.TransactionsList, "AcCode"))
         Assert.Equal((650D, 650D, True), (daybook.TotalDebit, daybook.TotalCredit, daybook.IsBalanced))
         Assert.Equal("CASH PAYMENT - REF:", Column(daybook.TransactionsList, "Narration")(2))
+        daybook.SearchText = receipt
+        Assert.Equal((2, 500D, 500D), (daybook.TotalRowsCount, daybook.TotalDebit, daybook.TotalCredit))
 
         ' The cash book (LoadCashBookStatement): every cash and bank account, the cash lines flagged.
         Dim cashBook = GarsaVia.DBHelper.ExecuteAccBookDataSet("STATEMENT", New Dictionary(Of String, Object) From {
