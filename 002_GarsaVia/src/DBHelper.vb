@@ -6,10 +6,18 @@ Imports System.Text.RegularExpressions
 
 Public Class DBHelper
 
-    Public Shared Property Server As String = "203.0.113.10"
+    ' The database server the program is set up for, and the login it uses there: the program's
+    ' start writes them to the registry (Application.EnsureDatabaseRegistrySettings) and they are
+    ' the defaults below. ERP_DB_HOST / ERP_DB_USER / ERP_DB_PASSWORD name another server, e.g.
+    ' 127.0.0.1 on a developer's machine.
+    Public Shared ReadOnly DefaultServer As String = FromEnvironment("ERP_DB_HOST", "203.0.113.10")
+    Public Shared ReadOnly DefaultUserId As String = FromEnvironment("ERP_DB_USER", "root")
+    Public Shared ReadOnly DefaultPassword As String = FromEnvironment("ERP_DB_PASSWORD", "CHANGE_ME")
+
+    Public Shared Property Server As String = DefaultServer
     Public Shared Property Port As Integer = 3306
-    Public Shared Property UserId As String = "root"
-    Public Shared Property Password As String = "YOUR_DB_PASSWORD"
+    Public Shared Property UserId As String = DefaultUserId
+    Public Shared Property Password As String = DefaultPassword
     Public Shared Property DefaultDatabase As String = "selnelio"
     Public Shared Property CurrentCompany As String = "SELNELIO"
 
@@ -31,6 +39,10 @@ Public Class DBHelper
         Catch ex As Exception
             Return "{""error"": " & Utilities.SerializeJson(ex.Message) & "}"
         End Try
+    End Function
+
+    Private Shared Function FromEnvironment(name As String, fallback As String) As String
+        Return If(Environment.GetEnvironmentVariable(name), fallback)
     End Function
 
     Public Shared Function GetConnectionString(Optional ByVal Company As String = Nothing) As String

@@ -103,11 +103,11 @@ Partial Public Class Application
             Dim desiredDb = If(Not String.IsNullOrWhiteSpace(savedDbName), savedDbName, If(Not String.IsNullOrWhiteSpace(company), company.ToLower(), "galrevex"))
 
             ' Host mismatch: only case to override — migrates stale "localhost" to real server
-            If String.IsNullOrWhiteSpace(savedHost) OrElse savedHost <> "203.0.113.10" Then
+            If String.IsNullOrWhiteSpace(savedHost) OrElse savedHost <> GarsaVia.DBHelper.DefaultServer Then
                 ' Any saved host other than this one causes all five values, including user,
                 ' password and port, to be rewritten. A different host saved from the settings
                 ' window is therefore replaced on this call.
-                RegistryHelper.SaveDatabaseSettings("203.0.113.10", "root", "CHANGE_ME", desiredDb, "3306")
+                RegistryHelper.SaveDatabaseSettings(GarsaVia.DBHelper.DefaultServer, GarsaVia.DBHelper.DefaultUserId, GarsaVia.DBHelper.DefaultPassword, desiredDb, "3306")
             End If
 
             ' ALWAYS sync DBHelper properties from registry (registry is source of truth)

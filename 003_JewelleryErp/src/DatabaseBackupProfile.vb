@@ -25,7 +25,7 @@ Public Class DatabaseBackupProfile
         End Set
     End Property
     Public Property CompanyName As String = ""
-    Public Property Server As String = "203.0.113.10"
+    Public Property Server As String = GarsaVia.DBHelper.DefaultServer
     Public Property Port As Integer = 3306
     Public Property Database As String = ""
     Public Property UserId As String = "root"

@@ -117,6 +117,15 @@ Partial Public Class LoginWindow
         btnBackToLogin_Click(Nothing, Nothing)
     End Sub
 
+    ''' <summary>
+    ''' Opens the database connection settings over this window. A save there re-reads the settings
+    ''' and calls InitializeCompanyList on this window.
+    ''' </summary>
+    Private Sub btnDatabaseSettings_Click(sender As Object, e As RoutedEventArgs)
+        Dim settingsWindow As New DatabaseSettingsWindow() With {.Owner = Me}
+        settingsWindow.ShowDialog()
+    End Sub
+
     Private Sub cmbAuthorizedCompany_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         UpdateAuthenticatedUserRoleDisplay()
     End Sub

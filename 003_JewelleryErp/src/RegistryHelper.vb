@@ -95,15 +95,15 @@ Public Class RegistryHelper
 
     ' Database Helpers
     Public Shared Function GetDbHost() As String
-        Return ReadValue("DBase", "DbHost", "203.0.113.10") ' Default from DBHelper
+        Return ReadValue("DBase", "DbHost", GarsaVia.DBHelper.DefaultServer) ' Default from DBHelper
     End Function
 
     Public Shared Function GetDbUser() As String
-        Return ReadValue("DBase", "DbUser", "root")
+        Return ReadValue("DBase", "DbUser", GarsaVia.DBHelper.DefaultUserId)
     End Function
 
     Public Shared Function GetDbPassword() As String
-        Return ReadValue("DBase", "DbPassword", "YOUR_DB_PASSWORD")
+        Return ReadValue("DBase", "DbPassword", GarsaVia.DBHelper.DefaultPassword)
     End Function
 
     Public Shared Function GetDbName() As String
