@@ -8,7 +8,6 @@
 -- super-admin sign-in activates it and assigns it every active company.
 -- The password is checked against PasswordHash = SHA-256 hex of (password & PasswordSalt).
 -- Every attempt is written to node_login_history.
-DROP PROCEDURE IF EXISTS sp_Ctrl_Authenticate;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Ctrl_Authenticate(
     IN p_UserName      VARCHAR(100),

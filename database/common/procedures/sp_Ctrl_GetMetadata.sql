@@ -1,6 +1,5 @@
 -- The company list for user assignment and backups (User Management, DatabaseBackupEngine).
 -- No parameters. -> CompanyId, CompanyCode, CompanyName, DatabaseName, IsActive.
-DROP PROCEDURE IF EXISTS sp_Ctrl_GetMetadata;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Ctrl_GetMetadata()
 BEGIN

@@ -3,7 +3,6 @@
 -- returned only when it is active, assigned to the user, assigned to this active PC, and the PC
 -- is within the company's MaxNodes. No row blocks the login. Each row also carries the user's
 -- section flags and menu permissions, which the session applies.
-DROP PROCEDURE IF EXISTS sp_Ctrl_GetUserCompanies;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Ctrl_GetUserCompanies(
     IN p_UserId   INT,

@@ -9,7 +9,6 @@
 --                      or database name, and a code or database name another company uses.
 --   DELETE_COMPANY  p_CompanyId -> Status, Message. Refuses a company that still has users; the
 --                      company database itself is not dropped.
-DROP PROCEDURE IF EXISTS sp_Ctrl_ManageCompanies;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Ctrl_ManageCompanies(
     IN p_OpMode           VARCHAR(50),

@@ -6,7 +6,6 @@
 --   GET_USER_PERMS         p_UserId (or p_UserName when p_UserId is 0) -> MenuPermissions
 --   GET_ALL_USER_PERMS     -> UserId, MenuPermissions of every user
 --   SAVE_USER_PERMS        p_UserId (or p_UserName), p_MenuPermissions
-DROP PROCEDURE IF EXISTS sp_Ctrl_ManageCompanySections;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Ctrl_ManageCompanySections(
     IN p_OpMode             VARCHAR(50),

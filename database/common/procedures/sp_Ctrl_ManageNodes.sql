@@ -23,7 +23,6 @@
 --                     the company's active PCs.
 --   GET_NODE_HISTORY  NodeId (0 = all PCs, latest 500) -> HistoryID, NodeID, DeviceID, DeviceName,
 --                     UserName, CompanyName, LoginTime, AuthStatus.
-DROP PROCEDURE IF EXISTS sp_Ctrl_ManageNodes;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Ctrl_ManageNodes(IN p_data LONGTEXT)
 BEGIN

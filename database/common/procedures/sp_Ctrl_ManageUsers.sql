@@ -8,7 +8,6 @@
 --                  the twelve p_Can* flags -> Status (SUCCESS / ERROR), Message, UserId.
 --                  Refuses a blank or duplicate user name and a new user without password.
 --   DELETE_USER   p_UserId -> Status, Message. Refuses the super admin.
-DROP PROCEDURE IF EXISTS sp_Ctrl_ManageUsers;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Ctrl_ManageUsers(
     IN p_OpMode             VARCHAR(50),
