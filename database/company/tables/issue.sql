@@ -11,7 +11,9 @@
 -- SALE, SAVE_SALES: a tax invoice). BillInvoiceNo is the next number of sp_GetNextSequenceNumber
 -- for ISSUE / SALES, SalesPrefix, the branch code (when the category allows it) and FinYear, the
 -- number the screen previewed. A voucher stays pending for the Receipt screen until a receipt
--- names it (tbl_Receipt_Header.IssueID).
+-- names it (tbl_Receipt_Header.IssueID). EDocStatus .. QrCode are the voucher's e-way bill
+-- (sp_Einvoice): PENDING / GENERATED / FAILED / CANCELLED, the e-way bill number and date, and the IRN,
+-- acknowledgement and signed QR code when the portal gave them (dates as text).
 -- ---------------------------------------------------------------------------------------------
 CREATE TABLE IF NOT EXISTS tbl_Issue_Header (
     IssueId             BIGINT NOT NULL AUTO_INCREMENT,
@@ -52,6 +54,13 @@ CREATE TABLE IF NOT EXISTS tbl_Issue_Header (
     NetAmount           DECIMAL(16,2) NOT NULL DEFAULT 0,
     Remarks             VARCHAR(500) NOT NULL DEFAULT '',
     IsSummaryGrid       TINYINT NOT NULL DEFAULT 1,
+    EDocStatus          VARCHAR(20) NOT NULL DEFAULT 'PENDING',
+    Irn                 VARCHAR(100) NOT NULL DEFAULT '',
+    AckNo               VARCHAR(50) NOT NULL DEFAULT '',
+    AckDate             VARCHAR(30) NOT NULL DEFAULT '',
+    EwayBillNo          VARCHAR(50) NOT NULL DEFAULT '',
+    EwayBillDate        VARCHAR(30) NOT NULL DEFAULT '',
+    QrCode              TEXT NULL,
     CreatedAt           DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
     UpdatedAt           DATETIME NULL,
     PRIMARY KEY (IssueId),

@@ -25,7 +25,9 @@ CREATE TABLE IF NOT EXISTS tbl_Doc_Sequences (
 
 -- Wholesale sales invoices (Sales entry with a purpose of nature SALE). CustomerId is the party's
 -- AcCode in tbl_Acc_Ledgers. TotalValue is taxable value + GST, NetAmount the rounded amount
--- payable (TaxableValue + CGST + SGST + IGST + RoundOff).
+-- payable (TaxableValue + CGST + SGST + IGST + RoundOff). EDocStatus .. QrCode are the bill's e-invoice
+-- (sp_Einvoice): PENDING / GENERATED / FAILED / CANCELLED, the IRN, its acknowledgement, the e-way bill
+-- and the signed QR code, as the portal or the e-invoice API gave them (dates as text).
 CREATE TABLE IF NOT EXISTS tbl_Sales (
     SalesId             BIGINT NOT NULL AUTO_INCREMENT,
     BillInvoiceNo       VARCHAR(60) NOT NULL,
@@ -64,6 +66,13 @@ CREATE TABLE IF NOT EXISTS tbl_Sales (
     IsSummaryGrid       TINYINT NOT NULL DEFAULT 0,
     BranchId            INT NOT NULL DEFAULT 1,
     EntryMode           VARCHAR(20) NOT NULL DEFAULT 'MANUAL',
+    EDocStatus          VARCHAR(20) NOT NULL DEFAULT 'PENDING',
+    Irn                 VARCHAR(100) NOT NULL DEFAULT '',
+    AckNo               VARCHAR(50) NOT NULL DEFAULT '',
+    AckDate             VARCHAR(30) NOT NULL DEFAULT '',
+    EwayBillNo          VARCHAR(50) NOT NULL DEFAULT '',
+    EwayBillDate        VARCHAR(30) NOT NULL DEFAULT '',
+    QrCode              TEXT NULL,
     CreatedAt           DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
     UpdatedAt           DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP,
     PRIMARY KEY (SalesId),
