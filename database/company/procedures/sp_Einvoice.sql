@@ -11,8 +11,8 @@
 --   LOAD_DATA                the sales bills (SalesId ...), then the issue vouchers (IssueId ...)
 --   CHECK_EINVOICE_SEQUENCE  SalesId -> Status ERROR with PendingBillNo and Message when an earlier
 --                            bill is still pending, else Status OK
---   GET_SALES_FOR_EINVOICE   SalesId -> the bill's header (BillInvoiceNo ...)
---   GET_ISSUE_FOR_EWAYBILL   IssueId -> the voucher's header (BillInvoiceNo ...)
+--   GET_SALES_FOR_EINVOICE   SalesId -> the bill's header (BillInvoiceNo ...) with the party's address
+--   GET_ISSUE_FOR_EWAYBILL   IssueId -> the voucher's header (BillInvoiceNo ...) with the party's address
 --   UPDATE_EINVOICE_STATUS   SalesId, Status, Irn, AckNo (AckDate, QrCode): a key left out keeps the
 --                            stored value
 --   UPDATE_EWAYBILL_STATUS   IssueId, Status, EwbNo (EwbDate): likewise
@@ -105,7 +105,9 @@ BEGIN
         SELECT s.SalesId, s.BillInvoiceNo, DATE_FORMAT(s.BillDate, '%Y-%m-%d') AS TrDate, s.CustomerId,
                IFNULL(NULLIF(l.AcName, ''), s.CustomerId) AS PartyName,
                UPPER(COALESCE(NULLIF(TRIM(s.BillingGSTIN), ''), NULLIF(TRIM(l.GSTIN), ''), '')) AS GstNo,
-               s.BillingAddress, s.ShippingName, s.ShippingAddress, s.ShippingGSTIN, s.BranchId,
+               s.BillingAddress, IFNULL(l.Address1, '') AS PartyAddress1, IFNULL(NULLIF(l.Post, ''), IFNULL(l.District, '')) AS PartyPlace,
+               IFNULL(l.Pin, '') AS PartyPin, IFNULL(NULLIF(l.StateCode, ''), LEFT(COALESCE(NULLIF(TRIM(s.BillingGSTIN), ''), l.GSTIN, ''), 2)) AS PartyStateCode,
+               s.ShippingName, s.ShippingAddress, s.ShippingGSTIN, s.BranchId,
                s.TotalGrossWt AS Grwt, s.TotalNetWt AS Ntwt, s.TaxableValue, s.CGSTAmount, s.SGSTAmount,
                s.IGSTAmount, s.RoundOff, s.TotalValue, s.NetAmount, s.EDocStatus AS Status, s.Irn, s.AckNo
         FROM tbl_Sales s
@@ -116,7 +118,9 @@ BEGIN
         SELECT h.IssueId, h.TransType, h.BillInvoiceNo, DATE_FORMAT(h.BillDate, '%Y-%m-%d') AS TrDate, h.PartyId,
                IFNULL(NULLIF(l.AcName, ''), h.PartyId) AS PartyName,
                UPPER(COALESCE(NULLIF(TRIM(h.BillingGSTIN), ''), NULLIF(TRIM(l.GSTIN), ''), '')) AS GstNo,
-               h.BillingAddress, h.ShippingName, h.ShippingAddress, h.ShippingGSTIN, h.BranchId, h.Purpose,
+               h.BillingAddress, IFNULL(l.Address1, '') AS PartyAddress1, IFNULL(NULLIF(l.Post, ''), IFNULL(l.District, '')) AS PartyPlace,
+               IFNULL(l.Pin, '') AS PartyPin, IFNULL(NULLIF(l.StateCode, ''), LEFT(COALESCE(NULLIF(TRIM(h.BillingGSTIN), ''), l.GSTIN, ''), 2)) AS PartyStateCode,
+               h.ShippingName, h.ShippingAddress, h.ShippingGSTIN, h.BranchId, h.Purpose,
                h.TransportMode, h.TransporterName, h.TransporterGSTIN, h.TransporterID, h.VehicleNumber,
                h.VehicleType, h.Distance, h.TotGrwt AS Grwt, h.TotNtwt AS Ntwt, h.TaxableValue, h.TotCgst,
                h.TotSgst, h.TotIgst, h.TotalValue, h.NetAmount, h.EDocStatus AS Status, h.EwayBillNo
@@ -145,7 +149,8 @@ BEGIN
     ELSEIF v_op = 'GET_SELLER_BRANCH' THEN
         SELECT b.BranchId, IFNULL(b.BranchName, '') AS BranchName,
                UPPER(COALESCE(NULLIF(TRIM(b.GSTIN), ''), NULLIF(TRIM(g.Gstin), ''), '')) AS GSTIN,
-               IFNULL(b.StateCode, '') AS StateCode, IFNULL(b.Pin, '') AS Pin
+               IFNULL(b.Address1, '') AS Address1, IFNULL(b.District, '') AS District, IFNULL(b.StateCode, '') AS StateCode,
+               IFNULL(b.Pin, '') AS Pin
         FROM (SELECT 1 AS one) x
         LEFT JOIN (SELECT BranchId, Gstin FROM tbl_Gst_Api_Settings ORDER BY SettingId LIMIT 1) g ON 1 = 1
         LEFT JOIN tbl_Branches b ON b.BranchId = (
