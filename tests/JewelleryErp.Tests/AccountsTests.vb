@@ -1,4 +1,5 @@
 Imports System.Collections.ObjectModel
+Imports System.Diagnostics
 Imports System.Runtime.CompilerServices
 Imports JewelleryErp
 Imports JewelleryErp.Master.Accounts
@@ -222,7 +223,83 @@ Public Class AccountsTests
         Assert.Equal({"INV-901"}, Column(vm.BalanceSheetList, "BillInvoiceNo"))
     End Sub
 
+    <Fact>
+    Public Sub LedgerGstDetails_FetchedFromTheStandIn()
+        Const gstin As String = "32AABCG1234M1ZX"
+        ' Two ledgers already hold the GSTIN: one at the principal place of business, one elsewhere.
+        Ledger("TSUP3", "GOLDLINE TRICHY", "L2110", "SUPPLIER", gstin:=gstin)
+        Ledger("TSUP4", "GOLDLINE THRISSUR", "L2110", "SUPPLIER", gstin:=gstin)
+        Sql("UPDATE tbl_Acc_Ledgers SET Address1 = 'NH BYPASS', Post = 'TRICHY', Pin = '620001' WHERE AcCode = 'TSUP3';
+             UPDATE tbl_Acc_Ledgers SET Address1 = '14/220, SWARNA TOWERS, 2ND FLOOR', Pin = '680001' WHERE AcCode = 'TSUP4';")
+
+        Using api As New StandIn("GstinLookupApi", "--username", "U1", "--password", "P1", "--client-id", "C1", "--client-secret", "S1")
+            GstinSettings(api.Url, "P1")
+            ' ExecuteFetchGstDetails: the lookup, then the stored ledgers' other places of business.
+            Dim result = GstinLookupService.FetchGstinDetailsAsync(gstin.ToLower()).GetAwaiter().GetResult()
+            Assert.True(result.IsSuccess, result.ErrorMessage)
+            Assert.Equal(("GOLDLINE ORNAMENTS PRIVATE LIMITED", "GOLDLINE ORNAMENTS", "Active", "AABCG1234M", "32"),
+                         (result.LegalName, result.TradeName, result.Status, result.Pan, result.StateCode))
+            Assert.Equal(("14/220, Swarna Towers, 2nd Floor", "Thrissur", "680001"), (result.AddressLine1, result.City, result.PinCode))
+            Assert.Equal({"Thrissur", "Kochi", "Kozhikode"}, result.Branches.Select(Function(b) b.City))
+            GstinLookupService.AppendExistingDatabaseLedgerBranches(gstin, "", result.Branches)
+            Assert.Equal({"Thrissur", "Kochi", "Kozhikode", "TRICHY"}, result.Branches.Select(Function(b) b.City))
+            Assert.Equal(("GOLDLINE TRICHY", "620001"), (result.Branches(3).TradeName, result.Branches(3).PinCode))
+
+            GstinSettings(api.Url, "WRONG")
+            Dim refused = GstinLookupService.FetchGstinDetailsAsync(gstin).GetAwaiter().GetResult()
+            Assert.False(refused.IsSuccess)
+            Assert.StartsWith("Authentication failed", refused.ErrorMessage)
+        End Using
+    End Sub
+
     ' ---- helpers -----------------------------------------------------------------------------
+
+    ''' <summary>GstinSettingsViewModel's save: the API account and the server it is reached at.</summary>
+    Private Shared Sub GstinSettings(url As String, password As String)
+        GarsaVia.DBHelper.ExecuteSettingsAdvancedNonQuery("GSTIN", "SAVE", New Dictionary(Of String, Object) From {
+            {"ClientId", "C1"}, {"ClientSecret", "S1"}, {"Gstin", ""}, {"Username", "U1"}, {"Password", password}, {"AuthKey", ""},
+            {"IsSandbox", 1}, {"EnableLiveLookup", 1}, {"ApiBaseUrl", url}})
+    End Sub
+
+    ''' <summary>
+    ''' A stand-in server of stubs/ run as a child process on a free 127.0.0.1 port (built first when
+    ''' its program is missing); Url is the address it prints when ready.
+    ''' </summary>
+    Private NotInheritable Class StandIn
+        Implements IDisposable
+        Private ReadOnly _process As Process
+        Public ReadOnly Url As String
+
+        Public Sub New(name As String, ParamArray args As String())
+            Dim project = IO.Path.Combine(DatabaseFixture.RepoRoot, "stubs", name)
+            Dim dll = IO.Path.Combine(project, "bin", "Debug", "net10.0", name & ".dll")
+            If Not IO.File.Exists(dll) Then Run("dotnet", $"build ""{project}"" -c Debug")
+            Dim psi As New ProcessStartInfo("dotnet") With {.RedirectStandardOutput = True, .UseShellExecute = False}
+            For Each a In {dll, "--port", "0"}.Concat(args)
+                psi.ArgumentList.Add(a)
+            Next
+            _process = Process.Start(psi)
+            Dim ready = _process.StandardOutput.ReadLineAsync()
+            If Not ready.Wait(TimeSpan.FromSeconds(30)) OrElse ready.Result Is Nothing Then
+                Dispose()
+                Throw New InvalidOperationException(name & " did not start")
+            End If
+            Url = ready.Result.Substring(ready.Result.IndexOf("http", StringComparison.Ordinal)).TrimEnd("/"c)
+        End Sub
+
+        Private Shared Sub Run(file As String, args As String)
+            Using p = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+            End Using
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not _process.HasExited Then _process.Kill(True)
+            _process.Dispose()
+        End Sub
+    End Class
+
 
     ''' <summary>AccountGroupsViewModel.SaveGroup's payload; the Status answered.</summary>
     Private Shared Function Group(gid As String, name As String, parent As String) As String
