@@ -56,8 +56,13 @@ Public Class ManufacturingTests
         Assert.Equal((1, 10.6D, 0.106D), (CInt(mid("ActiveJobsCount")), CDec(mid("MetalInProcessWt")), CDec(mid("TotalPendingLossWt"))))
 
         ' Loss recovery: 0.100 g back into MGR, the rest written off.
-        Dim loss = Svc.GetPendingLosses("OPEN", 0, 0, 0).Tables(0).Rows.Cast(Of DataRow).Single()
+        Dim pending = Svc.GetPendingLosses("OPEN", 0, 0, 0)
+        ' The columns MfgLossRecoveryViewModel.LoadPendingLosses reads from both tables.
+        Assert.Empty("loss_id orig_mfg_txn_id job_id job_no process_id process_name worker_id worker_name loss_type material_type purity original_pending_wt recovered_wt written_off_wt pending_balance_wt expected_recovery_date loss_date status overdue_days remarks".Split(" "c).Where(Function(c) Not pending.Tables(0).Columns.Contains(c)))
+        Assert.Empty("recovery_id recovery_no recovery_date loss_id orig_mfg_txn_id job_no process_name worker_name recovered_wt recovered_purity assay_status unrecovered_writeoff_wt remaining_pending_wt stock_ledger_id remarks created_by".Split(" "c).Where(Function(c) Not pending.Tables(1).Columns.Contains(c)))
+        Dim loss = pending.Tables(0).Rows.Cast(Of DataRow).Single()
         Assert.Equal((0.106D, "CASTING"), (CDec(loss("pending_balance_wt")), loss("process_name").ToString()))
+        Assert.Contains("cannot exceed Pending Balance", Assert.ThrowsAny(Of Exception)(Sub() Svc.SaveLossRecovery(CInt(loss("loss_id")), 0.1D, 91.6D, 0.01D, 7, "")).Message)
         Svc.SaveLossRecovery(CInt(loss("loss_id")), 0.1D, 91.6D, 0.006D, 7, "Recovery against CASTING LOSS")
         Assert.Empty(Svc.GetPendingLosses("OPEN", 0, 0, 0).Tables(0).Rows)
 
