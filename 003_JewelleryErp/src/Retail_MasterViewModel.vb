@@ -2515,6 +2515,7 @@ Public Class Retail_MasterViewModel
                     .mobile_number = row.Mobile,
                     .egcode = row.EgCode,
                     .scheme_name = row.SchemeName,
+                    .installment_no = row.InstNo,
                     .emi_amount = row.Emi,
                     .payment_mode = row.PaymentMode,
                     .payment_details = row.PaymentDetails,
@@ -2537,12 +2538,11 @@ Public Class Retail_MasterViewModel
                 If finalSman.Contains(" - ") Then finalSman = finalSman.Split(New String() {" - "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim()
                 Dim spCode = If(Not String.IsNullOrEmpty(agCode), agCode, finalSman)
                 Dim spName = If(Not String.IsNullOrEmpty(agName), agName, staffText)
-                Dim parsedInstNo As Integer = 0
                 Dim emiMs = New With {
                     .schno = row.Schno,
                     .chitno = row.Chitno,
                     .customer_name = row.Name,
-                    .installment_no = If(Integer.TryParse(row.InstNo, parsedInstNo), Integer.Parse(row.InstNo), 1),
+                    .installment_no = row.InstNo,
                     .emi_amount = row.Emi,
                     .payment_mode = If(String.IsNullOrEmpty(row.PaymentMode), "CASH", row.PaymentMode),
                     .payment_details = If(String.IsNullOrEmpty(row.PaymentDetails), "", row.PaymentDetails),

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Code-behind for the scheme settings view, whose XAML holds only an empty grid.
+''' Code-behind adds no members of its own; the view binds SchemeSettingsViewModel.
 ''' </summary>
 Public Class SchemeSettingsView
 

@@ -450,7 +450,7 @@ Public Class Scheme_Passbook_Tmpl
         If explicitMode.HasValue Then Return explicitMode
         Dim normalizedSchemeName As String = If(schemeName, "").Trim()
         If String.IsNullOrWhiteSpace(normalizedSchemeName) Then
-            MessageBox.Show("Scheme name is missing. Unable to determine passbook format.", "Passbook Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            ShowPrintError("Scheme name is missing. Unable to determine passbook format.", "Passbook Print Error")
             Return Nothing
         End If
         Try
@@ -460,10 +460,10 @@ Public Class Scheme_Passbook_Tmpl
                 If definition IsNot Nothing Then Return definition.IsWeightMode
             End If
         Catch ex As Exception
-            MessageBox.Show("Error reading scheme definition for '" & normalizedSchemeName & "': " & ex.Message, "Passbook Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            ShowPrintError("Error reading scheme definition for '" & normalizedSchemeName & "': " & ex.Message, "Passbook Print Error")
             Return Nothing
         End Try
-        MessageBox.Show("Scheme definition for '" & normalizedSchemeName & "' was not found in the scheme settings table.", "Passbook Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        ShowPrintError("Scheme definition for '" & normalizedSchemeName & "' was not found in the scheme settings table.", "Passbook Print Error")
         Return Nothing
     End Function
 
@@ -475,7 +475,7 @@ Public Class Scheme_Passbook_Tmpl
         If explicitDay.HasValue AndAlso explicitDay.Value >= 1 AndAlso explicitDay.Value <= 28 Then Return explicitDay.Value
         Dim normalizedSchemeName As String = If(schemeName, "").Trim()
         If String.IsNullOrWhiteSpace(normalizedSchemeName) Then
-            MessageBox.Show("Scheme name is missing. Unable to determine EMI target date.", "Passbook Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            ShowPrintError("Scheme name is missing. Unable to determine EMI target date.", "Passbook Print Error")
             Return Nothing
         End If
         Try
@@ -486,17 +486,25 @@ Public Class Scheme_Passbook_Tmpl
                     If definition.Emidate >= 1 AndAlso definition.Emidate <= 28 Then
                         Return definition.Emidate
                     End If
-                    MessageBox.Show("Invalid EMI target day (" & definition.Emidate & ") configured in scheme settings for '" & normalizedSchemeName & "'.", "Passbook Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                    ShowPrintError("Invalid EMI target day (" & definition.Emidate & ") configured in scheme settings for '" & normalizedSchemeName & "'.", "Passbook Print Error")
                     Return Nothing
                 End If
             End If
         Catch ex As Exception
-            MessageBox.Show("Error reading EMI date from scheme definition for '" & normalizedSchemeName & "': " & ex.Message, "Passbook Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            ShowPrintError("Error reading EMI date from scheme definition for '" & normalizedSchemeName & "': " & ex.Message, "Passbook Print Error")
             Return Nothing
         End Try
-        MessageBox.Show("Scheme definition for '" & normalizedSchemeName & "' was not found in the scheme settings table.", "Passbook Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+        ShowPrintError("Scheme definition for '" & normalizedSchemeName & "' was not found in the scheme settings table.", "Passbook Print Error")
         Return Nothing
     End Function
+
+    ''' <summary>
+    ''' Shows a print error to the user. Kept apart from the resolve and form helpers so that only an
+    ''' error touches WPF.
+    ''' </summary>
+    Private Shared Sub ShowPrintError(text As String, caption As String)
+        MessageBox.Show(text, caption, MessageBoxButton.OK, MessageBoxImage.Error)
+    End Sub
 
     ''' <summary>
     ''' Clamps the EMI day to 1..28 so the date exists in every month. If the base day is after the
@@ -731,15 +739,15 @@ Public Class Scheme_Passbook_Tmpl
             Dim bfArialRegular = LoadArialBaseFont(False)
             Dim bfBarcode39 = LoadBarcode39BaseFont()
             If String.IsNullOrWhiteSpace(schemeName) Then
-                MessageBox.Show("Scheme Name is missing. Cannot print application forms.", "Application Form Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                ShowPrintError("Scheme Name is missing. Cannot print application forms.", "Application Form Print Error")
                 Return False
             End If
             If String.IsNullOrWhiteSpace(schemePrefix) Then
-                MessageBox.Show("Scheme Prefix is not configured for '" & schemeName & "' in scheme settings.", "Application Form Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                ShowPrintError("Scheme Prefix is not configured for '" & schemeName & "' in scheme settings.", "Application Form Print Error")
                 Return False
             End If
             If String.IsNullOrWhiteSpace(branchPrefix) Then
-                MessageBox.Show("Branch Code/Prefix is not configured for the current branch.", "Application Form Print Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                ShowPrintError("Branch Code/Prefix is not configured for the current branch.", "Application Form Print Error")
                 Return False
             End If
 
