@@ -9,7 +9,12 @@ Imports MySql.Data.MySqlClient
 Partial Public Class IssueEntryViewModel
     Inherits ViewModelBase
 
+    ' Set while UpdateTotals builds the summary rows from the item rows: a built row's category
+    ' change calls UpdateTotals again, which would build rows again without end.
+    Private _isBuildingSummary As Boolean = False
+
     Public Sub UpdateTotals()
+        If _isBuildingSummary Then Return
         ' With the barcode grid empty, totals come from SummaryRows and the tag weight stays 0,
         ' because only item rows carry Tagwt.
         Dim isSummary = IsBarcodeGridEmpty()
@@ -85,6 +90,7 @@ Partial Public Class IssueEntryViewModel
             ' were entered.
             Dim slCounter = 1
 
+            _isBuildingSummary = True
             For Each grp In summaryGrouped
                 Dim summaryRow As New IssueSummaryRowViewModel(Me)
                 summaryRow.SlNo = slCounter
@@ -108,6 +114,7 @@ Partial Public Class IssueEntryViewModel
                 groupedSummary.Add(summaryRow)
                 slCounter += 1
             Next
+            _isBuildingSummary = False
 
             ' 2. Replace SummaryRows (silently)
             RemoveHandler SummaryRows.CollectionChanged, AddressOf OnSummaryRowsChanged

@@ -46,20 +46,260 @@ Public Class IssueTests
         Assert.Equal(10D, receipts.TotalGrossWt)
     End Sub
 
+    <Fact>
+    Public Sub IssueEdit_RecalledAndResavedUnderItsNumber()
+        Dim saved = SaveIssue(IssueWithRow("FOR JOB WORK", "G1001"))
+        ' LoadTransactionForEdit touches the dispatcher; its recall is read as the method sends it.
+        Dim ds = GarsaVia.DBHelper.ExecuteIssueGeneralDataSet("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = saved.sData, .Id = 0L})
+        Dim head = ds.Tables(0).Rows(0)
+        Assert.Equal(("ISSUE", "K001", "FOR JOB WORK"), (head("TransType").ToString(), head("SupplierId").ToString(), head("Purpose").ToString()))
+        Assert.Equal(("G1001", "GOLD ORNAMENTS"), (ds.Tables(1).Rows(0)("Barcode").ToString(), ds.Tables(1).Rows(0)("Item").ToString()))
+
+        ' The recalled voucher saved again with a plain 4 g row in place of the tag.
+        Dim edit = IssueWithRow("FOR JOB WORK", "")
+        SetField(edit, "_editingIssueId", Convert.ToInt64(head("IssueId")))
+        edit.BillInvoiceNo = saved.sData
+        edit.IssueRows(0).Grwt = 4D
+        Dim again = SaveIssue(edit)
+        Assert.Equal((True, saved.sData), (again.ok, again.sData))
+        Assert.Equal(4D, Convert.ToDecimal(Scalar("SELECT SUM(Grwt) FROM tbl_Issue_Details")))
+        Assert.Equal("IN_STOCK", Scalar("SELECT Status FROM tbl_Barcode_Stock WHERE Barcode = 'G1001'"))
+    End Sub
+
+    <Fact>
+    Public Sub IssueServices_SavedWithTheVoucher()
+        ' The service window is for a diamond row.
+        Dim issue = IssueWithRow("FOR JOB WORK", "D1001", "DIAMOND JEWELLERY")
+        ' OpenServiceModalCommand leaves a blank service row for the modal's grid.
+        issue.ServiceRows.Clear()
+        Invoke(issue, "EnsureEmptyServiceRow")
+        Dim svc = issue.ServiceRows.Single()
+        svc.Service = "HALLMARKING"
+        svc.Value = 100D
+        issue.ShippingName = "RAVI KARIGAR"
+        Dim saved = SaveIssue(issue)
+        Assert.True(saved.ok, saved.sData)
+        Assert.Equal("HALLMARKING", Scalar("SELECT ServiceName FROM tbl_Issue_Services"))
+        Assert.Equal("RAVI KARIGAR", Scalar("SELECT ShippingName FROM tbl_Issue_Header"))
+    End Sub
+
+    <Fact>
+    Public Sub ReceiptEdit_RecallsItsRows()
+        Dim saved = SaveIssue(IssueWithRow("FOR JOB WORK", "G1001"))
+        Dim receipt = PulledReceipt()
+        Dim receiptNo = receipt.ReceiptNo
+        UntilMessage(AddressOf receipt.SaveEntry)
+
+        Dim edit As New ReceiptEntryViewModel()
+        edit.LoadTransactionForEdit(receiptNo)
+        Assert.Equal((receiptNo, saved.sData), (edit.ReceiptNo, edit.IssueVoucherNo))
+        Assert.Equal(10D, edit.SummaryRows.Sum(Function(r) r.Grwt))
+        ' Saved again in place, the receipt still clears the voucher (a new receipt is not offered it).
+        UntilMessage(AddressOf edit.SaveEntry)
+        Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM tbl_Receipt_Header")))
+        Dim fresh As New ReceiptEntryViewModel()
+        fresh.LoadPendingIssueVouchers()
+        Assert.Empty(fresh.PendingIssueVouchers)
+    End Sub
+
+    <Fact>
+    Public Sub Reports_DeleteIssueAndReceipt()
+        Dim saved = SaveIssue(IssueWithRow("FOR JOB WORK", "G1001"))
+        UntilMessage(AddressOf PulledReceipt().SaveEntry)
+
+        ' The delete actions confirm in a window first; they send these payloads.
+        Dim issues As New IssueReportViewModel()
+        Dim row = issues.SalesList(0)
+        Dim refused = GarsaVia.DBHelper.ExecutePurchaseReports("ISSUE_DELETE", New With {.SalesId = row("SalesId"), .IssueId = row("SalesId"), .BillInvoiceNo = saved.sData})
+        Assert.Equal("ERROR", refused.Rows(0)("Status").ToString())
+
+        Dim receipts = Partly(Of ReceiptReportViewModel)()
+        receipts.LoadReceipts()
+        GarsaVia.DBHelper.ExecutePurchaseReports("RECEIPT_DELETE", CObj(New With {.ReceiptId = receipts.ReceiptsList(0)("ReceiptID")}))
+        Dim deleted = GarsaVia.DBHelper.ExecutePurchaseReports("ISSUE_DELETE", New With {.SalesId = row("SalesId"), .IssueId = row("SalesId"), .BillInvoiceNo = saved.sData})
+        Assert.Equal("SUCCESS", deleted.Rows(0)("Status").ToString())
+        issues.LoadSales()
+        receipts.LoadReceipts()
+        Assert.Equal((0, 0), (issues.TotalCount, receipts.TotalCount))
+        Assert.Equal("IN_STOCK", Scalar("SELECT Status FROM tbl_Barcode_Stock WHERE Barcode = 'G1001'"))
+    End Sub
+
+    <Fact>
+    Public Sub Note_AgainstASavedInvoice()
+        Dim sale = IssueWithRow("FOR SALE", "G1001")
+        sale.TaxableValue = 60000D
+        sale.NetAmount = 61800D
+        Dim saved = SaveIssue(sale)
+        Assert.True(saved.ok, saved.sData)
+
+        ' The note screen: its constructor numbers the note; search, item load and save show
+        ' message boxes on failure, so their calls are sent as the view model sends them.
+        Dim note = Partly(Of NoteEntryViewModel)()
+        Assert.False(String.IsNullOrEmpty(note.NoteNo))
+        Dim search = Function(text As String) GarsaVia.DBHelper.ExecuteCDNotes("SEARCH_INVOICES", New With {.NoteCategory = note.NoteCategory,
+            .FromDate = note.FromDate.ToString("yyyy-MM-dd"), .ToDate = note.ToDate.ToString("yyyy-MM-dd"), .SearchText = text, .BranchId = 1})
+        Dim inv = search("").AsEnumerable().Single(Function(r) r("InvoiceNo").ToString() = saved.sData)
+        Dim items = GarsaVia.DBHelper.ExecuteCDNotes("LOAD_INVOICE_ITEMS", New With {.InvoiceId = inv("InvoiceId"), .InvoiceType = inv("InvoiceType")})
+        Assert.Equal(10D, Convert.ToDecimal(items.Rows(0)("Grwt")))
+
+        Dim res = GarsaVia.DBHelper.ExecuteCDNotes("SAVE_NOTE", New With {.OpMode = "SAVE_NOTE", .BranchId = 1, .NoteNo = note.NoteNo,
+            .NoteDate = Date.Today.ToString("yyyy-MM-dd"), .NoteCategory = note.NoteCategory, .AdjustmentType = "GOODS_RETURN",
+            .PartyType = "CUSTOMER", .PartyName = inv("PartyName"), .PartyAcCode = inv("PartyAcCode"), .OriginalInvoiceNo = saved.sData,
+            .OriginalInvoiceDate = Date.Today.ToString("yyyy-MM-dd"), .Reason = "RETURN", .TotGrwt = 10D, .TotNetwt = 9.5D,
+            .TaxableAmount = 1000D, .CgstAmount = 15D, .SgstAmount = 15D, .IgstAmount = 0D, .TotalAmount = 1030D, .Remarks = "",
+            .IsGoodsReturn = 0, .Items = New List(Of Object) From {New With {.ReturnQty = 1D, .ItemDescription = "RING",
+                .Category = "GOLD ORNAMENTS", .Purity = "91.6", .Unit = 1D, .Grwt = 10D, .TaxableValue = 1000D, .GstRate = 3D,
+                .CgstAmount = 15D, .SgstAmount = 15D, .IgstAmount = 0D, .TotalAmount = 1030D, .MetalId = 1}}})
+        Assert.Equal(note.NoteNo, res.Rows(0)("NoteNo").ToString())
+        Assert.Equal(1030D, Convert.ToDecimal(search(saved.sData).Rows(0)("AdjustedAmount")))
+    End Sub
+
+    <Fact>
+    Public Sub Transfer_SavedThenCancelled_RegistersBackWhereTheyWere()
+        Opening(1, 100D)
+        Dim before = Balances()
+        Dim repo As New RegisterTransferRepository()
+        Assert.Equal({"GOLD REGISTER", "SHOWROOM REGISTER"}, repo.GetActiveRegisters().Select(Function(r) r.RegisterName))
+        Dim row = repo.CheckBarcode("G1001", 1).Rows(0)
+        Dim err As String = ""
+        Assert.True(RegisterTransferValidator.ValidateBarcode(row, 1, 1, "", Nothing, {}, err), err)
+
+        Dim header As New RegisterTransferHeaderModel With {.BranchId = 1, .FromRegisterId = 1, .ToRegisterId = 2,
+            .TransferDate = Date.Today, .Metal = "GOLD", .Purity = 91.6D, .TotalQty = 1, .TotalGrwt = 10D, .TotalNtwt = 9.5D}
+        Dim service As New RegisterTransferService()
+        service.SaveTransfer(header, New List(Of RegisterTransferDetailModel) From {
+            New RegisterTransferDetailModel With {.BarcodeId = CInt(row("BarcodeId")), .Barcode = "G1001", .Metal = "GOLD", .Grwt = 10D, .Ntwt = 9.5D, .Purity = 91.6D}})
+        Assert.Equal((90D, 10D), Balances())
+
+        Dim history = repo.GetTransferHistory(1)
+        Assert.Equal((header.TransferNo, "COMPLETED"), (history.Rows(0)("TransferNo").ToString(), history.Rows(0)("Status").ToString()))
+        service.CancelTransfer(header.TransferId)
+        Assert.Equal(before, Balances())
+        Assert.Equal("CANCELLED", repo.GetTransferHistory(1).Rows(0)("Status").ToString())
+        Assert.Contains("already cancelled", Assert.ThrowsAny(Of Exception)(Sub() service.CancelTransfer(header.TransferId)).Message)
+    End Sub
+
+    <Fact>
+    Public Sub Transfer_RefusesABarcodeNotInStock()
+        Dim repo As New RegisterTransferRepository()
+        Dim err As String = ""
+        Assert.False(RegisterTransferValidator.ValidateBarcode(repo.CheckBarcode("G1002", 1).Rows(0), 1, 1, "", Nothing, {}, err))
+        Assert.Contains("'SOLD'", err)
+        ' The same barcode sent to the save anyway.
+        Dim header As New RegisterTransferHeaderModel With {.BranchId = 1, .FromRegisterId = 1, .ToRegisterId = 2, .TransferDate = Date.Today}
+        Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Call New RegisterTransferService().SaveTransfer(header,
+            New List(Of RegisterTransferDetailModel) From {New RegisterTransferDetailModel With {.Barcode = "G1002"}}))
+        Assert.Contains("not in stock", ex.Message)
+        Assert.Equal(0L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM tbl_Register_Transfers")))
+    End Sub
+
+    <Fact>
+    Public Sub StockRegister_OpeningPlusMovementsIsClosing()
+        Opening(1, 100D)
+        ' Goods out on approval come back into the same category (job work comes back as jewellery).
+        Dim saved = SaveIssue(IssueWithRow("FOR APPROVAL", "G1001"))
+        Dim receipt = PulledReceipt()
+        receipt.SummaryRows(0).Grwt = 8D
+        UntilMessage(AddressOf receipt.SaveEntry)
+
+        ' The screen's constructor stops at its filter lists (WPF); the statement loads as Search does.
+        Dim reg = Partly(Of StockRegisterViewModel)()
+        reg.IsRefinedGold = False
+        reg.SelectedRegisterName = "GOLD REGISTER"
+        reg.FromDate = StockRegisterViewModel.GetFinYearStartDate(Date.Today)
+        reg.ToDate = Date.Today
+        reg.LoadData()
+        Assert.Equal((100D, 8D, 10D), (reg.OpeningBalanceGross, reg.TotalReceiptGross, reg.TotalIssueGross))
+        Assert.Equal(reg.OpeningBalanceGross + reg.TotalReceiptGross - reg.TotalIssueGross, reg.ClosingBalanceGross)
+        Assert.Equal(reg.ClosingBalanceGross, reg.RegisterList.Last().BalanceGrossWt)
+        Assert.Equal(saved.sData, reg.RegisterList.Single(Function(r) r.IssueGrossWt > 0).IssueVoucherNo)
+        Dim pdf = Path.Combine(Path.GetTempPath(), "StockRegister_IssueTests.pdf")
+        StockRegisterPdf.GenerateReport(pdf, reg)
+        Assert.StartsWith("%PDF", File.ReadAllText(pdf).Substring(0, 4))
+    End Sub
+
+    <Fact>
+    Public Sub StockOpening_SavedAndShownInTheLiveStockReport()
+        Dim year = If(Date.Today.Month >= 4, Date.Today.Year, Date.Today.Year - 1)
+        Dim vm As New StockRegisterOpeningViewModel(year)
+        Assert.Equal({"GOLD REGISTER", "SHOWROOM REGISTER"}, vm.OpeningItems.Select(Function(i) i.RegName))
+        vm.OpeningItems(0).Grwt = 250D
+        vm.OpeningItems(0).Ntwt22 = 240D
+        Assert.True(UntilMessage(Sub() vm.SaveCommand.Execute(Nothing)))
+
+        Assert.Equal(250D, New StockRegisterOpeningViewModel(year).OpeningItems(0).Grwt)
+        Dim report As New StockReportViewModel()
+        Dim gold = report.MetalStockList.Single(Function(m) m.RegisterName = "GOLD REGISTER")
+        Assert.Equal((250D, 240D), (gold.ClosingGrwt, gold.ClosingNtwt))
+        Assert.Equal(250D, report.SumMetalClosingGrwt)
+    End Sub
+
+    <Fact>
+    Public Sub Refining_ProcessSavedWithItsSaleBill()
+        Sql("INSERT INTO tbl_Purchase_Master (PurchaseId, SupplierId, BillInvoiceNo, BillDate, BillCategory, BillRate, TaxableValue)
+             VALUES (501, 'R001', 'MG/1', CURDATE(), 'MELTED GOLD', 6000, 600000)",
+            "INSERT INTO tbl_Purchase_Details (PurchaseId, SlNo, Grwt, Ntwt) VALUES (501, 1, 100, 100)",
+            "INSERT INTO tbl_Categories (CategoryId, CategoryName, MetalId, RegisterName) VALUES (2, 'MELTED GOLD', 1, 'GOLD REGISTER')",
+            "DELETE FROM tbl_Base_Process",
+            "INSERT INTO tbl_Base_Process (PID, Process, Categories, Purity) VALUES (1, 'PURIFICATION', 'MELTED GOLD', 'YES'), (2, 'REFINING', 'MELTED GOLD', 'NO')",
+            "INSERT INTO tbl_Refine_Settings (SupplierId, RefChg, GstRate) VALUES ('R001', 6, 18)")
+        Dim vm As New RefiningViewModel()
+        vm.SelectedPurchase = vm.PurchaseBills.Cast(Of DataRowView)().Single(Function(r) r("BillInvoiceNo").ToString() = "MG/1")
+        Assert.Equal({"PURIFICATION", "REFINING"}, vm.ProcessesGrid.Select(Function(p) p.ProcessName))
+        vm.AssPtyString = "92"
+        vm.ProcessesGrid(1).Recwt = vm.ProcessesGrid(1).Isswt - 0.5D
+        Assert.True(UntilMessage(Sub() vm.SaveCommand.Execute(Nothing)))
+
+        Dim saleNo = Scalar("SELECT SaleInvoiceNo FROM tbl_Refining_Header WHERE Purbillno = 'MG/1'").ToString()
+        Assert.NotEmpty(saleNo)
+        Dim again As New RefiningViewModel()
+        again.SelectedPurchase = again.PurchaseBills.Cast(Of DataRowView)().Single(Function(r) r("BillInvoiceNo").ToString() = "MG/1")
+        Assert.True(again.IsEditMode)
+        Assert.Equal(92D, again.AssPty)
+
+    End Sub
+
+    <Fact>
+    Public Sub RefineChargeSettings_SavedPerRefiner()
+        Dim vm As New RefineChargeSettingsViewModel()
+        Assert.Contains(vm.SuppliersList, Function(s) s.AcCode = "R001")
+        vm.SelectedSupplierId = "R001"
+        vm.RefChg = 7.5D
+        vm.GstRate = 18D
+        Assert.True(UntilMessage(Sub() vm.SaveCommand.Execute(Nothing)))
+        Dim again As New RefineChargeSettingsViewModel()
+        Assert.Equal(7.5D, Convert.ToDecimal(again.SettingsList(0)("RefChg")))
+        Assert.Equal("PURE REFINERS", again.SettingsList(0)("SupplierName").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub RegisterMaster_SavedAndListed()
+        Dim vm As New RegisterMasterViewModel()
+        vm.ClearForm()
+        vm.RegisterCode = "dr"
+        vm.RegisterName = "Diamond Register"
+        Assert.True(UntilMessage(Sub() vm.SaveCommand.Execute(Nothing)))
+        Dim again As New RegisterMasterViewModel()
+        Assert.Contains("DIAMOND REGISTER", Column(again.RegistersList, "RegisterName"))
+        ' A second register under the same code is refused.
+        Dim dup = GarsaVia.DBHelper.ExecuteSettingsAdvanced("REGISTER_MASTER", "SAVE", New With {.RegisterID = 0, .RegisterCode = "DR", .RegisterName = "OTHER"})
+        Assert.NotEqual("SUCCESS", dup.Rows(0)("Status").ToString())
+    End Sub
+
     ' ---- helpers -----------------------------------------------------------------------------
 
     ''' <summary>
     ''' The issue screen's view model with its masters loaded (its constructor stops at ClearForm's
     ''' first WPF call), a type, purpose, party and category chosen, and one barcode row typed.
     ''' </summary>
-    Private Shared Function IssueWithRow(purpose As String, barcode As String) As IssueEntryViewModel
+    Private Shared Function IssueWithRow(purpose As String, barcode As String, Optional category As String = "GOLD ORNAMENTS") As IssueEntryViewModel
         Dim vm = Partly(Of IssueEntryViewModel)()
         ' As ClearForm sets the header: while recalling (the category setter commits the grids'
         ' edits otherwise), then the number is previewed.
         SetField(vm, "_isRecalling", True)
         vm.SelectedIssueType = vm.IssueTypesList.Single(Function(t) t.IssueTypeName = "OUTWARD")
         vm.SelectedPurpose = vm.PurposesList.Single(Function(p) p.PurposeName = purpose)
-        vm.BillCategory = "GOLD ORNAMENTS"
+        vm.BillCategory = category
         vm.SelectedSupplier = vm.SuppliersList.Single(Function(s) s.AcCode = "K001")
         SetField(vm, "_isRecalling", False)
         Invoke(vm, "AutoGenerateDocumentNo")
@@ -123,9 +363,41 @@ Public Class IssueTests
         Return view.Cast(Of DataRowView)().Select(Function(r) r(name).ToString()).ToArray()
     End Function
 
-    Private Shared Function Scalar(sql As String) As Object
+    ''' <summary>A receipt for K001 with the party's pending issue voucher pulled in.</summary>
+    Private Shared Function PulledReceipt() As ReceiptEntryViewModel
+        Dim receipt As New ReceiptEntryViewModel()
+        receipt.SelectedSupplier = receipt.SuppliersList.Single(Function(s) s.AcCode = "K001")
+        receipt.LoadPendingIssueVouchers()
+        receipt.SelectedIssueVoucher = receipt.PendingIssueVouchers.Single()
+        Return receipt
+    End Function
+
+    ''' <summary>The opening of a register for this financial year, as the opening window saves it.</summary>
+    Private Shared Sub Opening(registerId As Integer, grwt As Decimal)
+        Dim year = If(Date.Today.Month >= 4, Date.Today.Year, Date.Today.Year - 1)
+        JewelleryErp.Utilities.Getdata("sp_StockOp_Save", New Dictionary(Of String, Object) From {
+            {"p_FinYear", year}, {"p_RegisterID", registerId}, {"p_Grwt", grwt}, {"p_Stwt", 0D}, {"p_Dwt", 0D}, {"p_Adwt", 0D},
+            {"p_Ntwt24", 0D}, {"p_Ntwt22", grwt}, {"p_Ntwt18", 0D}, {"p_Amt", 0D}}, "I")
+    End Sub
+
+    ''' <summary>The closing gross weights of the gold and showroom registers in the live stock report.</summary>
+    Private Shared Function Balances() As (Decimal, Decimal)
+        Dim report As New StockReportViewModel()
+        Dim closing = Function(name As String) report.MetalStockList.Where(Function(m) m.RegisterName = name).Sum(Function(m) m.ClosingGrwt)
+        Return (closing("GOLD REGISTER"), closing("SHOWROOM REGISTER"))
+    End Function
+
+    Private Shared Sub Sql(ParamArray statements As String())
         Using cn = GarsaVia.DBHelper.CreateConnection(Company)
-            Return New MySqlCommand(sql, cn).ExecuteScalar()
+            For Each s In statements
+                Using cmd As New MySqlCommand(s, cn) : cmd.ExecuteNonQuery() : End Using
+            Next
+        End Using
+    End Sub
+
+    Private Shared Function Scalar(sql As String) As String
+        Using cn = GarsaVia.DBHelper.CreateConnection(Company)
+            Return Convert.ToString(New MySqlCommand(sql, cn).ExecuteScalar())
         End Using
     End Function
 

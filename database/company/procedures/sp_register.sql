@@ -148,8 +148,7 @@ BEGIN
             FROM (
                 SELECT s.*,
                        CASE WHEN s.PurityVal <= 0 THEN 0
-                            ELSE COALESCE((SELECT MAX(p.Fineness) FROM tbl_Purities p JOIN tbl_Metals mt ON mt.MetalId = p.MetalId
-                                           WHERE mt.MetalName = s.MetalName AND p.Karat = s.PurityVal AND p.Fineness > 0),
+                            ELSE COALESCE(f.Fineness,
                                           IF(s.PurityVal <= 24, ROUND(s.PurityVal * 100 / 24, 3), s.PurityVal)) END AS TouchPct
                 FROM (
                     SELECT 0 AS IsOpening, m.RegisterName, m.Category AS CategoryName, m.Metal AS MetalName, m.Purity,
@@ -195,6 +194,13 @@ BEGIN
                     JOIN tbl_Register_Master rm ON rm.RegisterID = o.RegisterID
                     WHERE v_branch <= 0
                 ) s
+                -- A join, not a subquery on s's columns: the server may merge s away and then not
+                -- find them ("Unknown column 's.MetalName'").
+                LEFT JOIN (SELECT mt.MetalName, p.Karat, MAX(p.Fineness) AS Fineness
+                           FROM tbl_Purities p JOIN tbl_Metals mt ON mt.MetalId = p.MetalId
+                           WHERE p.Fineness > 0
+                           GROUP BY mt.MetalName, p.Karat) f
+                       ON f.MetalName = s.MetalName AND f.Karat = s.PurityVal
             ) x
             ORDER BY x.RegisterName, x.CategoryName, x.MetalName, x.PurityVal DESC;
 

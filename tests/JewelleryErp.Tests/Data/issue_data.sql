@@ -18,12 +18,16 @@ INSERT INTO tbl_Acc_Ledgers (AcCode, AcName, Gid, LedgerType, BranchId, StateCod
     ('R001', 'PURE REFINERS', 'L2110', 'SUPPLIER', 1, '32', 'MELT LANE');
 INSERT INTO tbl_Categories (CategoryId, CategoryName, CategoryType, MetalId, AllowBranchPrefix, IssueVoucherPrefix,
                             BillPrefix, ReceiptPrefix, RegisterName, AllowSales) VALUES
-    (1, 'GOLD ORNAMENTS', 'NEW', 1, 0, 'GI', 'GS', 'GR', 'GOLD REGISTER', 1);
+    (1, 'GOLD ORNAMENTS', 'NEW', 1, 0, 'GI', 'GS', 'GR', 'GOLD REGISTER', 1),
+    (3, 'DIAMOND JEWELLERY', 'NEW', 1, 0, 'DI', 'DS', 'DR', 'GOLD REGISTER', 1);
+UPDATE tbl_Categories SET IsDiamond = 1 WHERE CategoryId = 3;
 INSERT INTO tbl_Register_Master (RegisterID, RegisterCode, RegisterName, Category, SortOrder) VALUES
     (1, 'GR', 'GOLD REGISTER', 'GOLD', 1), (2, 'SR', 'SHOWROOM REGISTER', 'GOLD', 2);
 INSERT INTO tbl_Issue_Purposes (PurposeId, IssueTypeId, PurposeName, TransactionNature, RuleCode, ReceiptLabel) VALUES
     (1, 1, 'FOR JOB WORK', 'JOB_WORK_ISSUE', 'INTERNAL_PROCESS', 'FROM JOB WORK'),
-    (2, 1, 'FOR SALE', 'SALE', 'CASH_SETTLEMENT', 'NOT APPLICABLE');
+    (2, 1, 'FOR SALE', 'SALE', 'CASH_SETTLEMENT', 'NOT APPLICABLE'),
+    (3, 1, 'FOR APPROVAL', 'SAME_STOCK_RETURN', 'SAME_STOCK_RETURN', 'FROM APPROVAL');
 INSERT INTO tbl_Barcode_Stock (Barcode, BranchId, Category, Metal, Item, Make, Grwt, Stwt, Ntwt, Purity, Status) VALUES
     ('G1001', 1, 'GOLD ORNAMENTS', 'GOLD', 'RING', 'CASTING', 10.000, 0.500, 9.500, 91.600, 'IN_STOCK'),
-    ('G1002', 1, 'GOLD ORNAMENTS', 'GOLD', 'CHAIN', 'HANDMADE', 20.000, 0, 20.000, 91.600, 'SOLD');
+    ('G1002', 1, 'GOLD ORNAMENTS', 'GOLD', 'CHAIN', 'HANDMADE', 20.000, 0, 20.000, 91.600, 'SOLD'),
+    ('D1001', 1, 'DIAMOND JEWELLERY', 'GOLD', 'RING', 'CASTING', 5.000, 0, 4.800, 91.600, 'IN_STOCK');
