@@ -365,6 +365,9 @@ Partial Public Class IssueEntryViewModel
             ' Any failure while adding the empty service row is swallowed, so the command never
             ' surfaces an error.
             EnsureEmptyServiceRow()
+            ' The modal edits this view model's ServiceRows; Apply takes the services into the totals.
+            Dim win As New IssueServiceModalWindow() With {.Owner = System.Windows.Application.Current.MainWindow, .DataContext = Me}
+            If win.ShowDialog() = True Then UpdateTotals()
         Catch ex As Exception
 
         End Try
