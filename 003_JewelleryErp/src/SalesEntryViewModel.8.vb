@@ -259,6 +259,7 @@ Partial Public Class SalesEntryViewModel
 
                                                            Dim saveView As New ViewModelSales(conn)
                                                            saveView.ShippingAddress1 = ShippingAddress1
+                                                           saveView.Header = SalesPayload(activeRows, saveFromSummary)
 
                                                            saveView.SalesItemsList?.Clear()
                                                            ' This loop reads SummaryRows again, not activeRows,
@@ -295,6 +296,10 @@ Partial Public Class SalesEntryViewModel
                                                                    Dim item As New SalesItems(saveView)
 
                                                                    ' Map properties
+                                                                   item.Barcode = row.Barcode
+                                                                   item.Huid = row.Huid
+                                                                   item.Tagwt = row.Tagwt
+                                                                   item.PurCost = row.PurCost
                                                                    item.Unit = row.Unit
                                                                    item.Grwt = row.Grwt
                                                                    item.Rate = row.Rate

@@ -6,8 +6,12 @@ Imports GarsaVia
 Partial Public Class SalesEntryViewModel
     Inherits ViewModelBase
 
-    Private Sub SaveTransaction(saleRows As List(Of SalesRowViewModel), summaryGridFlag As Boolean)
-        Try
+    ''' <summary>
+    ''' The sp_Sales SAVE_SALES / SAVE_ISSUE payload of this entry: header, item lines (saleRows)
+    ''' and service charges. SaveTransaction sends it; the save the screen runs (SaveEntry) hands
+    ''' it to ViewModelSales as the header.
+    ''' </summary>
+    Friend Function SalesPayload(saleRows As List(Of SalesRowViewModel), summaryGridFlag As Boolean) As Object
             Dim supplierAcCode = SelectedSupplier.AcCode
             ' A supplier with no branch is saved under branch 1.
             Dim supplierBranchId = If(SelectedSupplier.BranchId, 1)
@@ -219,7 +223,13 @@ Partial Public Class SalesEntryViewModel
                 .Stones = billRefsList,
                 .Services = charges
             }
+            Return salesParams
+    End Function
 
+    Private Sub SaveTransaction(saleRows As List(Of SalesRowViewModel), summaryGridFlag As Boolean)
+        Try
+            Dim isRetail = (SelectedPurpose.TransactionNature = "SALE")
+            Dim salesParams = SalesPayload(saleRows, summaryGridFlag)
 
             ' The store's first row carries the new id and document number. SalesId is read before
             ' IssueId, and DocumentNo before BillInvoiceNo.

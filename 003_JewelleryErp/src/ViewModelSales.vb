@@ -1,17 +1,23 @@
 Imports MySql.Data.MySqlClient
 
 ''' <summary>
-''' Saves the item lines of a wholesale sales entry over the caller's open connection to the
-''' company database, through sp_Sales SAVE_ISSUE (one JSON p_data, the same detail keys as
-''' SalesEntryViewModel.SaveTransaction). Each line keeps the tags the caller gave it: the table it
-''' belongs to (TableName, "ISSUE_ITEMS"), its parent issue (BillHeadOldGoldId), BillNo and
-''' BillSno.
+''' Saves a sales entry over the caller's open connection to the company database, through
+''' sp_Sales with the payload SalesEntryViewModel.SaveTransaction sends: the header and services
+''' the entry builds (Header, SalesEntryViewModel.SalesPayload) with the item lines handed to Save.
+''' Each line keeps the tags the caller gave it: the table it belongs to (TableName,
+''' "ISSUE_ITEMS"), its parent issue (BillHeadOldGoldId), BillNo and BillSno.
 ''' </summary>
 Public Class ViewModelSales
 
     Private ReadOnly _connection As MySqlConnection
 
     Public Property ShippingAddress1 As String = ""
+    ''' <summary>
+    ''' The sp_Sales header keys and services of the entry (an object whose properties are the keys;
+    ''' its IsSaleTrans 1 saves a sales invoice, else a consignment issue). Nothing sends the lines
+    ''' alone, as an issue.
+    ''' </summary>
+    Public Property Header As Object
     Public Property SalesItemsList As New List(Of SalesItems)
 
     Public Sub New(connection As MySqlConnection)
@@ -19,8 +25,9 @@ Public Class ViewModelSales
     End Sub
 
     ''' <summary>
-    ''' Sends the lines under the issue issueId (0 makes a new issue) and returns True when the
-    ''' procedure answers with a positive IssueId. Database errors are thrown to the caller.
+    ''' Sends the header with the lines under the issue issueId (0 makes a new document) and returns
+    ''' True when the procedure answers with a positive SalesId or IssueId. Database errors are
+    ''' thrown to the caller.
     ''' </summary>
     Public Function Save(items As List(Of SalesItems), issueId As Long, entryMode As String) As Boolean
         Dim details As New List(Of Object)
@@ -32,6 +39,8 @@ Public Class ViewModelSales
                 .BillHeadId = item.BillHeadOldGoldId,
                 .BillNo = item.BillNo,
                 .BillSno = item.BillSno,
+                .Barcode = AppUtils.SafeToUpper(item.Barcode),
+                .Huid = AppUtils.SafeToUpper(item.Huid),
                 .Category = AppUtils.SafeToUpper(item.Category),
                 .Metal = AppUtils.SafeToUpper(item.MetalName),
                 .ItemName = AppUtils.SafeToUpper(item.ItemName),
@@ -46,7 +55,11 @@ Public Class ViewModelSales
                 .Dct = item.Dct,
                 .AddWt = item.Adwt,
                 .NetWt = item.Ntwt,
+                .PurityPct = 91.6D,
+                .PureWt = item.Ntwt * 0.916D,
                 .Rate = item.Rate,
+                .TagWt = item.Tagwt,
+                .PurCost = item.PurCost,
                 .TotalValue = item.Value,
                 .Schg = item.Schg,
                 .Dchg = item.Dchg,
@@ -58,13 +71,18 @@ Public Class ViewModelSales
             slNo += 1
         Next
 
-        Dim payload As New Dictionary(Of String, Object) From {
-            {"OpMode", "SAVE_ISSUE"},
-            {"IssueId", issueId},
-            {"EntryMode", entryMode},
-            {"ShippingAddress", AppUtils.SafeToUpper(ShippingAddress1)},
-            {"Details", details}
-        }
+        Dim payload As New Dictionary(Of String, Object)
+        If Header IsNot Nothing Then
+            For Each prop In Header.GetType().GetProperties()
+                payload(prop.Name) = prop.GetValue(Header)
+            Next
+        End If
+        Dim isSale = payload.ContainsKey("IsSaleTrans") AndAlso Convert.ToInt32(payload("IsSaleTrans")) = 1
+        payload("OpMode") = If(isSale, "SAVE_SALES", "SAVE_ISSUE")
+        payload("IssueId") = issueId
+        payload("EntryMode") = entryMode
+        If Not payload.ContainsKey("ShippingAddress") Then payload("ShippingAddress") = AppUtils.SafeToUpper(ShippingAddress1)
+        payload("Details") = details
 
         Dim ds As New DataSet()
         Using cmd As New MySqlCommand("sp_Sales", _connection)
@@ -75,10 +93,15 @@ Public Class ViewModelSales
             End Using
         End Using
 
-        ' The saved issue's id is read back from the first result set that carries it.
+        ' The saved document's id is read back from the first result set that carries it: SalesId
+        ' for a sales invoice, IssueId for an issue.
         For Each t As DataTable In ds.Tables
-            If t.Columns.Contains("IssueId") AndAlso t.Rows.Count > 0 AndAlso Not IsDBNull(t.Rows(0)("IssueId")) Then
-                Return Convert.ToInt64(t.Rows(0)("IssueId")) > 0
+            If t.Rows.Count > 0 Then
+                For Each idColumn In {"SalesId", "IssueId"}
+                    If t.Columns.Contains(idColumn) AndAlso Not IsDBNull(t.Rows(0)(idColumn)) Then
+                        Return Convert.ToInt64(t.Rows(0)(idColumn)) > 0
+                    End If
+                Next
             End If
         Next
         Return False
@@ -98,6 +121,8 @@ Public Class SalesItems
     End Sub
 
     Public Property Category As String = ""
+    Public Property Barcode As String = ""
+    Public Property Huid As String = ""
     Public Property Unit As Integer
     Public Property Grwt As Decimal
     Public Property Stwt As Decimal
@@ -105,6 +130,8 @@ Public Class SalesItems
     Public Property Dct As Decimal
     Public Property Adwt As Decimal
     Public Property Ntwt As Decimal
+    Public Property Tagwt As Decimal
+    Public Property PurCost As Decimal
     Public Property Rate As Decimal
     Public Property Value As Decimal
     Public Property Schg As Decimal
