@@ -103,7 +103,9 @@ Partial Public Class SalesEntryViewModel
             ' pair first appears in IssueRows.
             Dim slNo As Integer = 1
             For Each pGroup In itemGroups
-                Dim summaryRow As New SalesSummaryRowViewModel(Me) With {
+                ' Built without a parent and attached last: a parented row recalculates the
+                ' bill (this method) on every value set here.
+                Dim summaryRow As New SalesSummaryRowViewModel() With {
                     .SlNo = slNo,
                     .Category = Me.BillCategory,
                     .Purity = pGroup.Key.Purity,
@@ -118,7 +120,8 @@ Partial Public Class SalesEntryViewModel
                     .Schg = pGroup.Sum(Function(r) r.Schg),
                     .Dchg = pGroup.Sum(Function(r) r.Dchg),
                     .Mchg = pGroup.Sum(Function(r) r.Mchg),
-                    .TotalValue = pGroup.Sum(Function(r) r.TotalValue)
+                    .TotalValue = pGroup.Sum(Function(r) r.TotalValue),
+                    .Parent = Me
                 }
                 summaryList.Add(summaryRow)
                 slNo += 1

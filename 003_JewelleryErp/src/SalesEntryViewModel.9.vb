@@ -11,7 +11,7 @@ Partial Public Class SalesEntryViewModel
     ''' and service charges. SaveTransaction sends it; the save the screen runs (SaveEntry) hands
     ''' it to ViewModelSales as the header.
     ''' </summary>
-    Friend Function SalesPayload(saleRows As List(Of SalesRowViewModel), summaryGridFlag As Boolean) As Object
+    Public Function SalesPayload(saleRows As List(Of SalesRowViewModel), summaryGridFlag As Boolean) As Object
             Dim supplierAcCode = SelectedSupplier.AcCode
             ' A supplier with no branch is saved under branch 1.
             Dim supplierBranchId = If(SelectedSupplier.BranchId, 1)

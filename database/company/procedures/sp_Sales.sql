@@ -1,19 +1,21 @@
 -- sp_Sales (company database): saves a document of the Sales entry screen.
 --   SAVE_SALES (or SAVE_ISSUE with IsSaleTrans 1): a sales invoice in tbl_Sales / tbl_Sales_Items;
 --   SAVE_ISSUE: a consignment issue in tbl_Sales_Issues / tbl_Sales_Issue_Items.
--- Payload (SalesEntryViewModel.SaveTransaction): TrDate, Category, PartyID, BillingAddress,
+-- Payload (SalesEntryViewModel.SalesPayload, sent by SaveTransaction and, with its own lines, by
+-- ViewModelSales - the save the screen runs): TrDate, Category, PartyID, BillingAddress,
 -- BillingGSTIN, ShippingName, ShippingAddress, ShippingGSTIN, Purpose, TransportMode,
 -- TransporterName, TransporterGSTIN, TransporterID, VehicleNumber, VehicleType, DistanceKM, LRNo,
 -- LRDate, TotalGrossWt, TotalStWt, TotalAdWt, TotalNetWt, TaxableValue, CGST, SGST, IGST, RoundOff,
 -- TotalValue, NetAmount, Remarks, SalesPrefix, FinYear, IsSummaryGrid, BranchId, SalesId, IssueId,
--- IsSaleTrans, EntryMode, Details[] (the lines), Services[] (service charges). ViewModelSales sends
--- only IssueId, EntryMode, ShippingAddress and Details[] (with Category, Stones, Diamond, Rdate,
--- TransNo, BillNo, BillSno per line): header keys it leaves out take their defaults on a new
+-- IsSaleTrans, EntryMode, Details[] (the lines; ViewModelSales adds Category, Stones, Diamond,
+-- Rdate, TransNo, BillNo, BillSno per line), Services[] (service charges). Header keys left out
+-- (ViewModelSales without a header sends the lines alone) take their defaults on a new
 -- document (today, branch 1, the first line's category, no party) and keep their stored values on
 -- an edit; weight totals and the value total left out are the sums of the lines.
 -- A new document is numbered through sp_GetNextSequenceNumber (type SALES or ISSUE, the branch's
--- code unless the category allows no branch prefix, FinYear, SalesPrefix - the category's prefix,
--- else WIS / WIC, when not sent), the number the screen previewed with PEEK:. An edit (SalesId /
+-- code unless the category allows no branch prefix, GEN for none as SequenceManager sends it,
+-- FinYear, SalesPrefix - the category's prefix, else WIS / WIC, when not sent), the number the
+-- screen previewed with PEEK:. An edit (SalesId /
 -- IssueId > 0) keeps its number and replaces the lines and services. The document is posted to
 -- stock through sp_Sales_PostStock (lines out of their registers, tags SOLD / ISSUED), and a sales
 -- invoice to the accounts through sp_Sales_PostVoucher (its SALES voucher).
@@ -194,6 +196,8 @@ BEGIN
         IF IFNULL((SELECT AllowBranchPrefix FROM tbl_Categories WHERE CategoryName = v_cat LIMIT 1), 1) <> 0 THEN
             SET v_branchCode = IFNULL((SELECT BranchCode FROM tbl_Branches WHERE BranchId = v_branch), '');
         END IF;
+        -- SequenceManager previews a blank branch code as GEN.
+        SET v_branchCode = IF(v_branchCode = '', 'GEN', v_branchCode);
     END IF;
 
     START TRANSACTION;
