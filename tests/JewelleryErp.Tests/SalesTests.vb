@@ -12,6 +12,7 @@ Imports MySql.Data.MySqlClient
 Public Class SalesTests
 
     Private Const Company As String = "erp_test_sales"
+    Private Const Gold As String = "GOLD JEWELLERY"
 
     Public Sub New()
         DatabaseFixture.Prepare(Company, "sales_masters.sql")
@@ -21,26 +22,241 @@ Public Class SalesTests
 
     <Fact>
     Public Sub SalesEntry_LoadsMastersAndPreviewsTheNextNumber()
-        Dim vm = OpenSalesEntry()
-        Assert.Contains("GOLD JEWELLERY", vm.ItemsList)
+        Dim vm = OpenSalesEntry(Gold)
+        Assert.Equal({Gold, "DIAMOND JEWELLERY"}, vm.ItemsList)
         Assert.Contains("HALLMARKING", vm.ServicesList)
         Assert.Equal({"BANGALORE GOLD", "LOCAL JEWELS"}, vm.SuppliersList.Select(Function(s) s.Name))
         Assert.Equal("FOR SALE", vm.SelectedPurpose.PurposeName)
 
         vm.SelectedSupplier = Customer(vm, "S9001")
-        Dim expected = "GJ/MMC/" & FinYear() & "/0001"
+        Dim expected = $"GJ/MMC/{FinYear()}/0001"
         Assert.Equal(expected, vm.BillInvoiceNo)
         ' The preview consumes nothing: the number is previewed again, then the save takes it.
         vm.SelectedSupplier = Customer(vm, "S9002")
         Assert.Equal(expected, vm.BillInvoiceNo)
         Assert.Equal(expected, Save(vm, Scan(vm, "T1001"))("BillInvoiceNo").ToString())
+        Assert.Equal($"GJ/MMC/{FinYear()}/0002", SequenceManager.PeekNextDocumentNumber("SALES", "MMC", FinYear(), "GJ"))
     End Sub
 
     <Fact>
-    Public Sub Scratch()
-        Dim dt = GarsaVia.DBHelper.ExecuteGeneralQueries("GET_STAFF", Nothing)
-        Dim log = String.Join(",", dt.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName & ":" & c.DataType.Name)) & " rows " & dt.Rows.Count & " " & DataCache.GetStaffName("1001")
-        Throw New Exception(log)
+    Public Sub ItemRows_ScanTagsResolveCodesAndTakeTheRate()
+        Dim vm = OpenSalesEntry(Gold)
+        Dim tag = Scan(vm, "T1001")
+        Assert.Equal({"GOLD", "RING", "PLAIN", "22", "HU1001"}, {tag.Metal, tag.ItemName, tag.Make, tag.Purity, tag.Huid})
+        Assert.Equal({1D, 10D, 0.5D, 9.5D, 6000D}, {tag.Unit, tag.Grwt, tag.Stwt, tag.Ntwt, tag.Rate})
+        ' Net weight at the purity's rate, with the tag's stone (250) and making (800) costs.
+        Assert.Equal(58050D, tag.TotalValue)
+
+        ' A tag that is not in stock fills nothing, so the row is not saved.
+        Dim unknown = Scan(vm, "T9999")
+        Assert.Equal({0D, 0D, 0D}, {unknown.Unit, unknown.Grwt, unknown.TotalValue})
+        Assert.Equal(58050D, vm.ItemsTotalValue)
+
+        ' Codes typed in a row become names; the purity brings its rate.
+        Dim typed As New SalesRowViewModel(vm)
+        typed.Metal = "1"
+        typed.ItemName = "101"
+        typed.Make = "201"
+        typed.Purity = "22"
+        typed.Grwt = 2.5D
+        Assert.Equal({"GOLD", "RING", "PLAIN"}, {typed.Metal, typed.ItemName, typed.Make})
+        Assert.Equal(15000D, typed.TotalValue)
+
+        ' The remote diamond pull reads the same lookup for the party of the tag.
+        Dim pulled = GarsaVia.DBHelper.ExecuteSalesGeneral("GET_BARCODE_INFO", New Dictionary(Of String, Object) From {{"Barcode", "T1001"}})
+        Assert.True(pulled.Columns.Contains("ClientCode") AndAlso pulled.Columns.Contains("ClientName"))
+
+        vm.ClearGridEntries()
+        Assert.Equal(1, vm.IssueRows.Count)
+        Assert.Equal(0D, vm.NetAmount)
+    End Sub
+
+    <Fact>
+    Public Sub Sale_IsFoundInTheReportAndPrintedToAnInvoicePdf()
+        Dim vm = OpenSalesEntry(Gold)
+        vm.SelectedSupplier = Customer(vm, "S9001")
+        Save(vm, Scan(vm, "T1001"))
+
+        Dim report As New SalesReportViewModel()
+        report.SupplierSearchText = "LOCAL"
+        report.SearchCommand.Execute(Nothing)
+        Dim sale = report.SalesList.Cast(Of DataRowView)().Single()
+        Assert.Equal("LOCAL JEWELS", sale("CustomerName").ToString())
+        Assert.Equal(59792D, CDec(sale("TotalAmount")))
+        Assert.Equal(59792D, report.TotalNetAmount)
+
+        Dim text = PdfStrings(PrintInvoice(Convert.ToInt64(sale("SalesId"))))
+        Assert.Contains($"Invoice No  :  GJ/MMC/{FinYear()}/0001", text)
+        Assert.Contains("₹ " & 59792D.ToString("N2"), text)
+        ' The tag left the stock with the sale.
+        Assert.Equal(0, Lookup("T1001").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub SavedInvoices_SplitGstByStateAndRoundOff()
+        Dim vm = OpenSalesEntry(Gold)
+        Dim rows = {Scan(vm, "T1001"), Scan(vm, "T1002")}
+        ' 9.5 g and 4.25 g at 6000 with stone 250 and making 800 + 333.33.
+        Assert.Equal({58050D, 25833.33D}, rows.Select(Function(r) r.TotalValue))
+
+        vm.SelectedSupplier = Customer(vm, "S9001")
+        Dim local = Save(vm, rows)
+        vm.SelectedSupplier = Customer(vm, "S9002")
+        Dim interState = Save(vm, rows)
+
+        For Each sale In {local, interState}
+            Assert.Equal({83883.33D, 86399.83D, 0.17D, 86400D}, Amounts(sale, "TaxableValue", "TotalValue", "RoundOff", "TotalAmount"))
+        Next
+        Assert.Equal({1258.25D, 1258.25D, 0D}, Amounts(local, "CGSTAmount", "SGSTAmount", "IGSTAmount"))
+        Assert.Equal({0D, 0D, 2516.5D}, Amounts(interState, "CGSTAmount", "SGSTAmount", "IGSTAmount"))
+
+        Dim lines = GarsaVia.DBHelper.ExecutePurchaseReportsDataSet("SALES_PRINT", New With {.SalesId = local("SalesId")}).Tables(1)
+        Assert.Equal({58050D, 25833.33D}, lines.Rows.Cast(Of DataRow)().Select(Function(r) CDec(r("RowAmount"))))
+    End Sub
+
+    <Fact>
+    Public Sub Sale_WithServicesAndShipping_IsRecalledAndEdited()
+        Dim vm = OpenSalesEntry("DIAMOND JEWELLERY")
+        vm.SelectedSupplier = Customer(vm, "S9001")
+        Dim ring = Scan(vm, "D2001")
+        ' 5 g less 1 ct of diamonds (0.2 g) at 6000, with the diamonds' 15000.
+        Assert.Equal(43800D, ring.TotalValue)
+        ' The service modal's grid edits the blank row the entry keeps for it.
+        vm.EnsureEmptyServiceRow()
+        vm.ServiceRows(0).Service = "HALLMARKING"
+        vm.ServiceRows(0).Value = 1000
+        vm.IsSameAsBillingAddress = False
+        vm.ShippingName = "LOCAL JEWELS GODOWN"
+        vm.ShippingAddress1 = "MARKET ROAD"
+        vm.ModeOfTransport = "Road"
+        vm.TransporterName = "KERALA CARRIERS"
+        vm.VehicleNumber = "KL07AB1234"
+        vm.LrGrNo = "LR55"
+        vm.LrDate = Date.Today
+        vm.Distance = 12
+        Dim sale = Save(vm, ring)
+        Assert.Equal({44800D, 747D, 747D}, Amounts(sale, "TaxableValue", "CGSTAmount", "SGSTAmount"))
+
+        ' The sales report's Edit recalls the bill as LoadTransactionForEdit asks for it.
+        Dim recalled = GarsaVia.DBHelper.ExecuteSalesGeneralDataSet("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = sale("BillInvoiceNo"), .Id = 0L})
+        Dim header = recalled.Tables(0).Rows(0)
+        Assert.Equal({"SALES", "S9001", "LOCAL JEWELS GODOWN", "MARKET ROAD", "KERALA CARRIERS", "KL07AB1234", "LR55"},
+                     {"TransType", "CustomerId", "ShippingName", "ShippingAddress", "TransporterName", "VehicleNumber", "LRNo"}.Select(Function(c) header(c).ToString()))
+        Assert.Equal("D2001", recalled.Tables(1).Rows(0)("Barcode").ToString())
+        Dim service = recalled.Tables(2).Rows(0)
+        Assert.Equal({"HALLMARKING", "1000.00", "90.00", "90.00"}, {service("ServiceName").ToString(), service("ServiceValue").ToString(), service("CGSTAmount").ToString(), service("SGSTAmount").ToString()})
+
+        ' Saved again as the recalled sale (the id LoadTransactionForEdit keeps): same bill, new lines.
+        GetType(SalesEntryViewModel).GetField("_editingSalesId", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(vm, Convert.ToInt64(header("SalesId")))
+        vm.ServiceRows.Clear()
+        vm.UpdateTotals()
+        Dim edited = Save(vm, ring)
+        Assert.Equal(sale("SalesId").ToString(), edited("SalesId").ToString())
+        Assert.Equal(sale("BillInvoiceNo").ToString(), edited("BillInvoiceNo").ToString())
+        Assert.Equal({43800D}, Amounts(edited, "TaxableValue"))
+        Assert.Single(New SalesReportViewModel().SalesList.Cast(Of DataRowView)())
+    End Sub
+
+    <Fact>
+    Public Sub SalesReport_EditInfoAndDelete()
+        Dim vm = OpenSalesEntry(Gold)
+        vm.SelectedSupplier = Customer(vm, "S9002")
+        Dim sale = Save(vm, Scan(vm, "T1001"))
+
+        Dim info = GarsaVia.DBHelper.ExecutePurchaseReports("SALES_EDIT_INFO", New With {.SalesId = sale("SalesId")}).Rows(0)
+        Assert.Equal({sale("BillInvoiceNo").ToString(), "BANGALORE GOLD", "29"}, {info("BillInvoiceNo").ToString(), info("AcName").ToString(), info("StateCode").ToString()})
+
+        ' DeleteSalesAction's call once the captcha is answered.
+        Dim delete = Function() GarsaVia.DBHelper.ExecutePurchaseReports("SALES_DELETE", New With {.SalesId = sale("SalesId"), .BillInvoiceNo = sale("BillInvoiceNo")}).Rows(0)("Status").ToString()
+        Assert.Equal("SUCCESS", delete())
+        Assert.Equal("NOT_FOUND", delete())
+        Dim report As New SalesReportViewModel()
+        Assert.Equal(0, report.TotalCount)
+        ' The tag is back in stock.
+        Assert.Equal(1, Lookup("T1001").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub PosTrial_IsSavedEditedAndConfirmed()
+        Dim pos As New Retail_MasterViewModel()
+        Assert.Equal(1001, pos.TransactionId)
+        pos.SmanInputText = "1001 5"
+        pos.ValidateAndFormatSman()
+        Assert.Equal({"1001 05 00", "ANU"}, {pos.SmanId, pos.SmanName})
+
+        Dim ring As New Retail_SalesViewModel(pos)
+        pos.SalesRows.Add(ring)
+        ring.Metal = "GOLD"
+        ring.ItemName = "RING"
+        ring.Make = "PLAIN"
+        ring.Purity = "22"
+        ring.Grwt = 5
+        ring.Rate = 6000
+        pos.UpdateTotals()
+        Assert.Equal({30000D, 900D, 30900D}, {pos.TotalAmount, pos.TotalGst, pos.GrandTotal})
+        SaveTrial(pos, ring, 1001)
+
+        ' Edit trial: the trial comes back from LOAD_* with its old gold and advance.
+        Dim edit As New Retail_MasterViewModel()
+        Assert.True(edit.LoadTrialSummary(1001))
+        Assert.Equal("1001 05 00", edit.SmanId)
+        Assert.Equal({30000D, 900D, 3000D, 2000D}, {edit.EditSummaryRows(0).Amount, edit.EditSummaryRows(0).Gst, edit.EditSummaryRows(1).Amount, edit.EditSummaryRows(3).Amount})
+
+        ' A scheme instalment taken with the trial is kept beside it and printed on its slip.
+        Assert.True(Retail_SchemeTrialFileManager.SaveToTemp(1001, "1001", "ANU", "MAIN BRANCH", "ADMIN",
+            {New SchemeTrialRowModel With {.IsNewJoin = True, .Name = "ASHA", .Mobile = "9000000009", .SchemeName = "GOLD PLAN", .Emi = 1000}}))
+        Assert.Equal("ASHA", Retail_SchemeTrialFileManager.LoadFromTemp(1001).Single().Name)
+
+        ' Confirm: the walk-in customer's ledger, the trial with the tag scanned last, then CONFIRM_TRIAL.
+        GarsaVia.DBHelper.ExecuteAccLedger("SAVE", New Dictionary(Of String, Object) From {
+            {"AcCode", "CUST-9000000009"}, {"AcName", "ASHA"}, {"Gid", "SUNDRY DEBTORS"}, {"Mobile", "9000000009"},
+            {"GSTIN", ""}, {"State", "KERALA"}, {"StateCode", "32"}, {"LedgerType", "CUSTOMER"}, {"IsActive", 1}})
+        DataCache.RefreshCustomers()
+        Assert.Contains(DataCache.GetCustomersList(), Function(c) c.AcCode = "CUST-9000000009")
+        SaveTrial(pos, ring, 1001, "T1003")
+        Dim confirm = Sub() GarsaVia.DBHelper.ExecuteRetail("CONFIRM_TRIAL", New With {.Tid = 1001, .CustomerId = "CUST-9000000009", .SchemeId = "", .SchemeAmount = 0D})
+        confirm()
+        Retail_SchemeTrialFileManager.ConfirmTemp(1001)
+        Assert.Equal(0, Lookup("T1003").Rows.Count)
+        Assert.Equal(1, Convert.ToInt32(GarsaVia.DBHelper.ExecuteRetail("LOAD_MASTER", New With {.Tid = 1001}).Rows(0)("IsConfirmed")))
+        Assert.Contains("already confirmed", Assert.ThrowsAny(Of Exception)(confirm).Message)
+        Assert.Equal(1002, New Retail_MasterViewModel().TransactionId)
+
+        ' Another trial holding the sold tag is refused at its confirmation.
+        SaveTrial(pos, ring, 1002, "T1003")
+        Assert.Contains("T1003 is no longer in stock", Assert.ThrowsAny(Of Exception)(Sub() GarsaVia.DBHelper.ExecuteRetail("CONFIRM_TRIAL", New With {.Tid = 1002})).Message)
+        ' The POS scan itself finds no tag that is not in the stock.
+        Assert.Equal(0, GarsaVia.DBHelper.ExecuteQuery("sp_Sales_LookupBarcode", New Dictionary(Of String, Object) From {{"p_Barcode", "T9999"}}, True).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub CounterBilling_LoadsTheTrialApprovesDiscountAndPrints()
+        Dim pos As New Retail_MasterViewModel()
+        Dim ring As New Retail_SalesViewModel(pos) With {.Metal = "GOLD", .ItemName = "RING", .Make = "PLAIN", .Purity = "22"}
+        ring.Grwt = 5
+        ring.Rate = 6000
+        SaveTrial(pos, ring, 1001, "", "S9002")
+
+        Dim billing As New BillingViewModel() With {.Conno = "1001"}
+        billing.LoadConnoCommand.Execute(Nothing)
+        Assert.Equal({30000D, 0D, 0D, 30000D}, {billing.TotalValue, billing.Discount, billing.SplDiscount, billing.NetAmount})
+        Assert.Equal("RING", billing.Items.Single().ItemName)
+        Assert.StartsWith("BANGALORE GOLD", billing.BillingAddressLines)
+        Assert.Contains("GSTIN: 29CCCCC3333C1Z3", billing.BillingAddressLines)
+        Assert.True(billing.IsInterStateBilling)
+        Assert.Equal("CLT-S01001", billing.ConfirmedBillNo)
+
+        ' The extra discount OTP goes to the branch's regional managers.
+        Assert.Equal({"9800000001", "9800000002"}, BranchHelper.GetRegionalManagerMobiles(0))
+
+        ' BillPrintoutsWindow's Print writes the bill PDF (then shows it in a WPF viewer).
+        Dim printouts As New BillPrintoutsViewModel(billing.ConfirmedBillNo, billing.FinancialYearSuffix) With {.IsDuplicate = True}
+        Dim pdf = Path.Combine(Path.GetTempPath(), "BILL_CLT_S01001.pdf")
+        GetType(BillPrintoutsViewModel).GetMethod("GenerateBillPdf", BindingFlags.NonPublic Or BindingFlags.Instance).
+            Invoke(printouts, {pdf, "MAIN BRANCH", printouts.SelectedBranch, printouts.StartingNo & printouts.FinancialYearSuffix, "DUPLICATE"})
+        Dim content = Text.Encoding.Latin1.GetString(New iTextSharp.text.pdf.PdfReader(pdf).GetPageContent(1))
+        Assert.Contains("(Invoice No: CLT-S01001/24-25)", content)
+        Assert.Contains("(RETAIL TAX INVOICE - [DUPLICATE])", content)
     End Sub
 
     ' ---- helpers ----
@@ -49,12 +265,13 @@ Public Class SalesTests
     ''' The sales entry as MainViewModel opens it. Its constructor loads the masters and then resets
     ''' the form (ClearForm), whose first step cancels the WPF grids' pending edits through
     ''' CollectionViewSource, absent on Linux: the constructor runs on a bare instance and stops
-    ''' there, and the category ClearForm picks is put in place as a recalled bill's is.
+    ''' there; the bill category is then put in place as a recalled bill's is, and the OUTWARD
+    ''' type with its FOR SALE purpose chosen as ClearForm chooses them.
     ''' </summary>
-    Private Shared Function OpenSalesEntry() As SalesEntryViewModel
+    Private Shared Function OpenSalesEntry(category As String) As SalesEntryViewModel
         Dim vm = DirectCast(RuntimeHelpers.GetUninitializedObject(GetType(SalesEntryViewModel)), SalesEntryViewModel)
         Assert.Throws(Of TargetInvocationException)(Function() GetType(SalesEntryViewModel).GetConstructor(Type.EmptyTypes).Invoke(vm, Nothing))
-        GetType(SalesEntryViewModel).GetField("_billCategory", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(vm, vm.ItemsList(0))
+        GetType(SalesEntryViewModel).GetField("_billCategory", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(vm, category)
         vm.SelectedIssueType = vm.IssueTypesList.First(Function(t) t.IssueTypeName = "OUTWARD")
         Return vm
     End Function
@@ -71,9 +288,17 @@ Public Class SalesTests
         Return row
     End Function
 
+    Private Shared Function Amounts(sale As DataRowView, ParamArray columns As String()) As Decimal()
+        Return columns.Select(Function(c) CDec(sale(c))).ToArray()
+    End Function
+
+    Private Shared Function Lookup(barcode As String) As DataTable
+        Return GarsaVia.DBHelper.ExecuteSalesGeneral("GET_BARCODE_INFO", New Dictionary(Of String, Object) From {{"Barcode", barcode}})
+    End Function
+
     ''' <summary>
-    ''' SaveEntry's save (it runs on the WPF dispatcher): the barcode grid's rows handed to
-    ''' ViewModelSales over DataCache.ConnectionString with the entry's payload. Returns the sale as
+    ''' SaveEntry's save (it runs on the WPF dispatcher): the rows handed to ViewModelSales as
+    ''' SalesItems over DataCache.ConnectionString with the entry's payload. Returns the sale as
     ''' the sales report lists it.
     ''' </summary>
     Private Shared Function Save(vm As SalesEntryViewModel, ParamArray rows As SalesRowViewModel()) As DataRowView
@@ -94,14 +319,35 @@ Public Class SalesTests
             Next
             Assert.True(saveView.Save(saveView.SalesItemsList, vm.IssueId, "MANUAL"))
         End Using
-        Dim report As New SalesReportViewModel()
-        Return report.SalesList.Cast(Of DataRowView)().Last()
+        Return New SalesReportViewModel().SalesList.Cast(Of DataRowView)().Last()
     End Function
+
+    ''' <summary>
+    ''' Retail_MasterViewModel.SaveTrialData's SAVE_ALL (its error messages are WPF message boxes):
+    ''' the sales row, with a scanned tag after it when given, an old-gold purchase of 3000 and an
+    ''' advance of 2000.
+    ''' </summary>
+    Private Shared Sub SaveTrial(pos As Retail_MasterViewModel, row As Retail_SalesViewModel, tid As Integer, Optional tag As String = "", Optional customerId As String = "")
+        Dim sales As New List(Of Dictionary(Of String, Object)) From {
+            New Dictionary(Of String, Object) From {{"Slno", 1}, {"Barcode", ""}, {"Category", Gold}, {"Metal", row.Metal},
+                {"Item", row.ItemName}, {"Make", row.Make}, {"Unit", row.Unit}, {"Grwt", row.Grwt}, {"Ntwt", row.Ntwt},
+                {"Rate", row.Rate}, {"Purity", row.Purity}, {"Amount", row.TotalAmount}, {"GstPer", 3D}}}
+        If tag <> "" Then sales.Add(New Dictionary(Of String, Object) From {{"Slno", 2}, {"Barcode", tag}, {"Category", Gold},
+            {"Metal", "GOLD"}, {"Item", "RING"}, {"Make", "PLAIN"}, {"Unit", 1}, {"Grwt", 8D}, {"Ntwt", 8D}, {"Amount", 48600D}})
+        Dim result = GarsaVia.DBHelper.ExecuteRetail("SAVE_ALL", New Dictionary(Of String, Object) From {
+            {"OpMode", "SAVE_ALL"}, {"Tid", tid}, {"Sman", "1001"}, {"AP", "05"}, {"SP", "00"}, {"CustomerId", customerId},
+            {"SchemeId", ""}, {"SchemeAmount", 0D}, {"Sales", sales},
+            {"Purchase", New List(Of Object) From {New Dictionary(Of String, Object) From {{"Slno", 1}, {"ItemName", Gold},
+                {"Grwt", 0.5D}, {"Rate", 6000D}, {"Ntwt", 0.5D}, {"Amount", 3000D}, {"TaxOldType", ""}}}},
+            {"Return", New List(Of Object)},
+            {"Order", New List(Of Object) From {New Dictionary(Of String, Object) From {{"OrdNo", "7"}, {"Amount", 2000D}, {"Remarks", "CHAIN"}}}}})
+        Assert.Equal("SUCCESS", result.Rows(0)("Status").ToString())
+    End Sub
 
     Private Shared ReadOnly FontFile As String = "/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf"
 
     ''' <summary>
-    ''' The sales report's print (PrintInvoiceAction) beneath its WPF parts: the invoice as
+    ''' The sales report's Print (PrintInvoiceAction) beneath its WPF parts: the invoice as
     ''' SALES_PRINT returns it, drawn by the default tax-invoice template. The templates read the
     ''' Windows fonts folder; here it is a folder of the test's own holding a Linux font under the
     ''' names they ask for.
@@ -112,12 +358,11 @@ Public Class SalesTests
         Dim header As New SalesHeaderData With {
             .BranchId = Convert.ToInt32(b("BranchId")), .CustomerName = b("CustomerName").ToString(),
             .CustomerGstin = b("CustomerGstin").ToString(), .BillNo = b("BillInvoiceNo").ToString(),
-            .TranDate = Convert.ToDateTime(b("BillDate")).ToString("dd-MM-yyyy"),
+            .BillDate = Convert.ToDateTime(b("BillDate")).ToString("dd-MM-yyyy"),
             .TaxableValue = Convert.ToDecimal(b("TaxableValue")), .CgstAmount = Convert.ToDecimal(b("CGSTAmount")),
             .SgstAmount = Convert.ToDecimal(b("SGSTAmount")), .IgstAmount = Convert.ToDecimal(b("IGSTAmount")),
             .RoundOff = Convert.ToDecimal(b("RoundOff")), .TotalAmount = Convert.ToDecimal(b("TotalAmount")),
             .BillCategory = b("BillCategory").ToString()}
-        header.BillDate = header.TranDate
         Dim rows = ds.Tables(1).Rows.Cast(Of DataRow)().Select(Function(r) New SalesRowData With {
             .Name = r("BillCategory").ToString(), .Hsn = "7113", .GrsWt = Convert.ToDecimal(r("Grwt")),
             .NetWt = Convert.ToDecimal(r("Ntwt")), .RatePerGram = Convert.ToDecimal(r("Rate")),
@@ -132,8 +377,7 @@ Public Class SalesTests
         Dim pdf = Path.Combine(Path.GetTempPath(), $"SalesInvoice_{salesId}.pdf")
         Try
             Environment.SetEnvironmentVariable("HOME", fonts)
-            Dim data = New InvoicePrintData With {.OriginalSalesHeader = header, .OriginalSalesRows = rows}
-            Assert.True(New Galrevex_SlsInvoce_Tmpl().GeneratePdf(pdf, data))
+            Assert.True(New Galrevex_SlsInvoce_Tmpl().GeneratePdf(pdf, New InvoicePrintData With {.OriginalSalesHeader = header, .OriginalSalesRows = rows}))
         Finally
             Environment.SetEnvironmentVariable("HOME", home)
         End Try
@@ -160,16 +404,9 @@ Public Class SalesTests
             Dim parser As New iTextSharp.text.pdf.PdfContentParser(New iTextSharp.text.pdf.PrTokeniser(reader.GetPageContent(page)))
             Dim operands As New List(Of iTextSharp.text.pdf.PdfObject)()
             While parser.Parse(operands).Count > 0
-                For Each operand In operands
-                    Dim str = TryCast(operand, iTextSharp.text.pdf.PdfString)
-                    If str Is Nothing Then Continue For
-                    Dim b = str.GetOriginalBytes()
-                    Dim text As New Text.StringBuilder()
-                    For i = 0 To b.Length - 2 Step 2
-                        Dim ch As Char
-                        If glyphs.TryGetValue(b(i) * 256 + b(i + 1), ch) Then text.Append(ch)
-                    Next
-                    result.Add(text.ToString())
+                For Each shown In operands.OfType(Of iTextSharp.text.pdf.PdfString)()
+                    Dim b = shown.GetOriginalBytes()
+                    result.Add(New String(Enumerable.Range(0, b.Length \ 2).Select(Function(k) glyphs.GetValueOrDefault(b(2 * k) * 256 + b(2 * k + 1), "?"c)).ToArray()))
                 Next
             End While
         Next
@@ -177,8 +414,7 @@ Public Class SalesTests
     End Function
 
     Private Shared Function FinYear() As String
-        Dim d = Date.Today
-        Dim start = If(d.Month < 4, d.Year - 1, d.Year)
+        Dim start = If(Date.Today.Month < 4, Date.Today.Year - 1, Date.Today.Year)
         Return $"{start Mod 100:00}-{(start + 1) Mod 100:00}"
     End Function
 
