@@ -93,6 +93,30 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub Challan_IsSavedAsAnIssueUnderTheIssueNumbers()
+        Dim vm = OpenSalesEntry(Gold)
+        vm.SelectedSupplier = Customer(vm, "S9001")
+        vm.SelectedPurpose = New SalesPurposeItem(9, "APPROVAL", "ISSUE", 1)
+        Dim tag = Scan(vm, "T1002")
+        ' No GST on goods sent on approval.
+        Assert.Equal({25833.33D, 0D, 25833D}, {vm.TaxableValue, vm.CGSTAmount, vm.NetAmount})
+        Dim expected = $"GJI/MMC/{FinYear()}/0001"
+        Assert.Equal(expected, vm.BillInvoiceNo)
+
+        Using conn As New MySqlConnection(DataCache.ConnectionString)
+            conn.Open()
+            Dim saveView As New ViewModelSales(conn) With {.Header = vm.SalesPayload({tag}.ToList(), False)}
+            saveView.SalesItemsList.Add(New SalesItems(saveView) With {.Barcode = tag.Barcode, .Unit = 1, .Grwt = tag.Grwt, .Ntwt = tag.Ntwt, .Value = tag.TotalValue, .TableName = "ISSUE_ITEMS"})
+            Assert.True(saveView.Save(saveView.SalesItemsList, vm.IssueId, "MANUAL"))
+        End Using
+        Dim issue = GarsaVia.DBHelper.ExecuteSalesGeneral("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = expected, .Id = 0L}).Rows(0)
+        Assert.Equal({"ISSUE", "S9001", "APPROVAL"}, {issue("TransType").ToString(), issue("SupplierId").ToString(), issue("Purpose").ToString()})
+        Assert.Equal(0, New SalesReportViewModel().TotalCount)
+        ' The tag is out on approval.
+        Assert.Equal(0, Lookup("T1002").Rows.Count)
+    End Sub
+
+    <Fact>
     Public Sub SavedInvoices_SplitGstByStateAndRoundOff()
         Dim vm = OpenSalesEntry(Gold)
         Dim rows = {Scan(vm, "T1001"), Scan(vm, "T1002")}
@@ -136,6 +160,9 @@ Public Class SalesTests
         vm.Distance = 12
         Dim sale = Save(vm, ring)
         Assert.Equal({44800D, 747D, 747D}, Amounts(sale, "TaxableValue", "CGSTAmount", "SGSTAmount"))
+        ' A category numbered without the branch: the number previewed is the number saved.
+        Assert.Equal($"DJ/GEN/{FinYear()}/0001", vm.BillInvoiceNo)
+        Assert.Equal(vm.BillInvoiceNo, sale("BillInvoiceNo").ToString())
 
         ' The sales report's Edit recalls the bill as LoadTransactionForEdit asks for it.
         Dim recalled = GarsaVia.DBHelper.ExecuteSalesGeneralDataSet("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = sale("BillInvoiceNo"), .Id = 0L})
@@ -212,7 +239,10 @@ Public Class SalesTests
             {"AcCode", "CUST-9000000009"}, {"AcName", "ASHA"}, {"Gid", "SUNDRY DEBTORS"}, {"Mobile", "9000000009"},
             {"GSTIN", ""}, {"State", "KERALA"}, {"StateCode", "32"}, {"LedgerType", "CUSTOMER"}, {"IsActive", 1}})
         DataCache.RefreshCustomers()
-        Assert.Contains(DataCache.GetCustomersList(), Function(c) c.AcCode = "CUST-9000000009")
+        pos.CustomersList = DataCache.GetCustomersList()
+        pos.CustomerSearchMobile = "9000000009"
+        pos.SearchCustomerCommand.Execute(Nothing)
+        Assert.Equal({"CUST-9000000009", "ASHA"}, {pos.SelectedCustomer.AcCode, pos.CustomerName})
         SaveTrial(pos, ring, 1001, "T1003")
         Dim confirm = Sub() GarsaVia.DBHelper.ExecuteRetail("CONFIRM_TRIAL", New With {.Tid = 1001, .CustomerId = "CUST-9000000009", .SchemeId = "", .SchemeAmount = 0D})
         confirm()
@@ -227,6 +257,22 @@ Public Class SalesTests
         Assert.Contains("T1003 is no longer in stock", Assert.ThrowsAny(Of Exception)(Sub() GarsaVia.DBHelper.ExecuteRetail("CONFIRM_TRIAL", New With {.Tid = 1002})).Message)
         ' The POS scan itself finds no tag that is not in the stock.
         Assert.Equal(0, GarsaVia.DBHelper.ExecuteQuery("sp_Sales_LookupBarcode", New Dictionary(Of String, Object) From {{"p_Barcode", "T9999"}}, True).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub PosTrial_ScannedTagWeightsAreEdited()
+        ' Retail_EditBar: a heavier weight joins another tag, which must be in stock and of the same item.
+        Dim joined = GarsaVia.DBHelper.ExecuteRetail("LOOKUP_TEMP_BARCODE", New With {.Barcode = "T1003"}).Rows(0)
+        Assert.Equal({"GOLD", "RING"}, {joined("Metal").ToString(), joined("Item").ToString()})
+        Assert.Equal(0, GarsaVia.DBHelper.ExecuteRetail("LOOKUP_TEMP_BARCODE", New With {.Barcode = "T9999"}).Rows.Count)
+
+        Dim pos As New Retail_MasterViewModel()
+        Dim ring As New Retail_SalesViewModel(pos) With {.Metal = "GOLD", .ItemName = "RING", .Make = "PLAIN", .Purity = "22"}
+        ring.Grwt = 5
+        ring.Rate = 6000
+        ring.UpdateEditedBarcodeValues(8.5D, 0D, 0D, 8.5D, 700D)
+        Assert.True(ring.IsBarcodeEdited)
+        Assert.Equal(51700D, ring.TotalAmount)
     End Sub
 
     <Fact>

@@ -28,10 +28,11 @@ VALUES (1, 'MMC', 'MAIN BRANCH', 'MG ROAD', 'ERNAKULAM', 'KERALA', '32', '32AAAA
 REPLACE INTO tbl_Hsn (HSNID, HSNCode, HSNDescription, GSTPercent, CGSTPercent, SGSTPercent, IGSTPercent)
 VALUES (1, '7113', 'GOLD JEWELLERY', 3, 1.5, 1.5, 3);
 
-REPLACE INTO tbl_Categories (CategoryId, CategoryName, MetalId, HSNID, IsDiamond, AllowSales, BillPrefix,
-    IssueVoucherPrefix, BillStartNo, RegisterName)
-VALUES (1, 'GOLD JEWELLERY', 1, 1, 0, 1, 'GJ', 'GJI', '1', 'GOLD REGISTER'),
-       (2, 'DIAMOND JEWELLERY', 1, 1, 1, 1, 'DJ', 'DJI', '1', 'DIAMOND REGISTER');
+-- Diamond bills are numbered without the branch code.
+REPLACE INTO tbl_Categories (CategoryId, CategoryName, MetalId, HSNID, IsDiamond, AllowSales, AllowBranchPrefix,
+    BillPrefix, IssueVoucherPrefix, BillStartNo, RegisterName)
+VALUES (1, 'GOLD JEWELLERY', 1, 1, 0, 1, 1, 'GJ', 'GJI', '1', 'GOLD REGISTER'),
+       (2, 'DIAMOND JEWELLERY', 1, 1, 1, 1, 0, 'DJ', 'DJI', '1', 'DIAMOND REGISTER');
 
 REPLACE INTO tbl_Purities (PurityId, MetalId, PurityName, Karat, Fineness, Rate)
 VALUES (1, 1, '22K', 22, 91.6, 6000);
