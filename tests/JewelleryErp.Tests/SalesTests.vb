@@ -96,19 +96,14 @@ Public Class SalesTests
     Public Sub Challan_IsSavedAsAnIssueUnderTheIssueNumbers()
         Dim vm = OpenSalesEntry(Gold)
         vm.SelectedSupplier = Customer(vm, "S9001")
-        vm.SelectedPurpose = New SalesPurposeItem(9, "APPROVAL", "ISSUE", 1)
+        vm.SelectedPurpose = vm.PurposesList.Single(Function(p) p.PurposeName = "APPROVAL")
         Dim tag = Scan(vm, "T1002")
         ' No GST on goods sent on approval.
         Assert.Equal({25833.33D, 0D, 25833D}, {vm.TaxableValue, vm.CGSTAmount, vm.NetAmount})
         Dim expected = $"GJI/MMC/{FinYear()}/0001"
         Assert.Equal(expected, vm.BillInvoiceNo)
 
-        Using conn As New MySqlConnection(DataCache.ConnectionString)
-            conn.Open()
-            Dim saveView As New ViewModelSales(conn) With {.Header = vm.SalesPayload({tag}.ToList(), False)}
-            saveView.SalesItemsList.Add(New SalesItems(saveView) With {.Barcode = tag.Barcode, .Unit = 1, .Grwt = tag.Grwt, .Ntwt = tag.Ntwt, .Value = tag.TotalValue, .TableName = "ISSUE_ITEMS"})
-            Assert.True(saveView.Save(saveView.SalesItemsList, vm.IssueId, "MANUAL"))
-        End Using
+        SaveEntry(vm, tag)
         Dim issue = GarsaVia.DBHelper.ExecuteSalesGeneral("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = expected, .Id = 0L}).Rows(0)
         Assert.Equal({"ISSUE", "S9001", "APPROVAL"}, {issue("TransType").ToString(), issue("SupplierId").ToString(), issue("Purpose").ToString()})
         Assert.Equal(0, New SalesReportViewModel().TotalCount)
@@ -342,12 +337,17 @@ Public Class SalesTests
         Return GarsaVia.DBHelper.ExecuteSalesGeneral("GET_BARCODE_INFO", New Dictionary(Of String, Object) From {{"Barcode", barcode}})
     End Function
 
-    ''' <summary>
-    ''' SaveEntry's save (it runs on the WPF dispatcher): the rows handed to ViewModelSales as
-    ''' SalesItems over DataCache.ConnectionString with the entry's payload. Returns the sale as
-    ''' the sales report lists it.
-    ''' </summary>
+    ''' <summary>A sale saved from the entry, as the sales report then lists it.</summary>
     Private Shared Function Save(vm As SalesEntryViewModel, ParamArray rows As SalesRowViewModel()) As DataRowView
+        SaveEntry(vm, rows)
+        Return New SalesReportViewModel().SalesList.Cast(Of DataRowView)().Last()
+    End Function
+
+    ''' <summary>
+    ''' SaveEntry's save (it runs on the WPF dispatcher): the barcode grid's rows handed to
+    ''' ViewModelSales as SalesItems over DataCache.ConnectionString with the entry's payload.
+    ''' </summary>
+    Private Shared Sub SaveEntry(vm As SalesEntryViewModel, ParamArray rows As SalesRowViewModel())
         Using conn As New MySqlConnection(DataCache.ConnectionString)
             conn.Open()
             Dim saveView As New ViewModelSales(conn)
@@ -365,8 +365,7 @@ Public Class SalesTests
             Next
             Assert.True(saveView.Save(saveView.SalesItemsList, vm.IssueId, "MANUAL"))
         End Using
-        Return New SalesReportViewModel().SalesList.Cast(Of DataRowView)().Last()
-    End Function
+    End Sub
 
     ''' <summary>
     ''' Retail_MasterViewModel.SaveTrialData's SAVE_ALL (its error messages are WPF message boxes):

@@ -1,8 +1,8 @@
 -- Test data of SalesTests (company erp_test_sales): the masters a sale needs (branch in Kerala with
--- its regional managers, gold and diamond categories with 3% GST and their prefixes, a 22K purity with its rate,
--- item and make, a service, a salesman), a customer in the branch's state and one in another state,
--- three gold tags and a diamond one in stock. Run before every test: the documents of earlier tests are removed
--- and the tags put back in stock.
+-- its regional managers, gold and diamond categories with 3% GST and their prefixes, a 22K purity
+-- with its rate, item and make, sale and approval purposes, a service, a salesman), a customer in
+-- the branch's state and one in another state, three gold tags and a diamond one in stock. Run
+-- before every test: the documents of earlier tests are removed and the tags put back in stock.
 
 DELETE FROM tbl_Sales_Services;
 DELETE FROM tbl_Sales_Items;
@@ -40,6 +40,9 @@ VALUES (1, 1, '22K', 22, 91.6, 6000);
 REPLACE INTO tbl_Items (ItemCode, ItemName) VALUES (101, 'RING');
 REPLACE INTO tbl_Item_Categories (ItemCode, CategoryId) VALUES (101, 1), (101, 2);
 REPLACE INTO tbl_Makes (MakeCode, CategoryId, MakeName) VALUES (201, 1, 'PLAIN'), (201, 2, 'PLAIN');
+
+REPLACE INTO tbl_Issue_Purposes (PurposeId, IssueTypeId, PurposeName, TransactionNature)
+VALUES (1, 1, 'FOR SALE', 'SALE'), (2, 1, 'APPROVAL', 'ISSUE');
 
 REPLACE INTO tbl_Services (ServiceId, ServiceName, GstPer, ServiceType) VALUES (1, 'HALLMARKING', 18, 'SALES');
 
