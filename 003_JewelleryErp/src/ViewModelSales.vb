@@ -30,9 +30,19 @@ Public Class ViewModelSales
     ''' thrown to the caller.
     ''' </summary>
     Public Function Save(items As List(Of SalesItems), issueId As Long, entryMode As String) As Boolean
+        ' Lines handed without metal, item, make or purity (the summary grid's) take them from the
+        ' entry's own line at the same place in the header, resolved there from the category.
+        Dim entryLines = TryCast(Header?.GetType().GetProperty("Details")?.GetValue(Header), IList)
         Dim details As New List(Of Object)
         Dim slNo As Integer = 1
         For Each item In items
+            Dim entryLine = If(entryLines IsNot Nothing AndAlso slNo <= entryLines.Count, entryLines(slNo - 1), Nothing)
+            If entryLine IsNot Nothing AndAlso String.IsNullOrEmpty(item.MetalName) Then
+                item.MetalName = entryLine.Metal
+                item.ItemName = If(String.IsNullOrEmpty(item.ItemName), entryLine.ItemName, item.ItemName)
+                item.MakeName = If(String.IsNullOrEmpty(item.MakeName), entryLine.Make, item.MakeName)
+                item.PurityName = If(String.IsNullOrEmpty(item.PurityName), entryLine.Purity, item.PurityName)
+            End If
             details.Add(New With {
                 .SlNo = slNo,
                 .TableName = item.TableName,

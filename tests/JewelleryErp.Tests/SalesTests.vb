@@ -112,6 +112,33 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub SummaryGridSale_LinesTakeTheCategoryDefaults()
+        Dim vm = OpenSalesEntry(Gold)
+        vm.SelectedSupplier = Customer(vm, "S9001")
+        Dim summary As New SalesSummaryRowViewModel(vm)
+        vm.SummaryRows.Add(summary)
+        summary.Grwt = 2
+        Assert.Equal({"22", "12000.00"}, {summary.Purity, summary.TotalValue.ToString()})
+
+        ' SaveEntry with an empty barcode grid: the header from the summary rows rebuilt with the
+        ' category's metal, item and make; the lines handed with category, weight and rate alone.
+        Dim rebuilt As New SalesRowViewModel(vm) With {
+            .Metal = vm.ResolveMetalNameForCategory(Gold), .ItemName = vm.GetDefaultItemForCategory(Gold),
+            .Make = vm.GetDefaultMakeForCategory(Gold), .Purity = summary.Purity, .Grwt = summary.Grwt}
+        Using conn As New MySqlConnection(DataCache.ConnectionString)
+            conn.Open()
+            Dim saveView As New ViewModelSales(conn) With {.Header = vm.SalesPayload({rebuilt}.ToList(), True)}
+            saveView.SalesItemsList.Add(New SalesItems(saveView) With {
+                .Category = Gold, .Unit = summary.Unit, .Grwt = summary.Grwt, .Rate = summary.Rate, .TableName = "ISSUE_ITEMS"})
+            Assert.True(saveView.Save(saveView.SalesItemsList, vm.IssueId, "MANUAL"))
+        End Using
+        Dim sale = New SalesReportViewModel().SalesList.Cast(Of DataRowView)().Single()
+        Assert.Equal({12000D, 12360D}, Amounts(sale, "TaxableValue", "TotalAmount"))
+        Dim line = GarsaVia.DBHelper.ExecutePurchaseReportsDataSet("SALES_PRINT", New With {.SalesId = sale("SalesId")}).Tables(1).Rows(0)
+        Assert.Equal({"GOLD", "RING", "PLAIN", "22"}, {"Metal", "ItemName", "Make", "Purity"}.Select(Function(c) line(c).ToString()))
+    End Sub
+
+    <Fact>
     Public Sub SavedInvoices_SplitGstByStateAndRoundOff()
         Dim vm = OpenSalesEntry(Gold)
         Dim rows = {Scan(vm, "T1001"), Scan(vm, "T1002")}
