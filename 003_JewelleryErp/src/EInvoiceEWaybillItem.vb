@@ -1,8 +1,8 @@
 Imports System.ComponentModel
 
 ''' <summary>
-''' Row model. Only Status and IsGenerating announce changes, so set the other properties before the
-''' row is bound.
+''' Row model. Only Status, IsGenerating and IrnOrEwbNo (set once the document is generated) announce
+''' changes, so set the other properties before the row is bound.
 ''' </summary>
 Public Class EInvoiceEWaybillItem
     Implements INotifyPropertyChanged
@@ -36,7 +36,18 @@ Public Class EInvoiceEWaybillItem
 
     Public Property TotalValue As Decimal = 0
 
-    Public Property IrnOrEwbNo As String = ""
+    Private _irnOrEwbNo As String = ""
+    Public Property IrnOrEwbNo As String
+        Get
+            Return _irnOrEwbNo
+        End Get
+        Set(value As String)
+            If _irnOrEwbNo <> value Then
+                _irnOrEwbNo = value
+                OnPropertyChanged("IrnOrEwbNo")
+            End If
+        End Set
+    End Property
 
     Public Property ButtonText As String = "Generate"
 

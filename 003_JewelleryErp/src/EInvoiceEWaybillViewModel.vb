@@ -349,8 +349,10 @@ Public Class EInvoiceEWaybillViewModel
 
     Private Sub SaveSettings()
         ' All values are trimmed, including the password, and the GSTIN is upper-cased before
-        ' saving.
+        ' saving. The row, branch and base URL the panel does not show are kept as stored.
+        Dim stored = MastersIndiaApiService.LoadSettings()
         Dim s = New MastersIndiaApiService.MastersIndiaSettings With {
+            .SettingId = stored.SettingId, .BranchId = stored.BranchId, .ApiBaseUrl = stored.ApiBaseUrl,
             .ClientId = ApiClientId.Trim(),
             .ClientSecret = ApiClientSecret.Trim(),
             .Gstin = ApiGstin.Trim().ToUpper(),

@@ -939,6 +939,9 @@ Partial Public Class ManualEInvoiceViewModel
 
             For Each billObj In billsArray
                 Dim billNo As String = GetJsonString(billObj, "BillNo", "DocNo", "No", "BillInvoiceNo", "DocumentNumber", "InvoiceNo")
+                ' A bill as exported (and the portal's answer built on it) holds its number under DocDtls.
+                Dim docDtls As System.Text.Json.JsonElement
+                If billNo = "" AndAlso billObj.ValueKind = System.Text.Json.JsonValueKind.Object AndAlso billObj.TryGetProperty("DocDtls", docDtls) Then billNo = GetJsonString(docDtls, "No")
                 Dim irn As String = GetJsonString(billObj, "Irn", "IRN", "InvoiceReferenceNumber")
                 Dim ackNo As String = GetJsonString(billObj, "AckNo", "AckNo", "AcknowledgementNumber")
                 Dim ackDate As String = GetJsonString(billObj, "AckDt", "AckDate", "AcknowledgementDate")

@@ -134,17 +134,18 @@ Public Class MastersIndiaApiService
                 client.DefaultRequestHeaders.Add("Authorization", "Bearer " & accessToken)
                 client.DefaultRequestHeaders.Add("Gstin", settings.Gstin)
 
-                Dim genPayload = "{}"
+                Dim genPayload = BuildEInvoiceRequest(salesRow, salesId)
                 Dim genReq As New StringContent(genPayload, Encoding.UTF8, "application/json")
 
                 Dim genResp = Await client.PostAsync("/e-invoice/v1.03/generate", genReq)
                 Dim genRespStr = Await genResp.Content.ReadAsStringAsync()
 
                 If genResp.IsSuccessStatusCode Then
-                    ' The stored IRN comes from the sales id alone, so salesId 42 always stores
-                    ' "IRN42".
-                    Dim generatedIrn = "IRN" & salesId.ToString()
-                    DBHelper.ExecuteEinvoice("UPDATE_EINVOICE_STATUS", New With {.SalesId = salesId, .Status = "GENERATED", .Irn = generatedIrn})
+                    ' The IRN, acknowledgement and signed QR code are stored as the API gave them.
+                    Dim data = JsonDocument.Parse(genRespStr).RootElement.GetProperty("Data")
+                    Dim generatedIrn = data.GetProperty("Irn").GetString()
+                    DBHelper.ExecuteEinvoice("UPDATE_EINVOICE_STATUS", New With {.SalesId = salesId, .Status = "GENERATED", .Irn = generatedIrn,
+                        .AckNo = data.GetProperty("AckNo").ToString(), .AckDate = data.GetProperty("AckDt").ToString(), .QrCode = data.GetProperty("SignedQRCode").ToString()})
                     Return (True, "E-Invoice Generated Successfully! IRN: " & generatedIrn, generatedIrn)
                 Else
                     DBHelper.ExecuteEinvoice("UPDATE_EINVOICE_STATUS", New With {.SalesId = salesId, .Status = "FAILED"})
@@ -205,17 +206,17 @@ Public Class MastersIndiaApiService
                 client.DefaultRequestHeaders.Add("Authorization", "Bearer " & accessToken)
                 client.DefaultRequestHeaders.Add("Gstin", settings.Gstin)
 
-                Dim genPayload = "{}"
+                Dim genPayload = BuildEWaybillRequest(ewbRow, issueId)
                 Dim genReq As New StringContent(genPayload, Encoding.UTF8, "application/json")
 
                 Dim genResp = Await client.PostAsync("/ewaybill/v1.03/generate", genReq)
                 Dim genRespStr = Await genResp.Content.ReadAsStringAsync()
 
-                ' The stored number comes from the issue id alone, so issueId 7 always stores
-                ' "EWB7".
+                ' The e-way bill number and date are stored as the API gave them.
                 If genResp.IsSuccessStatusCode Then
-                    Dim remoteEwbNo = "EWB" & issueId.ToString()
-                    DBHelper.ExecuteEinvoice("UPDATE_EWAYBILL_STATUS", New With {.IssueId = issueId, .Status = "GENERATED", .EwbNo = remoteEwbNo})
+                    Dim data = JsonDocument.Parse(genRespStr).RootElement.GetProperty("data")
+                    Dim remoteEwbNo = data.GetProperty("ewayBillNo").ToString()
+                    DBHelper.ExecuteEinvoice("UPDATE_EWAYBILL_STATUS", New With {.IssueId = issueId, .Status = "GENERATED", .EwbNo = remoteEwbNo, .EwbDate = data.GetProperty("ewayBillDate").ToString()})
                     Return (True, "E-Waybill Generated Successfully! EWB No: " & remoteEwbNo, remoteEwbNo)
                 Else
                     DBHelper.ExecuteEinvoice("UPDATE_EWAYBILL_STATUS", New With {.IssueId = issueId, .Status = "FAILED"})
@@ -226,6 +227,80 @@ Public Class MastersIndiaApiService
         Catch ex As Exception
             Return (False, "Error generating E-Waybill: " & ex.Message, "")
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The e-invoice (schema 1.03) of a sales bill: its header (GET_SALES_FOR_EINVOICE), its lines
+    ''' (GET_DOC_DETAILS) and the seller branch (GET_SELLER_BRANCH). Dates go as dd/MM/yyyy, the
+    ''' seller's state code as its GSTIN's first two digits.
+    ''' </summary>
+    Private Shared Function BuildEInvoiceRequest(bill As DataRow, salesId As Long) As String
+        Dim seller = DBHelper.ExecuteEinvoice("GET_SELLER_BRANCH", Nothing).Rows(0)
+        Dim sellerGstin = seller("GSTIN").ToString()
+        Dim lines = DocLines("E-INVOICE", salesId, bill("TaxableValue"), bill("CGSTAmount"), bill("SGSTAmount"), bill("IGSTAmount"))
+        Return JsonSerializer.Serialize(New With {
+            .Version = "1.03",
+            .TranDtls = New With {.TaxSch = "GST", .SupTyp = "B2B", .RegRev = "N", .IgstOnIntra = "N"},
+            .DocDtls = New With {.Typ = "INV", .No = bill("BillInvoiceNo").ToString(), .Dt = PortalDate(bill("TrDate"))},
+            .SellerDtls = New With {.Gstin = sellerGstin, .LglName = seller("BranchName").ToString(), .Addr1 = seller("Address1").ToString(),
+                                    .Loc = seller("District").ToString(), .Pin = CInt(Val(seller("Pin"))), .Stcd = Left(sellerGstin, 2)},
+            .BuyerDtls = New With {.Gstin = bill("GstNo").ToString(), .LglName = bill("PartyName").ToString(), .Pos = bill("PartyStateCode").ToString(),
+                                   .Addr1 = If(bill("PartyAddress1").ToString() <> "", bill("PartyAddress1").ToString(), bill("BillingAddress").ToString()),
+                                   .Loc = bill("PartyPlace").ToString(), .Pin = CInt(Val(bill("PartyPin"))), .Stcd = bill("PartyStateCode").ToString()},
+            .ItemList = lines.Select(Function(l, i) New With {
+                .SlNo = (i + 1).ToString(), .PrdDesc = l.Desc, .IsServc = "N", .HsnCd = "7113", .Qty = l.Qty, .Unit = "GMS",
+                .UnitPrice = If(l.Qty = 0, l.Amount, Math.Round(l.Amount / l.Qty, 3)), .TotAmt = l.Amount, .AssAmt = l.Amount, .GstRt = l.GstRt,
+                .IgstAmt = l.Igst, .CgstAmt = l.Cgst, .SgstAmt = l.Sgst, .TotItemVal = l.Amount + l.Cgst + l.Sgst + l.Igst}).ToList(),
+            .ValDtls = New With {.AssVal = bill("TaxableValue"), .CgstVal = bill("CGSTAmount"), .SgstVal = bill("SGSTAmount"), .IgstVal = bill("IGSTAmount"),
+                                 .RndOffAmt = bill("RoundOff"), .TotInvVal = bill("NetAmount")}})
+    End Function
+
+    ''' <summary>
+    ''' The e-way bill of an issue voucher (GET_ISSUE_FOR_EWAYBILL): a sale goes as an invoice
+    ''' (supply), any other purpose as a delivery challan ("others", the purpose as its description).
+    ''' </summary>
+    Private Shared Function BuildEWaybillRequest(voucher As DataRow, issueId As Long) As String
+        Dim seller = DBHelper.ExecuteEinvoice("GET_SELLER_BRANCH", Nothing).Rows(0)
+        Dim sellerGstin = seller("GSTIN").ToString()
+        Dim isSale = voucher("TransType").ToString() = "SALES"
+        Dim lines = DocLines("E-WAYBILL", issueId, voucher("TaxableValue"), voucher("TotCgst"), voucher("TotSgst"), voucher("TotIgst"))
+        Dim transMode = Array.IndexOf({"ROAD", "RAIL", "AIR", "SHIP"}, voucher("TransportMode").ToString().Trim().ToUpper()) + 1
+        Return JsonSerializer.Serialize(New With {
+            .supplyType = "O", .subSupplyType = If(isSale, 1, 8), .subSupplyDesc = If(isSale, "", voucher("Purpose").ToString()),
+            .docType = If(isSale, "INV", "CHL"), .docNo = voucher("BillInvoiceNo").ToString(), .docDate = PortalDate(voucher("TrDate")),
+            .fromGstin = sellerGstin, .fromTrdName = seller("BranchName").ToString(), .fromAddr1 = seller("Address1").ToString(),
+            .fromPlace = seller("District").ToString(), .fromPincode = CInt(Val(seller("Pin"))), .fromStateCode = CInt(Val(Left(sellerGstin, 2))),
+            .toGstin = If(voucher("GstNo").ToString() <> "", voucher("GstNo").ToString(), "URP"), .toTrdName = voucher("PartyName").ToString(),
+            .toAddr1 = If(voucher("PartyAddress1").ToString() <> "", voucher("PartyAddress1").ToString(), voucher("BillingAddress").ToString()),
+            .toPlace = voucher("PartyPlace").ToString(), .toPincode = CInt(Val(voucher("PartyPin"))), .toStateCode = CInt(Val(voucher("PartyStateCode"))),
+            .transactionType = 1, .transMode = If(transMode > 0, transMode.ToString(), ""), .transDistance = CInt(Val(voucher("Distance"))),
+            .transporterId = voucher("TransporterID").ToString(), .transporterName = voucher("TransporterName").ToString(),
+            .vehicleNo = voucher("VehicleNumber").ToString(), .vehicleType = If(voucher("VehicleType").ToString().ToUpper() = "ODC", "O", "R"),
+            .itemList = lines.Select(Function(l) New With {
+                .productName = l.Desc, .hsnCode = "7113", .quantity = l.Qty, .qtyUnit = "GMS", .taxableAmount = l.Amount,
+                .cgstRate = If(l.Cgst = 0, 0D, l.GstRt / 2), .sgstRate = If(l.Sgst = 0, 0D, l.GstRt / 2), .igstRate = If(l.Igst = 0, 0D, l.GstRt)}).ToList(),
+            .totalValue = voucher("TaxableValue"), .cgstValue = voucher("TotCgst"), .sgstValue = voucher("TotSgst"), .igstValue = voucher("TotIgst"),
+            .totInvValue = voucher("TotalValue")})
+    End Function
+
+    ''' <summary>
+    ''' The document's lines (GET_DOC_DETAILS; HSN 7113, in grams). The lines carry no tax of their
+    ''' own, so the document's taxes are shared out by line value at the document's rate.
+    ''' </summary>
+    Private Shared Function DocLines(docType As String, id As Long, taxable As Decimal, cgst As Decimal, sgst As Decimal, igst As Decimal) As List(Of (Desc As String, Qty As Decimal, Amount As Decimal, GstRt As Decimal, Cgst As Decimal, Sgst As Decimal, Igst As Decimal))
+        Dim rate = If(taxable = 0, 0D, Math.Round((cgst + sgst + igst) * 100D / taxable, 2))
+        Dim lines As New List(Of (Desc As String, Qty As Decimal, Amount As Decimal, GstRt As Decimal, Cgst As Decimal, Sgst As Decimal, Igst As Decimal))
+        For Each d As DataRow In DBHelper.ExecuteEinvoice("GET_DOC_DETAILS", New With {.DocType = docType, .Id = id}).Rows
+            Dim amount = Convert.ToDecimal(d(If(docType = "E-INVOICE", "RowAmount", "TotalValue")))
+            Dim share = If(taxable = 0, 0D, amount / taxable)
+            lines.Add((If(d("ItemName").ToString() <> "", d("ItemName").ToString(), "GOLD JEWELLERY"), Convert.ToDecimal(d("Ntwt")), amount, rate,
+                       Math.Round(cgst * share, 2), Math.Round(sgst * share, 2), Math.Round(igst * share, 2)))
+        Next
+        Return lines
+    End Function
+
+    Private Shared Function PortalDate(isoDate As Object) As String
+        Return Date.ParseExact(isoDate.ToString(), "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture).ToString("dd/MM/yyyy", Globalization.CultureInfo.InvariantCulture)
     End Function
 
 End Class
