@@ -1,5 +1,5 @@
 ''' <summary>
-''' Code-behind for ManualEInvoiceView. The XAML declares an empty user control.
+''' Code-behind for ManualEInvoiceView; the XAML binds ManualEInvoiceViewModel.
 ''' </summary>
 Public Class ManualEInvoiceView
 End Class
