@@ -1216,7 +1216,7 @@ Partial Public Class AccountLedgerViewModel
 		' Any network, HTTP or JSON error ends the lookup silently and leaves the address fields
 		' as they were.
 		Try
-			Dim apiUrl = "https://api.postalpincode.in/pincode/" & pincode
+			Dim apiUrl = AppUtils.PincodeApiUrl & pincode
 			Using client As New HttpClient()
 				Dim responseJson = Await client.GetStringAsync(apiUrl)
 				If String.IsNullOrEmpty(responseJson) Then Return

@@ -1056,7 +1056,7 @@ Partial Public Class AgentsViewModel
             Return
         End If
 
-        Dim url As String = "https://api.postalpincode.in/pincode/" & pincode
+        Dim url As String = AppUtils.PincodeApiUrl & pincode
         Try
             ' A new HttpClient is created for every lookup, with a 5-second timeout. Network,
             ' timeout and parse failures, and a missing key (GetProperty throws when a

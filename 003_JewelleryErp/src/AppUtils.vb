@@ -2,6 +2,11 @@ Imports Microsoft.Win32
 
 Public Module AppUtils
 
+    ''' <summary>
+    ''' The PIN-code lookup service the address screens call (PincodeApiUrl &amp; the six-digit PIN):
+    ''' Registry General\PincodeApiUrl, read once; the public service when it is not set.
+    ''' </summary>
+    Public ReadOnly PincodeApiUrl As String = RegistryHelper.ReadValue("General", "PincodeApiUrl", "https://api.postalpincode.in/pincode/")
 
     ''' <summary>
     ''' Nothing and DBNull both give an empty string; any other value is trimmed and upper-cased

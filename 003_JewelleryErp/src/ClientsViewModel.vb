@@ -797,7 +797,7 @@ Partial Public Class ClientsViewModel
         If String.IsNullOrWhiteSpace(pincode) OrElse pincode.Length <> 6 OrElse Not IsNumeric(pincode) Then Return
 
         Try
-            Dim url = "https://api.postalpincode.in/pincode/" & pincode
+            Dim url = AppUtils.PincodeApiUrl & pincode
             ' The lookup is abandoned after 5 seconds. Network, parse and missing-property errors
             ' are all swallowed, and the form keeps its current values.
             Using client As New System.Net.Http.HttpClient()

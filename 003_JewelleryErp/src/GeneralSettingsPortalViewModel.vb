@@ -69,6 +69,17 @@ Public Class GeneralSettingsPortalViewModel
         End Get
     End Property
 
+    ' The window's own sections (font, theme, users list, payment devices) bind this one.
+    Private _generalSettingsVM As GeneralSettingsViewModel
+    Public ReadOnly Property GeneralSettingsVM As GeneralSettingsViewModel
+        Get
+            If _generalSettingsVM Is Nothing Then
+                _generalSettingsVM = New GeneralSettingsViewModel()
+            End If
+            Return _generalSettingsVM
+        End Get
+    End Property
+
     Private _iconViewerVM As IconViewerViewModel
     Public ReadOnly Property IconViewerVM As IconViewerViewModel
         Get

@@ -420,6 +420,31 @@ Partial Public Class GeneralSettingsViewModel
         End Set
     End Property
 
+    ' This PC's branch and terminal number (Registry General\Branch, Tno), which the billing screens read.
+    Private _branch As String = RegistryHelper.GetBranch()
+    Public Property Branch As String
+        Get
+            Return _branch
+        End Get
+        Set(value As String)
+            If SetProperty(_branch, value, "Branch") Then SaveBranchAndTerminal()
+        End Set
+    End Property
+
+    Private _terminalNo As String = RegistryHelper.GetTerminalNo()
+    Public Property TerminalNo As String
+        Get
+            Return _terminalNo
+        End Get
+        Set(value As String)
+            If SetProperty(_terminalNo, value, "TerminalNo") Then SaveBranchAndTerminal()
+        End Set
+    End Property
+
+    Private Sub SaveBranchAndTerminal()
+        RegistryHelper.SaveGeneralSettings(_branch, _terminalNo, _fontSize.ToString(), _themeColor)
+    End Sub
+
     Public ReadOnly Property SetThemeColorCommand As ICommand
         Get
             If _setThemeColorCommand Is Nothing Then

@@ -3495,7 +3495,7 @@ Public Class OldPurchaseEntryViewModel
         If String.IsNullOrWhiteSpace(pincode) OrElse pincode.Length <> 6 OrElse Not IsNumeric(pincode) Then Return
 
         Try
-            Dim url As String = "https://api.postalpincode.in/pincode/" & pincode
+            Dim url As String = AppUtils.PincodeApiUrl & pincode
 
             Using client As New HttpClient()
                 Dim response = Await client.GetStringAsync(url)

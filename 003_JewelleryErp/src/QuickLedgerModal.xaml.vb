@@ -148,7 +148,7 @@ Public Partial Class QuickLedgerModal
 
     Private Async Function FetchPincodeDetails(pincode As String, Optional preservePost As String = "") As Task
         Try
-            Dim url As String = "https://api.postalpincode.in/pincode/" & pincode
+            Dim url As String = AppUtils.PincodeApiUrl & pincode
 
             ' A new client per lookup, disposed when the response has been handled.
             Using client As New HttpClient()

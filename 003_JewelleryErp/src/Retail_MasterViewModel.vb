@@ -2850,7 +2850,7 @@ Public Class Retail_MasterViewModel
     Private Async Function FetchCustomerPincodeDetails(pincode As String) As Task
         If Not String.IsNullOrWhiteSpace(pincode) AndAlso pincode.Length = 6 AndAlso IsNumeric(pincode) Then
             Try
-                Dim url As String = "https://api.postalpincode.in/pincode/" & pincode
+                Dim url As String = AppUtils.PincodeApiUrl & pincode
                 Using client As New HttpClient()
                     Dim response As String = Await client.GetStringAsync(url)
                     If String.IsNullOrEmpty(response) Then Return

@@ -198,6 +198,33 @@ Partial Public Class ScaleSettingsViewModel
     Public Property SaveCommand As RelayCommand
 
     ''' <summary>
+    ''' Created on the UI thread (the settings page), whose dispatcher the event handlers use. The
+    ''' port list holds the ports this PC reports; the port box also takes a typed name. The saved
+    ''' settings are loaded last, and the page starts Offline.
+    ''' </summary>
+    Public Sub New()
+        _dispatcher = System.Windows.Threading.Dispatcher.CurrentDispatcher
+        _scaleService = New WeighingScaleService()
+
+        ComPorts = New ObservableCollection(Of String)(SerialPort.GetPortNames())
+        BaudRates = New ObservableCollection(Of Integer) From {1200, 2400, 4800, 9600, 19200, 38400, 57600, 115200}
+        DataBitsList = New ObservableCollection(Of Integer) From {5, 6, 7, 8}
+        Parities = New ObservableCollection(Of Parity) From {Parity.None, Parity.Odd, Parity.Even, Parity.Mark, Parity.Space}
+        StopBitsList = New ObservableCollection(Of StopBits) From {StopBits.One, StopBits.OnePointFive, StopBits.Two}
+
+        ToggleTestCommand = New RelayCommand(AddressOf ToggleTest)
+        SaveCommand = New RelayCommand(AddressOf SaveSettings)
+
+        LoadSavedSettings()
+
+        StatusText = "Disconnected"
+        LiveWeight = "0.000"
+        StabilityText = "Offline"
+        ConnectionLightColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromRgb(161, 159, 159))
+        StabilityTextColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromRgb(161, 159, 159))
+    End Sub
+
+    ''' <summary>
     ''' The values are assigned through the properties, so each setter also calls StopTesting. That
     ''' call does nothing unless a test is running.
     ''' </summary>
