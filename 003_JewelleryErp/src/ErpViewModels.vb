@@ -34,7 +34,7 @@ Partial Public Class IssueEntryViewModel
                                     MessageBoxHelper.MsgBox("Issue Voucher saved successfully!", MsgBoxStyle.Information, "Success")
 
                                     ' Redirect to Report
-                                    IssueReportViewModel.GenerateAndPrintIssueInvoice(newSavedId)
+                                    IssueReportViewModel.GenerateAndPrintIssueInvoice(newSavedId, If(SelectedPurpose.TransactionNature = "SALE", "SALES", "ISSUE"))
 
                                     ' When a return action is set, the form is not cleared;
                                     ' Return leaves the lambda and Finally still runs.

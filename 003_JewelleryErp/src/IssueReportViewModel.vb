@@ -363,15 +363,16 @@ Public Class IssueReportViewModel
     End Sub
 
     ''' <summary>
-    ''' This method is Shared, so it can print a voucher without a report instance.
+    ''' This method is Shared, so it can print a voucher without a report instance. transType
+    ''' "SALES" prints the sale salesId (sales live in their own table, apart from the vouchers).
     ''' </summary>
-    Public Shared Sub GenerateAndPrintIssueInvoice(salesId As Long)
+    Public Shared Sub GenerateAndPrintIssueInvoice(salesId As Long, Optional transType As String = "ISSUE")
         Try
             Dim hdr As New SalesHeaderData()
             Dim items As New List(Of SalesRowData)()
             Dim isSalesVoucher As Boolean = False
 
-            Dim p = New With {.SalesId = salesId}
+            Dim p = New With {.SalesId = salesId, .TransType = transType}
             Dim ds = DBHelper.ExecutePurchaseReportsDataSet("ISSUE_PRINT", p)
 
             ' With no header row, no file is written.

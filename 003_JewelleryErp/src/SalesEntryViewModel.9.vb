@@ -262,7 +262,7 @@ Partial Public Class SalesEntryViewModel
                 MessageBoxHelper.MsgBox("Sales Invoice saved successfully!", MsgBoxStyle.Information, "Success")
                 ' The saved id is printed through the issue invoice routine for both sales and
                 ' issue saves.
-                IssueReportViewModel.GenerateAndPrintIssueInvoice(saveResult)
+                IssueReportViewModel.GenerateAndPrintIssueInvoice(saveResult, If(isRetail, "SALES", "ISSUE"))
                 ' When opened from the report, control goes back to it. Otherwise the form is
                 ' cleared for a new entry.
                 If ReturnToReportAction IsNot Nothing Then

@@ -155,6 +155,39 @@ Public Class IssueTests
     End Sub
 
     <Fact>
+    Public Sub ChallanFromTheSalesScreen_IsAnIssue_SaleFromTheIssueScreen_IsASale()
+        ' The Sales screen's save (SaveEntry hands the payload and the scanned row to ViewModelSales)
+        ' with a purpose that is not a sale: the receipt pulls the challan and the issue report lists it.
+        DataCache.Clear()
+        Dim entry = Partly(Of SalesEntryViewModel)()
+        SetField(entry, "_billCategory", "GOLD ORNAMENTS")
+        entry.SelectedIssueType = entry.IssueTypesList.First(Function(t) t.IssueTypeName = "OUTWARD")
+        entry.SelectedPurpose = entry.PurposesList.Single(Function(p) p.PurposeName = "FOR APPROVAL")
+        entry.SelectedSupplier = entry.SuppliersList.Single(Function(s) s.AcCode = "S001")
+        Dim row As New SalesRowViewModel(entry) With {.SlNo = 1}
+        entry.IssueRows.Add(row)
+        row.Barcode = "G1001"
+        Using conn As New MySqlConnection(DataCache.ConnectionString)
+            conn.Open()
+            Dim save As New ViewModelSales(conn) With {.Header = entry.SalesPayload({row}.ToList(), False)}
+            save.SalesItemsList.Add(New SalesItems(save) With {.Barcode = row.Barcode, .Unit = row.Unit, .Grwt = row.Grwt,
+                .Stwt = row.Stwt, .Ntwt = row.Ntwt, .MetalName = row.Metal, .ItemName = row.ItemName, .TableName = "ISSUE_ITEMS"})
+            Assert.True(save.Save(save.SalesItemsList, entry.IssueId, "MANUAL"))
+        End Using
+        Dim receipt As New ReceiptEntryViewModel()
+        receipt.SelectedSupplier = receipt.SuppliersList.Single(Function(s) s.AcCode = "S001")
+        Dim challan = receipt.PendingIssueVouchers.Single()
+        Assert.Equal(10D, challan.TotalGrossWt)
+        Assert.Equal({challan.DocumentNo}, Column(New IssueReportViewModel().SalesList, "BillInvoiceNo"))
+
+        ' The Issue screen's save with a purpose of nature SALE: a sales invoice, in the sales report.
+        Dim sale = SaveIssue(IssueWithRow("FOR SALE", "D1001", "DIAMOND JEWELLERY"))
+        Assert.True(sale.ok, sale.sData)
+        Assert.Equal({sale.sData}, Column(New SalesReportViewModel().SalesList, "BillInvoiceNo"))
+        Assert.Equal({challan.DocumentNo}, Column(New IssueReportViewModel().SalesList, "BillInvoiceNo"))
+    End Sub
+
+    <Fact>
     Public Sub Transfer_SavedThenCancelled_RegistersBackWhereTheyWere()
         Opening(1, 100D)
         Dim before = Balances()

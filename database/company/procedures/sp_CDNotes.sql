@@ -1,7 +1,6 @@
 -- sp_CDNotes (company database): credit / debit notes against an original invoice.
 --   SEARCH_INVOICES     NoteCategory SALES_* searches the sales invoices (sales.sql's tbl_Sales,
---                       InvoiceType Sales) and the sales made from the Issue screen
---                       (tbl_Issue_Header TransType SALES, InvoiceType IssueSales); PURCHASE_*
+--                       InvoiceType Sales: those of the Sales and of the Issue screen); PURCHASE_*
 --                       the supplier purchase bills (purchase.sql's tbl_Purchase_Master,
 --                       InvoiceType Purchase). AdjustedAmount is what notes of the same category
 --                       already took from the invoice.
@@ -44,12 +43,6 @@ BEGIN
                 LEFT JOIN tbl_Acc_Ledgers l ON l.AcCode = s.CustomerId
                 WHERE v_cat LIKE 'SALES%' AND s.BillDate BETWEEN v_from AND v_to
                 UNION ALL
-                SELECT h.IssueId, h.BillInvoiceNo, h.BillDate, IFNULL(l.AcName, h.PartyId), h.PartyId, 'IssueSales',
-                       h.NetAmount
-                FROM tbl_Issue_Header h
-                LEFT JOIN tbl_Acc_Ledgers l ON l.AcCode = h.PartyId
-                WHERE v_cat LIKE 'SALES%' AND h.TransType = 'SALES' AND h.BillDate BETWEEN v_from AND v_to
-                UNION ALL
                 SELECT m.PurchaseId, m.BillInvoiceNo, m.BillDate, IFNULL(l.AcName, m.SupplierId), m.SupplierId, 'Purchase',
                        m.NetAmount
                 FROM tbl_Purchase_Master m
@@ -91,17 +84,6 @@ BEGIN
                 FROM tbl_Sales_Items d
                 JOIN tbl_Sales s ON s.SalesId = d.SalesId
                 WHERE v_type = 'Sales' AND d.SalesId = v_id
-                UNION ALL
-                SELECT d.SlNo, d.ItemName, d.Category, d.Metal, d.Purity, d.Unit, d.Grwt, d.Stwt, d.Dct, d.Adwt, d.Ntwt,
-                       d.Rate, d.Mchg, d.Schg, d.Dchg, d.TotalValue, d.CGSTAmount, d.SGSTAmount, d.IGSTAmount,
-                       d.CGSTAmount + d.SGSTAmount + d.IGSTAmount,
-                       IF(d.CGSTPer + d.SGSTPer + d.IGSTPer > 0, d.CGSTPer + d.SGSTPer + d.IGSTPer,
-                          IFNULL((SELECT h.GSTPercent FROM tbl_Categories c2 JOIN tbl_Hsn h ON h.HSNID = c2.HSNID
-                                  WHERE c2.CategoryName = d.Category), 3)),
-                       IF(ih.TotIgst > 0, 1, 0)
-                FROM tbl_Issue_Details d
-                JOIN tbl_Issue_Header ih ON ih.IssueId = d.IssueId
-                WHERE v_type = 'IssueSales' AND d.IssueId = v_id
                 UNION ALL
                 SELECT d.SlNo, d.Description, m.BillCategory, '', d.Purity, d.Unit, d.Grwt, d.Stwt, d.Dwt, d.Adwt, d.Ntwt,
                        d.Rate, d.Mchg, d.Schg, d.Dchg, d.RowAmount, d.CGSTAmount, d.SGSTAmount, d.IGSTAmount,
@@ -153,9 +135,7 @@ BEGIN
                 SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'Please enter at least one item with a valid return amount.';
             END IF;
 
-            SET v_type = IF(v_cat LIKE 'PURCHASE%', 'Purchase',
-                            IF(EXISTS (SELECT 1 FROM tbl_Issue_Header WHERE BillInvoiceNo = v_inv AND TransType = 'SALES'),
-                               'IssueSales', 'Sales'));
+            SET v_type = IF(v_cat LIKE 'PURCHASE%', 'Purchase', 'Sales');
 
             START TRANSACTION;
 

@@ -1,9 +1,9 @@
 -- sp_Einvoice (company database): the auto and manual e-invoice / e-way bill screens and the GST API
 -- account (MastersIndiaApiService).
 -- E-invoices are the sales bills of sales.sql's tbl_Sales whose buyer has a GSTIN (B2B: the bill's
--- BillingGSTIN, else the customer ledger's); e-way bills are the vouchers of issue.sql's
--- tbl_Issue_Header (delivery challans and the sales made from the Issue screen; a CREATE BUNDLE
--- voucher moves no goods and is left out). Each row keeps its own state: EDocStatus (PENDING,
+-- BillingGSTIN, else the customer ledger's: the sales of the Sales and of the Issue screen); e-way
+-- bills are the vouchers of issue.sql's tbl_Issue_Header (the delivery challans of both screens; a
+-- CREATE BUNDLE voucher moves no goods and is left out). Each row keeps its own state: EDocStatus (PENDING,
 -- GENERATED, FAILED, CANCELLED), Irn, AckNo, AckDate, EwayBillNo, EwayBillDate, QrCode.
 -- A bill is pending while its status is not GENERATED / CANCELLED and it has no IRN. Bills are
 -- e-invoiced in order: bill date, then the number at the end of the bill number, then SalesId (as

@@ -1,20 +1,24 @@
 -- sp_Issue (company database): saves an issue voucher from the Issue screen. SAVE_ISSUE saves a
--- delivery challan (TransType ISSUE), SAVE_SALES a sale of a purpose of nature SALE (TransType
--- SALES); both take the header, Details[] and Services[] as IssueVoucherDataAccess sends them.
+-- delivery challan (TransType ISSUE) from the header, Details[] and Services[] as
+-- IssueVoucherDataAccess sends them; sp_Sales hands its SAVE_ISSUE (a consignment issue of the
+-- Sales screen, same payload) on here, so every challan lives in the issue tables. SAVE_SALES (a
+-- purpose of nature SALE) is a sale: it is handed on to sp_Sales, which keeps every sale in
+-- tbl_Sales and answers for it (SalesId, BillInvoiceNo, DocumentNo, Status, Message).
 -- IssueId (or SalesId) > 0 replaces that voucher, keeping its number; otherwise the voucher takes
--- the next number of sp_GetNextSequenceNumber, as the screen previewed it: document type ISSUE /
--- SALES, SalesPrefix, the branch code when the category allows a branch prefix, FinYear (a
--- "CREATE BUNDLE" voucher: prefix BND, branch code MMC, as the screen previews it).
--- Every line goes out of its category's register (tbl_Stock_Movements, DocType ISSUE or
--- ISSUE_SALE) and a barcoded line's tag (tbl_Barcode_Stock) becomes ISSUED or SOLD; a bundle only
--- groups tags and moves no stock. Answers IssueId, SalesId (the same id), BillInvoiceNo and
--- DocumentNo.
+-- the next number of sp_GetNextSequenceNumber, as the screen previewed it: document type ISSUE,
+-- SalesPrefix, the branch code when the category allows a branch prefix (GEN without one, as
+-- SequenceManager previews it), FinYear (a "CREATE BUNDLE" voucher: prefix BND, branch code MMC,
+-- as the screen previews it).
+-- Every line goes out of its category's register (tbl_Stock_Movements, DocType ISSUE) and a
+-- barcoded line's tag (tbl_Barcode_Stock) becomes ISSUED; a bundle only groups tags and moves no
+-- stock. A line's category is the voucher's, unless the line names its own (the Sales screen's
+-- summary rows do). Answers IssueId, SalesId (the same id), BillInvoiceNo, DocumentNo, TransType,
+-- Status and Message.
 DROP PROCEDURE IF EXISTS sp_Issue;
 DELIMITER $$
 CREATE PROCEDURE sp_Issue(IN p_data LONGTEXT)
-BEGIN
+proc: BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
-    DECLARE v_type VARCHAR(10);
     DECLARE v_id BIGINT DEFAULT 0;
     DECLARE v_no VARCHAR(50) DEFAULT '';
     DECLARE v_branch INT DEFAULT IFNULL(JSON_VALUE(p_data, '$.BranchId'), 1);
@@ -26,7 +30,6 @@ BEGIN
     DECLARE v_fy VARCHAR(10) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.FinYear'), ''));
     DECLARE v_bcode VARCHAR(20) DEFAULT '';
     DECLARE v_moves TINYINT;
-    DECLARE v_mtype VARCHAR(20);
 
     DECLARE EXIT HANDLER FOR SQLEXCEPTION
     BEGIN
@@ -37,6 +40,10 @@ BEGIN
     IF v_op NOT IN ('SAVE_ISSUE', 'SAVE_SALES') THEN
         SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'sp_Issue: unknown OpMode';
     END IF;
+    IF v_op = 'SAVE_SALES' THEN
+        CALL sp_Sales(p_data);
+        LEAVE proc;
+    END IF;
     IF v_party = '' THEN
         SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'Issue To (Party) is required.';
     END IF;
@@ -44,9 +51,7 @@ BEGIN
         SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'At least one active item row with unit or weight is required.';
     END IF;
 
-    SET v_type = IF(v_op = 'SAVE_SALES', 'SALES', 'ISSUE');
     SET v_moves = IF(v_purpose = 'CREATE BUNDLE', 0, 1);
-    SET v_mtype = IF(v_type = 'SALES', 'ISSUE_SALE', 'ISSUE');
     SET v_id = IFNULL(NULLIF(JSON_VALUE(p_data, '$.IssueId'), '0'), IFNULL(JSON_VALUE(p_data, '$.SalesId'), 0));
     IF v_id > 0 AND NOT EXISTS (SELECT 1 FROM tbl_Issue_Header WHERE IssueId = v_id) THEN
         SET v_id = 0;
@@ -60,8 +65,8 @@ BEGIN
         UPDATE tbl_Barcode_Stock b
         JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_id
         SET b.Status = 'IN_STOCK', b.StatusRef = ''
-        WHERE d.Barcode <> '' AND b.Status IN ('ISSUED', 'SOLD') AND b.StatusRef = v_no;
-        DELETE FROM tbl_Stock_Movements WHERE DocType IN ('ISSUE', 'ISSUE_SALE') AND DocId = v_id;
+        WHERE d.Barcode <> '' AND b.Status = 'ISSUED' AND b.StatusRef = v_no;
+        DELETE FROM tbl_Stock_Movements WHERE DocType = 'ISSUE' AND DocId = v_id;
         DELETE FROM tbl_Issue_Details WHERE IssueId = v_id;
         DELETE FROM tbl_Issue_Services WHERE IssueId = v_id;
     ELSE
@@ -71,24 +76,26 @@ BEGIN
         LEFT JOIN tbl_Categories c ON c.CategoryName = v_cat
         LEFT JOIN tbl_Branches b ON b.BranchId = v_branch;
         IF v_prefix = '' THEN
-            SET v_prefix = IF(v_type = 'SALES', 'NGS', 'DLNG');
+            SET v_prefix = 'DLNG';
         END IF;
+        -- SequenceManager previews a blank branch code as GEN.
+        SET v_bcode = IF(v_bcode = '', 'GEN', v_bcode);
         IF v_purpose = 'CREATE BUNDLE' THEN
             SET v_prefix = 'BND';
             SET v_bcode = 'MMC';
         END IF;
-        CALL sp_GetNextSequenceNumber(v_type, v_bcode, v_fy, v_prefix, v_no);
+        CALL sp_GetNextSequenceNumber('ISSUE', v_bcode, v_fy, v_prefix, v_no);
         WHILE EXISTS (SELECT 1 FROM tbl_Issue_Header WHERE BillInvoiceNo = v_no) DO
-            CALL sp_GetNextSequenceNumber(v_type, v_bcode, v_fy, v_prefix, v_no);
+            CALL sp_GetNextSequenceNumber('ISSUE', v_bcode, v_fy, v_prefix, v_no);
         END WHILE;
 
         INSERT INTO tbl_Issue_Header (TransType, BranchId, BillInvoiceNo, SalesPrefix, FinYear, BillDate)
-        VALUES (v_type, v_branch, v_no, v_prefix, v_fy, v_date);
+        VALUES ('ISSUE', v_branch, v_no, v_prefix, v_fy, v_date);
         SET v_id = LAST_INSERT_ID();
     END IF;
 
     UPDATE tbl_Issue_Header SET
-        TransType = v_type,
+        TransType = 'ISSUE',
         BranchId = v_branch,
         BillDate = v_date,
         BillCategory = v_cat,
@@ -128,7 +135,8 @@ BEGIN
         (IssueId, SlNo, Category, Barcode, Huid, Metal, ItemName, Make, Unit, Grwt, Stwt, Dno, Dct, Adwt, Ntwt,
          Purity, PurityPct, PureWt, Rate, Tagwt, PurCost, TotalValue, Schg, Dchg, Mchg, OthChg,
          CGSTPer, SGSTPer, IGSTPer, CGSTAmount, SGSTAmount, IGSTAmount)
-    SELECT v_id, IFNULL(j.SlNo, 0), v_cat, UPPER(TRIM(IFNULL(j.Barcode, ''))), IFNULL(j.Huid, ''), IFNULL(j.Metal, ''),
+    SELECT v_id, IFNULL(j.SlNo, 0), IFNULL(NULLIF(UPPER(TRIM(j.Category)), ''), v_cat),
+           UPPER(TRIM(IFNULL(j.Barcode, ''))), IFNULL(j.Huid, ''), IFNULL(j.Metal, ''),
            IFNULL(j.ItemName, ''), IFNULL(j.Make, ''), IFNULL(j.Unit, 0), IFNULL(j.GrossWt, 0), IFNULL(j.StoneWt, 0),
            IFNULL(j.Dno, 0), IFNULL(j.Dct, 0), IFNULL(j.AddWt, 0), IFNULL(j.NetWt, 0), IFNULL(j.Purity, ''),
            IFNULL(j.PurityPct, 0), IFNULL(j.PureWt, 0), IFNULL(j.Rate, 0), IFNULL(j.TagWt, 0), IFNULL(j.PurCost, 0),
@@ -137,6 +145,7 @@ BEGIN
            IFNULL(j.CGSTAmount, 0), IFNULL(j.SGSTAmount, 0), IFNULL(j.IGSTAmount, 0)
     FROM JSON_TABLE(p_data, '$.Details[*]' COLUMNS (
             SlNo INT PATH '$.SlNo',
+            Category VARCHAR(100) PATH '$.Category',
             Barcode VARCHAR(50) PATH '$.Barcode',
             Huid VARCHAR(30) PATH '$.Huid',
             Metal VARCHAR(50) PATH '$.Metal',
@@ -198,7 +207,7 @@ BEGIN
         INSERT INTO tbl_Stock_Movements
             (BranchId, TrDate, DocType, DocId, DocNo, RegisterId, RegisterName, Category, Metal, Purity,
              PartyCode, PartyName, Barcode, OutPcs, OutGrwt, OutStwt, OutDct, OutAdwt, OutNtwt)
-        SELECT v_branch, v_date, v_mtype, v_id, v_no, rm.RegisterID, x.RegisterName, x.Category, x.Metal, x.Purity,
+        SELECT v_branch, v_date, 'ISSUE', v_id, v_no, rm.RegisterID, x.RegisterName, x.Category, x.Metal, x.Purity,
                v_party, IFNULL(l.AcName, ''), x.Barcode, x.Unit, x.Grwt, x.Stwt, x.Dct, x.Adwt, x.Ntwt
         FROM (SELECT d.*, COALESCE(NULLIF(TRIM(c.RegisterName), ''), CONCAT(d.Category, ' REGISTER')) AS RegisterName
               FROM tbl_Issue_Details d
@@ -209,12 +218,13 @@ BEGIN
 
         UPDATE tbl_Barcode_Stock b
         JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_id
-        SET b.Status = IF(v_type = 'SALES', 'SOLD', 'ISSUED'), b.StatusRef = v_no
+        SET b.Status = 'ISSUED', b.StatusRef = v_no
         WHERE d.Barcode <> '' AND b.Status = 'IN_STOCK';
     END IF;
 
     COMMIT;
 
-    SELECT v_id AS IssueId, v_id AS SalesId, v_no AS BillInvoiceNo, v_no AS DocumentNo, v_type AS TransType;
+    SELECT v_id AS IssueId, v_id AS SalesId, v_no AS BillInvoiceNo, v_no AS DocumentNo, 'ISSUE' AS TransType,
+           'SUCCESS' AS Status, CONCAT('Issue ', v_no, ' saved.') AS Message;
 END$$
 DELIMITER ;

@@ -177,14 +177,28 @@ BEGIN
     ELSEIF v_op = 'GET_TRANSACTION_FOR_EDIT' THEN
         -- Found by its number, or by its id when the number is not one. Table 0 the header (the
         -- transport columns under both the sales and the issue names), 1 the lines ("Item" is the
-        -- line's category), 2 the service lines.
-        BEGIN
+        -- line's category), 2 the service lines. A sale (the Issue screen's sales are saved in
+        -- tbl_Sales) is recalled as the Sales screen recalls it (sp_Sales_General).
+        recall: BEGIN
             DECLARE v_id BIGINT DEFAULT NULL;
+            DECLARE v_salesId BIGINT DEFAULT NULL;
             SELECT IssueId INTO v_id FROM tbl_Issue_Header
             WHERE BillInvoiceNo = TRIM(IFNULL(JSON_VALUE(p_data, '$.InvoiceNo'), ''));
             IF v_id IS NULL THEN
+                SELECT SalesId INTO v_salesId FROM tbl_Sales
+                WHERE BillInvoiceNo = TRIM(IFNULL(JSON_VALUE(p_data, '$.InvoiceNo'), ''));
+            END IF;
+            IF v_id IS NULL AND v_salesId IS NULL THEN
                 SELECT IssueId INTO v_id FROM tbl_Issue_Header
                 WHERE IssueId = IFNULL(JSON_VALUE(p_data, '$.Id'), 0);
+            END IF;
+            IF v_id IS NULL AND v_salesId IS NULL THEN
+                SELECT SalesId INTO v_salesId FROM tbl_Sales
+                WHERE SalesId = IFNULL(JSON_VALUE(p_data, '$.Id'), 0);
+            END IF;
+            IF v_salesId IS NOT NULL THEN
+                CALL sp_Sales_General(JSON_OBJECT('OpMode', 'GET_TRANSACTION_FOR_EDIT', 'Id', v_salesId));
+                LEAVE recall;
             END IF;
 
             SELECT h.TransType, h.IssueId AS SalesId, h.IssueId, h.BillInvoiceNo, h.BillDate, h.BillCategory,

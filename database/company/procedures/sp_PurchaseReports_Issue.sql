@@ -1,9 +1,12 @@
 -- sp_PurchaseReports_Issue (company database): the issue-report and receipt-report OpModes of
 -- sp_PurchaseReports, which hands them here with CALL sp_PurchaseReports_Issue(p_data):
 -- ISSUE_REPORT, ISSUE_PRINT, ISSUE_EDIT_INFO, ISSUE_DELETE, RECEIPT_REPORT, RECEIPT_DELETE.
--- The issue report lists the vouchers of the Issue screen (challans and its sales) under the
--- names it reads (SalesId is the voucher's IssueId). Deleting a voucher or a receipt takes back
--- its stock rows and tag states.
+-- The issue report lists the issue vouchers (the challans of the Issue and of the Sales screen;
+-- their sales are in the sales report) under the names it reads (SalesId is the voucher's IssueId).
+-- ISSUE_PRINT prints the voucher SalesId; sent TransType SALES (a sale just saved from the Issue or
+-- the Sales screen), it prints the sale SalesId of tbl_Sales as a tax invoice (SALES_PRINT of
+-- sp_PurchaseReports_Sales). Deleting a voucher or a receipt takes back its stock rows and tag
+-- states.
 DROP PROCEDURE IF EXISTS sp_PurchaseReports_Issue;
 DELIMITER $$
 CREATE PROCEDURE sp_PurchaseReports_Issue(IN p_data LONGTEXT)
@@ -29,8 +32,13 @@ BEGIN
 
     ELSEIF v_op = 'ISSUE_PRINT' THEN
         -- 0 the header (TableType SALES prints a tax invoice, else a delivery challan), 1 the lines.
-        BEGIN
+        issue_print: BEGIN
             DECLARE v_id BIGINT DEFAULT IFNULL(JSON_VALUE(p_data, '$.SalesId'), 0);
+
+            IF JSON_VALUE(p_data, '$.TransType') = 'SALES' THEN
+                CALL sp_PurchaseReports_Sales(JSON_SET(p_data, '$.OpMode', 'SALES_PRINT'));
+                LEAVE issue_print;
+            END IF;
 
             SELECT h.IssueId AS SalesId, h.TransType AS TableType, h.BranchId, IFNULL(b.StateCode, '') AS BranchStateCode,
                    IFNULL(l.AcName, h.PartyId) AS CustomerName,
@@ -90,8 +98,8 @@ BEGIN
                 UPDATE tbl_Barcode_Stock b
                 JOIN tbl_Issue_Details d ON d.Barcode = b.Barcode AND d.IssueId = v_id
                 SET b.Status = 'IN_STOCK', b.StatusRef = ''
-                WHERE d.Barcode <> '' AND b.Status IN ('ISSUED', 'SOLD') AND b.StatusRef = v_no;
-                DELETE FROM tbl_Stock_Movements WHERE DocType IN ('ISSUE', 'ISSUE_SALE') AND DocId = v_id;
+                WHERE d.Barcode <> '' AND b.Status = 'ISSUED' AND b.StatusRef = v_no;
+                DELETE FROM tbl_Stock_Movements WHERE DocType = 'ISSUE' AND DocId = v_id;
                 DELETE FROM tbl_Issue_Services WHERE IssueId = v_id;
                 DELETE FROM tbl_Issue_Details WHERE IssueId = v_id;
                 DELETE FROM tbl_Issue_Header WHERE IssueId = v_id;

@@ -3,8 +3,10 @@
 --   SALES_REPORT     FromDate, ToDate, CustomerId, CustomerSearch -> one row per sales invoice
 --                    (TotalAmount is the amount payable)
 --   SALES_PRINT      SalesId -> 2 result sets: the invoice header (party, branch state, taxes,
---                    round-off) and its lines (BillCategory is the line's category, Touch the
---                    purity percent, Pure the pure weight, RowAmount the line value)
+--                    round-off; TableType SALES for the issue voucher print, which prints a sale
+--                    through here) and its lines (BillCategory is the line's category, Touch the
+--                    purity percent, Pure the pure weight, RowAmount the line value, DiaAmt the
+--                    diamond charge as the issue voucher print reads it)
 --   SALES_EDIT_INFO  SalesId -> the bill number and the customer's ledger details
 --   SALES_DELETE     SalesId (BillInvoiceNo) -> deletes the invoice with its lines and services,
 --                    taking back its stock posting (tags IN_STOCK again) and its SALES voucher;
@@ -46,7 +48,8 @@ BEGIN
         ORDER BY s.BillDate, s.SalesId;
 
     ELSEIF v_op = 'SALES_PRINT' THEN
-        SELECT s.SalesId, s.BillInvoiceNo, s.BillDate, s.BillCategory, s.BranchId, b.StateCode AS BranchStateCode,
+        SELECT s.SalesId, 'SALES' AS TableType, s.BillInvoiceNo, s.BillDate, s.BillCategory, s.BranchId,
+               b.StateCode AS BranchStateCode,
                l.AcName AS CustomerName,
                IF(s.BillingAddress <> '', s.BillingAddress,
                   CONCAT_WS(', ', NULLIF(l.Address1, ''), NULLIF(l.Address2, ''), NULLIF(l.Address3, ''))) AS CustomerAddress,
@@ -62,8 +65,8 @@ BEGIN
         WHERE s.SalesId = v_salesId;
 
         SELECT d.SlNo, d.Category AS BillCategory, d.Barcode, d.Huid, d.Metal, d.ItemName, d.Make, d.Purity, d.Unit,
-               d.Grwt, d.Stwt, d.Dno, d.Dct, d.Adwt, d.Ntwt, d.Touch, d.Pure, d.Rate, d.Schg, d.Dchg, d.Mchg, d.OthChg,
-               d.RowAmount, d.CGSTPer, d.SGSTPer, d.IGSTPer, d.CGSTAmount, d.SGSTAmount, d.IGSTAmount
+               d.Grwt, d.Stwt, d.Dno, d.Dct, d.Adwt, d.Ntwt, d.Touch, d.Pure, d.Rate, d.Schg, d.Dchg, d.Dchg AS DiaAmt,
+               d.Mchg, d.OthChg, d.RowAmount, d.CGSTPer, d.SGSTPer, d.IGSTPer, d.CGSTAmount, d.SGSTAmount, d.IGSTAmount
         FROM tbl_Sales_Items d
         WHERE d.SalesId = v_salesId
         ORDER BY d.SlNo, d.SalesItemId;

@@ -1,6 +1,9 @@
 -- sp_Sales (company database): saves a document of the Sales entry screen.
 --   SAVE_SALES (or SAVE_ISSUE with IsSaleTrans 1): a sales invoice in tbl_Sales / tbl_Sales_Items;
---   SAVE_ISSUE: a consignment issue in tbl_Sales_Issues / tbl_Sales_Issue_Items.
+--   SAVE_ISSUE: a consignment issue, handed on to sp_Issue (CALL sp_Issue(p_data)), which keeps every
+--   issue in the issue tables (tbl_Issue_Header / tbl_Issue_Details) and answers for it.
+-- sp_Issue hands its own SAVE_SALES (a sale of the Issue screen, same payload) on here, so every
+-- sale lives in tbl_Sales.
 -- Payload (SalesEntryViewModel.SalesPayload, sent by SaveTransaction and, with its own lines, by
 -- ViewModelSales - the save the screen runs): TrDate, Category, PartyID, BillingAddress,
 -- BillingGSTIN, ShippingName, ShippingAddress, ShippingGSTIN, Purpose, TransportMode,
@@ -12,24 +15,22 @@
 -- (ViewModelSales without a header sends the lines alone) take their defaults on a new
 -- document (today, branch 1, the first line's category, no party) and keep their stored values on
 -- an edit; weight totals and the value total left out are the sums of the lines.
--- A new document is numbered through sp_GetNextSequenceNumber (type SALES or ISSUE, the branch's
--- code unless the category allows no branch prefix, GEN for none as SequenceManager sends it,
--- FinYear, SalesPrefix - the category's prefix, else WIS / WIC, when not sent), the number the
--- screen previewed with PEEK:. An edit (SalesId /
--- IssueId > 0) keeps its number and replaces the lines and services. The document is posted to
--- stock through sp_Sales_PostStock (lines out of their registers, tags SOLD / ISSUED), and a sales
--- invoice to the accounts through sp_Sales_PostVoucher (its SALES voucher).
--- Answers one row: SalesId (NULL for an issue), IssueId (NULL for a sale), BillInvoiceNo,
--- DocumentNo, Status, Message. Refusals (no lines, a sale without a party, an edited document that
--- does not exist) are errors, which the screen shows.
+-- A new sale is numbered through sp_GetNextSequenceNumber (type SALES, the branch's code unless
+-- the category allows no branch prefix, GEN for none as SequenceManager sends it, FinYear,
+-- SalesPrefix - the category's prefix, else WIS, when not sent), the number the screen previewed
+-- with PEEK:. An edit (SalesId > 0) keeps its number and replaces the lines and services. The sale
+-- is posted to stock through sp_Sales_PostStock (lines out of their registers, tags SOLD) and to the
+-- accounts through sp_Sales_PostVoucher (its SALES voucher).
+-- Answers one row: SalesId, IssueId (NULL), BillInvoiceNo, DocumentNo, Status, Message. Refusals
+-- (no lines, a sale without a party, an edited sale that does not exist) are errors, which the
+-- screen shows.
 DROP PROCEDURE IF EXISTS sp_Sales;
 DELIMITER $$
 CREATE PROCEDURE sp_Sales(IN p_data LONGTEXT)
-BEGIN
+proc: BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_isSale TINYINT DEFAULT 0;
     DECLARE v_salesId BIGINT DEFAULT IFNULL(JSON_VALUE(p_data, '$.SalesId'), 0);
-    DECLARE v_issueId BIGINT DEFAULT IFNULL(JSON_VALUE(p_data, '$.IssueId'), 0);
     DECLARE v_id BIGINT DEFAULT 0;
     DECLARE v_isNew TINYINT DEFAULT 1;
     DECLARE v_date DATE;
@@ -58,6 +59,10 @@ BEGIN
         SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'sp_Sales: unknown OpMode';
     END IF;
     SET v_isSale = (v_op = 'SAVE_SALES' OR IFNULL(JSON_VALUE(p_data, '$.IsSaleTrans'), '0') IN ('1', 'true'));
+    IF v_isSale = 0 THEN
+        CALL sp_Issue(p_data);
+        LEAVE proc;
+    END IF;
 
     -- The lines and services as sent.
     DROP TEMPORARY TABLE IF EXISTS tmp_sales_lines;
@@ -158,16 +163,9 @@ BEGIN
     SET v_summary = IF(JSON_VALUE(p_data, '$.IsSummaryGrid') IS NULL, NULL,
                        IF(JSON_VALUE(p_data, '$.IsSummaryGrid') IN ('1', 'true'), 1, 0));
 
-    IF v_isSale = 1 THEN
-        SET v_id = v_salesId;
-        IF v_id > 0 AND NOT EXISTS (SELECT 1 FROM tbl_Sales WHERE SalesId = v_id) THEN
-            SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'The sales invoice being edited no longer exists.';
-        END IF;
-    ELSE
-        SET v_id = v_issueId;
-        IF v_id > 0 AND NOT EXISTS (SELECT 1 FROM tbl_Sales_Issues WHERE IssueId = v_id) THEN
-            SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'The issue being edited no longer exists.';
-        END IF;
+    SET v_id = v_salesId;
+    IF v_id > 0 AND NOT EXISTS (SELECT 1 FROM tbl_Sales WHERE SalesId = v_id) THEN
+        SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'The sales invoice being edited no longer exists.';
     END IF;
     SET v_isNew = (v_id <= 0);
 
@@ -178,7 +176,7 @@ BEGIN
             SELECT NULLIF(Category, '') INTO v_cat FROM tmp_sales_lines WHERE Category <> '' ORDER BY rn LIMIT 1;
         END IF;
         SET v_cat = IFNULL(v_cat, '');
-        IF v_isSale = 1 AND IFNULL(v_party, '') = '' THEN
+        IF IFNULL(v_party, '') = '' THEN
             SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = 'Customer / Bill To is required.';
         END IF;
         IF v_fy IS NULL THEN
@@ -187,11 +185,10 @@ BEGIN
                           CONCAT(LPAD(MOD(YEAR(v_date), 100), 2, '0'), '-', LPAD(MOD(YEAR(v_date) + 1, 100), 2, '0')));
         END IF;
         IF v_prefix IS NULL THEN
-            SELECT IF(v_isSale = 1, IF(TRIM(BillPrefix) <> '', TRIM(BillPrefix), TRIM(RetailBillPrefix)),
-                      TRIM(IssueVoucherPrefix))
+            SELECT IF(TRIM(BillPrefix) <> '', TRIM(BillPrefix), TRIM(RetailBillPrefix))
               INTO v_prefix
             FROM tbl_Categories WHERE CategoryName = v_cat LIMIT 1;
-            SET v_prefix = IFNULL(NULLIF(v_prefix, ''), IF(v_isSale = 1, 'WIS', 'WIC'));
+            SET v_prefix = IFNULL(NULLIF(v_prefix, ''), 'WIS');
         END IF;
         IF IFNULL((SELECT AllowBranchPrefix FROM tbl_Categories WHERE CategoryName = v_cat LIMIT 1), 1) <> 0 THEN
             SET v_branchCode = IFNULL((SELECT BranchCode FROM tbl_Branches WHERE BranchId = v_branch), '');
@@ -205,183 +202,98 @@ BEGIN
     IF v_isNew = 1 THEN
         -- Skips any number already taken (e.g. after counters were reset).
         REPEAT
-            CALL sp_GetNextSequenceNumber(IF(v_isSale = 1, 'SALES', 'ISSUE'), v_branchCode, v_fy, v_prefix, v_billNo);
+            CALL sp_GetNextSequenceNumber('SALES', v_branchCode, v_fy, v_prefix, v_billNo);
         UNTIL NOT EXISTS (SELECT 1 FROM tbl_Sales WHERE BillInvoiceNo = v_billNo)
-          AND NOT EXISTS (SELECT 1 FROM tbl_Sales_Issues WHERE BillInvoiceNo = v_billNo)
         END REPEAT;
     END IF;
 
-    IF v_isSale = 1 THEN
-        IF v_isNew = 1 THEN
-            INSERT INTO tbl_Sales (BillInvoiceNo, BillDate, BillCategory, CustomerId, BillingAddress, BillingGSTIN,
-                ShippingName, ShippingAddress, ShippingGSTIN, Purpose, TransportMode, TransporterName, TransporterGSTIN,
-                TransporterID, VehicleNumber, VehicleType, Distance, LRNo, LRDate, TotalGrossWt, TotalStWt, TotalAdWt,
-                TotalNetWt, TaxableValue, CGSTAmount, SGSTAmount, IGSTAmount, RoundOff, TotalValue, NetAmount, Remarks,
-                SalesPrefix, FinYear, IsSummaryGrid, BranchId, EntryMode)
-            VALUES (v_billNo, v_date, v_cat, IFNULL(v_party, ''),
-                IFNULL(JSON_VALUE(p_data, '$.BillingAddress'), ''), IFNULL(JSON_VALUE(p_data, '$.BillingGSTIN'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.ShippingName'), ''), IFNULL(JSON_VALUE(p_data, '$.ShippingAddress'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.ShippingGSTIN'), ''), IFNULL(JSON_VALUE(p_data, '$.Purpose'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.TransportMode'), ''), IFNULL(JSON_VALUE(p_data, '$.TransporterName'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.TransporterGSTIN'), ''), IFNULL(JSON_VALUE(p_data, '$.TransporterID'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.VehicleNumber'), ''), IFNULL(JSON_VALUE(p_data, '$.VehicleType'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.DistanceKM'), 0), IFNULL(JSON_VALUE(p_data, '$.LRNo'), ''), v_lrDate,
-                IFNULL(JSON_VALUE(p_data, '$.TotalGrossWt'), v_sumGr), IFNULL(JSON_VALUE(p_data, '$.TotalStWt'), v_sumSt),
-                IFNULL(JSON_VALUE(p_data, '$.TotalAdWt'), v_sumAd), IFNULL(JSON_VALUE(p_data, '$.TotalNetWt'), v_sumNt),
-                IFNULL(JSON_VALUE(p_data, '$.TaxableValue'), v_sumValue), IFNULL(JSON_VALUE(p_data, '$.CGST'), 0),
-                IFNULL(JSON_VALUE(p_data, '$.SGST'), 0), IFNULL(JSON_VALUE(p_data, '$.IGST'), 0),
-                IFNULL(JSON_VALUE(p_data, '$.RoundOff'), 0), IFNULL(JSON_VALUE(p_data, '$.TotalValue'), v_sumValue),
-                IFNULL(JSON_VALUE(p_data, '$.NetAmount'), v_sumValue), IFNULL(JSON_VALUE(p_data, '$.Remarks'), ''),
-                v_prefix, v_fy, IFNULL(v_summary, 0), v_branch, IFNULL(JSON_VALUE(p_data, '$.EntryMode'), 'MANUAL'));
-            SET v_id = LAST_INSERT_ID();
-        ELSE
-            UPDATE tbl_Sales SET
-                BillDate = IFNULL(v_date, BillDate), BillCategory = IFNULL(v_cat, BillCategory),
-                CustomerId = IFNULL(NULLIF(v_party, ''), CustomerId),
-                BillingAddress = IFNULL(JSON_VALUE(p_data, '$.BillingAddress'), BillingAddress),
-                BillingGSTIN = IFNULL(JSON_VALUE(p_data, '$.BillingGSTIN'), BillingGSTIN),
-                ShippingName = IFNULL(JSON_VALUE(p_data, '$.ShippingName'), ShippingName),
-                ShippingAddress = IFNULL(JSON_VALUE(p_data, '$.ShippingAddress'), ShippingAddress),
-                ShippingGSTIN = IFNULL(JSON_VALUE(p_data, '$.ShippingGSTIN'), ShippingGSTIN),
-                Purpose = IFNULL(JSON_VALUE(p_data, '$.Purpose'), Purpose),
-                TransportMode = IFNULL(JSON_VALUE(p_data, '$.TransportMode'), TransportMode),
-                TransporterName = IFNULL(JSON_VALUE(p_data, '$.TransporterName'), TransporterName),
-                TransporterGSTIN = IFNULL(JSON_VALUE(p_data, '$.TransporterGSTIN'), TransporterGSTIN),
-                TransporterID = IFNULL(JSON_VALUE(p_data, '$.TransporterID'), TransporterID),
-                VehicleNumber = IFNULL(JSON_VALUE(p_data, '$.VehicleNumber'), VehicleNumber),
-                VehicleType = IFNULL(JSON_VALUE(p_data, '$.VehicleType'), VehicleType),
-                Distance = IFNULL(JSON_VALUE(p_data, '$.DistanceKM'), Distance),
-                LRNo = IFNULL(JSON_VALUE(p_data, '$.LRNo'), LRNo),
-                LRDate = IF(JSON_VALUE(p_data, '$.LRDate') IS NULL, LRDate, v_lrDate),
-                TotalGrossWt = IFNULL(JSON_VALUE(p_data, '$.TotalGrossWt'), v_sumGr),
-                TotalStWt = IFNULL(JSON_VALUE(p_data, '$.TotalStWt'), v_sumSt),
-                TotalAdWt = IFNULL(JSON_VALUE(p_data, '$.TotalAdWt'), v_sumAd),
-                TotalNetWt = IFNULL(JSON_VALUE(p_data, '$.TotalNetWt'), v_sumNt),
-                TaxableValue = IFNULL(JSON_VALUE(p_data, '$.TaxableValue'), v_sumValue),
-                CGSTAmount = IFNULL(JSON_VALUE(p_data, '$.CGST'), CGSTAmount),
-                SGSTAmount = IFNULL(JSON_VALUE(p_data, '$.SGST'), SGSTAmount),
-                IGSTAmount = IFNULL(JSON_VALUE(p_data, '$.IGST'), IGSTAmount),
-                RoundOff = IFNULL(JSON_VALUE(p_data, '$.RoundOff'), RoundOff),
-                TotalValue = IFNULL(JSON_VALUE(p_data, '$.TotalValue'), v_sumValue),
-                NetAmount = IFNULL(JSON_VALUE(p_data, '$.NetAmount'), v_sumValue),
-                Remarks = IFNULL(JSON_VALUE(p_data, '$.Remarks'), Remarks),
-                IsSummaryGrid = IFNULL(v_summary, IsSummaryGrid),
-                BranchId = IFNULL(NULLIF(v_branch, 0), BranchId),
-                EntryMode = IFNULL(JSON_VALUE(p_data, '$.EntryMode'), EntryMode)
-            WHERE SalesId = v_id;
-            CALL sp_Sales_PostStock('SALES_INV', v_id, 0);
-            DELETE FROM tbl_Sales_Items WHERE SalesId = v_id;
-            DELETE FROM tbl_Sales_Services WHERE TransType = 'SALES' AND TransId = v_id;
-        END IF;
-
-        INSERT INTO tbl_Sales_Items (SalesId, SlNo, Barcode, Huid, Category, Metal, ItemName, Make, Purity, Touch, Pure,
-            Stones, Diamond, Unit, Grwt, Stwt, Dno, Dct, Adwt, Ntwt, Tagwt, Rate, PurCost, RowAmount, Schg, Dchg, Mchg,
-            OthChg, CGSTPer, SGSTPer, IGSTPer, CGSTAmount, SGSTAmount, IGSTAmount, Rdate, TransNo, BillNo, BillSno)
-        SELECT v_id, l.SlNo, l.Barcode, l.Huid, IF(l.Category <> '', l.Category, s.BillCategory), l.Metal, l.ItemName,
-               l.Make, l.Purity, l.Touch, l.Pure, l.Stones, l.Diamond, l.Unit, l.Grwt, l.Stwt, l.Dno, l.Dct, l.Adwt,
-               l.Ntwt, l.Tagwt, l.Rate, l.PurCost, l.RowAmount, l.Schg, l.Dchg, l.Mchg, l.OthChg, l.CGSTPer, l.SGSTPer,
-               l.IGSTPer, l.CGSTAmount, l.SGSTAmount, l.IGSTAmount, l.Rdate, l.TransNo, l.BillNo, l.BillSno
-        FROM tmp_sales_lines l JOIN tbl_Sales s ON s.SalesId = v_id
-        ORDER BY l.rn;
-
-        INSERT INTO tbl_Sales_Services (TransType, TransId, SlNo, ServiceName, ServiceBillNo, ServiceValue, CGSTPer,
-            SGSTPer, IGSTPer, CGSTAmount, SGSTAmount, IGSTAmount, TotalAmount, Rdof, NetAmount)
-        SELECT 'SALES', v_id, SlNo, ServiceName, ServiceBillNo, ServiceValue, CGSTPer, SGSTPer, IGSTPer, CGSTAmount,
-               SGSTAmount, IGSTAmount, TotalAmount, Rdof, NetAmount
-        FROM tmp_sales_services ORDER BY SlNo;
-
-        SELECT BillInvoiceNo INTO v_billNo FROM tbl_Sales WHERE SalesId = v_id;
-        CALL sp_Sales_PostStock('SALES_INV', v_id, 1);
-        CALL sp_Sales_PostVoucher(v_id, 1);
+    IF v_isNew = 1 THEN
+        INSERT INTO tbl_Sales (BillInvoiceNo, BillDate, BillCategory, CustomerId, BillingAddress, BillingGSTIN,
+            ShippingName, ShippingAddress, ShippingGSTIN, Purpose, TransportMode, TransporterName, TransporterGSTIN,
+            TransporterID, VehicleNumber, VehicleType, Distance, LRNo, LRDate, TotalGrossWt, TotalStWt, TotalAdWt,
+            TotalNetWt, TaxableValue, CGSTAmount, SGSTAmount, IGSTAmount, RoundOff, TotalValue, NetAmount, Remarks,
+            SalesPrefix, FinYear, IsSummaryGrid, BranchId, EntryMode)
+        VALUES (v_billNo, v_date, v_cat, IFNULL(v_party, ''),
+            IFNULL(JSON_VALUE(p_data, '$.BillingAddress'), ''), IFNULL(JSON_VALUE(p_data, '$.BillingGSTIN'), ''),
+            IFNULL(JSON_VALUE(p_data, '$.ShippingName'), ''), IFNULL(JSON_VALUE(p_data, '$.ShippingAddress'), ''),
+            IFNULL(JSON_VALUE(p_data, '$.ShippingGSTIN'), ''), IFNULL(JSON_VALUE(p_data, '$.Purpose'), ''),
+            IFNULL(JSON_VALUE(p_data, '$.TransportMode'), ''), IFNULL(JSON_VALUE(p_data, '$.TransporterName'), ''),
+            IFNULL(JSON_VALUE(p_data, '$.TransporterGSTIN'), ''), IFNULL(JSON_VALUE(p_data, '$.TransporterID'), ''),
+            IFNULL(JSON_VALUE(p_data, '$.VehicleNumber'), ''), IFNULL(JSON_VALUE(p_data, '$.VehicleType'), ''),
+            IFNULL(JSON_VALUE(p_data, '$.DistanceKM'), 0), IFNULL(JSON_VALUE(p_data, '$.LRNo'), ''), v_lrDate,
+            IFNULL(JSON_VALUE(p_data, '$.TotalGrossWt'), v_sumGr), IFNULL(JSON_VALUE(p_data, '$.TotalStWt'), v_sumSt),
+            IFNULL(JSON_VALUE(p_data, '$.TotalAdWt'), v_sumAd), IFNULL(JSON_VALUE(p_data, '$.TotalNetWt'), v_sumNt),
+            IFNULL(JSON_VALUE(p_data, '$.TaxableValue'), v_sumValue), IFNULL(JSON_VALUE(p_data, '$.CGST'), 0),
+            IFNULL(JSON_VALUE(p_data, '$.SGST'), 0), IFNULL(JSON_VALUE(p_data, '$.IGST'), 0),
+            IFNULL(JSON_VALUE(p_data, '$.RoundOff'), 0), IFNULL(JSON_VALUE(p_data, '$.TotalValue'), v_sumValue),
+            IFNULL(JSON_VALUE(p_data, '$.NetAmount'), v_sumValue), IFNULL(JSON_VALUE(p_data, '$.Remarks'), ''),
+            v_prefix, v_fy, IFNULL(v_summary, 0), v_branch, IFNULL(JSON_VALUE(p_data, '$.EntryMode'), 'MANUAL'));
+        SET v_id = LAST_INSERT_ID();
     ELSE
-        IF v_isNew = 1 THEN
-            INSERT INTO tbl_Sales_Issues (BillInvoiceNo, BillDate, BillCategory, SupplierId, BillingAddress, BillingGSTIN,
-                ShippingName, ShippingAddress, ShippingGSTIN, Purpose, TransportMode, TransporterName, TransporterGSTIN,
-                TransporterID, VehicleNumber, VehicleType, Distance, LRNo, LRDate, TotalGrossWt, TotalStWt, TotalAdWt,
-                TotalNetWt, TaxableValue, CGSTAmount, SGSTAmount, IGSTAmount, RoundOff, TotalValue, NetAmount, Remarks,
-                SalesPrefix, FinYear, IsSummaryGrid, BranchId, EntryMode)
-            VALUES (v_billNo, v_date, v_cat, IFNULL(v_party, ''),
-                IFNULL(JSON_VALUE(p_data, '$.BillingAddress'), ''), IFNULL(JSON_VALUE(p_data, '$.BillingGSTIN'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.ShippingName'), ''), IFNULL(JSON_VALUE(p_data, '$.ShippingAddress'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.ShippingGSTIN'), ''), IFNULL(JSON_VALUE(p_data, '$.Purpose'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.TransportMode'), ''), IFNULL(JSON_VALUE(p_data, '$.TransporterName'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.TransporterGSTIN'), ''), IFNULL(JSON_VALUE(p_data, '$.TransporterID'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.VehicleNumber'), ''), IFNULL(JSON_VALUE(p_data, '$.VehicleType'), ''),
-                IFNULL(JSON_VALUE(p_data, '$.DistanceKM'), 0), IFNULL(JSON_VALUE(p_data, '$.LRNo'), ''), v_lrDate,
-                IFNULL(JSON_VALUE(p_data, '$.TotalGrossWt'), v_sumGr), IFNULL(JSON_VALUE(p_data, '$.TotalStWt'), v_sumSt),
-                IFNULL(JSON_VALUE(p_data, '$.TotalAdWt'), v_sumAd), IFNULL(JSON_VALUE(p_data, '$.TotalNetWt'), v_sumNt),
-                IFNULL(JSON_VALUE(p_data, '$.TaxableValue'), v_sumValue), IFNULL(JSON_VALUE(p_data, '$.CGST'), 0),
-                IFNULL(JSON_VALUE(p_data, '$.SGST'), 0), IFNULL(JSON_VALUE(p_data, '$.IGST'), 0),
-                IFNULL(JSON_VALUE(p_data, '$.RoundOff'), 0), IFNULL(JSON_VALUE(p_data, '$.TotalValue'), v_sumValue),
-                IFNULL(JSON_VALUE(p_data, '$.NetAmount'), v_sumValue), IFNULL(JSON_VALUE(p_data, '$.Remarks'), ''),
-                v_prefix, v_fy, IFNULL(v_summary, 0), v_branch, IFNULL(JSON_VALUE(p_data, '$.EntryMode'), 'MANUAL'));
-            SET v_id = LAST_INSERT_ID();
-        ELSE
-            UPDATE tbl_Sales_Issues SET
-                BillDate = IFNULL(v_date, BillDate), BillCategory = IFNULL(v_cat, BillCategory),
-                SupplierId = IFNULL(NULLIF(v_party, ''), SupplierId),
-                BillingAddress = IFNULL(JSON_VALUE(p_data, '$.BillingAddress'), BillingAddress),
-                BillingGSTIN = IFNULL(JSON_VALUE(p_data, '$.BillingGSTIN'), BillingGSTIN),
-                ShippingName = IFNULL(JSON_VALUE(p_data, '$.ShippingName'), ShippingName),
-                ShippingAddress = IFNULL(JSON_VALUE(p_data, '$.ShippingAddress'), ShippingAddress),
-                ShippingGSTIN = IFNULL(JSON_VALUE(p_data, '$.ShippingGSTIN'), ShippingGSTIN),
-                Purpose = IFNULL(JSON_VALUE(p_data, '$.Purpose'), Purpose),
-                TransportMode = IFNULL(JSON_VALUE(p_data, '$.TransportMode'), TransportMode),
-                TransporterName = IFNULL(JSON_VALUE(p_data, '$.TransporterName'), TransporterName),
-                TransporterGSTIN = IFNULL(JSON_VALUE(p_data, '$.TransporterGSTIN'), TransporterGSTIN),
-                TransporterID = IFNULL(JSON_VALUE(p_data, '$.TransporterID'), TransporterID),
-                VehicleNumber = IFNULL(JSON_VALUE(p_data, '$.VehicleNumber'), VehicleNumber),
-                VehicleType = IFNULL(JSON_VALUE(p_data, '$.VehicleType'), VehicleType),
-                Distance = IFNULL(JSON_VALUE(p_data, '$.DistanceKM'), Distance),
-                LRNo = IFNULL(JSON_VALUE(p_data, '$.LRNo'), LRNo),
-                LRDate = IF(JSON_VALUE(p_data, '$.LRDate') IS NULL, LRDate, v_lrDate),
-                TotalGrossWt = IFNULL(JSON_VALUE(p_data, '$.TotalGrossWt'), v_sumGr),
-                TotalStWt = IFNULL(JSON_VALUE(p_data, '$.TotalStWt'), v_sumSt),
-                TotalAdWt = IFNULL(JSON_VALUE(p_data, '$.TotalAdWt'), v_sumAd),
-                TotalNetWt = IFNULL(JSON_VALUE(p_data, '$.TotalNetWt'), v_sumNt),
-                TaxableValue = IFNULL(JSON_VALUE(p_data, '$.TaxableValue'), v_sumValue),
-                CGSTAmount = IFNULL(JSON_VALUE(p_data, '$.CGST'), CGSTAmount),
-                SGSTAmount = IFNULL(JSON_VALUE(p_data, '$.SGST'), SGSTAmount),
-                IGSTAmount = IFNULL(JSON_VALUE(p_data, '$.IGST'), IGSTAmount),
-                RoundOff = IFNULL(JSON_VALUE(p_data, '$.RoundOff'), RoundOff),
-                TotalValue = IFNULL(JSON_VALUE(p_data, '$.TotalValue'), v_sumValue),
-                NetAmount = IFNULL(JSON_VALUE(p_data, '$.NetAmount'), v_sumValue),
-                Remarks = IFNULL(JSON_VALUE(p_data, '$.Remarks'), Remarks),
-                IsSummaryGrid = IFNULL(v_summary, IsSummaryGrid),
-                BranchId = IFNULL(NULLIF(v_branch, 0), BranchId),
-                EntryMode = IFNULL(JSON_VALUE(p_data, '$.EntryMode'), EntryMode)
-            WHERE IssueId = v_id;
-            CALL sp_Sales_PostStock('SALES_ISS', v_id, 0);
-            DELETE FROM tbl_Sales_Issue_Items WHERE IssueId = v_id;
-            DELETE FROM tbl_Sales_Services WHERE TransType = 'ISSUE' AND TransId = v_id;
-        END IF;
-
-        INSERT INTO tbl_Sales_Issue_Items (IssueId, SlNo, Barcode, Huid, Category, Metal, ItemName, Make, Purity, Touch,
-            Pure, Stones, Diamond, Unit, Grwt, Stwt, Dno, Dct, Adwt, Ntwt, Tagwt, Rate, PurCost, RowAmount, Schg, Dchg,
-            Mchg, OthChg, CGSTPer, SGSTPer, IGSTPer, CGSTAmount, SGSTAmount, IGSTAmount, Rdate, TransNo, BillNo, BillSno)
-        SELECT v_id, l.SlNo, l.Barcode, l.Huid, IF(l.Category <> '', l.Category, i.BillCategory), l.Metal, l.ItemName,
-               l.Make, l.Purity, l.Touch, l.Pure, l.Stones, l.Diamond, l.Unit, l.Grwt, l.Stwt, l.Dno, l.Dct, l.Adwt,
-               l.Ntwt, l.Tagwt, l.Rate, l.PurCost, l.RowAmount, l.Schg, l.Dchg, l.Mchg, l.OthChg, l.CGSTPer, l.SGSTPer,
-               l.IGSTPer, l.CGSTAmount, l.SGSTAmount, l.IGSTAmount, l.Rdate, l.TransNo, l.BillNo, l.BillSno
-        FROM tmp_sales_lines l JOIN tbl_Sales_Issues i ON i.IssueId = v_id
-        ORDER BY l.rn;
-
-        INSERT INTO tbl_Sales_Services (TransType, TransId, SlNo, ServiceName, ServiceBillNo, ServiceValue, CGSTPer,
-            SGSTPer, IGSTPer, CGSTAmount, SGSTAmount, IGSTAmount, TotalAmount, Rdof, NetAmount)
-        SELECT 'ISSUE', v_id, SlNo, ServiceName, ServiceBillNo, ServiceValue, CGSTPer, SGSTPer, IGSTPer, CGSTAmount,
-               SGSTAmount, IGSTAmount, TotalAmount, Rdof, NetAmount
-        FROM tmp_sales_services ORDER BY SlNo;
-
-        SELECT BillInvoiceNo INTO v_billNo FROM tbl_Sales_Issues WHERE IssueId = v_id;
-        CALL sp_Sales_PostStock('SALES_ISS', v_id, 1);
+        UPDATE tbl_Sales SET
+            BillDate = IFNULL(v_date, BillDate), BillCategory = IFNULL(v_cat, BillCategory),
+            CustomerId = IFNULL(NULLIF(v_party, ''), CustomerId),
+            BillingAddress = IFNULL(JSON_VALUE(p_data, '$.BillingAddress'), BillingAddress),
+            BillingGSTIN = IFNULL(JSON_VALUE(p_data, '$.BillingGSTIN'), BillingGSTIN),
+            ShippingName = IFNULL(JSON_VALUE(p_data, '$.ShippingName'), ShippingName),
+            ShippingAddress = IFNULL(JSON_VALUE(p_data, '$.ShippingAddress'), ShippingAddress),
+            ShippingGSTIN = IFNULL(JSON_VALUE(p_data, '$.ShippingGSTIN'), ShippingGSTIN),
+            Purpose = IFNULL(JSON_VALUE(p_data, '$.Purpose'), Purpose),
+            TransportMode = IFNULL(JSON_VALUE(p_data, '$.TransportMode'), TransportMode),
+            TransporterName = IFNULL(JSON_VALUE(p_data, '$.TransporterName'), TransporterName),
+            TransporterGSTIN = IFNULL(JSON_VALUE(p_data, '$.TransporterGSTIN'), TransporterGSTIN),
+            TransporterID = IFNULL(JSON_VALUE(p_data, '$.TransporterID'), TransporterID),
+            VehicleNumber = IFNULL(JSON_VALUE(p_data, '$.VehicleNumber'), VehicleNumber),
+            VehicleType = IFNULL(JSON_VALUE(p_data, '$.VehicleType'), VehicleType),
+            Distance = IFNULL(JSON_VALUE(p_data, '$.DistanceKM'), Distance),
+            LRNo = IFNULL(JSON_VALUE(p_data, '$.LRNo'), LRNo),
+            LRDate = IF(JSON_VALUE(p_data, '$.LRDate') IS NULL, LRDate, v_lrDate),
+            TotalGrossWt = IFNULL(JSON_VALUE(p_data, '$.TotalGrossWt'), v_sumGr),
+            TotalStWt = IFNULL(JSON_VALUE(p_data, '$.TotalStWt'), v_sumSt),
+            TotalAdWt = IFNULL(JSON_VALUE(p_data, '$.TotalAdWt'), v_sumAd),
+            TotalNetWt = IFNULL(JSON_VALUE(p_data, '$.TotalNetWt'), v_sumNt),
+            TaxableValue = IFNULL(JSON_VALUE(p_data, '$.TaxableValue'), v_sumValue),
+            CGSTAmount = IFNULL(JSON_VALUE(p_data, '$.CGST'), CGSTAmount),
+            SGSTAmount = IFNULL(JSON_VALUE(p_data, '$.SGST'), SGSTAmount),
+            IGSTAmount = IFNULL(JSON_VALUE(p_data, '$.IGST'), IGSTAmount),
+            RoundOff = IFNULL(JSON_VALUE(p_data, '$.RoundOff'), RoundOff),
+            TotalValue = IFNULL(JSON_VALUE(p_data, '$.TotalValue'), v_sumValue),
+            NetAmount = IFNULL(JSON_VALUE(p_data, '$.NetAmount'), v_sumValue),
+            Remarks = IFNULL(JSON_VALUE(p_data, '$.Remarks'), Remarks),
+            IsSummaryGrid = IFNULL(v_summary, IsSummaryGrid),
+            BranchId = IFNULL(NULLIF(v_branch, 0), BranchId),
+            EntryMode = IFNULL(JSON_VALUE(p_data, '$.EntryMode'), EntryMode)
+        WHERE SalesId = v_id;
+        CALL sp_Sales_PostStock('SALES_INV', v_id, 0);
+        DELETE FROM tbl_Sales_Items WHERE SalesId = v_id;
+        DELETE FROM tbl_Sales_Services WHERE TransType = 'SALES' AND TransId = v_id;
     END IF;
+
+    INSERT INTO tbl_Sales_Items (SalesId, SlNo, Barcode, Huid, Category, Metal, ItemName, Make, Purity, Touch, Pure,
+        Stones, Diamond, Unit, Grwt, Stwt, Dno, Dct, Adwt, Ntwt, Tagwt, Rate, PurCost, RowAmount, Schg, Dchg, Mchg,
+        OthChg, CGSTPer, SGSTPer, IGSTPer, CGSTAmount, SGSTAmount, IGSTAmount, Rdate, TransNo, BillNo, BillSno)
+    SELECT v_id, l.SlNo, l.Barcode, l.Huid, IF(l.Category <> '', l.Category, s.BillCategory), l.Metal, l.ItemName,
+           l.Make, l.Purity, l.Touch, l.Pure, l.Stones, l.Diamond, l.Unit, l.Grwt, l.Stwt, l.Dno, l.Dct, l.Adwt,
+           l.Ntwt, l.Tagwt, l.Rate, l.PurCost, l.RowAmount, l.Schg, l.Dchg, l.Mchg, l.OthChg, l.CGSTPer, l.SGSTPer,
+           l.IGSTPer, l.CGSTAmount, l.SGSTAmount, l.IGSTAmount, l.Rdate, l.TransNo, l.BillNo, l.BillSno
+    FROM tmp_sales_lines l JOIN tbl_Sales s ON s.SalesId = v_id
+    ORDER BY l.rn;
+
+    INSERT INTO tbl_Sales_Services (TransType, TransId, SlNo, ServiceName, ServiceBillNo, ServiceValue, CGSTPer,
+        SGSTPer, IGSTPer, CGSTAmount, SGSTAmount, IGSTAmount, TotalAmount, Rdof, NetAmount)
+    SELECT 'SALES', v_id, SlNo, ServiceName, ServiceBillNo, ServiceValue, CGSTPer, SGSTPer, IGSTPer, CGSTAmount,
+           SGSTAmount, IGSTAmount, TotalAmount, Rdof, NetAmount
+    FROM tmp_sales_services ORDER BY SlNo;
+
+    SELECT BillInvoiceNo INTO v_billNo FROM tbl_Sales WHERE SalesId = v_id;
+    CALL sp_Sales_PostStock('SALES_INV', v_id, 1);
+    CALL sp_Sales_PostVoucher(v_id, 1);
 
     COMMIT;
     DROP TEMPORARY TABLE IF EXISTS tmp_sales_lines;
     DROP TEMPORARY TABLE IF EXISTS tmp_sales_services;
 
-    SELECT IF(v_isSale = 1, v_id, NULL) AS SalesId, IF(v_isSale = 1, NULL, v_id) AS IssueId,
-           v_billNo AS BillInvoiceNo, v_billNo AS DocumentNo, 'SUCCESS' AS Status,
-           CONCAT(IF(v_isSale = 1, 'Sales invoice ', 'Issue '), v_billNo, ' saved.') AS Message;
+    SELECT v_id AS SalesId, NULL AS IssueId, v_billNo AS BillInvoiceNo, v_billNo AS DocumentNo, 'SUCCESS' AS Status,
+           CONCAT('Sales invoice ', v_billNo, ' saved.') AS Message;
 END$$
 DELIMITER ;

@@ -15,7 +15,8 @@
 --   RESOLVE_RATE                   MetalName, PurityVal, Purity -> the purity's rate (one value)
 --   GET_BARCODE_INFO               Barcode -> the tag, when it is in stock
 --   GET_TRANSACTION_FOR_EDIT       InvoiceNo (bill number) or Id -> 3 result sets: header, lines,
---                                  services of the sale (TransType SALES) or issue (TransType ISSUE)
+--                                  services of the sale (TransType SALES, tbl_Sales) or issue
+--                                  (TransType ISSUE, the issue tables, where sp_Issue saves it)
 DROP PROCEDURE IF EXISTS sp_Sales_General;
 DELIMITER $$
 CREATE PROCEDURE sp_Sales_General(IN p_data LONGTEXT)
@@ -179,43 +180,43 @@ BEGIN
         IF v_invoice <> '' THEN
             SELECT SalesId INTO v_salesId FROM tbl_Sales WHERE BillInvoiceNo = v_invoice LIMIT 1;
             IF v_salesId IS NULL THEN
-                SELECT IssueId INTO v_issueId FROM tbl_Sales_Issues WHERE BillInvoiceNo = v_invoice LIMIT 1;
+                SELECT IssueId INTO v_issueId FROM tbl_Issue_Header WHERE BillInvoiceNo = v_invoice LIMIT 1;
             END IF;
         END IF;
         IF v_salesId IS NULL AND v_issueId IS NULL AND v_findId > 0 THEN
             SELECT SalesId INTO v_salesId FROM tbl_Sales WHERE SalesId = v_findId;
             IF v_salesId IS NULL THEN
-                SELECT IssueId INTO v_issueId FROM tbl_Sales_Issues WHERE IssueId = v_findId;
+                SELECT IssueId INTO v_issueId FROM tbl_Issue_Header WHERE IssueId = v_findId;
             END IF;
         END IF;
 
         IF v_issueId IS NOT NULL THEN
-            SELECT (IsSummaryGrid = 1) OR NOT EXISTS (SELECT 1 FROM tbl_Sales_Issue_Items
+            SELECT (IsSummaryGrid = 1) OR NOT EXISTS (SELECT 1 FROM tbl_Issue_Details
                                                       WHERE IssueId = v_issueId AND Barcode NOT IN ('', '0'))
               INTO v_summaryView
-            FROM tbl_Sales_Issues WHERE IssueId = v_issueId;
+            FROM tbl_Issue_Header WHERE IssueId = v_issueId;
 
             SELECT 'ISSUE' AS TransType, CAST(NULL AS SIGNED) AS SalesId, h.IssueId, h.BillInvoiceNo, h.BillDate,
-                   h.BillCategory, h.SupplierId, l.AcName AS SupplierName, h.BillingAddress, h.BillingGSTIN,
+                   h.BillCategory, h.PartyId AS SupplierId, l.AcName AS SupplierName, h.BillingAddress, h.BillingGSTIN,
                    h.ShippingName, h.ShippingAddress, h.ShippingGSTIN, h.Purpose, h.TransportMode AS ModeOfTransport,
                    h.TransporterName, h.TransporterGSTIN AS TransporterGstin, h.TransporterID AS TransporterId,
                    h.VehicleNumber, h.VehicleType, h.Distance, h.LRNo AS LrGrNo, h.LRDate AS LrDate, h.Remarks,
-                   h.RoundOff, h.IsSummaryGrid, h.TaxableValue, h.CGSTAmount AS TotCgst, h.SGSTAmount AS TotSgst,
-                   h.IGSTAmount AS TotIgst, h.TotalValue, h.NetAmount, h.BranchId
-            FROM tbl_Sales_Issues h
-            LEFT JOIN tbl_Acc_Ledgers l ON l.AcCode = h.SupplierId
+                   h.RoundOff, h.IsSummaryGrid, h.TaxableValue, h.TotCgst, h.TotSgst, h.TotIgst, h.TotalValue,
+                   h.NetAmount, h.BranchId
+            FROM tbl_Issue_Header h
+            LEFT JOIN tbl_Acc_Ledgers l ON l.AcCode = h.PartyId
             WHERE h.IssueId = v_issueId;
 
             SELECT d.SlNo, d.Barcode, d.Huid, d.Metal, IF(v_summaryView = 1, d.Category, d.ItemName) AS Item,
                    d.ItemName, d.Category, d.Make, d.Unit, d.Grwt, d.Stwt, d.Dno, d.Dct, d.Adwt, d.Ntwt, d.Purity,
-                   d.Touch, d.Pure, d.Rate, d.Tagwt, d.PurCost, d.Schg, d.Dchg, d.Mchg, d.OthChg, d.RowAmount,
-                   d.RowAmount AS TotalValue, d.CGSTPer, d.SGSTPer, d.IGSTPer, d.CGSTAmount, d.SGSTAmount,
-                   d.IGSTAmount
-            FROM tbl_Sales_Issue_Items d WHERE d.IssueId = v_issueId ORDER BY d.SlNo, d.IssueItemId;
+                   d.PurityPct AS Touch, d.PureWt AS Pure, d.Rate, d.Tagwt, d.PurCost, d.Schg, d.Dchg, d.Mchg,
+                   d.OthChg, d.TotalValue AS RowAmount, d.TotalValue, d.CGSTPer, d.SGSTPer, d.IGSTPer, d.CGSTAmount,
+                   d.SGSTAmount, d.IGSTAmount
+            FROM tbl_Issue_Details d WHERE d.IssueId = v_issueId ORDER BY d.SlNo, d.IssueDetailId;
 
             SELECT ServiceName, ServiceBillNo, ServiceValue, CGSTAmount, SGSTAmount, IGSTAmount, CGSTPer, SGSTPer,
                    IGSTPer, TotalAmount, Rdof, NetAmount
-            FROM tbl_Sales_Services WHERE TransType = 'ISSUE' AND TransId = v_issueId ORDER BY SlNo, ServiceRowId;
+            FROM tbl_Issue_Services WHERE IssueId = v_issueId ORDER BY SlNo, IssueServiceId;
         ELSE
             -- A sale, or empty result sets when nothing matches.
             SELECT (IsSummaryGrid = 1) OR NOT EXISTS (SELECT 1 FROM tbl_Sales_Items

@@ -2,7 +2,6 @@
 -- Called by sp_Sales, sp_Retail and sp_PurchaseReports_Sales inside their transactions (it starts
 -- none of its own). p_DocType / p_DocId:
 --   SALES_INV  a sales invoice (tbl_Sales.SalesId): its lines go out of stock, its tags become SOLD
---   SALES_ISS  a consignment issue (tbl_Sales_Issues.IssueId): lines out, tags ISSUED
 --   POS        a confirmed retail trial (tbl_Trial_Master.Tid), posted once when confirmed: its
 --              sales lines (TempTran) go out (POS_SALE rows) and its tags become SOLD; its returns
 --              (POS_RETURN) and old-gold purchases (POS_PURCHASE) come in, returned tags back to
@@ -45,32 +44,6 @@ BEGIN
             UPDATE tbl_Barcode_Stock b
             JOIN tbl_Sales_Items d ON d.Barcode = b.Barcode AND d.SalesId = p_DocId
             SET b.Status = 'SOLD', b.StatusRef = v_no
-            WHERE b.Status = 'IN_STOCK';
-        END IF;
-
-    ELSEIF p_DocType = 'SALES_ISS' THEN
-        SELECT BillInvoiceNo, BillDate, BranchId, SupplierId INTO v_no, v_date, v_branch, v_party
-        FROM tbl_Sales_Issues WHERE IssueId = p_DocId;
-        DELETE FROM tbl_Stock_Movements WHERE DocType = 'SALES_ISS' AND DocId = p_DocId;
-        UPDATE tbl_Barcode_Stock b
-        JOIN tbl_Sales_Issue_Items d ON d.Barcode = b.Barcode AND d.IssueId = p_DocId
-        SET b.Status = 'IN_STOCK', b.StatusRef = ''
-        WHERE b.Status = 'ISSUED' AND b.StatusRef = v_no;
-
-        IF p_Post = 1 AND v_no IS NOT NULL THEN
-            SELECT IFNULL(MAX(AcName), '') INTO v_partyName FROM tbl_Acc_Ledgers WHERE AcCode = v_party;
-            INSERT INTO tbl_Stock_Movements (BranchId, TrDate, DocType, DocId, DocNo, RegisterId, RegisterName,
-                Category, Metal, Purity, PartyCode, PartyName, Barcode, OutPcs, OutGrwt, OutStwt, OutDct, OutAdwt, OutNtwt)
-            SELECT v_branch, v_date, 'SALES_ISS', p_DocId, v_no, rm.RegisterID, x.RegisterName, x.Category, x.Metal,
-                   x.Purity, v_party, v_partyName, x.Barcode, x.Unit, x.Grwt, x.Stwt, x.Dct, x.Adwt, x.Ntwt
-            FROM (SELECT d.*, COALESCE(NULLIF(TRIM(c.RegisterName), ''), CONCAT(d.Category, ' REGISTER')) AS RegisterName
-                  FROM tbl_Sales_Issue_Items d LEFT JOIN tbl_Categories c ON c.CategoryName = d.Category
-                  WHERE d.IssueId = p_DocId) x
-            LEFT JOIN tbl_Register_Master rm ON rm.RegisterName = x.RegisterName
-            ORDER BY x.SlNo, x.IssueItemId;
-            UPDATE tbl_Barcode_Stock b
-            JOIN tbl_Sales_Issue_Items d ON d.Barcode = b.Barcode AND d.IssueId = p_DocId
-            SET b.Status = 'ISSUED', b.StatusRef = v_no
             WHERE b.Status = 'IN_STOCK';
         END IF;
 

@@ -1,16 +1,17 @@
--- Issue and receipt (job work, approval, melting, refining issues to karigars and suppliers, and the
--- sales made from the Issue screen), refining processes, credit / debit notes, register transfers,
--- the stock movements every document posts per register, and the register opening balances.
+-- Issue and receipt (job work, approval, melting, refining issues to karigars and suppliers, made
+-- from the Issue or the Sales screen; their sales are in sales.sql's tbl_Sales), refining
+-- processes, credit / debit notes, register transfers, the stock movements every document posts
+-- per register, and the register opening balances.
 -- The stock register and the live stock report add up tbl_Stock_Movements (plus the opening
 -- balances); every document that moves stock writes its rows there (see the table's comment).
 -- Master tables (categories, registers, ledgers, ...) are in masters.sql.
 -- Loaded by database/install.sh; safe to run again.
 
 -- ---------------------------------------------------------------------------------------------
--- Issue vouchers. TransType is ISSUE (delivery challan, SAVE_ISSUE) or SALES (a purpose of nature
--- SALE, SAVE_SALES: a tax invoice). BillInvoiceNo is the next number of sp_GetNextSequenceNumber
--- for ISSUE / SALES, SalesPrefix, the branch code (when the category allows it) and FinYear, the
--- number the screen previewed. A voucher stays pending for the Receipt screen until a receipt
+-- Issue vouchers (delivery challans, SAVE_ISSUE of sp_Issue, which sp_Sales hands the Sales
+-- screen's on to): TransType ISSUE. BillInvoiceNo is the next number of sp_GetNextSequenceNumber
+-- for ISSUE, SalesPrefix, the branch code (when the category allows it) and FinYear, the number
+-- the screen previewed. A voucher stays pending for the Receipt screen until a receipt
 -- names it (tbl_Receipt_Header.IssueID). EDocStatus .. QrCode are the voucher's e-way bill
 -- (sp_Einvoice): PENDING / GENERATED / FAILED / CANCELLED, the e-way bill number and date, and the IRN,
 -- acknowledgement and signed QR code when the portal gave them (dates as text).
@@ -403,9 +404,9 @@ CREATE TABLE IF NOT EXISTS tbl_Register_Transfer_Details (
 -- it out (Out*). The stock register (sp_register STOCK_REGISTER_DATA) and the live stock report
 -- (LIVE_STOCK_SUMMARY) add these up. RegisterName is the register of the line's category
 -- (tbl_Categories.RegisterName, else "<CATEGORY> REGISTER"); RegisterId the matching
--- tbl_Register_Master row when there is one. DocType names the document (here ISSUE,
--- ISSUE_SALE, RECEIPT, REFINING, TRANSFER, NOTE; the sales module writes SALES_INV, SALES_ISS,
--- POS_*, and purchases are to write theirs),
+-- tbl_Register_Master row when there is one. DocType names the document (here ISSUE, RECEIPT,
+-- REFINING, TRANSFER, NOTE; the sales module writes SALES_INV, POS_*, and purchases are to write
+-- theirs),
 -- DocId / DocNo the document and RefNo the document it refers to (the issue voucher of a
 -- receipt, the purchase bill of a refining). LossWt / DiffWt are the refining losses.
 -- A document that is edited or deleted removes its own rows first.

@@ -1,12 +1,12 @@
--- Sales tables of a company database: document number counters, wholesale sales (invoices) and
--- consignment issues made from the Sales entry screen with their item lines and service charges,
--- and the retail point-of-sale trials (master, sales lines "TempTran", old-gold purchase, sales
--- return and advance/order lines).
+-- Sales tables of a company database: document number counters, wholesale sales (invoices, from
+-- the Sales and the Issue entry screens) with their item lines and service charges, and the retail
+-- point-of-sale trials (master, sales lines "TempTran", old-gold purchase, sales return and
+-- advance/order lines).
 -- Amounts, taxes, making charges, stone values and round-off are computed by the program and stored
 -- as it sends them. Flags are plain TINYINT, as in masters.sql.
 -- The sales procedures also use two tables declared by other modules: the barcode stock
 -- tbl_Barcode_Stock / tbl_Barcode_Stock_Stones (purchase.sql: purchase barcoding writes the tags;
--- a sale sets a tag's Status to SOLD or ISSUED and back to IN_STOCK) and tbl_Stock_Movements
+-- a sale sets a tag's Status to SOLD and back to IN_STOCK) and tbl_Stock_Movements
 -- (issue.sql: the stock register and live stock add it up; every sales document posts its lines
 -- there). Both are touched only in sp_Sales_PostStock and fn_Sales_BarcodeInStock.
 -- Loaded by database/install.sh; safe to run again.
@@ -23,8 +23,9 @@ CREATE TABLE IF NOT EXISTS tbl_Doc_Sequences (
     PRIMARY KEY (DocType, BranchCode, FinYear, Prefix)
 );
 
--- Wholesale sales invoices (Sales entry with a purpose of nature SALE). CustomerId is the party's
--- AcCode in tbl_Acc_Ledgers. TotalValue is taxable value + GST, NetAmount the rounded amount
+-- Wholesale sales invoices (Sales or Issue entry with a purpose of nature SALE; the consignment
+-- issues of both screens live in issue.sql's tbl_Issue_Header / tbl_Issue_Details). CustomerId is
+-- the party's AcCode in tbl_Acc_Ledgers. TotalValue is taxable value + GST, NetAmount the rounded amount
 -- payable (TaxableValue + CGST + SGST + IGST + RoundOff). EDocStatus .. QrCode are the bill's e-invoice
 -- (sp_Einvoice): PENDING / GENERATED / FAILED / CANCELLED, the IRN, its acknowledgement, the e-way bill
 -- and the signed QR code, as the portal or the e-invoice API gave them (dates as text).
@@ -128,102 +129,8 @@ CREATE TABLE IF NOT EXISTS tbl_Sales_Items (
     KEY ix_SalesItems_Barcode (Barcode)
 );
 
--- Consignment issues made from the Sales entry screen (any purpose whose nature is not SALE:
--- approval, display, hallmarking, ...). SupplierId is the party's AcCode. Same fields as a sale.
-CREATE TABLE IF NOT EXISTS tbl_Sales_Issues (
-    IssueId             BIGINT NOT NULL AUTO_INCREMENT,
-    BillInvoiceNo       VARCHAR(60) NOT NULL,
-    BillDate            DATE NOT NULL,
-    BillCategory        VARCHAR(100) NOT NULL DEFAULT '',
-    SupplierId          VARCHAR(30) NOT NULL DEFAULT '',
-    BillingAddress      VARCHAR(500) NOT NULL DEFAULT '',
-    BillingGSTIN        VARCHAR(20) NOT NULL DEFAULT '',
-    ShippingName        VARCHAR(200) NOT NULL DEFAULT '',
-    ShippingAddress     VARCHAR(500) NOT NULL DEFAULT '',
-    ShippingGSTIN       VARCHAR(20) NOT NULL DEFAULT '',
-    Purpose             VARCHAR(100) NOT NULL DEFAULT '',
-    TransportMode       VARCHAR(50) NOT NULL DEFAULT '',
-    TransporterName     VARCHAR(200) NOT NULL DEFAULT '',
-    TransporterGSTIN    VARCHAR(20) NOT NULL DEFAULT '',
-    TransporterID       VARCHAR(50) NOT NULL DEFAULT '',
-    VehicleNumber       VARCHAR(30) NOT NULL DEFAULT '',
-    VehicleType         VARCHAR(30) NOT NULL DEFAULT '',
-    Distance            DECIMAL(10,2) NOT NULL DEFAULT 0,
-    LRNo                VARCHAR(50) NOT NULL DEFAULT '',
-    LRDate              DATE NULL,
-    TotalGrossWt        DECIMAL(14,3) NOT NULL DEFAULT 0,
-    TotalStWt           DECIMAL(14,3) NOT NULL DEFAULT 0,
-    TotalAdWt           DECIMAL(14,3) NOT NULL DEFAULT 0,
-    TotalNetWt          DECIMAL(14,3) NOT NULL DEFAULT 0,
-    TaxableValue        DECIMAL(16,2) NOT NULL DEFAULT 0,
-    CGSTAmount          DECIMAL(16,2) NOT NULL DEFAULT 0,
-    SGSTAmount          DECIMAL(16,2) NOT NULL DEFAULT 0,
-    IGSTAmount          DECIMAL(16,2) NOT NULL DEFAULT 0,
-    RoundOff            DECIMAL(16,2) NOT NULL DEFAULT 0,
-    TotalValue          DECIMAL(16,2) NOT NULL DEFAULT 0,
-    NetAmount           DECIMAL(16,2) NOT NULL DEFAULT 0,
-    Remarks             VARCHAR(500) NOT NULL DEFAULT '',
-    SalesPrefix         VARCHAR(20) NOT NULL DEFAULT '',
-    FinYear             VARCHAR(10) NOT NULL DEFAULT '',
-    IsSummaryGrid       TINYINT NOT NULL DEFAULT 0,
-    BranchId            INT NOT NULL DEFAULT 1,
-    EntryMode           VARCHAR(20) NOT NULL DEFAULT 'MANUAL',
-    CreatedAt           DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP,
-    UpdatedAt           DATETIME NOT NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP,
-    PRIMARY KEY (IssueId),
-    UNIQUE KEY uq_SalesIssues_BillInvoiceNo (BillInvoiceNo),
-    KEY ix_SalesIssues_BillDate (BillDate),
-    KEY ix_SalesIssues_Supplier (SupplierId)
-);
-
--- Item lines of a consignment issue (the program tags them "ISSUE_ITEMS"); columns as tbl_Sales_Items.
-CREATE TABLE IF NOT EXISTS tbl_Sales_Issue_Items (
-    IssueItemId     BIGINT NOT NULL AUTO_INCREMENT,
-    IssueId         BIGINT NOT NULL,
-    SlNo            INT NOT NULL DEFAULT 0,
-    Barcode         VARCHAR(50) NOT NULL DEFAULT '',
-    Huid            VARCHAR(20) NOT NULL DEFAULT '',
-    Category        VARCHAR(100) NOT NULL DEFAULT '',
-    Metal           VARCHAR(50) NOT NULL DEFAULT '',
-    ItemName        VARCHAR(100) NOT NULL DEFAULT '',
-    Make            VARCHAR(100) NOT NULL DEFAULT '',
-    Purity          VARCHAR(20) NOT NULL DEFAULT '',
-    Touch           DECIMAL(8,3) NOT NULL DEFAULT 0,
-    Pure            DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Stones          VARCHAR(200) NOT NULL DEFAULT '',
-    Diamond         VARCHAR(200) NOT NULL DEFAULT '',
-    Unit            INT NOT NULL DEFAULT 0,
-    Grwt            DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Stwt            DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Dno             INT NOT NULL DEFAULT 0,
-    Dct             DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Adwt            DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Ntwt            DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Tagwt           DECIMAL(12,3) NOT NULL DEFAULT 0,
-    Rate            DECIMAL(14,2) NOT NULL DEFAULT 0,
-    PurCost         DECIMAL(14,2) NOT NULL DEFAULT 0,
-    RowAmount       DECIMAL(16,2) NOT NULL DEFAULT 0,
-    Schg            DECIMAL(14,2) NOT NULL DEFAULT 0,
-    Dchg            DECIMAL(14,2) NOT NULL DEFAULT 0,
-    Mchg            DECIMAL(14,2) NOT NULL DEFAULT 0,
-    OthChg          DECIMAL(14,2) NOT NULL DEFAULT 0,
-    CGSTPer         DECIMAL(6,2) NOT NULL DEFAULT 0,
-    SGSTPer         DECIMAL(6,2) NOT NULL DEFAULT 0,
-    IGSTPer         DECIMAL(6,2) NOT NULL DEFAULT 0,
-    CGSTAmount      DECIMAL(14,2) NOT NULL DEFAULT 0,
-    SGSTAmount      DECIMAL(14,2) NOT NULL DEFAULT 0,
-    IGSTAmount      DECIMAL(14,2) NOT NULL DEFAULT 0,
-    Rdate           DATE NULL,
-    TransNo         VARCHAR(50) NOT NULL DEFAULT '',
-    BillNo          VARCHAR(60) NULL,
-    BillSno         INT NOT NULL DEFAULT 0,
-    PRIMARY KEY (IssueItemId),
-    KEY ix_SalesIssueItems_Issue (IssueId),
-    KEY ix_SalesIssueItems_Barcode (Barcode)
-);
-
--- Service charges (hallmarking, certification, ...) of a sale (TransType SALES, TransId = SalesId)
--- or of a consignment issue (TransType ISSUE, TransId = IssueId).
+-- Service charges (hallmarking, certification, ...) of a sale (TransType SALES, TransId = SalesId);
+-- an issue's are in issue.sql's tbl_Issue_Services.
 CREATE TABLE IF NOT EXISTS tbl_Sales_Services (
     ServiceRowId    BIGINT NOT NULL AUTO_INCREMENT,
     TransType       VARCHAR(10) NOT NULL,

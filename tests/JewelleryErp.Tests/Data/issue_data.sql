@@ -1,6 +1,8 @@
 -- IssueTests: the documents of the last run go; the masters the Issue, Receipt, Refining, Note,
 -- Register Transfer and Stock Register screens read are put back as the tests expect them.
 DELETE FROM tbl_Issue_Header; DELETE FROM tbl_Issue_Details; DELETE FROM tbl_Issue_Services;
+DELETE FROM tbl_Sales; DELETE FROM tbl_Sales_Items; DELETE FROM tbl_Sales_Services;
+DELETE FROM tbl_Acc_Vouchers WHERE SourceType = 'SALES';
 DELETE FROM tbl_Receipt_Header; DELETE FROM tbl_Receipt_Details; DELETE FROM tbl_Receipt_Services;
 DELETE FROM tbl_Refining_Header; DELETE FROM tbl_Refining_Processes;
 DELETE FROM tbl_CD_Notes; DELETE FROM tbl_CD_Note_Items;

@@ -7,8 +7,9 @@
 DELETE FROM tbl_Sales_Services;
 DELETE FROM tbl_Sales_Items;
 DELETE FROM tbl_Sales;
-DELETE FROM tbl_Sales_Issue_Items;
-DELETE FROM tbl_Sales_Issues;
+DELETE FROM tbl_Issue_Services;
+DELETE FROM tbl_Issue_Details;
+DELETE FROM tbl_Issue_Header;
 DELETE FROM tbl_Acc_Vouchers WHERE SourceType = 'SALES';
 DELETE FROM TempTran;
 DELETE FROM tbl_Trial_Purchase;
@@ -17,7 +18,7 @@ DELETE FROM tbl_Trial_Order;
 DELETE FROM tbl_Trial_Master;
 DELETE FROM SCHEME_TRIAL_ITEMS;
 DELETE FROM SCHEME_TRIAL;
-DELETE FROM tbl_Stock_Movements WHERE DocType IN ('SALES_INV', 'SALES_ISS', 'POS_SALE', 'POS_RETURN', 'POS_PURCHASE');
+DELETE FROM tbl_Stock_Movements WHERE DocType IN ('SALES_INV', 'ISSUE', 'POS_SALE', 'POS_RETURN', 'POS_PURCHASE');
 DELETE FROM tbl_Doc_Sequences;
 
 REPLACE INTO tbl_Branches (BranchId, BranchCode, BranchName, Address1, District, State, StateCode, GSTIN,
