@@ -158,6 +158,7 @@ Public Class IssueTests
     Public Sub ChallanFromTheSalesScreen_IsAnIssue_SaleFromTheIssueScreen_IsASale()
         ' The Sales screen's save (SaveEntry hands the payload and the scanned row to ViewModelSales)
         ' with a purpose that is not a sale: the receipt pulls the challan and the issue report lists it.
+        ' The receipt's parties come through DataCache, which another test class may have filled.
         DataCache.Clear()
         Dim entry = Partly(Of SalesEntryViewModel)()
         SetField(entry, "_billCategory", "GOLD ORNAMENTS")
@@ -170,8 +171,8 @@ Public Class IssueTests
         Using conn As New MySqlConnection(DataCache.ConnectionString)
             conn.Open()
             Dim save As New ViewModelSales(conn) With {.Header = entry.SalesPayload({row}.ToList(), False)}
-            save.SalesItemsList.Add(New SalesItems(save) With {.Barcode = row.Barcode, .Unit = row.Unit, .Grwt = row.Grwt,
-                .Stwt = row.Stwt, .Ntwt = row.Ntwt, .MetalName = row.Metal, .ItemName = row.ItemName, .TableName = "ISSUE_ITEMS"})
+            save.SalesItemsList.Add(New SalesItems(save) With {
+                .Barcode = row.Barcode, .Unit = row.Unit, .Grwt = row.Grwt, .Ntwt = row.Ntwt, .TableName = "ISSUE_ITEMS"})
             Assert.True(save.Save(save.SalesItemsList, entry.IssueId, "MANUAL"))
         End Using
         Dim receipt As New ReceiptEntryViewModel()
