@@ -175,7 +175,10 @@ Public Class CompanyDatabaseProvisioner
                                               progressCallback?.Invoke($"Cloning view ({viewCounter}/{views.Count}): `{viewName}`...")
 
                                               Dim createViewSql As String = ""
-                                              Using cmd As New MySqlCommand($"SHOW CREATE VIEW `{sDb}`.`{viewName}`;", conn)
+                                              ' With the source as the default database the text names its
+                                              ' tables and the view unqualified, so it is created over the
+                                              ' target's own tables.
+                                              Using cmd As New MySqlCommand($"USE `{sDb}`; SHOW CREATE VIEW `{sDb}`.`{viewName}`;", conn)
                                                   Using reader As MySqlDataReader = cmd.ExecuteReader()
                                                       If reader.Read() Then
                                                           ' Column 1 holds the CREATE VIEW text; column 0 is

@@ -192,7 +192,9 @@ Public Class DatabaseBackupProfile
         builder.DefaultCommandTimeout = 600
         ' utf8mb4 keeps four-byte characters intact in the dump.
         builder.CharacterSet = "utf8mb4"
-        builder.Keepalive = 60
+        ' MySql.Data sets keep-alive through a Windows-only socket call, so elsewhere it is left
+        ' off (as DBHelper does).
+        If OperatingSystem.IsWindows() Then builder.Keepalive = 60
         Return builder.ConnectionString
     End Function
 End Class

@@ -170,10 +170,10 @@ Public Class DatabaseBackupWindow
 
             ' Validate backup path
             If String.IsNullOrWhiteSpace(_settings.BackupDestinationPath) OrElse Not Directory.Exists(_settings.BackupDestinationPath) Then
-                ' Used when the saved folder is blank or missing. If it cannot be created, a
-                ' "Dumps" folder beside the executable is used. If that also fails, the outer
-                ' Catch reports it and the grid is never bound.
-                _settings.BackupDestinationPath = "G:\LIVE\04-GENERAL\Backup\Dumps"
+                ' Used when the saved folder is blank or missing: a "Dumps" folder beside the
+                ' executable, until Browse saves another one in the settings. If it cannot be
+                ' created, the outer Catch reports it and the grid is never bound.
+                _settings.BackupDestinationPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Dumps")
                 If Not Directory.Exists(_settings.BackupDestinationPath) Then
                     Try
                         Directory.CreateDirectory(_settings.BackupDestinationPath)

@@ -25,9 +25,16 @@ Public Class TemplateResolver
         Dim types As New List(Of Type)()
         For Each asm In assemblies
             Try
-                ' GetTypes can throw on assemblies that fail to load. The empty Catch skips that
-                ' whole assembly, so none of its templates are listed.
-                Dim dtypes = asm.GetTypes().Where(Function(t) iType.IsAssignableFrom(t) AndAlso Not t.IsInterface AndAlso Not t.IsAbstract)
+                ' GetTypes throws when some of an assembly's types fail to load (e.g. those built on
+                ' WPF where it is absent); the types that did load are still searched. The empty
+                ' Catch skips an assembly that cannot be read at all.
+                Dim loaded As Type()
+                Try
+                    loaded = asm.GetTypes()
+                Catch ex As ReflectionTypeLoadException
+                    loaded = ex.Types.Where(Function(t) t IsNot Nothing).ToArray()
+                End Try
+                Dim dtypes = loaded.Where(Function(t) iType.IsAssignableFrom(t) AndAlso Not t.IsInterface AndAlso Not t.IsAbstract)
                 types.AddRange(dtypes)
             Catch
             End Try

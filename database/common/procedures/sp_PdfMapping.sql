@@ -1,8 +1,10 @@
 -- Print template chosen per company and document type (Print Template Settings,
 -- TemplateResolver). Named parameters p_OpMode, p_CompanyId, p_CompanyCode, p_DocumentType,
 -- p_TemplateCode, p_data (sent empty, unused). OpMode:
---   RESOLVE_STYLE  -> TemplateCode for the company (by p_CompanyId, else by p_CompanyCode) and
---                     document type; no row when none is mapped.
+--   RESOLVE_STYLE  -> TemplateCode for the company and document type; no row when none is
+--                     mapped. The company is the registry's one with code p_CompanyCode, else
+--                     p_CompanyId: at print time TemplateResolver sends the document's branch id
+--                     as p_CompanyId, with the open company's code.
 --   SAVE_MAPPING   upserts the company's template for the document type.
 DROP PROCEDURE IF EXISTS sp_PdfMapping;
 DELIMITER $$
@@ -17,8 +19,8 @@ BEGIN
     IF p_OpMode = 'RESOLVE_STYLE' THEN
         SELECT TemplateCode FROM pdf_mapping
          WHERE DocumentType = p_DocumentType
-           AND ((COALESCE(p_CompanyId, 0) > 0 AND CompanyId = p_CompanyId)
-             OR (COALESCE(p_CompanyId, 0) <= 0 AND CompanyCode = p_CompanyCode))
+           AND CompanyId = COALESCE((SELECT CompanyId FROM companies WHERE CompanyCode = p_CompanyCode LIMIT 1),
+                                    p_CompanyId)
          LIMIT 1;
 
     ELSEIF p_OpMode = 'SAVE_MAPPING' THEN
