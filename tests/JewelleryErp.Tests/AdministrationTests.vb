@@ -96,8 +96,10 @@ Public Class AdministrationTests
         Dim target = "erp_clone_" & Guid.NewGuid().ToString("N").Substring(0, 10)
         _databases.Add(target)
 
+        ' A database that already holds tables is never cloned over.
         Dim refused = CompanyDatabaseProvisioner.ProvisionCompanyDatabaseAsync(target, Company, False, Nothing).Result
         Assert.False(refused.Success)
+        Assert.Contains("already exists", refused.Message)
 
         Dim result = CompanyDatabaseProvisioner.ProvisionCompanyDatabaseAsync(Company, target, True, Nothing).Result
         Assert.True(result.Success, result.Message)
