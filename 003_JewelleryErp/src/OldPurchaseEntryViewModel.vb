@@ -2189,11 +2189,10 @@ Public Class OldPurchaseEntryViewModel
             If result IsNot Nothing AndAlso Convert.ToInt32(result) > 0 Then
                 _lastWarnedBillNo = cleanBill
                 _lastWarnedSupplierId = cleanSupplier
-                CustomMessageBox.ShowBox(
+                MessageBoxHelper.MsgBox(
                     $"A purchase entry with Bill / Invoice No '{BillInvoiceNo.Trim()}' already exists for supplier '{SelectedSupplier.Name}'. Bill No and Supplier must be unique.",
                     MsgBoxStyle.Exclamation,
-                    "Duplicate Bill Number Warning",
-                    Nothing
+                    "Duplicate Bill Number Warning"
                 )
             Else
                 _lastWarnedBillNo = ""

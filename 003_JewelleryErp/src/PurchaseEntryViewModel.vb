@@ -2120,7 +2120,7 @@ Public Class PurchaseEntryViewModel
                 _lastWarnedBillNo = currentInvoiceNo
                 _lastWarnedSupplierId = supplierId
                 Dim msg = $"A purchase entry with Bill / Invoice No '{BillInvoiceNo.Trim()}' already exists for supplier '{SelectedSupplier.Name}'. Bill No and Supplier must be unique."
-                CustomMessageBox.ShowBox(msg, MsgBoxStyle.Exclamation, "Duplicate Bill Number Warning", Nothing)
+                MessageBoxHelper.MsgBox(msg, MsgBoxStyle.Exclamation, "Duplicate Bill Number Warning")
             Else
                 _lastWarnedBillNo = ""
                 _lastWarnedSupplierId = ""

@@ -9,7 +9,7 @@
 --                      names the bill: an existing old-purchase bill of that number is replaced,
 --                      a blank number is given the next old-gold number.
 -- Both answer one row: PurchaseId, BillInvoiceNo, Status, Message. A refusal is an error (SIGNAL),
--- which the screens show.
+-- which the screens show. The saved bill is posted to stock and accounts (sp_Purchase_Post).
 DROP PROCEDURE IF EXISTS sp_Purchase;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Purchase(IN p_data LONGTEXT)
@@ -166,6 +166,7 @@ BEGIN
                 Rdof DECIMAL(10,2) PATH '$.Rdof',
                 NetAmount DECIMAL(16,2) PATH '$.NetAmount')) s
         WHERE TRIM(IFNULL(s.ServiceName, '')) <> '';
+        CALL sp_Purchase_Post(v_id, 1);
         COMMIT;
 
         SELECT v_id AS PurchaseId, v_bill AS BillInvoiceNo, 'SUCCESS' AS Status, 'Purchase saved.' AS Message;
@@ -238,6 +239,7 @@ BEGIN
                 Dchg DECIMAL(16,2) PATH '$.Dchg',
                 Amount DECIMAL(16,2) PATH '$.Amount',
                 TaxOldType VARCHAR(50) PATH '$.TaxOldType')) d;
+        CALL sp_Purchase_Post(v_id, 1);
         COMMIT;
 
         SELECT v_id AS PurchaseId, v_bill AS BillInvoiceNo, 'SUCCESS' AS Status, 'Old purchase saved.' AS Message;

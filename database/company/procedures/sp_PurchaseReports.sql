@@ -19,7 +19,8 @@
 --   OLD_PURCHASE_DELETE  the old-gold bill BillInvoiceNo
 --   BARCODE_REPORTS      lots of the barcoded categories: 0 finalised, 1 being tagged (BarcodeCount
 --                        tags), 2 not started
--- Deletes answer Status (SUCCESS or the reason's code) and Message.
+-- Deletes take the bill's stock and accounts posting back (sp_Purchase_Post) and answer Status
+-- (SUCCESS or the reason's code) and Message.
 DROP PROCEDURE IF EXISTS sp_PurchaseReports;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_PurchaseReports(IN p_data LONGTEXT)
@@ -119,6 +120,7 @@ BEGIN
             SELECT 'RATE_FIXED' AS Status, 'This purchase has rate fixings and cannot be deleted.' AS Message;
         ELSE
             START TRANSACTION;
+            CALL sp_Purchase_Post(v_id, 0);
             DELETE FROM tbl_Purchase_Details WHERE PurchaseId = v_id;
             DELETE FROM tbl_Purchase_Services WHERE PurchaseId = v_id;
             DELETE FROM tbl_Purchase_Documents WHERE DocType = 'PURCHASE' AND PurchaseId = v_id;
@@ -183,6 +185,7 @@ BEGIN
             SELECT 'NOT_FOUND' AS Status, CONCAT('Old purchase bill ''', v_bill, ''' does not exist.') AS Message;
         ELSE
             START TRANSACTION;
+            CALL sp_Purchase_Post(v_id, 0);
             DELETE FROM tbl_Purchase_Details WHERE PurchaseId = v_id;
             DELETE FROM tbl_Purchase_Documents WHERE DocType = 'PURCHASE' AND PurchaseId = v_id;
             DELETE FROM tbl_Purchase_Master WHERE PurchaseId = v_id;

@@ -6,8 +6,8 @@
 --              import puts the line's stone charge under Stwt, so it is stored as the stone charge
 --              (Schg)
 -- Refuses a bill without number, a supplier that is not a ledger, and the same bill number again
--- for the same supplier and branch (as the purchase screen does). Answers PurchaseId,
--- BillInvoiceNo, Status, Message.
+-- for the same supplier and branch (as the purchase screen does). The bill is posted to stock and
+-- accounts (sp_Purchase_Post). Answers PurchaseId, BillInvoiceNo, Status, Message.
 DROP PROCEDURE IF EXISTS sp_Purchase_import;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Purchase_import(IN p_master LONGTEXT, IN p_detail LONGTEXT)
@@ -74,6 +74,7 @@ BEGIN
             Purity VARCHAR(20) PATH '$.Purity',
             RowAmount DECIMAL(16,2) PATH '$.RowAmount',
             HSNCode VARCHAR(20) PATH '$.HSNCode')) d;
+    CALL sp_Purchase_Post(v_id, 1);
     COMMIT;
 
     SELECT v_id AS PurchaseId, v_bill AS BillInvoiceNo, 'SUCCESS' AS Status, 'Imported invoice saved.' AS Message;
