@@ -246,7 +246,8 @@ Public Class DBHelper
         Return ExecuteProcedure("sp_generalQuries", payload, opMode, Nothing)
     End Function
 
-    Public Shared Function ExecuteGeneralQueries(ByVal company As String, ByVal opMode As String, Optional ByVal payload As Object = Nothing) As DataTable
+    ' payload is not optional here: a call ("GET_X", Nothing) took this overload (company "GET_X").
+    Public Shared Function ExecuteGeneralQueries(ByVal company As String, ByVal opMode As String, ByVal payload As Object) As DataTable
         Return ExecuteProcedure("sp_generalQuries", payload, opMode, company)
     End Function
 

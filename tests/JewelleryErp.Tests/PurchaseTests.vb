@@ -124,6 +124,201 @@ Public Class PurchaseTests
         Assert.Equal(0D, NewBill("MC/1", "S1002", (20D, 10000D, 0D)).TDSAmount)
     End Sub
 
+    <Fact>
+    Public Sub QuickLedger_CreatesASupplierThePurchaseScreenThenOffers()
+        ' QuickLedgerModal's Save with the payload it sends, then the screen reloads its suppliers.
+        Dim saved = GarsaVia.DBHelper.ExecuteAccReports("QUICK_LEDGER_SAVE", New With {
+            .AcName = "THRISSUR BULLION", .Mobile = "9895012345", .Address1 = "ROUND SOUTH", .Address2 = "", .Post = "THRISSUR",
+            .Pin = "680001", .District = "THRISSUR", .State = "KERALA", .StateCode = "32", .PassbookImage = "", .BranchId = 1})
+        Dim acCode = saved.Rows(0)("AcCode").ToString()
+        Dim found = GarsaVia.DBHelper.ExecuteAccReports("QUICK_LEDGER_LOOKUP", New With {.Mobile = "9895012345"})
+        Assert.Equal((acCode, "THRISSUR BULLION"), (found.Rows(0)("AcCode").ToString(), found.Rows(0)("AcName").ToString()))
+
+        Dim vm As New PurchaseEntryViewModel()
+        vm.ReloadSuppliers()
+        Assert.Contains(vm.SuppliersList, Function(s) s.AcCode = acCode AndAlso s.Name = "THRISSUR BULLION")
+
+        ' The same mobile again updates that ledger rather than making another.
+        GarsaVia.DBHelper.ExecuteAccReports("QUICK_LEDGER_SAVE", New With {.AcName = "THRISSUR BULLION CO", .Mobile = "9895012345", .BranchId = 1})
+        Assert.Equal(1L, CLng(Scalar("SELECT COUNT(*) FROM tbl_Acc_Ledgers WHERE Mobile = '9895012345'")))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseLoadedForEdit_ComesBackAsSaved()
+        Dim saved = NewBill("KGH/55", "S1001", (10D, 6000D, 300D), (2.5D, 6000D, 0D))
+        saved.ServiceRows(0).Service = "HALLMARKING"
+        saved.ServiceRows(0).Value = 100D
+        saved.UpdateTotals()
+        Dim id = Save(saved)
+
+        ' Purchase report Edit (by id) and the bill number typed on the screen reach the same bill.
+        For Each load In {Sub(vm As PurchaseEntryViewModel) vm.LoadPurchaseForEdit(id), Sub(vm As PurchaseEntryViewModel) vm.LoadPurchaseForEdit("kgh/55")}
+            Dim vm As New PurchaseEntryViewModel()
+            load(vm)
+            Assert.Equal((id, "KGH/55", "S1001"), (vm.CurrentPurchaseId, vm.BillInvoiceNo, vm.SelectedSupplier.AcCode))
+            Assert.Equal({10D, 2.5D}, vm.PurchaseRows.Select(Function(r) r.Grwt))
+            Assert.Equal(saved.PurchaseRows.Select(Function(r) r.TotalAmount), vm.PurchaseRows.Select(Function(r) r.TotalAmount))
+            Assert.Equal(("HALLMARKING", 100D), (vm.ServiceRows.Single().Service, vm.ServiceRows.Single().Value))
+            Assert.Equal((saved.TaxableValue, saved.CGSTAmount, saved.TDSAmount, saved.NetAmount), (vm.TaxableValue, vm.CGSTAmount, vm.TDSAmount, vm.NetAmount))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub OldGold_BoughtFromThePurchaseScreen_AndRecalledByItsBillNumber()
+        Dim vm As New PurchaseEntryViewModel(True)
+        Assert.Equal({"OLD GOLD"}, vm.ItemsList)
+        Dim fy = If(Date.Today.Month >= 4, Date.Today.Year, Date.Today.Year - 1) Mod 100
+        Dim billNo = $"KCH/OG/{fy:D2}/1"
+        Assert.Equal(billNo, vm.BillInvoiceNo)
+
+        vm.SupplierName = "RADHA K"
+        vm.Mobile = "9447000011"
+        Dim row = vm.PurchaseRows(0)
+        row.ItemName = "OLD CHAIN"
+        row.Grwt = 8D
+        row.Rate = 5500D
+        vm.UpdateTotals()
+        Assert.Equal(0D, vm.CGSTAmount + vm.SGSTAmount + vm.IGSTAmount + vm.TDSAmount) ' a bill of supply
+        SaveOld(vm, Sub(p) GarsaVia.DBHelper.ExecutePurchase("SAVE_OLD_PURCHASE", p))
+        Assert.Equal(8D, CDec(Scalar("SELECT InGrwt FROM tbl_Stock_Movements WHERE DocType = 'OLD_PURCHASE' AND RegisterName = 'OLD GOLD REGISTER'")))
+
+        Dim again As New PurchaseEntryViewModel(True)
+        Assert.Equal($"KCH/OG/{fy:D2}/2", again.BillInvoiceNo)
+        again.LoadPurchaseForEdit(billNo)
+        Assert.Equal(("RADHA K", "9447000011", billNo), (again.SupplierName, again.Mobile, again.BillInvoiceNo))
+        Assert.Equal(("OLD CHAIN", 8D, 44000D), (again.PurchaseRows.Single().ItemName, again.PurchaseRows.Single().Grwt, again.NetAmount))
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    '  Old purchase entry
+    ' ---------------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub OldPurchaseEntry_OpensWithItsMastersAndTheNextBillNumber()
+        Dim vm As New OldPurchaseEntryViewModel()
+        Assert.Equal({"OLD GOLD"}, vm.ItemsList)
+        Assert.Equal("OLD GOLD", vm.BillCategory)
+        Assert.Equal({"HALLMARKING"}, vm.ServicesList)
+        Assert.Equal(2, vm.SuppliersList.Count)
+        Assert.Matches("^KCH/OG/[0-9]{2}/1$", vm.BillInvoiceNo)
+    End Sub
+
+    <Fact>
+    Public Sub OldPurchaseEntry_ChecksSavesAndRecalls()
+        ' The checks the screen makes through sp_OldPur_General, with its own keys.
+        Save(NewBill("KGH/9", "S1001", (10D, 8000D, 0D)))
+        Dim fyStart = New Date(If(Date.Today.Month >= 4, Date.Today.Year, Date.Today.Year - 1), 4, 1)
+        Assert.Equal(80000D, CDec(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("GET_CUMULATIVE_PURCHASES", New With {
+            .SupplierId = "S1001", .StartDate = fyStart.ToString("yyyy-MM-dd"), .EndDate = fyStart.AddYears(1).AddDays(-1).ToString("yyyy-MM-dd"), .CurrentInvoiceNo = ""})))
+        Assert.Equal(1, CInt(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("CHECK_DUPLICATE_BILL", New With {
+            .BranchId = 1, .BillInvoiceNo = "KGH/9", .SupplierId = "S1001", .CurrentPurchaseId = 0L})))
+        Assert.Equal(0, CInt(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("CHECK_REFINE_SETTINGS", New With {.SupplierId = "S1001"})))
+
+        Dim vm As New OldPurchaseEntryViewModel()
+        Dim billNo = vm.BillInvoiceNo
+        vm.SupplierName = "MOHAN DAS"
+        vm.Mobile = "9446000022"
+        vm.PurchaseRows(0).ItemName = "OLD BANGLE"
+        vm.PurchaseRows(0).Grwt = 12D
+        vm.PurchaseRows(0).Rate = 5000D
+        vm.UpdateTotals()
+        SaveOld(vm, Sub(p) GarsaVia.DBHelper.ExecuteOldPurchase("SAVE_OLD_PURCHASE", p))
+
+        Dim recalled As New OldPurchaseEntryViewModel()
+        recalled.LoadPurchaseForEdit(billNo)
+        Assert.Equal(("MOHAN DAS", billNo, 12D), (recalled.SupplierName, recalled.BillInvoiceNo, recalled.PurchaseRows.Single().Grwt))
+        Assert.Equal(vm.NetAmount, recalled.NetAmount)
+        Assert.NotEqual(billNo, New OldPurchaseEntryViewModel().BillInvoiceNo)
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    '  Reports
+    ' ---------------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub PurchaseReport_SearchesPrintsAndDeletes()
+        Dim kgh = Save(NewBill("KGH/21", "S1001", (5D, 6000D, 0D)))
+        Dim mc = Save(NewBill("MC/21", "S1002", (3D, 6000D, 0D)))
+        Dim old As New OldPurchaseEntryViewModel()
+        old.SupplierName = "GEETHA"
+        old.PurchaseRows(0).Grwt = 2D
+        old.PurchaseRows(0).Rate = 5000D
+        old.UpdateTotals()
+        SaveOld(old, Sub(p) GarsaVia.DBHelper.ExecuteOldPurchase("SAVE_OLD_PURCHASE", p))
+
+        Dim vm As New PurchaseReportViewModel()
+        Assert.Equal(3, vm.TotalCount) ' supplier bills and old gold alike
+        vm.SelectedSupplier = vm.SuppliersList.Single(Function(s) s.AcCode = "S1002")
+        vm.SearchCommand.Execute(Nothing)
+        Assert.Equal(mc, CLng(vm.PurchasesList.Cast(Of DataRowView).Single()("PurchaseId")))
+        Assert.Equal(CDec(Scalar($"SELECT TotIgst FROM tbl_Purchase_Master WHERE PurchaseId = {mc}")), vm.TotalIgst)
+
+        ' Print reads the bill back (PURCHASE_PRINT for a supplier's voucher: header, lines, services;
+        ' OLD_PURCHASE_PRINT for an old-gold bill of supply) and draws it with the Windows fonts.
+        Dim voucher = GarsaVia.DBHelper.ExecutePurchaseReportsDataSet("PURCHASE_PRINT", New Dictionary(Of String, Object) From {{"PurchaseId", mc}})
+        Assert.Equal(("27AAACM5678K1Z2", "32", 3D), (voucher.Tables(0).Rows(0)("SupplierGstin").ToString(), voucher.Tables(0).Rows(0)("BranchStateCode").ToString(), CDec(voucher.Tables(1).Rows(0)("Grwt"))))
+        Dim bos = GarsaVia.DBHelper.ExecutePurchaseReportsDataSet("OLD_PURCHASE_PRINT", New Dictionary(Of String, Object) From {{"PurchaseId", 0L}, {"InvoiceNo", old.BillInvoiceNo}})
+        Assert.Equal(("GEETHA", 2D), (bos.Tables(0).Rows(0)("CustomerName").ToString(), CDec(bos.Tables(1).Rows(0)("Grwt"))))
+
+        ' Delete (after the captcha): refused once the lot is being tagged, else the bill and its postings go.
+        Sql($"INSERT INTO tbl_Temp_Barcodes (Barcode, PurchaseId) VALUES ('B999', {kgh})")
+        Assert.Equal("BARCODED", DeletePurchase(kgh))
+        Assert.Equal("SUCCESS", DeletePurchase(mc))
+        Assert.Equal(0L, CLng(Scalar($"SELECT (SELECT COUNT(*) FROM tbl_Purchase_Master WHERE PurchaseId = {mc}) + (SELECT COUNT(*) FROM tbl_Stock_Movements WHERE DocId = {mc}) + (SELECT COUNT(*) FROM tbl_Acc_Vouchers WHERE SourceId = {mc})")))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseDocuments_AreUploadedListedAndDeleted()
+        Dim id = Save(NewBill("KGH/31", "S1001", (5D, 6000D, 0D)))
+        ' DocumentUploadViewModel's SAVE_DOC payload (UploadFile of a PDF), then its own list.
+        Dim pdfBase64 = Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("%PDF-1.4 scanned bill"))
+        GarsaVia.DBHelper.ExecuteDocSave("SAVE_DOC", New With {
+            .op_mode = "SAVE_DOC", .doc_type = "PURCHASE", .purchase_id = id, .bill_invoice_no = "KGH/31", .bill_date = Date.Today.ToString("yyyy-MM-dd"),
+            .trdate = Date.Today.ToString("yyyy-MM-dd"), .doc_name = "bill.pdf", .mime_type = "application/pdf", .file_base64 = pdfBase64,
+            .file_size = 21, .remarks = "", .created_by = "ADMIN"})
+
+        ' Its GET_DOCS payload, read back through its own column lookups (its list holds WPF images).
+        Dim docs = GarsaVia.DBHelper.ExecuteDocSave("GET_DOCS", New With {.op_mode = "GET_DOCS", .doc_type = "PURCHASE", .purchase_id = id, .bill_invoice_no = "KGH/31"})
+        Dim doc = docs.Rows.Cast(Of DataRow).Single()
+        Dim col = Function(names As String()) DocumentUploadViewModel.GetColumnString(docs, doc, names)
+        Assert.Equal(("bill.pdf", "application/pdf", pdfBase64, Date.Today.ToString("dd-MM-yyyy")),
+                     (col({"DocName", "doc_name"}), col({"MimeType", "mime_type"}), col({"FileBase64", "file_base64"}), col({"BillDateFormatted", "bill_date"})))
+
+        ' DeleteDocument's DELETE_DOC payload; the bill then has no documents.
+        Dim docId = DocumentUploadViewModel.GetColumnLong(docs, doc, "DocId", "doc_id", "id")
+        Dim del = GarsaVia.DBHelper.ExecuteDocSave("DELETE_DOC", New With {.op_mode = "DELETE_DOC", .doc_type = "PURCHASE", .doc_id = docId})
+        Assert.Equal("SUCCESS", del.Rows(0)("Status").ToString())
+        Assert.Empty(GarsaVia.DBHelper.ExecuteDocSave("GET_DOCS", New With {.op_mode = "GET_DOCS", .doc_type = "PURCHASE", .purchase_id = id, .bill_invoice_no = "KGH/31"}).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub OldPurchaseReport_SearchesPrintsAndDeletes()
+        For Each name In {"LEELA", "SUMA"}
+            Dim entry As New OldPurchaseEntryViewModel()
+            entry.SupplierName = name
+            entry.PurchaseRows(0).Grwt = 4D
+            entry.PurchaseRows(0).Rate = 5000D
+            entry.UpdateTotals()
+            SaveOld(entry, Sub(p) GarsaVia.DBHelper.ExecuteOldPurchase("SAVE_OLD_PURCHASE", p))
+        Next
+
+        Dim vm As New OldPurchaseReportViewModel()
+        vm.SearchCommand.Execute(Nothing)
+        Assert.Equal((2, 8D, 40000D), (vm.TotalCount, vm.TotalGrwt, vm.TotalNetAmount))
+        vm.SearchQuery = "suma"
+        vm.SearchCommand.Execute(Nothing)
+        Dim billNo = vm.OldPurchasesList.Cast(Of DataRowView).Single()("BillInvoiceNo").ToString()
+
+        Dim bos = GarsaVia.DBHelper.ExecutePurchaseReportsDataSet("OLD_PURCHASE_PRINT", New With {.BillInvoiceNo = billNo}) ' PrintBillAction's data
+        Assert.Equal(("SUMA", 4D, 20000D), (bos.Tables(0).Rows(0)("CustomerName").ToString(), CDec(bos.Tables(1).Rows(0)("Grwt")), CDec(bos.Tables(1).Rows(0)("Amount"))))
+
+        Dim del = GarsaVia.DBHelper.ExecutePurchaseReports("OLD_PURCHASE_DELETE", New With {.BillInvoiceNo = billNo})
+        Assert.Equal("SUCCESS", del.Rows(0)("Status").ToString())
+        vm.SearchQuery = ""
+        vm.SearchCommand.Execute(Nothing)
+        Assert.Equal(1, vm.TotalCount)
+    End Sub
+
     ' ---------------------------------------------------------------------------------------------
     '  Helpers
     ' ---------------------------------------------------------------------------------------------
@@ -199,6 +394,32 @@ Public Class PurchaseTests
     Private Shared Function BarcodeReport(table As Integer) As List(Of DataRow)
         Return GarsaVia.DBHelper.ExecutePurchaseReportsDataSet("BARCODE_REPORTS", Nothing).Tables(table).Rows.Cast(Of DataRow)().ToList()
     End Function
+
+    ''' <summary>SaveEntry's SAVE_OLD_PURCHASE payload (both old-purchase screens send the same).</summary>
+    Private Shared Sub SaveOld(vm As Object, send As Action(Of Object))
+        Dim rows = CType(vm.PurchaseRows, IEnumerable(Of PurchaseRowViewModel)).Where(Function(r) r.Grwt > 0).Select(Function(r, i) CObj(New With {
+            .Slno = i + 1, .ItemName = If(r.ItemName, "").ToUpper(), .Grwt = r.Grwt, .Stwt = r.Stwt, .Dipwt = r.Dipwt, .Ntwt = r.Ntwt,
+            .Purity = If(r.Purity, "").ToUpper(), .XrfValue = r.XrfValue, .Rate = r.Rate, .Schg = r.Schg, .Dchg = r.Dchg,
+            .Amount = r.TotalAmount, .TaxOldType = If(r.TaxOldType, "").ToUpper()})).ToList()
+        send(New With {
+            .BranchId = 1, .BillInvoiceNo = CStr(vm.BillInvoiceNo).ToUpper(), .BillDate = CDate(vm.BillDate).ToString("yyyy-MM-dd"),
+            .BillCategory = CStr(vm.BillCategory).ToUpper(), .CustomerName = CStr(vm.SupplierName).ToUpper(), .Mobile = If(CStr(vm.Mobile), ""),
+            .Address1 = "", .Address2 = "", .Pin = "", .Post = "", .District = "", .State = "", .TotalAmount = CDec(vm.TotalAmount),
+            .NetAmount = CDec(vm.NetAmount), .Remarks = "", .Details = rows})
+    End Sub
+
+    ''' <summary>PURCHASE_DELETE as the purchase report sends it once the captcha is passed.</summary>
+    Private Shared Function DeletePurchase(id As Long) As String
+        Return GarsaVia.DBHelper.ExecutePurchaseReports("PURCHASE_DELETE", New Dictionary(Of String, Object) From {{"PurchaseId", id}}).Rows(0)("Status").ToString()
+    End Function
+
+    ''' <summary>Runs a view-model action up to its first WPF call (a message box, a preview window).</summary>
+    Private Shared Sub UntilWpf(action As Action)
+        Try
+            action()
+        Catch ex As FileNotFoundException When ex.Message.Contains("PresentationFramework") OrElse ex.Message.Contains("PresentationCore") OrElse ex.Message.Contains("WindowsBase")
+        End Try
+    End Sub
 
     Private Shared Function Scalar(sql As String) As Object
         Using cn = GarsaVia.DBHelper.CreateConnection(Company), cmd As New MySqlCommand(sql, cn)
