@@ -5,6 +5,9 @@ Imports System.Windows
 ''' </summary>
 Public Class RegistryHelper
     Private Const BaseRegistryPath As String = "SOFTWARE\TalneRa"
+    ' Where the platform has no registry (Linux, where the tests run), written values are kept in
+    ' memory for the life of the process, so a value saved can be read back.
+    Private Shared ReadOnly _noRegistryValues As New System.Collections.Concurrent.ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>
     ''' Lookup order is section in HKLM, section in HKCU, then the base key in HKLM and HKCU. HKLM
@@ -15,6 +18,11 @@ Public Class RegistryHelper
         ' An empty section means the base key itself, so the later base-key steps repeat the first
         ' two.
         Dim path As String = If(String.IsNullOrWhiteSpace(section), BaseRegistryPath, $"{BaseRegistryPath}\{section}")
+        If Not OperatingSystem.IsWindows() Then
+            Dim stored As String = Nothing
+            If _noRegistryValues.TryGetValue(path & "\" & keyName, stored) OrElse _noRegistryValues.TryGetValue(BaseRegistryPath & "\" & keyName, stored) Then Return stored
+            Return defaultValue
+        End If
 
         ' 1. Try LocalMachine (HKLM)
         Try
@@ -66,6 +74,10 @@ Public Class RegistryHelper
     ''' </summary>
     Public Shared Sub WriteValue(section As String, keyName As String, value As Object)
         Dim path As String = If(String.IsNullOrWhiteSpace(section), BaseRegistryPath, $"{BaseRegistryPath}\{section}")
+        If Not OperatingSystem.IsWindows() Then
+            _noRegistryValues(path & "\" & keyName) = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
+            Return
+        End If
 
         Try
             ' Try LocalMachine first

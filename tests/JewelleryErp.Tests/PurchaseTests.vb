@@ -65,13 +65,10 @@ Public Class PurchaseTests
         Assert.Equal(200D, bc.PendingItems.Sum(Function(p) p.ServiceCost))
         Assert.Equal({"CHAIN", "RING"}, bc.SetItemsList.Select(Function(i) i.Name))
 
-        ' Each line becomes one tag, as SaveTag makes it after the item, make and weight are picked.
+        ' Each line becomes one tag: item, make (their selling rules and tag weight come in), weight, Save.
         For Each line In bc.PendingItems.ToList()
-            bc.SelectedPendingItem = line
-            bc.SelectedSetItem = bc.SetItemsList.Single(Function(i) i.Name = "RING")
-            bc.SelectedMakeLookup = bc.MakesLookupList.Single()
-            Assert.Equal((8D, 0.05D), (bc.SelectedMCPer.Value, bc.SelectedTagWt.Value))
-            bc.AddCustomTag(Tag(bc, line, bc.GetNextBarcode()))
+            TagLine(bc, line, "RING", line.OriginalGrwt)
+            Assert.Equal(8D, bc.BarcodedTags.Last().McPer)
         Next
         Assert.Equal({"B500001", "B500002"}, bc.BarcodedTags.Select(Function(t) t.Barcode))
         Assert.True(bc.IsFinaliseEnabled)
@@ -187,6 +184,144 @@ Public Class PurchaseTests
         again.LoadPurchaseForEdit(billNo)
         Assert.Equal(("RADHA K", "9447000011", billNo), (again.SupplierName, again.Mobile, again.BillInvoiceNo))
         Assert.Equal(("OLD CHAIN", 8D, 44000D), (again.PurchaseRows.Single().ItemName, again.PurchaseRows.Single().Grwt, again.NetAmount))
+    End Sub
+
+    <Fact>
+    Public Sub Tags_AreEditedDeletedAndKeptWithinTheLot()
+        Sql("INSERT INTO tbl_Stones (StoneName, StoneType, CtFrom, CtTo, StoneRate, AppliedCategories) VALUES ('RUBY', 'S', 0, 5, 900, '1')")
+        Dim id = Save(NewBill("KGH/61", "S1001", (10D, 6000D, 0D)))
+        Dim bc As New BarcodingViewModel()
+        bc.SelectedPurchase = bc.AllPurchases.Single(Function(p) p.PurchaseId = id)
+        Dim line = bc.PendingItems.Single()
+
+        ' A tag with a stone from the stone window (HAS_STONES opens it for this category).
+        Assert.True(bc.HasStonesForCategory("GOLD JEWELLERY"))
+        bc.SelectedPendingItem = line
+        bc.CurrentStones.Add(New BarcodeStoneRowViewModel With {.StoneName = "RUBY", .Nos = 2, .Cts = 0.5D, .PChg = 400D, .SChg = 600D})
+        TagLine(bc, line, "RING", 6D)
+        Dim first = bc.BarcodedTags.Single()
+        Assert.Equal(4D, line.Grwt) ' what is left of the line
+
+        ' More than is left (beyond the 100 mg allowance) is refused.
+        Dim refused As String = Nothing
+        AddHandler bc.ValidationFailed, Sub(field, message) refused = field
+        TagLine(bc, line, "CHAIN", 4.2D)
+        Assert.Equal("Grwt", refused)
+        Assert.Single(bc.BarcodedTags)
+
+        ' Editing the tag rewrites it under the same barcode; deleting it (after the captcha) puts the weight back.
+        bc.SelectedBarcodedTag = first
+        bc.Grwt = 5.5D
+        UntilWpf(Sub() bc.SaveTagCommand.Execute(Nothing))
+        Assert.Equal((first.Barcode, 5.5D), (CStr(Scalar("SELECT Barcode FROM tbl_Temp_Barcodes")), CDec(Scalar("SELECT Grwt FROM tbl_Temp_Barcodes"))))
+        Assert.Equal(("RUBY", 600D), (CStr(Scalar("SELECT StoneName FROM tbl_Temp_Barcode_Stones")), CDec(Scalar("SELECT SChg FROM tbl_Temp_Barcode_Stones"))))
+        Dim reopened As New BarcodingViewModel()
+        reopened.SelectedPurchase = reopened.AllPurchases.Single(Function(p) p.PurchaseId = id)
+        Assert.Equal(("RUBY", 2), (reopened.BarcodedTags.Single().StoneDetails.Single().StoneName, reopened.BarcodedTags.Single().StoneDetails.Single().Nos))
+
+        UntilWpf(Sub() bc.DeleteCommand.Execute(first))
+        Assert.Empty(bc.BarcodedTags)
+        Assert.Equal(10D, line.Grwt)
+        Assert.Equal(0L, CLng(Scalar("SELECT COUNT(*) FROM tbl_Temp_Barcodes")))
+    End Sub
+
+    <Fact>
+    Public Sub CustomTag_OffersTheTagMasterWithItsTolerance()
+        ' CustomTagViewModel takes its window (WPF): its own members run on an instance made without it.
+        Sql("UPDATE tbl_Tags SET CorrFactor = 0.010 WHERE TagCode = 1")
+        Dim vm = Uninitialized(Of CustomTagViewModel)()
+        GetType(CustomTagViewModel).GetMethod("LoadAvailableTags", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(vm, Nothing)
+        Assert.Equal({"PLAIN"}, vm.AvailableTags.Select(Function(t) t.TagName))
+        Assert.Equal((1, 0.05D, 0.01D), (vm.SelectedTag.TagCode, vm.ExistingTagWt, vm.CorrFactorDisplay))
+
+        ' A weight outside the tag's tolerance is not kept; one within it is kept on this PC.
+        vm.NewTagWt = 0.065D
+        UntilWpf(Sub() vm.Save())
+        Assert.Equal("", RegistryHelper.ReadValue("Tagwts", "TagWt_1"))
+        vm.NewTagWt = 0.058D
+        UntilWpf(Sub() vm.Save())
+        Assert.Equal("0.058", RegistryHelper.ReadValue("Tagwts", "TagWt_1"))
+    End Sub
+
+    <Fact>
+    Public Sub BarcodeSeries_AndTagMasters()
+        ' Barcode Series page: a terminal's range; a second series for the same terminal is refused.
+        Dim series As New BarcodeSeriesViewModel()
+        series.SelectedBranchId = 1
+        series.TerNo = 2
+        series.StNo = 700001
+        series.EdNo = 700999
+        series.IsActive = True
+        UntilWpf(Sub() series.SaveCommand.Execute(Nothing))
+        series.RefreshCommand.Execute(Nothing)
+        Assert.Equal({"1:500001", "2:700001"}, series.SeriesList.Cast(Of DataRowView).Select(Function(r) $"{r("TerNo")}:{r("StNo")}"))
+        series.SeriesId = 0
+        series.TerNo = 2
+        series.StNo = 1
+        series.EdNo = 2
+        UntilWpf(Sub() series.SaveCommand.Execute(Nothing))
+        Assert.Equal(700001L, CLng(Scalar("SELECT StNo FROM tbl_Barcode_Series WHERE TerNo = 2")))
+        Assert.Equal("B700001", New BarcodingViewModel().GenerateNextBarcode(1, 2))
+
+        ' Tags page.
+        Dim tags As New TagsViewModel()
+        tags.TagCode = 2
+        tags.TagName = "fancy"
+        tags.TagWt = 0.08D
+        tags.CorrFactor = 0.01D
+        UntilWpf(Sub() tags.SaveTagCommand.Execute(Nothing))
+        Assert.Equal({"PLAIN", "FANCY"}, tags.TagsList.Cast(Of DataRowView).Select(Function(r) r("TagName").ToString()))
+        GarsaVia.DBHelper.ExecuteSettingsAdvancedNonQuery("TAG", "DELETE", New With {.TagCode = 2}) ' after its confirmation box
+        tags.RefreshCommand.Execute(Nothing)
+        Assert.Equal({"PLAIN"}, tags.TagsList.Cast(Of DataRowView).Select(Function(r) r("TagName").ToString()))
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    '  Rate fixing and board rates
+    ' ---------------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub UnfixedPurchase_IsFixedAtARate()
+        ' An unfixed bill: 10 g of 22 K booked at the provisional 91.6 rate.
+        Dim bill As New PurchaseEntryViewModel()
+        bill.SelectedSupplier = Supplier(bill, "S1001")
+        bill.BillInvoiceNo = "KGH/U1"
+        bill.BillMode = "Unfixed"
+        bill.BillPurity = "91.6"
+        bill.BillRate = 6180D
+        bill.PurchaseRows(0).Purity = "22"
+        bill.PurchaseRows(0).Grwt = 10D
+        bill.UpdateTotals()
+        Dim id = Save(bill)
+
+        ' RateFixingViewModel's loads end in WPF message boxes on error, so the screen's calls are made
+        ' here with its payloads and its own selection and arithmetic run on an instance.
+        Assert.Equal($"PF-{Date.Today.Year}-0001", CStr(GarsaVia.DBHelper.ExecuteRatefixingScalar("GENERATE_DOC_NO", Nothing)))
+        Assert.Contains(GarsaVia.DBHelper.ExecuteRatefixing("GET_SUPPLIERS", Nothing).Rows.Cast(Of DataRow), Function(r) r("AcCode").ToString() = "S1001")
+        Dim vm = Uninitialized(Of RateFixingViewModel)()
+        vm.UnfixedPurchases = GarsaVia.DBHelper.ExecuteRatefixing("GET_UNFIXED_PURCHASES", New With {.AcCode = "S1001"})
+        vm.SelectedPurchaseRow = vm.UnfixedPurchases.DefaultView(0)
+        Assert.Equal((10D, 6180D), (vm.FixedQty, vm.ProvisionalRate))
+
+        ' Fix 4 g at 6,300: 480 more payable; the rest stays open.
+        vm.FixedQty = 4D
+        vm.FinalRate = 6300D
+        Assert.Equal((480D, "INCREASE"), (vm.RateDiffAmount, vm.DiffType))
+        GarsaVia.DBHelper.ExecuteRatefixing("SAVE_FIXING", New With {
+            .OpMode = "SAVE_FIXING", .BranchId = 1, .FixingDocNo = $"PF-{Date.Today.Year}-0001", .FixingDate = Date.Today.ToString("yyyy-MM-dd"),
+            .PurchaseId = id, .SupplierAcCode = "S1001", .SupplierName = "KERALA GOLD HOUSE", .FixedQty = vm.FixedQty,
+            .ProvisionalRate = vm.ProvisionalRate, .FinalRate = vm.FinalRate, .ProvisionalValue = vm.ProvisionalValue,
+            .FinalValue = vm.FinalValue, .RateDiffAmount = vm.RateDiffAmount, .DiffType = vm.DiffType, .SupplierRef = "", .Remarks = ""})
+        Assert.Equal(6D, CDec(GarsaVia.DBHelper.ExecuteRatefixing("GET_UNFIXED_PURCHASES", New With {.AcCode = "S1001"}).Rows(0)("RemainingQty")))
+
+        ' More than is left is refused by the procedure too; the rest is fixed and the bill closes.
+        Dim fixing = Function(qty As Decimal) CObj(New With {.OpMode = "SAVE_FIXING", .BranchId = 1, .FixingDocNo = "", .FixingDate = Date.Today.ToString("yyyy-MM-dd"),
+            .PurchaseId = id, .SupplierAcCode = "S1001", .SupplierName = "KERALA GOLD HOUSE", .FixedQty = qty, .ProvisionalRate = 6180D, .FinalRate = 6100D,
+            .ProvisionalValue = qty * 6180D, .FinalValue = qty * 6100D, .RateDiffAmount = qty * 80D, .DiffType = "DECREASE", .SupplierRef = "", .Remarks = ""})
+        Assert.Contains("cannot exceed remaining", Assert.ThrowsAny(Of Exception)(Function() GarsaVia.DBHelper.ExecuteRatefixing("SAVE_FIXING", fixing(7D))).Message)
+        GarsaVia.DBHelper.ExecuteRatefixing("SAVE_FIXING", fixing(6D))
+        Assert.Empty(GarsaVia.DBHelper.ExecuteRatefixing("GET_UNFIXED_PURCHASES", New With {.AcCode = "S1001"}).Rows)
+        Assert.Equal(("PF-" & Date.Today.Year & "-0002", 1), (CStr(Scalar("SELECT MAX(FixingDocNo) FROM tbl_Rate_Fixing")), CInt(Scalar($"SELECT IsRateFixed FROM tbl_Purchase_Master WHERE PurchaseId = {id}"))))
     End Sub
 
     ' ---------------------------------------------------------------------------------------------
@@ -377,18 +512,15 @@ Public Class PurchaseTests
             .SupplierId = vm.SelectedSupplier.AcCode.Trim().ToUpper(), .PurchaseId = vm.CurrentPurchaseId}))
     End Function
 
-    ''' <summary>A tag of a whole pending line, built as BarcodingViewModel.SaveTag builds it.</summary>
-    Private Shared Function Tag(bc As BarcodingViewModel, line As BarcodingRowViewModel, barcode As String) As BarcodingRowViewModel
-        Return New BarcodingRowViewModel() With {
-            .SlNo = bc.BarcodedTags.Count + 1, .PurchaseDetailSlNo = line.SlNo, .PurchaseId = CInt(bc.SelectedPurchase.PurchaseId),
-            .Description = bc.SelectedItemName, .Unit = line.Unit, .Grwt = line.OriginalGrwt, .Ntwt = line.OriginalGrwt,
-            .Rate = line.Rate, .Purity = line.Purity, .Mchg = Math.Round(bc.SlMChg.GetValueOrDefault(0)), .MtlCost = line.MtlCost,
-            .TotalAmount = line.TotalAmount, .Barcode = barcode, .Metal = bc.Metal, .Item = bc.SelectedItemName,
-            .Make = bc.SelectedMake, .Tagwt = bc.SelectedTagWt.GetValueOrDefault(0), .S_Mchg = Math.Round(bc.SlMChg.GetValueOrDefault(0)),
-            .P_Rate = line.Rate, .P_Mchg = Math.Round(bc.PurMChg.GetValueOrDefault(0)), .Supplier = bc.SelectedPurchaseSupplier,
-            .McPer = bc.SelectedMCPer.GetValueOrDefault(0), .LessPer = bc.SelectedLessPer.GetValueOrDefault(0),
-            .UnitPrice = line.Rate, .GramRs = bc.SellingGramRs, .DesignId = 0}
-    End Function
+    ''' <summary>The tag screen: pick the pending line, the item and its make, type the weight, Save (SaveTag; its
+    ''' closing message box is WPF).</summary>
+    Private Shared Sub TagLine(bc As BarcodingViewModel, line As BarcodingRowViewModel, item As String, grwt As Decimal)
+        bc.SelectedPendingItem = line
+        bc.SelectedSetItem = bc.SetItemsList.Single(Function(i) i.Name = item)
+        bc.SelectedMakeLookup = bc.MakesLookupList.Single()
+        bc.Grwt = grwt
+        UntilWpf(Sub() bc.SaveTagCommand.Execute(Nothing))
+    End Sub
 
     ''' <summary>One table of BARCODE_REPORTS as PurchaseBarcodingReportsWindow reads it: 0 finalised, 1 in progress, 2 pending.</summary>
     Private Shared Function BarcodeReport(table As Integer) As List(Of DataRow)
@@ -420,6 +552,11 @@ Public Class PurchaseTests
         Catch ex As FileNotFoundException When ex.Message.Contains("PresentationFramework") OrElse ex.Message.Contains("PresentationCore") OrElse ex.Message.Contains("WindowsBase")
         End Try
     End Sub
+
+    ''' <summary>A view model made without running its constructor (which needs WPF), for its own members.</summary>
+    Private Shared Function Uninitialized(Of T)() As T
+        Return CType(Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(GetType(T)), T)
+    End Function
 
     Private Shared Function Scalar(sql As String) As Object
         Using cn = GarsaVia.DBHelper.CreateConnection(Company), cmd As New MySqlCommand(sql, cn)
