@@ -324,6 +324,145 @@ Public Class PurchaseTests
         Assert.Equal(("PF-" & Date.Today.Year & "-0002", 1), (CStr(Scalar("SELECT MAX(FixingDocNo) FROM tbl_Rate_Fixing")), CInt(Scalar($"SELECT IsRateFixed FROM tbl_Purchase_Master WHERE PurchaseId = {id}"))))
     End Sub
 
+    <Fact>
+    Public Sub DailyBoardRates_AreShownAndSaved()
+        Sql("INSERT INTO tbl_Metals (MetalId, MetalName, BaseRate) VALUES (4, 'STANDARD GOLD', 0)",
+            "INSERT INTO tbl_Purities (PurityId, MetalId, PurityName, Karat, Fineness, Rate) VALUES (3, 4, '99.5', 99.5, 99.5, 7000), (4, 1, '18K', 18, 75, 5000)",
+            "UPDATE tbl_Metals SET BaseRate = 90 WHERE MetalName = 'SILVER'")
+        Try
+            Dim vm = Partly(Of DailyRateViewModel)()
+            Assert.Equal({7000D, 7028.14D, 7034.47D}, vm.StandardGoldItems.Select(Function(i) i.Rate))
+            Assert.Equal({"24K", "22K", "18K"}, vm.GoldPurityItems.Select(Function(i) i.PurityName))
+            Assert.Equal(90D, vm.OtherMetalItems.Single(Function(i) i.MetalName = "SILVER").Rate)
+
+            ' New rates typed in (the 99.5 rate carries the derived ones), saved as SaveDailyRates saves them.
+            vm.StandardGoldItems(0).Rate = 7100D
+            vm.GoldPurityItems.Single(Function(i) i.PurityName = "22K").Rate = 6500D
+            vm.OtherMetalItems.Single(Function(i) i.MetalName = "SILVER").Rate = 95D
+            Assert.Equal(7128.54D, vm.StandardGoldItems(1).Rate)
+            Invoke(vm, "SaveDailyRatesCore") ' SaveDailyRates then shows its message box
+        Finally
+            DataCache.Clear()
+        End Try
+
+        Dim again = Partly(Of DailyRateViewModel)()
+        Assert.Equal(7100D, again.StandardGoldItems(0).Rate)
+        Assert.Equal(6500D, again.GoldPurityItems.Single(Function(i) i.PurityName = "22K").Rate)
+        Assert.Equal(95D, again.OtherMetalItems.Single(Function(i) i.MetalName = "SILVER").Rate)
+        Assert.True(CLng(Scalar("SELECT COUNT(*) FROM DailyRates WHERE RateDate = CURDATE()")) >= 5)
+    End Sub
+
+    <Fact>
+    Public Async Function BoardRateMonitor_FetchesThePublishedRatesAndRecordsTheirApproval() As Task
+        Dim ratesFile = Path.Combine(Path.GetTempPath(), $"board-rates-{Guid.NewGuid():N}.json")
+        File.WriteAllText(ratesFile, "{""publishedDate"": ""05/06/2026"", ""rates"": [" &
+            "{""metalType"": ""GOLD"", ""purity"": ""916"", ""displayName"": ""Gold 22K (916)"", ""ratePerGram"": 7150.00}," &
+            "{""metalType"": ""GOLD"", ""purity"": ""750"", ""displayName"": ""Gold 18K (750)"", ""ratePerGram"": 5860.00}," &
+            "{""metalType"": ""silver"", ""purity"": ""999"", ""displayName"": ""Silver"", ""ratePerGram"": 98.00}]}")
+        Try
+            ' Not configured yet: the fetch fails and is recorded as failed.
+            Dim failed = Await AkgsmaRateService.Instance.FetchAndRecordRatesAsync(True)
+            Assert.Equal((False, "The board-rate feed address is not configured."), (failed.IsSuccess, failed.ErrorMessage))
+
+            Using feed As New StandIn("BoardRateFeed", "--rates", ratesFile)
+                Sql($"UPDATE tbl_System_Settings SET SettingValue = '{feed.Url}/rates' WHERE SettingKey = 'BOARD_RATE_FEED_URL'")
+                Dim fetched = Await AkgsmaRateService.Instance.FetchAndRecordRatesAsync(True)
+                Assert.True(fetched.IsSuccess, fetched.ErrorMessage)
+                Assert.Equal("05/06/2026", fetched.PublishedDateText)
+                Assert.Equal({"GOLD 916 7150", "GOLD 750 5860", "SILVER 999 98"}, fetched.Rates.Select(Function(r) $"{r.MetalType} {r.Purity} {r.PublishedRate:0}"))
+            End Using
+
+            Dim live = AkgsmaRateService.Instance.GetDbLiveRates()
+            Assert.False(IsDBNull(live.Tables(0).Rows(0)("LastSuccessfulFetchAt")))
+            Assert.Equal(3, live.Tables(1).Rows.Count)
+            Assert.Equal(New Date(2026, 6, 5), CDate(live.Tables(1).Rows(0)("PublishedDateTime")))
+            Assert.Equal(2L, CLng(Scalar("SELECT COUNT(*) FROM tbl_Board_Rate_Fetches")))
+
+            ' The Daily Rate screen compares them with the ERP rates (its monitor hands it the result
+            ' through the dispatcher); confirming records the approval.
+            Dim vm = Partly(Of DailyRateViewModel)()
+            vm.GetType().GetMethod("UpdateAkgsmaRowsFromResult", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(vm, {AkgsmaRateService.Instance.LastResult})
+            Dim gold22 = vm.AkgsmaRates.Single(Function(r) r.MetalType = "GOLD" AndAlso r.Purity = "916")
+            Assert.Equal((7150D, 6000D), (gold22.PublishedRate, gold22.CurrentErpRate))
+            Assert.True(vm.HasUnconfirmedChanges)
+            AkgsmaRateService.Instance.SaveApproval(vm.AkgsmaRates.Select(Function(r) New AkgsmaRateDto With {
+                .MetalType = r.MetalType, .Purity = r.Purity, .DisplayName = r.DisplayName, .PublishedRate = r.PublishedRate,
+                .CurrentErpRate = r.CurrentErpRate}).ToList(), "ADMIN", 1, Company, "Manually confirmed from AKGSMA Board Rate monitor")
+            Assert.Equal((7150D, 6000D), (CDec(Scalar("SELECT PublishedRate FROM tbl_Board_Rate_Approval_Rates WHERE Purity = '916'")), CDec(Scalar("SELECT CurrentErpRate FROM tbl_Board_Rate_Approval_Rates WHERE Purity = '916'"))))
+        Finally
+            File.Delete(ratesFile)
+        End Try
+    End Function
+
+    ' ---------------------------------------------------------------------------------------------
+    '  Invoice import
+    ' ---------------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Async Function AzureSettings_TestTheConnectionAndKeepTheEndpoint() As Task
+        Using service As New StandIn("DocumentAnalysisApi", "--key", "stand-in-key")
+            Dim ok = Await AzureDocumentIntelligenceService.TestConnectionAsync(service.Url & "/", "stand-in-key")
+            Assert.True(ok.Item1, ok.Item2)
+            Dim refused = Await AzureDocumentIntelligenceService.TestConnectionAsync(service.Url, "wrong-key")
+            Assert.False(refused.Item1)
+            Assert.Contains("401", refused.Item2)
+        End Using
+        ' The dialog's Save.
+        RegistryHelper.SetAzureDocIntelligenceEndpoint(" http://127.0.0.1:1 ")
+        RegistryHelper.SetAzureDocIntelligenceKey("k")
+        RegistryHelper.SetAzureDocIntelligenceModel("")
+        Assert.True(AzureDocumentIntelligenceService.IsConfigured())
+        Assert.Equal(("http://127.0.0.1:1", "prebuilt-invoice"), (AzureDocumentIntelligenceService.GetEndpoint(), AzureDocumentIntelligenceService.GetModelId()))
+    End Function
+
+    <Fact>
+    Public Async Function InvoiceFile_ImportedThroughTheDocumentAnalysisService_AndSavedAsAPurchase() As Task
+        Dim pdf = InvoicePdf("KGH/26/77", "22KT GOLD CHAIN")
+        Try
+            Using service As New StandIn("DocumentAnalysisApi", "--key", "stand-in-key")
+                RegistryHelper.SetAzureDocIntelligenceEndpoint(service.Url)
+                RegistryHelper.SetAzureDocIntelligenceKey("stand-in-key")
+                RegistryHelper.SetAzureDocIntelligenceModel("prebuilt-invoice")
+
+                ' RunParser: analyse, match the supplier, apply what was learned, validate, log.
+                Dim result = Await New AzureDocumentIntelligenceService().AnalyzeInvoiceAsync(pdf)
+                Assert.Equal(("KGH/26/77", New Date(2026, 6, 5), "32AABCK1234F1Z5"), (result.Header.InvoiceNo.Value, result.Header.InvoiceDate.Value, result.Supplier.SupplierGSTIN.Value))
+                Assert.Equal({"22KT GOLD RING|10.000|60000.00|RING", "22KT GOLD CHAIN|5.000|30000.00|CHAIN"},
+                             result.Items.Select(Function(i) $"{i.Description.Value}|{i.GrossWeight.Value:F3}|{i.Amount.Value:F2}|{i.Item.Value}"))
+                Assert.Equal((90000D, 1350D, 1350D, 92700D), (result.TaxSummary.TaxableAmount.Value, result.TaxSummary.CGSTAmount.Value, result.TaxSummary.SGSTAmount.Value, result.TaxSummary.FinalAmount.Value))
+                Assert.Contains("Invoice No: KGH/26/77", result.RawText)
+                Dim supplierId = CStr(GetType(InvoiceImportViewModel).GetMethod("ResolveSupplierId", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Uninitialized(Of InvoiceImportViewModel)(), {result.Supplier.SupplierGSTIN.Value, result.Supplier.SupplierName.Value}))
+                Assert.Equal("S1001", supplierId)
+                Assert.DoesNotContain(InvoiceValidationService.ValidateInvoice(result), Function(m) Not m.IsWarning)
+                Dim logId = Await InvoiceImportRepository.LogImportMetricsAsync(result, 0, 1200, 5, "SUCCESS", "")
+                Await InvoiceImportRepository.SaveExtractedFieldsAsync(logId, result)
+                Assert.Equal("KGH/26/77", CStr(Scalar($"SELECT ExtractedValue FROM wb_ai_extracted_fields WHERE LogId = {logId} AND FieldName = 'InvoiceNo'")))
+
+                ' Save: the user's item correction is learned, the invoice becomes a purchase of the supplier.
+                result.Items(1).Item.Value = "NECKLACE"
+                Await InvoiceCorrectionLearningService.SaveCorrectionAsync(supplierId, "ItemType_22KT GOLD CHAIN", "CHAIN", "NECKLACE", "22KT GOLD CHAIN")
+                Assert.True(Await InvoiceImportRepository.SavePurchaseTransactionAsync(result, supplierId))
+                Dim bill = GarsaVia.DBHelper.ExecutePurchaseGenDataSet("GET_PURCHASE_BY_ID", New With {.PurchaseId = 0L, .BillInvoiceNo = "KGH/26/77", .Tid = "KGH/26/77"})
+                Assert.Equal(("S1001", 92700D), (bill.Tables(0).Rows(0)("SupplierId").ToString(), CDec(bill.Tables(0).Rows(0)("NetAmount"))))
+                Assert.Equal({10D, 5D}, bill.Tables(1).Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Grwt"))))
+                Dim again = Await Assert.ThrowsAnyAsync(Of Exception)(Function() InvoiceImportRepository.SavePurchaseTransactionAsync(result, supplierId))
+                Assert.Contains("already exists", again.Message)
+
+                ' The next invoice of that supplier comes in with the learned item.
+                Dim pdf2 = InvoicePdf("KGH/26/78", "22KT GOLD CHAIN")
+                Try
+                    Dim nextOne = Await New AzureDocumentIntelligenceService().AnalyzeInvoiceAsync(pdf2)
+                    Await InvoiceCorrectionLearningService.ApplyLearnedCorrectionsAsync(supplierId, nextOne)
+                    Assert.Equal("NECKLACE", nextOne.Items(1).Item.Value)
+                Finally
+                    File.Delete(pdf2)
+                End Try
+            End Using
+        Finally
+            File.Delete(pdf)
+        End Try
+    End Function
+
     ' ---------------------------------------------------------------------------------------------
     '  Old purchase entry
     ' ---------------------------------------------------------------------------------------------
@@ -552,6 +691,81 @@ Public Class PurchaseTests
         Catch ex As FileNotFoundException When ex.Message.Contains("PresentationFramework") OrElse ex.Message.Contains("PresentationCore") OrElse ex.Message.Contains("WindowsBase")
         End Try
     End Sub
+
+    ''' <summary>Calls a view model's own private method (one whose public caller ends in a WPF message box).</summary>
+    Private Shared Sub Invoke(target As Object, method As String)
+        target.GetType().GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, Nothing)
+    End Sub
+
+    ''' <summary>A supplier's invoice as a PDF (written with iTextSharp, as the program writes its own).</summary>
+    Private Shared Function InvoicePdf(invoiceNo As String, secondItem As String) As String
+        Dim file = Path.Combine(Path.GetTempPath(), $"invoice-{Guid.NewGuid():N}.pdf")
+        Dim lines = {"KERALA GOLD HOUSE", "GSTIN: 32AABCK1234F1Z5", "Address: MG Road, Ernakulam", "TAX INVOICE",
+                     $"Invoice No: {invoiceNo}", "Invoice Date: 05.06.2026", "BILLED TO:", "SREE JEWELLERS", "Customer GSTIN: 32AAAFX0000X1Z2",
+                     "SlNo | Description | HSN Code | Gross Wt | Net Wt | Rate/gm | Stone Charge | Amount",
+                     "1 | 22KT GOLD RING | 711319 | 10.000 | 10.000 | 6000.00 | 0.00 | 60000.00",
+                     $"2 | {secondItem} | 711319 | 5.000 | 5.000 | 6000.00 | 0.00 | 30000.00",
+                     "Taxable Value: 90000.00", "CGST (1.5%): 1350.00", "SGST (1.5%): 1350.00", "Final Amount: 92700.00"}
+        Using fs As New FileStream(file, FileMode.Create)
+            Dim doc As New iTextSharp.text.Document(iTextSharp.text.PageSize.A4)
+            iTextSharp.text.pdf.PdfWriter.GetInstance(doc, fs)
+            doc.Open()
+            For Each l In lines
+                doc.Add(New iTextSharp.text.Paragraph(l, iTextSharp.text.FontFactory.GetFont(iTextSharp.text.FontFactory.HELVETICA, 10)))
+            Next
+            doc.Close()
+        End Using
+        Return file
+    End Function
+
+    ''' <summary>
+    ''' A stand-in of stubs/ run from its built dll as a child process on a free 127.0.0.1 port (it
+    ''' prints "Listening on http://127.0.0.1:PORT/" once it takes requests); ended when disposed.
+    ''' </summary>
+    Private NotInheritable Class StandIn
+        Implements IDisposable
+
+        Public ReadOnly Url As String
+        Private ReadOnly _process As Process
+
+        Public Sub New(name As String, ParamArray args As String())
+            Dim bin = Path.Combine(DatabaseFixture.RepoRoot, "stubs", name, "bin")
+            Dim dll = If(Directory.Exists(bin), Directory.GetFiles(bin, name & ".dll", SearchOption.AllDirectories), Array.Empty(Of String)()).
+                OrderByDescending(Function(f) File.GetLastWriteTimeUtc(f)).FirstOrDefault()
+            If dll Is Nothing Then Throw New InvalidOperationException($"stubs/{name} is not built: build JewelleryErp.sln first.")
+            Dim psi As New ProcessStartInfo(If(Environment.GetEnvironmentVariable("DOTNET_HOST_PATH"), "dotnet")) With {
+                .RedirectStandardOutput = True, .RedirectStandardError = True, .UseShellExecute = False}
+            psi.ArgumentList.Add(dll)
+            For Each a In args.Concat({"--port", "0"})
+                psi.ArgumentList.Add(a)
+            Next
+            _process = Process.Start(psi)
+            Dim ready = _process.StandardOutput.ReadLine()
+            If ready Is Nothing OrElse Not ready.StartsWith("Listening on ") Then
+                Throw New InvalidOperationException($"{name} did not start: {_process.StandardError.ReadToEnd()}")
+            End If
+            Url = ready.Substring("Listening on ".Length).TrimEnd("/"c)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not _process.HasExited Then _process.Kill()
+            _process.WaitForExit()
+            _process.Dispose()
+        End Sub
+    End Class
+
+    ''' <summary>A view model whose constructor ran up to its first WPF call (a dispatcher, a message box).</summary>
+    Private Shared Function Partly(Of T)() As T
+        Dim vm = Uninitialized(Of T)()
+        UntilWpf(Sub()
+                     Try
+                         GetType(T).GetConstructor(Type.EmptyTypes).Invoke(vm, Nothing)
+                     Catch ex As Reflection.TargetInvocationException
+                         Throw ex.InnerException
+                     End Try
+                 End Sub)
+        Return vm
+    End Function
 
     ''' <summary>A view model made without running its constructor (which needs WPF), for its own members.</summary>
     Private Shared Function Uninitialized(Of T)() As T

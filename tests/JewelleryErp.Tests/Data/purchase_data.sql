@@ -33,6 +33,8 @@ DELETE FROM tbl_Services;
 DELETE FROM tbl_Refine_Settings;
 DELETE FROM tbl_Bill_Purities;
 DELETE FROM tbl_Purities;
+DELETE FROM tbl_Metals WHERE MetalId > 3;
+UPDATE tbl_Metals SET BaseRate = 0;
 DELETE FROM tbl_Categories;
 DELETE FROM tbl_Hsn;
 DELETE FROM tbl_Branches;
