@@ -186,6 +186,52 @@ Public Class PurchaseTests
         Assert.Equal(("OLD CHAIN", 8D, 44000D), (again.PurchaseRows.Single().ItemName, again.PurchaseRows.Single().Grwt, again.NetAmount))
     End Sub
 
+    ' ---------------------------------------------------------------------------------------------
+    '  Old purchase entry
+    ' ---------------------------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub OldPurchaseEntry_OpensWithItsMastersAndTheNextBillNumber()
+        Dim vm As New OldPurchaseEntryViewModel()
+        Assert.Equal({"OLD GOLD"}, vm.ItemsList)
+        Assert.Equal("OLD GOLD", vm.BillCategory)
+        Assert.Equal({"HALLMARKING"}, vm.ServicesList)
+        Assert.Equal(2, vm.SuppliersList.Count)
+        Assert.Matches("^KCH/OG/[0-9]{2}/1$", vm.BillInvoiceNo)
+    End Sub
+
+    <Fact>
+    Public Sub OldPurchaseEntry_ChecksSavesAndRecalls()
+        ' The checks the screen makes through sp_OldPur_General, with its own keys.
+        Save(NewBill("KGH/9", "S1001", (10D, 8000D, 0D)))
+        Dim fyStart = New Date(If(Date.Today.Month >= 4, Date.Today.Year, Date.Today.Year - 1), 4, 1)
+        Assert.Equal(80000D, CDec(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("GET_CUMULATIVE_PURCHASES", New With {
+            .SupplierId = "S1001", .StartDate = fyStart.ToString("yyyy-MM-dd"), .EndDate = fyStart.AddYears(1).AddDays(-1).ToString("yyyy-MM-dd"), .CurrentInvoiceNo = ""})))
+        Assert.Equal(1, CInt(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("CHECK_DUPLICATE_BILL", New With {
+            .BranchId = 1, .BillInvoiceNo = "KGH/9", .SupplierId = "S1001", .CurrentPurchaseId = 0L})))
+        Assert.Equal(0, CInt(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("CHECK_REFINE_SETTINGS", New With {.SupplierId = "S1001"})))
+
+        Dim vm As New OldPurchaseEntryViewModel()
+        Dim billNo = vm.BillInvoiceNo
+        vm.SupplierName = "MOHAN DAS"
+        vm.Mobile = "9446000022"
+        vm.PurchaseRows(0).ItemName = "OLD BANGLE"
+        vm.PurchaseRows(0).Grwt = 12D
+        vm.PurchaseRows(0).Rate = 5000D
+        vm.UpdateTotals()
+        SaveOld(vm, Sub(p) GarsaVia.DBHelper.ExecuteOldPurchase("SAVE_OLD_PURCHASE", p))
+
+        Dim recalled As New OldPurchaseEntryViewModel()
+        recalled.LoadPurchaseForEdit(billNo)
+        Assert.Equal(("MOHAN DAS", billNo, 12D), (recalled.SupplierName, recalled.BillInvoiceNo, recalled.PurchaseRows.Single().Grwt))
+        Assert.Equal(vm.NetAmount, recalled.NetAmount)
+        Assert.NotEqual(billNo, New OldPurchaseEntryViewModel().BillInvoiceNo)
+    End Sub
+
+    ' ---------------------------------------------------------------------------------------------
+    '  Barcoding and tags
+    ' ---------------------------------------------------------------------------------------------
+
     <Fact>
     Public Sub Tags_AreEditedDeletedAndKeptWithinTheLot()
         Sql("INSERT INTO tbl_Stones (StoneName, StoneType, CtFrom, CtTo, StoneRate, AppliedCategories) VALUES ('RUBY', 'S', 0, 5, 900, '1')")
@@ -445,6 +491,8 @@ Public Class PurchaseTests
                 Dim bill = GarsaVia.DBHelper.ExecutePurchaseGenDataSet("GET_PURCHASE_BY_ID", New With {.PurchaseId = 0L, .BillInvoiceNo = "KGH/26/77", .Tid = "KGH/26/77"})
                 Assert.Equal(("S1001", 92700D), (bill.Tables(0).Rows(0)("SupplierId").ToString(), CDec(bill.Tables(0).Rows(0)("NetAmount"))))
                 Assert.Equal({10D, 5D}, bill.Tables(1).Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Grwt"))))
+                Assert.Equal("GOLD JEWELLERY", bill.Tables(0).Rows(0)("BillCategory").ToString()) ' the category of the metal its lines name
+                Assert.Contains(New BarcodingViewModel().AllPurchases, Function(p) p.PurchaseNo = "KGH/26/77")
                 Dim again = Await Assert.ThrowsAnyAsync(Of Exception)(Function() InvoiceImportRepository.SavePurchaseTransactionAsync(result, supplierId))
                 Assert.Contains("already exists", again.Message)
 
@@ -462,48 +510,6 @@ Public Class PurchaseTests
             File.Delete(pdf)
         End Try
     End Function
-
-    ' ---------------------------------------------------------------------------------------------
-    '  Old purchase entry
-    ' ---------------------------------------------------------------------------------------------
-
-    <Fact>
-    Public Sub OldPurchaseEntry_OpensWithItsMastersAndTheNextBillNumber()
-        Dim vm As New OldPurchaseEntryViewModel()
-        Assert.Equal({"OLD GOLD"}, vm.ItemsList)
-        Assert.Equal("OLD GOLD", vm.BillCategory)
-        Assert.Equal({"HALLMARKING"}, vm.ServicesList)
-        Assert.Equal(2, vm.SuppliersList.Count)
-        Assert.Matches("^KCH/OG/[0-9]{2}/1$", vm.BillInvoiceNo)
-    End Sub
-
-    <Fact>
-    Public Sub OldPurchaseEntry_ChecksSavesAndRecalls()
-        ' The checks the screen makes through sp_OldPur_General, with its own keys.
-        Save(NewBill("KGH/9", "S1001", (10D, 8000D, 0D)))
-        Dim fyStart = New Date(If(Date.Today.Month >= 4, Date.Today.Year, Date.Today.Year - 1), 4, 1)
-        Assert.Equal(80000D, CDec(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("GET_CUMULATIVE_PURCHASES", New With {
-            .SupplierId = "S1001", .StartDate = fyStart.ToString("yyyy-MM-dd"), .EndDate = fyStart.AddYears(1).AddDays(-1).ToString("yyyy-MM-dd"), .CurrentInvoiceNo = ""})))
-        Assert.Equal(1, CInt(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("CHECK_DUPLICATE_BILL", New With {
-            .BranchId = 1, .BillInvoiceNo = "KGH/9", .SupplierId = "S1001", .CurrentPurchaseId = 0L})))
-        Assert.Equal(0, CInt(GarsaVia.DBHelper.ExecuteOldPurGeneralScalar("CHECK_REFINE_SETTINGS", New With {.SupplierId = "S1001"})))
-
-        Dim vm As New OldPurchaseEntryViewModel()
-        Dim billNo = vm.BillInvoiceNo
-        vm.SupplierName = "MOHAN DAS"
-        vm.Mobile = "9446000022"
-        vm.PurchaseRows(0).ItemName = "OLD BANGLE"
-        vm.PurchaseRows(0).Grwt = 12D
-        vm.PurchaseRows(0).Rate = 5000D
-        vm.UpdateTotals()
-        SaveOld(vm, Sub(p) GarsaVia.DBHelper.ExecuteOldPurchase("SAVE_OLD_PURCHASE", p))
-
-        Dim recalled As New OldPurchaseEntryViewModel()
-        recalled.LoadPurchaseForEdit(billNo)
-        Assert.Equal(("MOHAN DAS", billNo, 12D), (recalled.SupplierName, recalled.BillInvoiceNo, recalled.PurchaseRows.Single().Grwt))
-        Assert.Equal(vm.NetAmount, recalled.NetAmount)
-        Assert.NotEqual(billNo, New OldPurchaseEntryViewModel().BillInvoiceNo)
-    End Sub
 
     ' ---------------------------------------------------------------------------------------------
     '  Reports

@@ -5,6 +5,9 @@
 --   p_detail  [{SlNo, Description, Grwt, Stwt, Ntwt, Rate, Purity, RowAmount, HSNCode}]; the
 --              import puts the line's stone charge under Stwt, so it is stored as the stone charge
 --              (Schg)
+-- The bill's category is the first active category bought from suppliers (NEW, AllowPurchase) of a
+-- metal the lines' descriptions name, else the first such category: its register takes the stock and
+-- its ledgers the purchase voucher, and barcoding offers the lot.
 -- Refuses a bill without number, a supplier that is not a ledger, and the same bill number again
 -- for the same supplier and branch (as the purchase screen does). The bill is posted to stock and
 -- accounts (sp_Purchase_Post). Answers PurchaseId, BillInvoiceNo, Status, Message.
@@ -21,6 +24,7 @@ BEGIN
     DECLARE v_total DECIMAL(16,2) DEFAULT IFNULL(JSON_VALUE(p_master, '$.TotalAmount'), 0);
     DECLARE v_id BIGINT;
     DECLARE v_msg VARCHAR(500);
+    DECLARE v_cat VARCHAR(100) DEFAULT '';
 
     DECLARE EXIT HANDLER FOR SQLEXCEPTION
     BEGIN
@@ -42,12 +46,20 @@ BEGIN
         SIGNAL SQLSTATE '45000' SET MESSAGE_TEXT = v_msg;
     END IF;
 
+    SELECT c.CategoryName INTO v_cat
+    FROM tbl_Categories c
+    LEFT JOIN tbl_Metals m ON m.MetalId = c.MetalId
+    WHERE c.IsActive = 1 AND c.AllowPurchase = 1 AND c.CategoryType = 'NEW'
+    ORDER BY EXISTS (SELECT 1 FROM JSON_TABLE(p_detail, '$[*]' COLUMNS (Description VARCHAR(200) PATH '$.Description')) d
+                     WHERE m.MetalName <> '' AND INSTR(UPPER(d.Description), UPPER(m.MetalName)) > 0) DESC, c.CategoryId
+    LIMIT 1;
+
     START TRANSACTION;
     INSERT INTO tbl_Purchase_Master
-        (DocType, Source, BranchId, SupplierId, BillInvoiceNo, BillDate, ReceiptType, BillMode, PaymentMode,
+        (DocType, Source, BranchId, SupplierId, BillInvoiceNo, BillDate, ReceiptType, BillMode, BillCategory, PaymentMode,
          TaxableValue, TotCgst, TotSgst, TotIgst, TdsPercent, TotalAmount, NetAmount)
     VALUES
-        ('PURCHASE', 'IMPORT', v_branch, v_sup, v_bill, v_date, 'TAX INVOICE', 'FIXED',
+        ('PURCHASE', 'IMPORT', v_branch, v_sup, v_bill, v_date, 'TAX INVOICE', 'FIXED', IFNULL(v_cat, ''),
          UPPER(LEFT(TRIM(IFNULL(NULLIF(JSON_VALUE(p_master, '$.PaymentMode'), ''), 'CREDIT')), 20)),
          IFNULL(JSON_VALUE(p_master, '$.TaxableValue'), 0),
          IFNULL(JSON_VALUE(p_master, '$.CGSTAmount'), 0),
