@@ -22,6 +22,11 @@ Public Class PurchaseTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         DataCache.Clear() ' the cache is process-wide: leave it empty for the other tests
+        ' The Daily Rate screen starts the board-rate monitor (a 5-minute timer of the one service):
+        ' stop it, or it would fetch for whichever company a later test is using.
+        Dim monitor = GetType(AkgsmaRateService).GetField("_monitorTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        CType(monitor.GetValue(AkgsmaRateService.Instance), Threading.Timer)?.Dispose()
+        monitor.SetValue(AkgsmaRateService.Instance, Nothing)
     End Sub
 
     ' ---------------------------------------------------------------------------------------------
