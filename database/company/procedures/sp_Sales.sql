@@ -21,7 +21,8 @@
 -- with PEEK:. An edit (SalesId > 0) keeps its number and replaces the lines and services. The sale
 -- is posted to stock through sp_Sales_PostStock (lines out of their registers, tags SOLD) and to the
 -- accounts through sp_Sales_PostVoucher (its SALES voucher).
--- Answers one row: SalesId, IssueId (NULL), BillInvoiceNo, DocumentNo, Status, Message. Refusals
+-- Answers one row: SalesId, IssueId (NULL), BillInvoiceNo, DocumentNo, Status, Message (an issue:
+-- sp_Issue's row, IssueId and SalesId both the voucher's id). Refusals
 -- (no lines, a sale without a party, an edited sale that does not exist) are errors, which the
 -- screen shows.
 DROP PROCEDURE IF EXISTS sp_Sales;
