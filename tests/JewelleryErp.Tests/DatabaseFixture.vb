@@ -20,6 +20,8 @@ Public Class DatabaseFixture
         GarsaVia.DBHelper.UserId = Env("ERP_DB_USER", "root")
         GarsaVia.DBHelper.Password = Env("ERP_DB_PASSWORD", "")
         GarsaVia.DBHelper.CurrentCompany = company
+        ' The program's cache holds one company's masters: a test of another company starts without them.
+        JewelleryErp.DataCache.Clear()
 
         If Installed.Add(company) Then Install(company)
 
