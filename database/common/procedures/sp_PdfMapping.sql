@@ -6,7 +6,6 @@
 --                     p_CompanyId: at print time TemplateResolver sends the document's branch id
 --                     as p_CompanyId, with the open company's code.
 --   SAVE_MAPPING   upserts the company's template for the document type.
-DROP PROCEDURE IF EXISTS sp_PdfMapping;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_PdfMapping(
     IN p_OpMode       VARCHAR(50),

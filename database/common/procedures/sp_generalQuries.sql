@@ -1,7 +1,6 @@
 -- The part of sp_generalQuries that runs in `common` (DataCache.RefreshUsers:
 -- ExecuteGeneralQueries("COMMON", "GET_USERS")). One JSON p_data with OpMode.
 --   GET_USERS -> UserId, UserName, UserRole, IsActive, CreatedAt
-DROP PROCEDURE IF EXISTS sp_generalQuries;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_generalQuries(IN p_data LONGTEXT)
 BEGIN

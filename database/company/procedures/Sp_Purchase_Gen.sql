@@ -20,7 +20,6 @@
 --   GET_OLD_PURCHASE            an old-gold bill by its bill number (Tid): header, lines
 --   GET_AI_CORRECTIONS          corrections learned for SupplierId (the latest last)
 --   SAVE_AI_CORRECTION          records a correction (SupplierId, FieldName, WrongValue, CorrectValue)
-DROP PROCEDURE IF EXISTS Sp_Purchase_Gen;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE Sp_Purchase_Gen(IN p_data LONGTEXT)
 BEGIN

@@ -10,9 +10,8 @@
 -- Stock (tbl_Stock_Movements, DocType REFINING): the bill's net weight leaves the register of the
 -- bill's category and enters the REFINED GOLD REGISTER with the purification and process losses;
 -- the sold refined weight leaves it again.
-DROP PROCEDURE IF EXISTS Sp_Refining;
 DELIMITER $$
-CREATE PROCEDURE Sp_Refining(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE Sp_Refining(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_bill VARCHAR(60) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.Purbillno'), ''));

@@ -1,8 +1,7 @@
 -- fn_Sales_BarcodeInStock (company database): 1 when the tag is in the barcode stock and in stock
 -- (tbl_Barcode_Stock.Status IN_STOCK: not sold, issued or otherwise moved out), else 0.
-DROP FUNCTION IF EXISTS fn_Sales_BarcodeInStock;
 DELIMITER $$
-CREATE FUNCTION fn_Sales_BarcodeInStock(p_Barcode VARCHAR(50)) RETURNS TINYINT
+CREATE OR REPLACE FUNCTION fn_Sales_BarcodeInStock(p_Barcode VARCHAR(50)) RETURNS TINYINT
 READS SQL DATA
 BEGIN
     RETURN EXISTS (SELECT 1 FROM tbl_Barcode_Stock

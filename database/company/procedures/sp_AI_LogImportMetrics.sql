@@ -1,7 +1,6 @@
 -- sp_AI_LogImportMetrics (company database; called with named parameters by the invoice import):
 -- logs one imported file in ai_import_log (timings of OCR, AI and validation, outcome) and gives back
 -- the new LogId, to which the extracted fields are then attached.
-DROP PROCEDURE IF EXISTS sp_AI_LogImportMetrics;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_AI_LogImportMetrics(
     IN p_FileName VARCHAR(260),

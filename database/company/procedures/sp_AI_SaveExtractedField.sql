@@ -2,7 +2,6 @@
 -- keeps one field read from an imported invoice (what was extracted, what the user corrected it to,
 -- the confidence, where it was read) under the file's log row. Saving the same field of the same log
 -- again replaces it.
-DROP PROCEDURE IF EXISTS sp_AI_SaveExtractedField;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_AI_SaveExtractedField(
     IN p_LogId BIGINT,

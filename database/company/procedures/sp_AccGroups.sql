@@ -6,7 +6,6 @@
 --                 sub-groups.
 --   DELETE_GROUP  deletes the group Gid; answers Status / Message. Refused: a system group, a group
 --                 with sub-groups or with ledgers.
-DROP PROCEDURE IF EXISTS sp_AccGroups;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_AccGroups(IN p_data LONGTEXT)
 BEGIN

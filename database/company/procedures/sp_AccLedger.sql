@@ -14,7 +14,6 @@
 --   ENSURE_HEAD   creates the head AcCode (AcName, Gid, LedgerType, IsLocked) when it does not exist.
 --   GET_BY_ID     the ledger AcCode, with District also as City.
 --   GET_BY_GSTIN  the ledgers registered under GSTIN (the caller leaves out its own AcCode).
-DROP PROCEDURE IF EXISTS sp_AccLedger;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_AccLedger(IN p_data LONGTEXT)
 BEGIN

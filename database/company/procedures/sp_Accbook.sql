@@ -10,7 +10,6 @@
 --                 lines of the JOURNAL vouchers of the period.
 -- Statement lines: VoucherId, Sno, ID, TRdate (dd-mm-yyyy text), VoucherNo, VoucherType, Refno,
 -- AcCode, AccHead, Narration, Debit, Credit, DaybookName.
-DROP PROCEDURE IF EXISTS sp_Accbook;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Accbook(IN p_data LONGTEXT)
 BEGIN

@@ -20,7 +20,6 @@
 --   DELETE_TEMP_BARCODE    removes the tag of Barcode and its stones
 --   FINALISE_PURCHASE      moves the lot's tags to tbl_Barcode_Stock (IN_STOCK, at the tag's branch)
 --                          and marks the purchase finalised
-DROP PROCEDURE IF EXISTS sp_Barcoding;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Barcoding(IN p_data LONGTEXT)
 BEGIN

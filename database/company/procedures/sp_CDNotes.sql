@@ -12,9 +12,8 @@
 --                       VoucherId (no accounts voucher is posted here: NULL).
 -- Note numbers come from sp_GetNextSequenceNumber: document type = NoteCategory, prefix CN (sales
 -- credit), DN (sales debit), PDN (purchase debit), PCN (purchase credit), the financial year.
-DROP PROCEDURE IF EXISTS sp_CDNotes;
 DELIMITER $$
-CREATE PROCEDURE sp_CDNotes(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_CDNotes(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_cat VARCHAR(30) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.NoteCategory'), '')));

@@ -7,7 +7,6 @@
 --               document's content (a cropped image). A document without content is refused.
 --   DELETE_DOC  removes document doc_id
 -- Each answers Status (SUCCESS / FAILED) and Message; SAVE_DOC also DocId.
-DROP PROCEDURE IF EXISTS sp_Doc_Save;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Doc_Save(IN p_data LONGTEXT)
 BEGIN

@@ -26,9 +26,8 @@
 --                            a blank value keeps what is stored
 --   GET_GST_API_SETTINGS / SAVE_GST_API_SETTINGS  the one row of masters.sql's tbl_Gst_Api_Settings
 --                            (the GSTIN settings page edits the same row through sp_settings_advanced)
-DROP PROCEDURE IF EXISTS sp_Einvoice;
 DELIMITER $$
-CREATE PROCEDURE sp_Einvoice(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Einvoice(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_doctype VARCHAR(20) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.DocType'), '')));

@@ -8,9 +8,8 @@
 -- parts left out (e.g. "NGS/MMC/25-26/0001", or "NGS/25-26/0001" with no branch code).
 -- The count is taken in one statement (no transaction of its own), so a save procedure may CALL it
 -- inside its own transaction to number the document it writes.
-DROP PROCEDURE IF EXISTS sp_GetNextSequenceNumber;
 DELIMITER $$
-CREATE PROCEDURE sp_GetNextSequenceNumber(
+CREATE OR REPLACE PROCEDURE sp_GetNextSequenceNumber(
     IN p_DocType VARCHAR(60),
     IN p_BranchCode VARCHAR(20),
     IN p_FinYear VARCHAR(10),

@@ -3,9 +3,8 @@
 -- the Register Opening Balances window. A register without a saved balance for the year shows
 -- its stock carried forward to 1 April (its latest earlier balance plus the movements since,
 -- or all earlier movements), net weight split into 24 / 22 / 18 karat by the movements' purity.
-DROP PROCEDURE IF EXISTS sp_GetStockRegisterSummary;
 DELIMITER $$
-CREATE PROCEDURE sp_GetStockRegisterSummary(IN p_FinYear INT)
+CREATE OR REPLACE PROCEDURE sp_GetStockRegisterSummary(IN p_FinYear INT)
 BEGIN
     DECLARE v_fystart DATE DEFAULT MAKEDATE(p_FinYear, 1) + INTERVAL 3 MONTH;
 

@@ -14,9 +14,8 @@
 -- stock. A line's category is the voucher's, unless the line names its own (the Sales screen's
 -- summary rows do). Answers IssueId, SalesId (the same id), BillInvoiceNo, DocumentNo, TransType,
 -- Status and Message.
-DROP PROCEDURE IF EXISTS sp_Issue;
 DELIMITER $$
-CREATE PROCEDURE sp_Issue(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Issue(IN p_data LONGTEXT)
 proc: BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_id BIGINT DEFAULT 0;

@@ -2,9 +2,8 @@
 -- their prefixes and defaults, row lists by metal / item, code and rate resolution, barcode
 -- details, the issue / receipt rules), the recall of a saved voucher for edit and the service
 -- lines the issue voucher print shows.
-DROP PROCEDURE IF EXISTS sp_Issue_General;
 DELIMITER $$
-CREATE PROCEDURE sp_Issue_General(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Issue_General(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_cat VARCHAR(100) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.CategoryName'), ''));

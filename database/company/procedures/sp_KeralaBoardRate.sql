@@ -8,7 +8,6 @@
 --                   Purity, RatePerGram, PublishedDateTime)
 --   SAVE_APPROVAL   a confirmed set: ApprovedBy, BranchId, CompanyCode, Remarks and Rates[] (MetalType,
 --                   Purity, DisplayName, PublishedRate, CurrentErpRate)
-DROP PROCEDURE IF EXISTS sp_KeralaBoardRate;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_KeralaBoardRate(IN p_data LONGTEXT)
 BEGIN

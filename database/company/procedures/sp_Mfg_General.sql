@@ -32,7 +32,6 @@
 --                          (0 = all), Status (ALL or a status), SearchText
 -- A stage counts units (HasUnits / has_units) when it is a Stone Setting, Final Finishing or
 -- Quality Checking process or comes after the first Stone Setting process.
-DROP PROCEDURE IF EXISTS sp_Mfg_General;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Mfg_General(IN p_data LONGTEXT)
 main: BEGIN

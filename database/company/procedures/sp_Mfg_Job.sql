@@ -69,7 +69,6 @@
 -- MFG_ISSUE MGI, MFG_TXN MPT, MFG_SCRAP MSR, MFG_RECOVERY MLR, MFG_QC MQC, MFG_MELT MB.
 -- Stock postings go to tbl_Stock_Movements (BranchId 1) with DocType MFG_ISSUE, MFG_SCRAP,
 -- MFG_RECOVERY, MFG_STONE, MFG_FINISHED and RefNo the job number.
-DROP PROCEDURE IF EXISTS sp_Mfg_Job;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Mfg_Job(IN p_data LONGTEXT)
 main: BEGIN

@@ -3,7 +3,6 @@
 -- GET_CUMULATIVE_PURCHASES, CHECK_REFINE_SETTINGS, GENERATE_OLD_GOLD_BILL_NO, GET_PURCHASE_BY_ID,
 -- GET_OLD_PURCHASE). They are the purchase entry screen's, answered by Sp_Purchase_Gen, which also
 -- reads this screen's CurrentPurchaseId and StartDate / EndDate keys.
-DROP PROCEDURE IF EXISTS sp_OldPur_General;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_OldPur_General(IN p_data LONGTEXT)
 BEGIN

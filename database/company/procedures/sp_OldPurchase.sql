@@ -2,7 +2,6 @@
 -- purchase entry screen sends to sp_Purchase (SAVE_PURCHASE: a supplier's bill; SAVE_OLD_PURCHASE:
 -- old gold bought from a customer), so sp_Purchase does the work and answers PurchaseId,
 -- BillInvoiceNo, Status, Message.
-DROP PROCEDURE IF EXISTS sp_OldPurchase;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_OldPurchase(IN p_data LONGTEXT)
 BEGIN

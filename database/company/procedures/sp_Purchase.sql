@@ -10,7 +10,6 @@
 --                      a blank number is given the next old-gold number.
 -- Both answer one row: PurchaseId, BillInvoiceNo, Status, Message. A refusal is an error (SIGNAL),
 -- which the screens show. The saved bill is posted to stock and accounts (sp_Purchase_Post).
-DROP PROCEDURE IF EXISTS sp_Purchase;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Purchase(IN p_data LONGTEXT)
 BEGIN

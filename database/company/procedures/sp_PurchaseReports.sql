@@ -21,7 +21,6 @@
 --                        tags), 2 not started
 -- Deletes take the bill's stock and accounts posting back (sp_Purchase_Post) and answer Status
 -- (SUCCESS or the reason's code) and Message.
-DROP PROCEDURE IF EXISTS sp_PurchaseReports;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_PurchaseReports(IN p_data LONGTEXT)
 BEGIN

@@ -11,7 +11,6 @@
 -- it, settled by what customer receipts allocated to that SalesId. A PURCHASE bill is a PURCHASE
 -- voucher (SourceType 'PURCHASE'): the party's net credit on it, settled oldest bill first by the
 -- party's net debit on its other vouchers (payments, returns).
-DROP PROCEDURE IF EXISTS sp_PurchaseReports_Accounts;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_PurchaseReports_Accounts(IN p_data LONGTEXT)
 BEGIN

@@ -7,9 +7,8 @@
 -- the Sales screen), it prints the sale SalesId of tbl_Sales as a tax invoice (SALES_PRINT of
 -- sp_PurchaseReports_Sales). Deleting a voucher or a receipt takes back its stock rows and tag
 -- states.
-DROP PROCEDURE IF EXISTS sp_PurchaseReports_Issue;
 DELIMITER $$
-CREATE PROCEDURE sp_PurchaseReports_Issue(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_PurchaseReports_Issue(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_from DATE DEFAULT DATE(LEFT(IFNULL(NULLIF(JSON_VALUE(p_data, '$.FromDate'), ''), '1900-01-01'), 10));

@@ -12,9 +12,8 @@
 --                    taking back its stock posting (tags IN_STOCK again) and its SALES voucher;
 --                    refused while receipts are settled against it. Status SUCCESS / NOT_FOUND /
 --                    IN_USE and Message
-DROP PROCEDURE IF EXISTS sp_PurchaseReports_Sales;
 DELIMITER $$
-CREATE PROCEDURE sp_PurchaseReports_Sales(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_PurchaseReports_Sales(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_salesId BIGINT DEFAULT IFNULL(JSON_VALUE(p_data, '$.SalesId'), 0);

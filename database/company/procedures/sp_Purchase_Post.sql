@@ -13,7 +13,6 @@
 --             with the round-off) and its CGST / SGST / IGST purchase ledgers with the tax amounts;
 --             in the first PURCHASE daybook. Old gold bought from a customer has no party ledger and
 --             posts no voucher.
-DROP PROCEDURE IF EXISTS sp_Purchase_Post;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Purchase_Post(IN p_PurchaseId BIGINT, IN p_Post TINYINT)
 BEGIN

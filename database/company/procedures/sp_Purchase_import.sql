@@ -11,7 +11,6 @@
 -- Refuses a bill without number, a supplier that is not a ledger, and the same bill number again
 -- for the same supplier and branch (as the purchase screen does). The bill is posted to stock and
 -- accounts (sp_Purchase_Post). Answers PurchaseId, BillInvoiceNo, Status, Message.
-DROP PROCEDURE IF EXISTS sp_Purchase_import;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Purchase_import(IN p_master LONGTEXT, IN p_detail LONGTEXT)
 BEGIN

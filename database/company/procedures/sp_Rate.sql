@@ -5,7 +5,6 @@
 --               BaseRate and, when PurityId names the metal's 99.5 purity (standard gold), that
 --               purity's rate; PURITY and DERIVED_999 / DERIVED_9999 rows set the rate of purity
 --               PurityId. Every row is also kept in DailyRates under today's date.
-DROP PROCEDURE IF EXISTS sp_Rate;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Rate(IN p_data LONGTEXT)
 BEGIN

@@ -12,7 +12,6 @@
 --                           rate of 0, or a bill that is not unfixed. A document number already used
 --                           is replaced by the next one. Answers FixingDocNo, PurchaseId, Status,
 --                           Message.
-DROP PROCEDURE IF EXISTS sp_Ratefixing;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Ratefixing(IN p_data LONGTEXT)
 BEGIN

@@ -1,9 +1,8 @@
 -- sp_Receipt_General (company database): the lookups of the Receipt screen (parties, masters,
 -- category prefix), the issue vouchers still waiting for a receipt and their details, and the
 -- recall of a saved receipt for edit.
-DROP PROCEDURE IF EXISTS sp_Receipt_General;
 DELIMITER $$
-CREATE PROCEDURE sp_Receipt_General(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Receipt_General(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
 

@@ -8,9 +8,8 @@
 -- Every row comes into its category's register
 -- (tbl_Stock_Movements). Refused, with Status ERROR and a Message: no party, no number, no row,
 -- a number another receipt has, a voucher another receipt has already cleared.
-DROP PROCEDURE IF EXISTS sp_Receipt_Save;
 DELIMITER $$
-CREATE PROCEDURE sp_Receipt_Save(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Receipt_Save(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_id BIGINT DEFAULT IFNULL(JSON_VALUE(p_data, '$.ReceiptID'), 0);

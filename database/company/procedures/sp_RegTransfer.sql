@@ -8,9 +8,8 @@
 -- its category unless a transfer moved it (tbl_Barcode_Registers). Every moved tag goes out of the
 -- source register and into the destination one in tbl_Stock_Movements; a cancel removes those
 -- rows. Saves and cancels answer Status / Message.
-DROP PROCEDURE IF EXISTS sp_RegTransfer;
 DELIMITER $$
-CREATE PROCEDURE sp_RegTransfer(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_RegTransfer(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_branch INT DEFAULT IFNULL(JSON_VALUE(p_data, '$.BranchId'), 0);

@@ -16,9 +16,8 @@
 --   GET_ITEM_CATEGORY      ItemName -> its category name (one value)
 --   GET_ITEM_TAX_RATES     ItemName -> GSTPercent, CessPercent of its category's HSN
 --   GET_CATEGORY_TAX_RATES CategoryName -> GSTPercent, CessPercent of the category's HSN
-DROP PROCEDURE IF EXISTS sp_Retail;
 DELIMITER $$
-CREATE PROCEDURE sp_Retail(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Retail(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_tid INT DEFAULT IFNULL(JSON_VALUE(p_data, '$.Tid'), 0);

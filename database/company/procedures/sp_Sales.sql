@@ -25,9 +25,8 @@
 -- sp_Issue's row, IssueId and SalesId both the voucher's id). Refusals
 -- (no lines, a sale without a party, an edited sale that does not exist) are errors, which the
 -- screen shows.
-DROP PROCEDURE IF EXISTS sp_Sales;
 DELIMITER $$
-CREATE PROCEDURE sp_Sales(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Sales(IN p_data LONGTEXT)
 proc: BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_isSale TINYINT DEFAULT 0;

@@ -17,9 +17,8 @@
 --   GET_TRANSACTION_FOR_EDIT       InvoiceNo (bill number) or Id -> 3 result sets: header, lines,
 --                                  services of the sale (TransType SALES, tbl_Sales) or issue
 --                                  (TransType ISSUE, the issue tables, where sp_Issue saves it)
-DROP PROCEDURE IF EXISTS sp_Sales_General;
 DELIMITER $$
-CREATE PROCEDURE sp_Sales_General(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Sales_General(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_category VARCHAR(100) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.CategoryName'), ''));

@@ -2,9 +2,8 @@
 -- the retail sales rows: the stones of the tag (tbl_Barcode_Stock_Stones), one row each, with their
 -- sale value (SChg) and stone type (D for a diamond): the type stored with the stone, else the
 -- stone masters', else S.
-DROP PROCEDURE IF EXISTS sp_Sales_GetStonesFromBarcode;
 DELIMITER $$
-CREATE PROCEDURE sp_Sales_GetStonesFromBarcode(IN p_Barcode VARCHAR(50))
+CREATE OR REPLACE PROCEDURE sp_Sales_GetStonesFromBarcode(IN p_Barcode VARCHAR(50))
 BEGIN
     SELECT bs.Barcode, bs.SlNo, bs.StoneName, bs.Nos, bs.Cts, bs.PChg, bs.SChg,
            UPPER(COALESCE(NULLIF(TRIM(bs.StoneType), ''),

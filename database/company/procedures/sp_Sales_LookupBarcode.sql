@@ -5,9 +5,8 @@
 -- HasStones is the tag's stone count; CalcSchg / CalcDchg the sale value of its stones and of its
 -- diamonds (stone type D). ExistingTid is an open trial whose sales lines hold the tag (NULL: none).
 -- Purity is given as text without trailing zeros ("22", "91.6").
-DROP PROCEDURE IF EXISTS sp_Sales_LookupBarcode;
 DELIMITER $$
-CREATE PROCEDURE sp_Sales_LookupBarcode(IN p_Barcode VARCHAR(50))
+CREATE OR REPLACE PROCEDURE sp_Sales_LookupBarcode(IN p_Barcode VARCHAR(50))
 BEGIN
     DECLARE v_barcode VARCHAR(50) DEFAULT TRIM(IFNULL(p_Barcode, ''));
 

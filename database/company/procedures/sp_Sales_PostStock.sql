@@ -11,9 +11,8 @@
 -- leaves it unposted (before an edit replaces the lines, or a delete).
 -- Each line goes to the register of its category (tbl_Categories.RegisterName, else
 -- "<CATEGORY> REGISTER"), RegisterId the tbl_Register_Master row of that name.
-DROP PROCEDURE IF EXISTS sp_Sales_PostStock;
 DELIMITER $$
-CREATE PROCEDURE sp_Sales_PostStock(IN p_DocType VARCHAR(20), IN p_DocId BIGINT, IN p_Post TINYINT)
+CREATE OR REPLACE PROCEDURE sp_Sales_PostStock(IN p_DocType VARCHAR(20), IN p_DocId BIGINT, IN p_Post TINYINT)
 BEGIN
     DECLARE v_no VARCHAR(60);
     DECLARE v_date DATE;

@@ -7,9 +7,8 @@
 -- (SaleInterAcCode when the invoice carries IGST, else SaleIntraAcCode) credited with the rest of
 -- NetAmount after tax (taxable value and round-off), and the category's CGST / SGST / IGST sales
 -- ledgers credited with the tax amounts. The voucher goes to the first SALES daybook.
-DROP PROCEDURE IF EXISTS sp_Sales_PostVoucher;
 DELIMITER $$
-CREATE PROCEDURE sp_Sales_PostVoucher(IN p_SalesId BIGINT, IN p_Post TINYINT)
+CREATE OR REPLACE PROCEDURE sp_Sales_PostVoucher(IN p_SalesId BIGINT, IN p_Post TINYINT)
 BEGIN
     DECLARE v_no VARCHAR(60);
     DECLARE v_date DATE;

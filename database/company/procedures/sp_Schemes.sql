@@ -14,7 +14,6 @@
 -- A collection writes one scheme_payments row per installment it covers (under one receipt
 -- number, SR + the first row's id) and moves the account's paid counters; the account turns
 -- Matured when its last installment is paid.
-DROP PROCEDURE IF EXISTS sp_Schemes;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_Schemes(IN p_data LONGTEXT)
 main: BEGIN

@@ -1,8 +1,7 @@
 -- sp_StockOp_Save (company database, named parameters): saves the opening balance of register
 -- p_RegisterID for financial year p_FinYear (starting year), replacing the one it had.
-DROP PROCEDURE IF EXISTS sp_StockOp_Save;
 DELIMITER $$
-CREATE PROCEDURE sp_StockOp_Save(IN p_FinYear INT, IN p_RegisterID INT, IN p_Grwt DECIMAL(14,3),
+CREATE OR REPLACE PROCEDURE sp_StockOp_Save(IN p_FinYear INT, IN p_RegisterID INT, IN p_Grwt DECIMAL(14,3),
                                  IN p_Stwt DECIMAL(14,3), IN p_Dwt DECIMAL(14,3), IN p_Adwt DECIMAL(14,3),
                                  IN p_Ntwt24 DECIMAL(14,3), IN p_Ntwt22 DECIMAL(14,3), IN p_Ntwt18 DECIMAL(14,3),
                                  IN p_Amt DECIMAL(16,2))

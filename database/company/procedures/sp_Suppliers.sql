@@ -1,8 +1,7 @@
 -- sp_Suppliers (company database): LOOKUP lists the supplier ledgers (code and name) the Refine
 -- Charge Settings screen offers as refiners.
-DROP PROCEDURE IF EXISTS sp_Suppliers;
 DELIMITER $$
-CREATE PROCEDURE sp_Suppliers(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_Suppliers(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
 

@@ -15,7 +15,6 @@
 --                         CREDITORS, code SUP00001 onwards); answers Status, AcCode.
 -- Statement lines: VoucherId, Sno, ID, TRdate (dd-mm-yyyy text), VoucherNo, VoucherType, Refno,
 -- AcCode, AccHead, Narration, Debit, Credit, DaybookName.
-DROP PROCEDURE IF EXISTS sp_accReports;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_accReports(IN p_data LONGTEXT)
 BEGIN

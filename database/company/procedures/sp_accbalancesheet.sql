@@ -7,7 +7,6 @@
 --   CLOSING_BALANCE  AsOnDate: per ledger OpeningBalance (Dr - Cr), TotalDebit / TotalCredit of the
 --                    voucher lines up to that date, ClosingBalance, and ClosingGold / ClosingSilver
 --                    (metal opening plus the lines' GoldWt / SilverWt).
-DROP PROCEDURE IF EXISTS sp_accbalancesheet;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_accbalancesheet(IN p_data LONGTEXT)
 BEGIN

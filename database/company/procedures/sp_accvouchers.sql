@@ -21,7 +21,6 @@
 --                             OutstandingAmount). A bill is a SALES voucher (SourceType 'SALES',
 --                             SourceId = SalesId); its amount is the party's net debit on it, settled
 --                             is what receipts allocated to that SalesId.
-DROP PROCEDURE IF EXISTS sp_accvouchers;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_accvouchers(IN p_data LONGTEXT)
 BEGIN

@@ -7,7 +7,6 @@
 -- Each GET_* OpMode returns the one result set of the same content, so the per-table fallback and
 -- the single trip read the same columns. GET_CATEGORY_ID returns the CategoryId of the category
 -- named by Name. (GET_USERS is answered by the procedure of the same name in `common`.)
-DROP PROCEDURE IF EXISTS sp_generalQuries;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_generalQuries(IN p_data LONGTEXT)
 BEGIN

@@ -11,9 +11,8 @@
 --                        0 the opening (one row), 1 the documents of the period
 --   LIVE_STOCK_SUMMARY   FinYear, BranchId, ToDate -> 0 stock by register / category / metal /
 --                        purity, 1 loose stones, 2 alloys
-DROP PROCEDURE IF EXISTS sp_register;
 DELIMITER $$
-CREATE PROCEDURE sp_register(IN p_data LONGTEXT)
+CREATE OR REPLACE PROCEDURE sp_register(IN p_data LONGTEXT)
 BEGIN
     DECLARE v_op VARCHAR(50) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.OpMode'), '')));
     DECLARE v_reg VARCHAR(100) DEFAULT UPPER(TRIM(IFNULL(JSON_VALUE(p_data, '$.RegisterName'), '')));

@@ -4,7 +4,6 @@
 -- (advance-booking rules), which sends only OpMode inside p_data.
 -- Saves and deletes that the screens run as non-queries refuse with an error (SIGNAL), which the
 -- screens show; REGISTER_MASTER answers with a Status / Message row instead, as its screen reads.
-DROP PROCEDURE IF EXISTS sp_settings_advanced;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_settings_advanced(IN p_data LONGTEXT)
 BEGIN

@@ -11,7 +11,6 @@
 --                 password, a name another user has, and a user that no longer exists.
 --   DELETE_USER   UserId -> Status, Message. Refuses the super admin and a user that no longer
 --                 exists.
-DROP PROCEDURE IF EXISTS sp_settings_general;
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE sp_settings_general(IN p_data LONGTEXT)
 BEGIN
