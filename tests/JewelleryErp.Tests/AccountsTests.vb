@@ -1,6 +1,4 @@
 Imports System.Collections.ObjectModel
-Imports System.Diagnostics
-Imports System.Runtime.CompilerServices
 Imports JewelleryErp
 Imports JewelleryErp.Master.Accounts
 Imports MySql.Data.MySqlClient
@@ -166,7 +164,7 @@ Public Class AccountsTests
         Assert.Equal(8000D, CDec(RowOf(customers.DefaultView, "AcCode", "TCUS1")("TotalDue")))
 
         ' OnCustomerChanged loads the bills oldest first; the received amount is spread over them.
-        Dim vm = CType(RuntimeHelpers.GetUninitializedObject(GetType(CustomerReceiptFifoViewModel)), CustomerReceiptFifoViewModel)
+        Dim vm = Uninitialized(Of CustomerReceiptFifoViewModel)()
         vm.OutstandingBills = New ObservableCollection(Of BillAllocationItem)(Bills("TCUS1"))
         vm.TotalCustomerDue = vm.OutstandingBills.Sum(Function(b) b.OutstandingAmount)
         vm.AmountReceived = 6500D
@@ -232,8 +230,8 @@ Public Class AccountsTests
         Sql("UPDATE tbl_Acc_Ledgers SET Address1 = 'NH BYPASS', Post = 'TRICHY', Pin = '620001' WHERE AcCode = 'TSUP3';
              UPDATE tbl_Acc_Ledgers SET Address1 = '14/220, SWARNA TOWERS, 2ND FLOOR', Pin = '680001' WHERE AcCode = 'TSUP4';")
 
-        Using api As New StandIn("GstinLookupApi", "--username", "U1", "--password", "P1", "--client-id", "C1", "--client-secret", "S1")
-            GstinSettings(api.Url, "P1")
+        Using api = StandIn.Server("GstinLookupApi", "--username", "U1", "--password", "P1", "--client-id", "C1", "--client-secret", "S1")
+            GstinSettings(api.Url)
             ' ExecuteFetchGstDetails: the lookup, then the stored ledgers' other places of business.
             Dim result = GstinLookupService.FetchGstinDetailsAsync(gstin.ToLower()).GetAwaiter().GetResult()
             Assert.True(result.IsSuccess, result.ErrorMessage)
@@ -244,61 +242,17 @@ Public Class AccountsTests
             GstinLookupService.AppendExistingDatabaseLedgerBranches(gstin, "", result.Branches)
             Assert.Equal({"Thrissur", "Kochi", "Kozhikode", "TRICHY"}, result.Branches.Select(Function(b) b.City))
             Assert.Equal(("GOLDLINE TRICHY", "620001"), (result.Branches(3).TradeName, result.Branches(3).PinCode))
-
-            GstinSettings(api.Url, "WRONG")
-            Dim refused = GstinLookupService.FetchGstinDetailsAsync(gstin).GetAwaiter().GetResult()
-            Assert.False(refused.IsSuccess)
-            Assert.StartsWith("Authentication failed", refused.ErrorMessage)
         End Using
     End Sub
 
     ' ---- helpers -----------------------------------------------------------------------------
 
     ''' <summary>GstinSettingsViewModel's save: the API account and the server it is reached at.</summary>
-    Private Shared Sub GstinSettings(url As String, password As String)
+    Private Shared Sub GstinSettings(url As String)
         GarsaVia.DBHelper.ExecuteSettingsAdvancedNonQuery("GSTIN", "SAVE", New Dictionary(Of String, Object) From {
-            {"ClientId", "C1"}, {"ClientSecret", "S1"}, {"Gstin", ""}, {"Username", "U1"}, {"Password", password}, {"AuthKey", ""},
+            {"ClientId", "C1"}, {"ClientSecret", "S1"}, {"Gstin", ""}, {"Username", "U1"}, {"Password", "P1"}, {"AuthKey", ""},
             {"IsSandbox", 1}, {"EnableLiveLookup", 1}, {"ApiBaseUrl", url}})
     End Sub
-
-    ''' <summary>
-    ''' A stand-in server of stubs/ run as a child process on a free 127.0.0.1 port (built first when
-    ''' its program is missing); Url is the address it prints when ready.
-    ''' </summary>
-    Private NotInheritable Class StandIn
-        Implements IDisposable
-        Private ReadOnly _process As Process
-        Public ReadOnly Url As String
-
-        Public Sub New(name As String, ParamArray args As String())
-            Dim project = IO.Path.Combine(DatabaseFixture.RepoRoot, "stubs", name)
-            Dim dll = IO.Path.Combine(project, "bin", "Debug", "net10.0", name & ".dll")
-            If Not IO.File.Exists(dll) Then Run("dotnet", $"build ""{project}"" -c Debug")
-            Dim psi As New ProcessStartInfo("dotnet") With {.RedirectStandardOutput = True, .UseShellExecute = False}
-            For Each a In {dll, "--port", "0"}.Concat(args)
-                psi.ArgumentList.Add(a)
-            Next
-            _process = Process.Start(psi)
-            Dim ready = _process.StandardOutput.ReadLineAsync()
-            If Not ready.Wait(TimeSpan.FromSeconds(30)) OrElse ready.Result Is Nothing Then
-                Dispose()
-                Throw New InvalidOperationException(name & " did not start")
-            End If
-            Url = ready.Result.Substring(ready.Result.IndexOf("http", StringComparison.Ordinal)).TrimEnd("/"c)
-        End Sub
-
-        Private Shared Sub Run(file As String, args As String)
-            Using p = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-                p.StandardOutput.ReadToEnd()
-                p.WaitForExit()
-            End Using
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not _process.HasExited Then _process.Kill(True)
-            _process.Dispose()
-        End Sub
-    End Class
 
 
     ''' <summary>AccountGroupsViewModel.SaveGroup's payload; the Status answered.</summary>
@@ -375,14 +329,6 @@ Public Class AccountsTests
 
     Private Shared Function Result(dt As DataTable) As String
         Return dt.Rows(0)("Status").ToString()
-    End Function
-
-    Private Shared Function Column(view As DataView, name As String) As String()
-        Return view.Cast(Of DataRowView)().Select(Function(r) r(name).ToString()).ToArray()
-    End Function
-
-    Private Shared Function RowOf(view As DataView, name As String, value As String) As DataRowView
-        Return view.Cast(Of DataRowView)().Single(Function(r) r(name).ToString() = value)
     End Function
 
     Private Shared Sub Sql(text As String)

@@ -1,7 +1,4 @@
-Imports System.Diagnostics
 Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.Json.Nodes
@@ -21,6 +18,8 @@ Public Class EInvoiceTests
     Private Const Company As String = "erp_test_einvoice"
     Private Const SellerGstin As String = "32AAACK1234F1Z9"
     Private Const BuyerGstin As String = "32AABCG1234M1ZX"
+    ' The GST API account the stand-ins are started with.
+    Private Shared ReadOnly ApiAccount As String() = {"--username", "U", "--password", "P", "--client-id", "C", "--client-secret", "S"}
 
     Public Sub New()
         DatabaseFixture.Prepare(Company)
@@ -39,7 +38,7 @@ Public Class EInvoiceTests
     Public Async Function SavedSale_EInvoiced_IrnFromTheApiStoredAndListed() As Task
         Dim sale = SaveSale("2025-06-10", 100000D, 1500D, 1500D)
         Assert.Equal("GS/14/25-26/0001", sale.BillNo)
-        Using api As New StandIn("EInvoiceApi")
+        Using api = StandIn.Server("EInvoiceApi", ApiAccount)
             Account(api.Url)
             Dim res = Await MastersIndiaApiService.GenerateEInvoiceAsync(sale.Id)
             Assert.True(res.Success, res.Message)
@@ -58,7 +57,7 @@ Public Class EInvoiceTests
     Public Async Function EInvoice_LaterBillWaitsForTheEarlierOne() As Task
         Dim first = SaveSale("2025-06-10", 50000D, 750D, 750D)
         Dim second = SaveSale("2025-06-11", 80000D, 1200D, 1200D)
-        Using api As New StandIn("EInvoiceApi")
+        Using api = StandIn.Server("EInvoiceApi", ApiAccount)
             Account(api.Url)
             Dim refused = Await MastersIndiaApiService.GenerateEInvoiceAsync(second.Id)
             Assert.False(refused.Success)
@@ -75,7 +74,7 @@ Public Class EInvoiceTests
     <Fact>
     Public Async Function EInvoice_Refusals_WrongCredentialsAndABadBuyerGstin() As Task
         Dim sale = SaveSale("2025-06-10", 100000D, 1500D, 1500D)
-        Using api As New StandIn("EInvoiceApi")
+        Using api = StandIn.Server("EInvoiceApi", ApiAccount)
             ' Wrong password: no token, nothing sent, the bill stays pending.
             Account(api.Url, "WRONG")
             Dim res = Await MastersIndiaApiService.GenerateEInvoiceAsync(sale.Id)
@@ -105,7 +104,7 @@ Public Class EInvoiceTests
             .SalesId = 0, .IssueId = 0, .IsSaleTrans = 0, .Stones = New List(Of Object), .Services = New List(Of Object),
             .Details = {New With {.SlNo = 1, .ItemName = "BANGLE", .GrossWt = 20.5D, .NetWt = 20D, .Rate = 9000D, .TotalValue = 180000D}}})
         Dim issueId = CLng(saved.Rows(0)("IssueId"))
-        Using api As New StandIn("EInvoiceApi")
+        Using api = StandIn.Server("EInvoiceApi", ApiAccount)
             Account(api.Url)
             Dim res = Await MastersIndiaApiService.GenerateEWaybillAsync(issueId)
             Assert.True(res.Success, res.Message)
@@ -118,7 +117,7 @@ Public Class EInvoiceTests
 
     <Fact>
     Public Async Function GstApiCredentials_SavedOnTheGstinPage_ReadByBothScreens_AndTested() As Task
-        Using lookup As New StandIn("GstinLookupApi")
+        Using lookup = StandIn.Server("GstinLookupApi", ApiAccount)
             ' The GSTIN page's save (GstinSettingsViewModel.SaveSettings asks for the super-admin role).
             SaveGstinPage(lookup.Url, "P")
             Dim vm As New GstinSettingsViewModel()
@@ -141,7 +140,7 @@ Public Class EInvoiceTests
     <Fact>
     Public Sub ManualEInvoice_ExportedJsonReadBackByTheImport()
         Dim sale = SaveSale("2025-06-10", 100000D, 1500D, 1500D)
-        Dim vm = CType(RuntimeHelpers.GetUninitializedObject(GetType(ManualEInvoiceViewModel)), ManualEInvoiceViewModel)
+        Dim vm = Uninitialized(Of ManualEInvoiceViewModel)()
         Dim json = CStr(CallPrivate(vm, "GenerateNicCompliantJson", New List(Of ManualEInvoiceItem) From {ManualItem(ListRow(0, "SalesId", sale.Id), sale.Id)}))
 
         Dim bills = JsonNode.Parse(json).AsArray()
@@ -268,43 +267,10 @@ Public Class EInvoiceTests
             .Status = row("Status").ToString(), .Irn = row("Irn").ToString()}
     End Function
 
-    Private Shared Function CallPrivate(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, args)
-    End Function
-
     Private Shared Sub Sql(text As String)
         Using cn = GarsaVia.DBHelper.CreateConnection(Company)
             Call New MySql.Data.MySqlClient.MySqlScript(cn, text).Execute()
         End Using
     End Sub
 
-    ''' <summary>
-    ''' A GST API stand-in from stubs/ started on a free port with the account C / S / U / P, and
-    ''' ended when disposed.
-    ''' </summary>
-    Private NotInheritable Class StandIn
-        Implements IDisposable
-
-        Public ReadOnly Url As String
-        Private ReadOnly _process As Process
-
-        Public Sub New(name As String)
-            Dim dll = Directory.GetFiles(Path.Combine(DatabaseFixture.RepoRoot, "stubs", name, "bin"), name & ".dll", SearchOption.AllDirectories) _
-                               .OrderByDescending(Function(f) File.GetLastWriteTimeUtc(f)).First()
-            Dim psi As New ProcessStartInfo("dotnet") With {.RedirectStandardOutput = True, .UseShellExecute = False}
-            For Each a In {dll, "--port", "0", "--username", "U", "--password", "P", "--client-id", "C", "--client-secret", "S"}
-                psi.ArgumentList.Add(a)
-            Next
-            _process = Process.Start(psi)
-            Dim line = _process.StandardOutput.ReadLine()
-            If line Is Nothing OrElse Not line.StartsWith("Listening on ") Then Throw New InvalidOperationException($"{name} did not start: {line}")
-            Url = line.Substring("Listening on ".Length).TrimEnd("/"c)
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not _process.HasExited Then _process.Kill(True)
-            _process.WaitForExit()
-            _process.Dispose()
-        End Sub
-    End Class
 End Class

@@ -61,12 +61,12 @@ Public Class GeneralSettingsTests
 
     <Fact>
     Public Sub Scale_ReadingTakenFromTheStandIn()
-        Using scale As New ScaleStandIn("12.345")
+        Using scale As New StandIn("WeighingScale", "--weight", "12.345")
             Dim readings As New BlockingCollection(Of (Weight As Decimal, Stable As Boolean))
             Using service As New WeighingScaleService()
                 AddHandler service.WeightChanged, Sub(w, s) readings.Add((w, s))
                 ' ScaleSettingsViewModel.StartTesting: the page's values, then Start.
-                service.ComPort = scale.PortPath
+                service.ComPort = scale.Ready.Substring("Scale on ".Length).Trim()
                 service.BaudRate = 9600
                 service.DataBits = 8
                 service.ParityValue = Parity.None
@@ -138,47 +138,5 @@ Public Class GeneralSettingsTests
     Private Shared Function NextStable(readings As BlockingCollection(Of (Weight As Decimal, Stable As Boolean))) As Decimal
         Return NextReading(readings, Function(r) r.Stable).Weight
     End Function
-
-    ''' <summary>
-    ''' stubs/WeighingScale as a child process (built first when its program is missing): the
-    ''' pseudo-terminal it prints when ready is the scale's port; Put puts a weight on the pan.
-    ''' </summary>
-    Private NotInheritable Class ScaleStandIn
-        Implements IDisposable
-        Private ReadOnly _process As Process
-        Public ReadOnly PortPath As String
-
-        Public Sub New(weight As String)
-            Dim project = IO.Path.Combine(DatabaseFixture.RepoRoot, "stubs", "WeighingScale")
-            Dim dll = IO.Path.Combine(project, "bin", "Debug", "net10.0", "WeighingScale.dll")
-            If Not IO.File.Exists(dll) Then
-                Using b = Process.Start(New ProcessStartInfo("dotnet", $"build ""{project}"" -c Debug") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-                    b.StandardOutput.ReadToEnd()
-                    b.WaitForExit()
-                End Using
-            End If
-            Dim psi As New ProcessStartInfo("dotnet") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
-            For Each a In {dll, "--weight", weight}
-                psi.ArgumentList.Add(a)
-            Next
-            _process = Process.Start(psi)
-            Dim ready = _process.StandardOutput.ReadLineAsync()
-            If Not ready.Wait(TimeSpan.FromSeconds(30)) OrElse ready.Result Is Nothing OrElse Not ready.Result.StartsWith("Scale on ") Then
-                Dispose()
-                Throw New InvalidOperationException("The scale stand-in did not start.")
-            End If
-            PortPath = ready.Result.Substring("Scale on ".Length).Trim()
-        End Sub
-
-        Public Sub Put(weight As String)
-            _process.StandardInput.WriteLine(weight)
-            _process.StandardInput.Flush()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not _process.HasExited Then _process.Kill(True)
-            _process.Dispose()
-        End Sub
-    End Class
 
 End Class

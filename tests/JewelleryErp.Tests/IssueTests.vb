@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
 Imports JewelleryErp
 Imports MySql.Data.MySqlClient
 
@@ -31,7 +29,7 @@ Public Class IssueTests
         receipt.LoadPendingIssueVouchers()
         receipt.SelectedIssueVoucher = receipt.PendingIssueVouchers.Single(Function(p) p.DocumentNo = saved.sData)
         Assert.Equal(10D, receipt.SummaryRows.Sum(Function(r) r.Grwt))
-        Assert.True(UntilMessage(AddressOf receipt.SaveEntry))
+        Assert.True(UntilWpf(AddressOf receipt.SaveEntry))
 
         Dim again As New ReceiptEntryViewModel()
         again.SelectedSupplier = again.SuppliersList.Single(Function(s) s.AcCode = "K001")
@@ -72,7 +70,7 @@ Public Class IssueTests
         Dim issue = IssueWithRow("FOR JOB WORK", "D1001", "DIAMOND JEWELLERY")
         ' OpenServiceModalCommand leaves a blank service row for the modal's grid.
         issue.ServiceRows.Clear()
-        Invoke(issue, "EnsureEmptyServiceRow")
+        CallPrivate(issue, "EnsureEmptyServiceRow")
         Dim svc = issue.ServiceRows.Single()
         svc.Service = "HALLMARKING"
         svc.Value = 100D
@@ -88,14 +86,14 @@ Public Class IssueTests
         Dim saved = SaveIssue(IssueWithRow("FOR JOB WORK", "G1001"))
         Dim receipt = PulledReceipt()
         Dim receiptNo = receipt.ReceiptNo
-        UntilMessage(AddressOf receipt.SaveEntry)
+        UntilWpf(AddressOf receipt.SaveEntry)
 
         Dim edit As New ReceiptEntryViewModel()
         edit.LoadTransactionForEdit(receiptNo)
         Assert.Equal((receiptNo, saved.sData), (edit.ReceiptNo, edit.IssueVoucherNo))
         Assert.Equal(10D, edit.SummaryRows.Sum(Function(r) r.Grwt))
         ' Saved again in place, the receipt still clears the voucher (a new receipt is not offered it).
-        UntilMessage(AddressOf edit.SaveEntry)
+        UntilWpf(AddressOf edit.SaveEntry)
         Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM tbl_Receipt_Header")))
         Dim fresh As New ReceiptEntryViewModel()
         fresh.LoadPendingIssueVouchers()
@@ -105,7 +103,7 @@ Public Class IssueTests
     <Fact>
     Public Sub Reports_DeleteIssueAndReceipt()
         Dim saved = SaveIssue(IssueWithRow("FOR JOB WORK", "G1001"))
-        UntilMessage(AddressOf PulledReceipt().SaveEntry)
+        UntilWpf(AddressOf PulledReceipt().SaveEntry)
 
         ' The delete actions confirm in a window first; they send these payloads.
         Dim issues As New IssueReportViewModel()
@@ -234,7 +232,7 @@ Public Class IssueTests
         Dim saved = SaveIssue(IssueWithRow("FOR APPROVAL", "G1001"))
         Dim receipt = PulledReceipt()
         receipt.SummaryRows(0).Grwt = 8D
-        UntilMessage(AddressOf receipt.SaveEntry)
+        UntilWpf(AddressOf receipt.SaveEntry)
 
         ' The screen's constructor stops at its filter lists (WPF); the statement loads as Search does.
         Dim reg = Partly(Of StockRegisterViewModel)()
@@ -259,7 +257,7 @@ Public Class IssueTests
         Assert.Equal({"GOLD REGISTER", "SHOWROOM REGISTER"}, vm.OpeningItems.Select(Function(i) i.RegName))
         vm.OpeningItems(0).Grwt = 250D
         vm.OpeningItems(0).Ntwt22 = 240D
-        Assert.True(UntilMessage(Sub() vm.SaveCommand.Execute(Nothing)))
+        Assert.True(UntilWpf(Sub() vm.SaveCommand.Execute(Nothing)))
 
         Assert.Equal(250D, New StockRegisterOpeningViewModel(year).OpeningItems(0).Grwt)
         Dim report As New StockReportViewModel()
@@ -282,7 +280,7 @@ Public Class IssueTests
         Assert.Equal({"PURIFICATION", "REFINING"}, vm.ProcessesGrid.Select(Function(p) p.ProcessName))
         vm.AssPtyString = "92"
         vm.ProcessesGrid(1).Recwt = vm.ProcessesGrid(1).Isswt - 0.5D
-        Assert.True(UntilMessage(Sub() vm.SaveCommand.Execute(Nothing)))
+        Assert.True(UntilWpf(Sub() vm.SaveCommand.Execute(Nothing)))
 
         Dim saleNo = Scalar("SELECT SaleInvoiceNo FROM tbl_Refining_Header WHERE Purbillno = 'MG/1'").ToString()
         Assert.NotEmpty(saleNo)
@@ -300,7 +298,7 @@ Public Class IssueTests
         vm.SelectedSupplierId = "R001"
         vm.RefChg = 7.5D
         vm.GstRate = 18D
-        Assert.True(UntilMessage(Sub() vm.SaveCommand.Execute(Nothing)))
+        Assert.True(UntilWpf(Sub() vm.SaveCommand.Execute(Nothing)))
         Dim again As New RefineChargeSettingsViewModel()
         Assert.Equal(7.5D, Convert.ToDecimal(again.SettingsList(0)("RefChg")))
         Assert.Equal("PURE REFINERS", again.SettingsList(0)("SupplierName").ToString())
@@ -312,7 +310,7 @@ Public Class IssueTests
         vm.ClearForm()
         vm.RegisterCode = "dr"
         vm.RegisterName = "Diamond Register"
-        Assert.True(UntilMessage(Sub() vm.SaveCommand.Execute(Nothing)))
+        Assert.True(UntilWpf(Sub() vm.SaveCommand.Execute(Nothing)))
         Dim again As New RegisterMasterViewModel()
         Assert.Contains("DIAMOND REGISTER", Column(again.RegistersList, "RegisterName"))
         ' A second register under the same code is refused.
@@ -336,7 +334,7 @@ Public Class IssueTests
         vm.BillCategory = category
         vm.SelectedSupplier = vm.SuppliersList.Single(Function(s) s.AcCode = "K001")
         SetField(vm, "_isRecalling", False)
-        Invoke(vm, "AutoGenerateDocumentNo")
+        CallPrivate(vm, "AutoGenerateDocumentNo")
         Dim row As New IssueRowViewModel(vm) With {.SlNo = 1}
         row.Barcode = barcode
         vm.IssueRows.Add(row)
@@ -347,54 +345,7 @@ Public Class IssueTests
     Private Shared Function SaveIssue(vm As IssueEntryViewModel) As (ok As Boolean, sData As String)
         SetProperty(vm, "ItemRows", vm.IssueRows.ToList())
         Dim access = GetField(vm, "_dataAccess")
-        Return CType(access.GetType().GetMethod("SaveIssueVoucher").Invoke(access, {vm}), ValueTuple(Of Boolean, String))
-    End Function
-
-    Private Shared Function IsWpf(ex As Exception) As Boolean
-        Return TypeOf ex Is FileNotFoundException AndAlso
-            {"PresentationFramework", "PresentationCore", "WindowsBase"}.Any(Function(a) ex.Message.Contains(a))
-    End Function
-
-    ''' <summary>A view model whose constructor ran up to its first WPF call.</summary>
-    Private Shared Function Partly(Of T)(ParamArray args As Object()) As T
-        Dim vm = CType(RuntimeHelpers.GetUninitializedObject(GetType(T)), T)
-        Try
-            GetType(T).GetConstructor(args.Select(Function(a) a.GetType()).ToArray()).Invoke(vm, args)
-        Catch ex As TargetInvocationException When IsWpf(ex.InnerException)
-        End Try
-        Return vm
-    End Function
-
-    ''' <summary>Runs a view-model action; True when it reached a message box (WPF) and stopped there.</summary>
-    Private Shared Function UntilMessage(act As Action) As Boolean
-        Try
-            act()
-            Return False
-        Catch ex As Exception When IsWpf(ex)
-            Return True
-        End Try
-    End Function
-
-    Private Const Any As BindingFlags = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
-
-    Private Shared Function GetField(target As Object, name As String) As Object
-        Return target.GetType().GetField(name, Any).GetValue(target)
-    End Function
-
-    Private Shared Sub SetField(target As Object, name As String, value As Object)
-        target.GetType().GetField(name, Any).SetValue(target, value)
-    End Sub
-
-    Private Shared Function Invoke(target As Object, name As String, ParamArray args As Object()) As Object
-        Return target.GetType().GetMethod(name, Any).Invoke(target, args)
-    End Function
-
-    Private Shared Sub SetProperty(target As Object, name As String, value As Object)
-        target.GetType().GetProperty(name, Any).SetValue(target, value)
-    End Sub
-
-    Private Shared Function Column(view As DataView, name As String) As String()
-        Return view.Cast(Of DataRowView)().Select(Function(r) r(name).ToString()).ToArray()
+        Return CType(CallPrivate(access, "SaveIssueVoucher", vm), ValueTuple(Of Boolean, String))
     End Function
 
     ''' <summary>A receipt for K001 with the party's pending issue voucher pulled in.</summary>

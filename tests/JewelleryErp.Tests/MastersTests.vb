@@ -189,14 +189,6 @@ Public Class MastersTests
         Assert.Contains(message, Assert.ThrowsAny(Of Exception)(Sub() Run(section, opMode, payload)).Message)
     End Sub
 
-    Private Shared Function Column(view As DataView, name As String) As String()
-        Return view.Cast(Of DataRowView)().Select(Function(r) r(name).ToString()).ToArray()
-    End Function
-
-    Private Shared Function RowOf(view As DataView, name As String, value As String) As DataRowView
-        Return view.Cast(Of DataRowView)().Single(Function(r) r(name).ToString() = value)
-    End Function
-
     Private Shared Sub Sql(text As String)
         Using cn = GarsaVia.DBHelper.CreateConnection(Company)
             Call New MySqlCommand(text, cn).ExecuteNonQuery()

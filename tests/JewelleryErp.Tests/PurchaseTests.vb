@@ -1,4 +1,3 @@
-Imports System.Diagnostics
 Imports System.IO
 Imports JewelleryErp
 Imports MySql.Data.MySqlClient
@@ -24,9 +23,8 @@ Public Class PurchaseTests
         DataCache.Clear() ' the cache is process-wide: leave it empty for the other tests
         ' The Daily Rate screen starts the board-rate monitor (a 5-minute timer of the one service):
         ' stop it, or it would fetch for whichever company a later test is using.
-        Dim monitor = GetType(AkgsmaRateService).GetField("_monitorTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        CType(monitor.GetValue(AkgsmaRateService.Instance), Threading.Timer)?.Dispose()
-        monitor.SetValue(AkgsmaRateService.Instance, Nothing)
+        CType(GetField(AkgsmaRateService.Instance, "_monitorTimer"), Threading.Timer)?.Dispose()
+        SetField(AkgsmaRateService.Instance, "_monitorTimer", Nothing)
     End Sub
 
     ' ---------------------------------------------------------------------------------------------
@@ -281,7 +279,7 @@ Public Class PurchaseTests
         ' CustomTagViewModel takes its window (WPF): its own members run on an instance made without it.
         Sql("UPDATE tbl_Tags SET CorrFactor = 0.010 WHERE TagCode = 1")
         Dim vm = Uninitialized(Of CustomTagViewModel)()
-        GetType(CustomTagViewModel).GetMethod("LoadAvailableTags", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(vm, Nothing)
+        CallPrivate(vm, "LoadAvailableTags")
         Assert.Equal({"PLAIN"}, vm.AvailableTags.Select(Function(t) t.TagName))
         Assert.Equal((1, 0.05D, 0.01D), (vm.SelectedTag.TagCode, vm.ExistingTagWt, vm.CorrFactorDisplay))
 
@@ -391,7 +389,7 @@ Public Class PurchaseTests
             vm.GoldPurityItems.Single(Function(i) i.PurityName = "22K").Rate = 6500D
             vm.OtherMetalItems.Single(Function(i) i.MetalName = "SILVER").Rate = 95D
             Assert.Equal(7128.54D, vm.StandardGoldItems(1).Rate)
-            Invoke(vm, "SaveDailyRatesCore") ' SaveDailyRates then shows its message box
+            CallPrivate(vm, "SaveDailyRatesCore") ' SaveDailyRates then shows its message box
         Finally
             DataCache.Clear()
         End Try
@@ -415,7 +413,7 @@ Public Class PurchaseTests
             Dim failed = Await AkgsmaRateService.Instance.FetchAndRecordRatesAsync(True)
             Assert.Equal((False, "The board-rate feed address is not configured."), (failed.IsSuccess, failed.ErrorMessage))
 
-            Using feed As New StandIn("BoardRateFeed", "--rates", ratesFile)
+            Using feed = StandIn.Server("BoardRateFeed", "--rates", ratesFile)
                 Sql($"UPDATE tbl_System_Settings SET SettingValue = '{feed.Url}/rates' WHERE SettingKey = 'BOARD_RATE_FEED_URL'")
                 Dim fetched = Await AkgsmaRateService.Instance.FetchAndRecordRatesAsync(True)
                 Assert.True(fetched.IsSuccess, fetched.ErrorMessage)
@@ -432,7 +430,7 @@ Public Class PurchaseTests
             ' The Daily Rate screen compares them with the ERP rates (its monitor hands it the result
             ' through the dispatcher); confirming records the approval.
             Dim vm = Partly(Of DailyRateViewModel)()
-            vm.GetType().GetMethod("UpdateAkgsmaRowsFromResult", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(vm, {AkgsmaRateService.Instance.LastResult})
+            CallPrivate(vm, "UpdateAkgsmaRowsFromResult", AkgsmaRateService.Instance.LastResult)
             Dim gold22 = vm.AkgsmaRates.Single(Function(r) r.MetalType = "GOLD" AndAlso r.Purity = "916")
             Assert.Equal((7150D, 6000D), (gold22.PublishedRate, gold22.CurrentErpRate))
             Assert.True(vm.HasUnconfirmedChanges)
@@ -451,7 +449,7 @@ Public Class PurchaseTests
 
     <Fact>
     Public Async Function AzureSettings_TestTheConnectionAndKeepTheEndpoint() As Task
-        Using service As New StandIn("DocumentAnalysisApi", "--key", "stand-in-key")
+        Using service = StandIn.Server("DocumentAnalysisApi", "--key", "stand-in-key")
             Dim ok = Await AzureDocumentIntelligenceService.TestConnectionAsync(service.Url & "/", "stand-in-key")
             Assert.True(ok.Item1, ok.Item2)
             Dim refused = Await AzureDocumentIntelligenceService.TestConnectionAsync(service.Url, "wrong-key")
@@ -470,7 +468,7 @@ Public Class PurchaseTests
     Public Async Function InvoiceFile_ImportedThroughTheDocumentAnalysisService_AndSavedAsAPurchase() As Task
         Dim pdf = InvoicePdf("KGH/26/77", "22KT GOLD CHAIN")
         Try
-            Using service As New StandIn("DocumentAnalysisApi", "--key", "stand-in-key")
+            Using service = StandIn.Server("DocumentAnalysisApi", "--key", "stand-in-key")
                 RegistryHelper.SetAzureDocIntelligenceEndpoint(service.Url)
                 RegistryHelper.SetAzureDocIntelligenceKey("stand-in-key")
                 RegistryHelper.SetAzureDocIntelligenceModel("prebuilt-invoice")
@@ -482,7 +480,7 @@ Public Class PurchaseTests
                              result.Items.Select(Function(i) $"{i.Description.Value}|{i.GrossWeight.Value:F3}|{i.Amount.Value:F2}|{i.Item.Value}"))
                 Assert.Equal((90000D, 1350D, 1350D, 92700D), (result.TaxSummary.TaxableAmount.Value, result.TaxSummary.CGSTAmount.Value, result.TaxSummary.SGSTAmount.Value, result.TaxSummary.FinalAmount.Value))
                 Assert.Contains("Invoice No: KGH/26/77", result.RawText)
-                Dim supplierId = CStr(GetType(InvoiceImportViewModel).GetMethod("ResolveSupplierId", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Uninitialized(Of InvoiceImportViewModel)(), {result.Supplier.SupplierGSTIN.Value, result.Supplier.SupplierName.Value}))
+                Dim supplierId = CStr(CallPrivate(Uninitialized(Of InvoiceImportViewModel)(), "ResolveSupplierId", result.Supplier.SupplierGSTIN.Value, result.Supplier.SupplierName.Value))
                 Assert.Equal("S1001", supplierId)
                 Assert.DoesNotContain(InvoiceValidationService.ValidateInvoice(result), Function(m) Not m.IsWarning)
                 Dim logId = Await InvoiceImportRepository.LogImportMetricsAsync(result, 0, 1200, 5, "SUCCESS", "")
@@ -695,19 +693,6 @@ Public Class PurchaseTests
         Return GarsaVia.DBHelper.ExecutePurchaseReports("PURCHASE_DELETE", New Dictionary(Of String, Object) From {{"PurchaseId", id}}).Rows(0)("Status").ToString()
     End Function
 
-    ''' <summary>Runs a view-model action up to its first WPF call (a message box, a preview window).</summary>
-    Private Shared Sub UntilWpf(action As Action)
-        Try
-            action()
-        Catch ex As FileNotFoundException When ex.Message.Contains("PresentationFramework") OrElse ex.Message.Contains("PresentationCore") OrElse ex.Message.Contains("WindowsBase")
-        End Try
-    End Sub
-
-    ''' <summary>Calls a view model's own private method (one whose public caller ends in a WPF message box).</summary>
-    Private Shared Sub Invoke(target As Object, method As String)
-        target.GetType().GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(target, Nothing)
-    End Sub
-
     ''' <summary>A supplier's invoice as a PDF (written with iTextSharp, as the program writes its own).</summary>
     Private Shared Function InvoicePdf(invoiceNo As String, secondItem As String) As String
         Dim file = Path.Combine(Path.GetTempPath(), $"invoice-{Guid.NewGuid():N}.pdf")
@@ -727,60 +712,6 @@ Public Class PurchaseTests
             doc.Close()
         End Using
         Return file
-    End Function
-
-    ''' <summary>
-    ''' A stand-in of stubs/ run from its built dll as a child process on a free 127.0.0.1 port (it
-    ''' prints "Listening on http://127.0.0.1:PORT/" once it takes requests); ended when disposed.
-    ''' </summary>
-    Private NotInheritable Class StandIn
-        Implements IDisposable
-
-        Public ReadOnly Url As String
-        Private ReadOnly _process As Process
-
-        Public Sub New(name As String, ParamArray args As String())
-            Dim bin = Path.Combine(DatabaseFixture.RepoRoot, "stubs", name, "bin")
-            Dim dll = If(Directory.Exists(bin), Directory.GetFiles(bin, name & ".dll", SearchOption.AllDirectories), Array.Empty(Of String)()).
-                OrderByDescending(Function(f) File.GetLastWriteTimeUtc(f)).FirstOrDefault()
-            If dll Is Nothing Then Throw New InvalidOperationException($"stubs/{name} is not built: build JewelleryErp.sln first.")
-            Dim psi As New ProcessStartInfo(If(Environment.GetEnvironmentVariable("DOTNET_HOST_PATH"), "dotnet")) With {
-                .RedirectStandardOutput = True, .RedirectStandardError = True, .UseShellExecute = False}
-            psi.ArgumentList.Add(dll)
-            For Each a In args.Concat({"--port", "0"})
-                psi.ArgumentList.Add(a)
-            Next
-            _process = Process.Start(psi)
-            Dim ready = _process.StandardOutput.ReadLine()
-            If ready Is Nothing OrElse Not ready.StartsWith("Listening on ") Then
-                Throw New InvalidOperationException($"{name} did not start: {_process.StandardError.ReadToEnd()}")
-            End If
-            Url = ready.Substring("Listening on ".Length).TrimEnd("/"c)
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not _process.HasExited Then _process.Kill()
-            _process.WaitForExit()
-            _process.Dispose()
-        End Sub
-    End Class
-
-    ''' <summary>A view model whose constructor ran up to its first WPF call (a dispatcher, a message box).</summary>
-    Private Shared Function Partly(Of T)() As T
-        Dim vm = Uninitialized(Of T)()
-        UntilWpf(Sub()
-                     Try
-                         GetType(T).GetConstructor(Type.EmptyTypes).Invoke(vm, Nothing)
-                     Catch ex As Reflection.TargetInvocationException
-                         Throw ex.InnerException
-                     End Try
-                 End Sub)
-        Return vm
-    End Function
-
-    ''' <summary>A view model made without running its constructor (which needs WPF), for its own members.</summary>
-    Private Shared Function Uninitialized(Of T)() As T
-        Return CType(Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(GetType(T)), T)
     End Function
 
     Private Shared Function Scalar(sql As String) As Object

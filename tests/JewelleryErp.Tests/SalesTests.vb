@@ -196,7 +196,7 @@ Public Class SalesTests
         Assert.Equal({"HALLMARKING", "1000.00", "90.00", "90.00"}, {service("ServiceName").ToString(), service("ServiceValue").ToString(), service("CGSTAmount").ToString(), service("SGSTAmount").ToString()})
 
         ' Saved again as the recalled sale (the id LoadTransactionForEdit keeps): same bill, new lines.
-        GetType(SalesEntryViewModel).GetField("_editingSalesId", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(vm, Convert.ToInt64(header("SalesId")))
+        SetField(vm, "_editingSalesId", Convert.ToInt64(header("SalesId")))
         vm.ServiceRows.Clear()
         vm.UpdateTotals()
         Dim edited = Save(vm, ring)
@@ -320,8 +320,7 @@ Public Class SalesTests
         ' BillPrintoutsWindow's Print writes the bill PDF (then shows it in a WPF viewer).
         Dim printouts As New BillPrintoutsViewModel(billing.ConfirmedBillNo, billing.FinancialYearSuffix) With {.IsDuplicate = True}
         Dim pdf = Path.Combine(Path.GetTempPath(), "BILL_CLT_S01001.pdf")
-        GetType(BillPrintoutsViewModel).GetMethod("GenerateBillPdf", BindingFlags.NonPublic Or BindingFlags.Instance).
-            Invoke(printouts, {pdf, "MAIN BRANCH", printouts.SelectedBranch, printouts.StartingNo & printouts.FinancialYearSuffix, "DUPLICATE"})
+        CallPrivate(printouts, "GenerateBillPdf", pdf, "MAIN BRANCH", printouts.SelectedBranch, printouts.StartingNo & printouts.FinancialYearSuffix, "DUPLICATE")
         Dim content = Text.Encoding.Latin1.GetString(New iTextSharp.text.pdf.PdfReader(pdf).GetPageContent(1))
         Assert.Contains("(Invoice No: CLT-S01001/24-25)", content)
         Assert.Contains("(RETAIL TAX INVOICE - [DUPLICATE])", content)
@@ -337,9 +336,9 @@ Public Class SalesTests
     ''' type with its FOR SALE purpose chosen as ClearForm chooses them.
     ''' </summary>
     Private Shared Function OpenSalesEntry(category As String) As SalesEntryViewModel
-        Dim vm = DirectCast(RuntimeHelpers.GetUninitializedObject(GetType(SalesEntryViewModel)), SalesEntryViewModel)
+        Dim vm = Uninitialized(Of SalesEntryViewModel)()
         Assert.Throws(Of TargetInvocationException)(Function() GetType(SalesEntryViewModel).GetConstructor(Type.EmptyTypes).Invoke(vm, Nothing))
-        GetType(SalesEntryViewModel).GetField("_billCategory", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(vm, category)
+        SetField(vm, "_billCategory", category)
         vm.SelectedIssueType = vm.IssueTypesList.First(Function(t) t.IssueTypeName = "OUTWARD")
         Return vm
     End Function
