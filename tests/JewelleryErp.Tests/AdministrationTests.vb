@@ -227,18 +227,11 @@ Public Class AdministrationTests
         GarsaVia.DBHelper.insertSP("COMMON", "sp_PdfMapping", MappingParams("SAVE_MAPPING", docType, templateCode))
     End Sub
 
-    Private Shared Function CallCommon(sp As String, params As Dictionary(Of String, Object)) As DataTable
-        Return New GarsaVia.DBHelper().MySelectSP_mysql("COMMON", sp, GarsaVia.Utilities.SerializeJson(params)).Tables(0)
-    End Function
-
     ''' <summary>A PC of the test's own, registered as the login window registers one.</summary>
     Private Function NewPc() As (Id As String, Key As String, NodeId As Integer)
-        Dim key = Guid.NewGuid().ToString("N") & Guid.NewGuid().ToString("N")
-        Dim id = "TEST-" & key.Substring(0, 10).ToUpperInvariant()
-        Dim row = DeviceIdentityService.CallManageNodesSp(New Dictionary(Of String, Object) From {
-            {"OpMode", "REGISTER_DEVICE"}, {"DeviceId", id}, {"DeviceName", TestPcName}, {"DeviceKeyHash", key}, {"IsBootstrap", 0}}).Tables(0).Rows(0)
-        _nodes.Add(Convert.ToInt32(row("NodeID")))
-        Return (id, key, Convert.ToInt32(row("NodeID")))
+        Dim pc = RegisterPc(TestPcName)
+        _nodes.Add(pc.NodeId)
+        Return pc
     End Function
 
     Private Shared Function SaveNode(nodeId As Integer, deviceId As String, isActive As Integer, companyIds As String) As DataRow

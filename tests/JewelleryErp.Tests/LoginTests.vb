@@ -182,10 +182,6 @@ Public Class LoginTests
             {"p_CanSettings", 1}, {"p_CanUserMgmt", 1}, {"p_CanGeneralSettings", 1}, {"p_PasswordHash", hash}, {"p_PasswordSalt", salt}}
     End Function
 
-    Private Shared Function CallCommon(sp As String, params As Dictionary(Of String, Object)) As DataTable
-        Return New GarsaVia.DBHelper().MySelectSP_mysql("COMMON", sp, GarsaVia.Utilities.SerializeJson(params)).Tables(0)
-    End Function
-
     ''' <summary>This PC as the login window registers it, activated for the company alone.</summary>
     Private Function ActivateThisPc() As String
         Dim deviceId = DeviceIdentityService.GetDeviceId()
@@ -197,12 +193,9 @@ Public Class LoginTests
 
     ''' <summary>A PC of the test's own, registered as EnsureDeviceRegistered registers one.</summary>
     Private Function NewPc() As (Id As String, Key As String, NodeId As Integer)
-        Dim key = NewKey()
-        Dim id = "TEST-" & key.Substring(0, 10).ToUpperInvariant()
-        Dim row = DeviceIdentityService.CallManageNodesSp(New Dictionary(Of String, Object) From {
-            {"OpMode", "REGISTER_DEVICE"}, {"DeviceId", id}, {"DeviceName", TestPcName}, {"DeviceKeyHash", key}, {"IsBootstrap", 0}}).Tables(0).Rows(0)
-        _nodes.Add(Convert.ToInt32(row("NodeID")))
-        Return (id, key, Convert.ToInt32(row("NodeID")))
+        Dim pc = RegisterPc(TestPcName)
+        _nodes.Add(pc.NodeId)
+        Return pc
     End Function
 
     Private Shared Function NewKey() As String

@@ -137,4 +137,18 @@ Friend Module TestSupport
         Return view.Cast(Of DataRowView)().Single(Function(r) r(name).ToString() = value)
     End Function
 
+    ''' <summary>A procedure of the `common` database called with named parameters, as the login and administration windows call them.</summary>
+    Public Function CallCommon(sp As String, params As Dictionary(Of String, Object)) As DataTable
+        Return New GarsaVia.DBHelper().MySelectSP_mysql("COMMON", sp, GarsaVia.Utilities.SerializeJson(params)).Tables(0)
+    End Function
+
+    ''' <summary>A PC of the test's own, registered (not yet activated) as the login window registers one.</summary>
+    Public Function RegisterPc(deviceName As String) As (Id As String, Key As String, NodeId As Integer)
+        Dim key = Guid.NewGuid().ToString("N") & Guid.NewGuid().ToString("N")
+        Dim id = "TEST-" & key.Substring(0, 10).ToUpperInvariant()
+        Dim row = DeviceIdentityService.CallManageNodesSp(New Dictionary(Of String, Object) From {
+            {"OpMode", "REGISTER_DEVICE"}, {"DeviceId", id}, {"DeviceName", deviceName}, {"DeviceKeyHash", key}, {"IsBootstrap", 0}}).Tables(0).Rows(0)
+        Return (id, key, Convert.ToInt32(row("NodeID")))
+    End Function
+
 End Module
