@@ -104,9 +104,7 @@ Public Class BranchHelper
     ''' "Company admin". Null or blank gives "".
     ''' </summary>
     Public Shared Function ToSentenceCase(str As String) As String
-        If String.IsNullOrWhiteSpace(str) Then Return ""
-        str = str.Trim()
-        Return Char.ToUpper(str(0)) & str.Substring(1).ToLower()
+        Return DailyRateViewModel.ToSentenceCase(str)
     End Function
 
     Private Shared Function GetBranchText(row As DataRow, columnName As String) As String
