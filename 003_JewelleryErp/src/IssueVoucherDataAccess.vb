@@ -1,5 +1,3 @@
-Imports GarsaVia
-
 Partial Public Class IssueEntryViewModel
     Inherits ViewModelBase
 
