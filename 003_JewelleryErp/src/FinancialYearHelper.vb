@@ -4,8 +4,7 @@
 Public Class FinancialYearHelper
 
     Public Shared Function GetCurFinYearStartDate(Optional refDate As Date? = Nothing) As Date
-        Dim d As Date = If(refDate, Date.Today)
-        Return New Date(If(d.Month >= 4, d.Year, d.Year - 1), 4, 1)
+        Return StockRegisterViewModel.GetFinYearStartDate(If(refDate, Date.Today))
     End Function
 
     Public Shared Function GetCurFinYearEndDate(Optional refDate As Date? = Nothing) As Date
