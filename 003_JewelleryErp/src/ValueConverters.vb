@@ -3,42 +3,6 @@ Imports System.Windows
 Imports System.Windows.Data
 
 ''' <summary>
-''' Converts a Boolean selection flag to the text shown for it: True gives "Selected", anything
-''' else "Not Selected".
-''' </summary>
-Public Class BoolToSelectionTextConverter
-    Implements IValueConverter
-
-    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Return If(TypeOf value Is Boolean AndAlso CBool(value), "Selected", "Not Selected")
-    End Function
-
-    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        Throw New NotImplementedException()
-    End Function
-End Class
-
-''' <summary>
-''' True when the value is Nothing, DBNull or empty text. ConverterParameter="Inverse" flips the
-''' result. Bound to a Visibility, True gives Visible and False Collapsed: the clear-search button
-''' uses it with "Inverse" to show only while there is search text.
-''' </summary>
-Public Class EmptyToBoolConverter
-    Implements IValueConverter
-
-    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Dim result = value Is Nothing OrElse IsDBNull(value) OrElse String.IsNullOrEmpty(value.ToString())
-        If parameter IsNot Nothing AndAlso parameter.ToString() = "Inverse" Then result = Not result
-        If targetType Is GetType(Visibility) Then Return If(result, Visibility.Visible, Visibility.Collapsed)
-        Return result
-    End Function
-
-    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        Throw New NotImplementedException()
-    End Function
-End Class
-
-''' <summary>
 ''' True when the value is a number greater than zero; Nothing, DBNull and text that is not a
 ''' number give False.
 ''' </summary>
