@@ -1,7 +1,7 @@
 Imports System.Data
 
 ''' <summary>
-''' One service line of a purchase or old-purchase entry. Edits flow
+''' One service line of a purchase, old-purchase or (as SalesServiceRowViewModel) sales entry. Edits flow
 ''' Value/GstPer → CGST/SGST → Total → NetAmount → parent totals. The GST rate is always split in
 ''' half between CGST and SGST; for an interstate party the save adds the two back into IGST.
 ''' </summary>
@@ -18,8 +18,8 @@ Public Class ServiceRowViewModel
     Private _netAmount As Decimal = 0D
     Private _gstPer As Decimal = 0D
     Private _hsn As String = ""
-    ' PurchaseEntryViewModel or OldPurchaseEntryViewModel, used late-bound: both have
-    ' BillInvoiceNo, ServicesTable and UpdateTotals.
+    ' PurchaseEntryViewModel, OldPurchaseEntryViewModel or SalesEntryViewModel, used late-bound: each
+    ' has BillInvoiceNo, ServicesTable and UpdateTotals.
     Private ReadOnly _parent As Object
 
     Public Sub New(parentViewModel As PurchaseEntryViewModel)
@@ -27,6 +27,10 @@ Public Class ServiceRowViewModel
     End Sub
 
     Public Sub New(parentViewModel As OldPurchaseEntryViewModel)
+        _parent = parentViewModel
+    End Sub
+
+    Protected Sub New(parentViewModel As SalesEntryViewModel)
         _parent = parentViewModel
     End Sub
 
