@@ -32,7 +32,12 @@ Public Class DatabaseFixture
         End Using
     End Sub
 
+    ''' <summary>The test company is made anew on its first use in a run, so its tables have the current schema.</summary>
     Private Shared Sub Install(company As String)
+        Using cn As New MySqlConnection($"Server={GarsaVia.DBHelper.Server};Port={GarsaVia.DBHelper.Port};User Id={GarsaVia.DBHelper.UserId};Password={GarsaVia.DBHelper.Password}")
+            cn.Open()
+            Call New MySqlCommand($"DROP DATABASE IF EXISTS `{company}`", cn).ExecuteNonQuery()
+        End Using
         Dim psi As New ProcessStartInfo("bash", $"database/install.sh {company}") With {
             .WorkingDirectory = RepoRoot, .RedirectStandardError = True, .UseShellExecute = False}
         Using p = Process.Start(psi)
