@@ -412,6 +412,12 @@ Public Class Retail_PurchaseViewModel
         End Set
     End Property
 
+    ' The grid's Qty, Category (metal id) and Vers cells; neither the trial's save nor the
+    ' amount reads them.
+    Public Property Qty As Integer
+    Public Property MetalID As Integer
+    Public Property Vers As Decimal
+
     ''' <summary>
     ''' Recalculate formulas faithfully mirroring faithful MasterScreen.vb logic:
     ''' Formula: NTWT = GRWT - STWT - (DCT / 5) - DIPWT

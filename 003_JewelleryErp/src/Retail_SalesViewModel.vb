@@ -363,6 +363,12 @@ Partial Public Class Retail_SalesViewModel
             SetProperty(_supplier, value, NameOf(Supplier))
         End Set
     End Property
+
+    ' The sales-return grid's BillNo and ActualUnits cells and its Units tooltip; neither the
+    ' trial's save nor the amount reads them.
+    Public Property BillNo As String = ""
+    Public Property ActualPcs As Integer
+    Public Property TagPcsTooltip As String
 #End Region
 
 #Region "Barcode Integration Properties"
