@@ -297,6 +297,31 @@ Public Class SalesTests
         Assert.Equal(51700D, ring.TotalAmount)
     End Sub
 
+    ''' <summary>
+    ''' Retail_Master's menu buttons run MenuCommand, whose ExecuteMenuOption shows WPF message boxes,
+    ''' so its branches are driven here: 1-4 open their screen through the salesman prompt, 8 the confirm card.
+    ''' </summary>
+    <Fact>
+    Public Sub PosMenu_OpensEachScreenOnItsFlag()
+        Dim pos As New Retail_MasterViewModel()
+        CallPrivate(pos, "OpenGridModeWithSman", Retail_MasterViewModel.POSState.PurchaseMode)
+        Assert.Equal({True, True, False}, {pos.IsSmanPromptVisible, pos.IsSmanTextBoxVisible, pos.IsPurchaseVisible})
+        pos.SmanInputText = "1001"
+        pos.ValidateAndFormatSman()
+        Assert.Equal({False, True}, {pos.IsMainMenuVisible, pos.IsPurchaseVisible})
+        Assert.Single(pos.PurchaseRows)
+
+        Dim screens = {(Retail_MasterViewModel.POSState.SalesMode, Function() pos.IsSalesVisible AndAlso pos.SalesRows.Count = 1),
+                       (Retail_MasterViewModel.POSState.SReturnMode, Function() pos.IsSReturnVisible AndAlso pos.SReturnRows.Count = 1),
+                       (Retail_MasterViewModel.POSState.AdvanceMode, Function() pos.IsAdvanceVisible AndAlso pos.AdvanceRows.Count = 1)}
+        For Each s In screens
+            CallPrivate(pos, "OpenGridModeWithSman", s.Item1)
+            Assert.True(s.Item2())
+        Next
+        pos.OpenConfirmMode()
+        Assert.Equal({True, False}, {pos.IsConfirmVisible, pos.IsAdvanceVisible})
+    End Sub
+
     <Fact>
     Public Sub CounterBilling_LoadsTheTrialApprovesDiscountAndPrints()
         Dim pos As New Retail_MasterViewModel()
