@@ -299,15 +299,27 @@ Public Class SalesTests
 
     <Fact>
     Public Sub CounterBilling_LoadsTheTrialApprovesDiscountAndPrints()
+        ' A confirmed trial of a sale, an old-gold purchase, a return and an advance is billed at the
+        ' grand total the point of sale makes of those rows (17187.74 to the rupee).
         Dim pos As New Retail_MasterViewModel()
         Dim ring As New Retail_SalesViewModel(pos) With {.Metal = "GOLD", .ItemName = "RING", .Make = "PLAIN", .Purity = "22"}
         ring.Grwt = 5
         ring.Rate = 6000
-        SaveTrial(pos, ring, 1001, "", "S9002")
+        Dim returned As New Retail_SalesViewModel(pos) With {.Metal = "GOLD", .ItemName = "RING", .Make = "PLAIN", .Purity = "22"}
+        returned.Grwt = 2.057D
+        returned.Rate = 6000
+        pos.SalesRows.Add(ring)
+        pos.SReturnRows.Add(returned)
+        pos.PurchaseRows.Add(New Retail_PurchaseViewModel(pos) With {.Grwt = 0.5D, .Rate = 6000})
+        pos.AdvanceRows.Add(New Retail_AdvanceViewModel(pos) With {.Amount = 2000})
+        pos.UpdateTotals()
+        Assert.Equal(17188D, pos.GrandTotal)
+        SaveTrial(pos, ring, 1001, "", "S9002", returned)
+        GarsaVia.DBHelper.ExecuteRetail("CONFIRM_TRIAL", New With {.Tid = 1001, .CustomerId = "S9002", .SchemeId = "", .SchemeAmount = 0D})
 
         Dim billing As New BillingViewModel() With {.Conno = "1001"}
         billing.LoadConnoCommand.Execute(Nothing)
-        Assert.Equal({30000D, 0D, 0D, 30000D}, {billing.TotalValue, billing.Discount, billing.SplDiscount, billing.NetAmount})
+        Assert.Equal({pos.GrandTotal, 0D, 0D, pos.GrandTotal}, {billing.TotalValue, billing.Discount, billing.SplDiscount, billing.NetAmount})
         Assert.Equal("RING", billing.Items.Single().ItemName)
         Assert.StartsWith("BANGALORE GOLD", billing.BillingAddressLines)
         Assert.Contains("GSTIN: 29CCCCC3333C1Z3", billing.BillingAddressLines)
@@ -395,10 +407,10 @@ Public Class SalesTests
 
     ''' <summary>
     ''' Retail_MasterViewModel.SaveTrialData's SAVE_ALL (its error messages are WPF message boxes):
-    ''' the sales row, with a scanned tag after it when given, an old-gold purchase of 3000 and an
-    ''' advance of 2000.
+    ''' the sales row, with a scanned tag after it when given, an old-gold purchase of 3000, the
+    ''' returned row when given and an advance of 2000.
     ''' </summary>
-    Private Shared Sub SaveTrial(pos As Retail_MasterViewModel, row As Retail_SalesViewModel, tid As Integer, Optional tag As String = "", Optional customerId As String = "")
+    Private Shared Sub SaveTrial(pos As Retail_MasterViewModel, row As Retail_SalesViewModel, tid As Integer, Optional tag As String = "", Optional customerId As String = "", Optional returned As Retail_SalesViewModel = Nothing)
         Dim sales As New List(Of Dictionary(Of String, Object)) From {
             New Dictionary(Of String, Object) From {{"Slno", 1}, {"Barcode", ""}, {"Category", Gold}, {"Metal", row.Metal},
                 {"Item", row.ItemName}, {"Make", row.Make}, {"Unit", row.Unit}, {"Grwt", row.Grwt}, {"Ntwt", row.Ntwt},
@@ -410,7 +422,9 @@ Public Class SalesTests
             {"SchemeId", ""}, {"SchemeAmount", 0D}, {"Sales", sales},
             {"Purchase", New List(Of Object) From {New Dictionary(Of String, Object) From {{"Slno", 1}, {"ItemName", Gold},
                 {"Grwt", 0.5D}, {"Rate", 6000D}, {"Ntwt", 0.5D}, {"Amount", 3000D}, {"TaxOldType", ""}}}},
-            {"Return", New List(Of Object)},
+            {"Return", If(returned Is Nothing, New List(Of Object), New List(Of Object) From {New Dictionary(Of String, Object) From {
+                {"Slno", 1}, {"Metal", returned.Metal}, {"Item", returned.ItemName}, {"Make", returned.Make}, {"Grwt", returned.Grwt},
+                {"Ntwt", returned.Ntwt}, {"Rate", returned.Rate}, {"Purity", returned.Purity}, {"Amount", returned.TotalAmount}}})},
             {"Order", New List(Of Object) From {New Dictionary(Of String, Object) From {{"OrdNo", "7"}, {"Amount", 2000D}, {"Remarks", "CHAIN"}}}}})
         Assert.Equal("SUCCESS", result.Rows(0)("Status").ToString())
     End Sub

@@ -7,8 +7,8 @@
 --   CONFIRM_TRIAL          Tid, CustomerId, SchemeId, SchemeAmount -> the trial becomes a completed
 --                          sale, posted to stock (sp_Sales_PostStock POS); refused when a tag it sells
 --                          is no longer in stock
---   LOAD_MASTER            Tid -> the trial's master row (salesmen, customer, scheme, GrossAmt,
---                          Discount, SplDiscount, NetAmt)
+--   LOAD_MASTER            Tid -> the trial's master row (salesmen, customer, scheme, GrossAmt the
+--                          grand total its last save made, Discount, SplDiscount, NetAmt)
 --   LOAD_SALES / LOAD_PURCHASE / LOAD_RETURN / LOAD_ORDER   Tid -> the trial's lines
 --   LOOKUP_TEMP_BARCODE    Barcode -> the tag (Metal, Item, ...) when it is in stock
 --   GET_TID_FOR_BARCODE    Barcode, CurrentTid -> an open trial other than CurrentTid whose sales
@@ -25,6 +25,7 @@ BEGIN
     DECLARE v_name VARCHAR(100);
     DECLARE v_msg VARCHAR(500);
     DECLARE v_bad VARCHAR(50);
+    DECLARE v_amt, v_gst, v_cess DECIMAL(24,8);
 
     DECLARE EXIT HANDLER FOR SQLEXCEPTION
     BEGIN
@@ -126,8 +127,27 @@ BEGIN
                     Remarks VARCHAR(500) PATH '$.Remarks')) j
             ORDER BY j.rn;
 
+            -- GrossAmt: the grand total as the point of sale makes it (Retail_MasterViewModel.UpdateTotals):
+            -- sales - old gold - returns + advances - scheme amount, plus the sales' GST and cess less the
+            -- returns' (at their item's rates, as GET_ITEM_TAX_RATES), the tax to the paisa and the total to
+            -- the rupee, a midpoint to the even figure as Math.Round does.
+            SELECT IFNULL(SUM(Amount), 0), IFNULL(SUM(Amount * GstPer / 100), 0), IFNULL(SUM(Amount * CessPer / 100), 0)
+            INTO v_amt, v_gst, v_cess FROM TempTran WHERE Tid = v_tid;
+            SELECT v_amt - IFNULL(SUM(r.Amount), 0), v_gst - IFNULL(SUM(r.Amount * IFNULL(h.GSTPercent, 0) / 100), 0),
+                   v_cess - IFNULL(SUM(r.Amount * IFNULL(h.CessPercent, 0) / 100), 0)
+            INTO v_amt, v_gst, v_cess
+            FROM tbl_Trial_Return r
+            LEFT JOIN tbl_Hsn h ON h.HSNID = (SELECT c.HSNID FROM tbl_Items i
+                JOIN tbl_Item_Categories ic ON ic.ItemCode = i.ItemCode JOIN tbl_Categories c ON c.CategoryId = ic.CategoryId
+                WHERE i.ItemName = r.Item ORDER BY c.CategoryId LIMIT 1)
+            WHERE r.Tid = v_tid;
+            SELECT v_amt - m.SchemeAmount - (SELECT IFNULL(SUM(Amount), 0) FROM tbl_Trial_Purchase WHERE Tid = v_tid)
+                   + (SELECT IFNULL(SUM(Amount), 0) FROM tbl_Trial_Order WHERE Tid = v_tid)
+                   + IF(v_gst * 100 - FLOOR(v_gst * 100) = 0.5, 2 * ROUND(v_gst / 2, 2), ROUND(v_gst, 2))
+                   + IF(v_cess * 100 - FLOOR(v_cess * 100) = 0.5, 2 * ROUND(v_cess / 2, 2), ROUND(v_cess, 2))
+            INTO v_amt FROM tbl_Trial_Master m WHERE m.Tid = v_tid;
             UPDATE tbl_Trial_Master
-            SET GrossAmt = (SELECT IFNULL(SUM(Amount), 0) FROM TempTran WHERE Tid = v_tid)
+            SET GrossAmt = IF(v_amt - FLOOR(v_amt) = 0.5, 2 * ROUND(v_amt / 2), ROUND(v_amt))
             WHERE Tid = v_tid;
 
             COMMIT;

@@ -153,9 +153,10 @@ CREATE TABLE IF NOT EXISTS tbl_Sales_Services (
 );
 
 -- Retail point-of-sale trials. Tid is the trial number the terminal hands out (terminal n uses
--- n001..n999). Sman / AP / SP are the salesman codes. GrossAmt is the trial's sales value (the sum
--- of its sales line amounts); Discount and SplDiscount are the counter's discounts. A confirmed
--- trial (IsConfirmed 1) is a completed retail sale: its tags are sold and its lines posted to stock.
+-- n001..n999). Sman / AP / SP are the salesman codes. GrossAmt is the trial's grand total as the
+-- point of sale makes it (sales less old gold, returns and scheme amount, plus advances and GST);
+-- Discount and SplDiscount are the counter's discounts. A confirmed trial (IsConfirmed 1) is a
+-- completed retail sale: its tags are sold and its lines posted to stock.
 CREATE TABLE IF NOT EXISTS tbl_Trial_Master (
     Tid             INT NOT NULL,
     Sman            VARCHAR(20) NOT NULL DEFAULT '00',
