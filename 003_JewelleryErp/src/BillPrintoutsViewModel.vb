@@ -295,7 +295,7 @@ Public Class BillPrintoutsViewModel
             }
             doc.Add(sLine)
 
-            ' Dummy Item Table
+            ' Item table
             Dim itemTable As New PdfPTable(6) With {
                 .WidthPercentage = 100
             }
@@ -311,14 +311,20 @@ Public Class BillPrintoutsViewModel
                 itemTable.AddCell(hCell)
             Next
 
-            ' Add placeholder row
-            itemTable.AddCell(New Phrase("1", normalFont))
-            itemTable.AddCell(New Phrase("22K GOLD ORNAMENT", normalFont))
-            itemTable.AddCell(New Phrase("916 (22K)", normalFont))
-            itemTable.AddCell(New Phrase("8.000 g", normalFont))
-            itemTable.AddCell(New Phrase("7,150.00", normalFont))
-            ' Amount is weight times rate: 8.000 g × 7,150.00 = 57,200.00.
-            itemTable.AddCell(New Phrase("57,200.00", normalFont))
+            ' The bill's lines: its trial's sales lines as the Billing window loads them (LOAD_SALES);
+            ' the Billing window numbers the bill "CLT-S" and the trial number.
+            Dim tid As Integer
+            Integer.TryParse(StartingNo.Replace("CLT-S", ""), tid)
+            Dim slNo = 1
+            For Each line As DataRow In GarsaVia.DBHelper.ExecuteRetail("LOAD_SALES", New With {.Tid = tid}).Rows
+                itemTable.AddCell(New Phrase(slNo.ToString(), normalFont))
+                itemTable.AddCell(New Phrase(line("Item").ToString(), normalFont))
+                itemTable.AddCell(New Phrase(line("Purity").ToString(), normalFont))
+                itemTable.AddCell(New Phrase($"{Convert.ToDecimal(line("Ntwt")):N3} g", normalFont))
+                itemTable.AddCell(New Phrase($"{Convert.ToDecimal(line("Rate")):N2}", normalFont))
+                itemTable.AddCell(New Phrase($"{Convert.ToDecimal(line("Amount")):N2}", normalFont))
+                slNo += 1
+            Next
 
             doc.Add(itemTable)
 

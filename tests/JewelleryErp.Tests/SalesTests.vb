@@ -336,6 +336,9 @@ Public Class SalesTests
         Dim content = Text.Encoding.Latin1.GetString(New iTextSharp.text.pdf.PdfReader(pdf).GetPageContent(1))
         Assert.Contains("(Invoice No: CLT-S01001/24-25)", content)
         Assert.Contains("(RETAIL TAX INVOICE - [DUPLICATE])", content)
+        ' Its lines are the bill's own, the trial's sales lines the Billing window shows.
+        Assert.Contains("(RING)", content)
+        Assert.Contains($"({billing.Items.Single().Amount:N2})", content)
     End Sub
 
     ' ---- helpers ----
