@@ -1624,7 +1624,7 @@ Partial Public Class SalesEntryView
             ' Update source and target bindings on LostFocus to ensure changes are picked up
             Dim bindingExpr As BindingExpression = txtBox.GetBindingExpression(TextBox.TextProperty)
             If bindingExpr IsNot Nothing Then
-                ' UpdateTarget rewrites the box from ManualRoundOffAmt through the converter, so
+                ' UpdateTarget rewrites the box from RoundOff through the converter, so
                 ' leftover partial input such as "-" is replaced by the formatted value.
                 bindingExpr.UpdateSource()
                 bindingExpr.UpdateTarget()

@@ -99,6 +99,9 @@ Public Class SalesSummaryRowViewModel
         End Set
     End Property
 
+    ' The vendor column of the summary grids; not part of the saved line.
+    Public Property Vendor As String
+
     ' True when this row's category is a diamond category.
     ' Non-diamond categories (e.g. gold, silver) have no diamond charge support.
     Public ReadOnly Property IsDiamondCategory As Boolean

@@ -58,6 +58,13 @@ Partial Public Class SalesRowViewModel
         End Get
     End Property
 
+    ' A row of silver metal (the view's silver row style shades it).
+    Public ReadOnly Property IsSilverRow As Boolean
+        Get
+            Return If(_metal, "").ToUpper().Contains("SILVER")
+        End Get
+    End Property
+
     ' Category/NTWT mode helpers (NO rate/purity locking anymore)
     Public ReadOnly Property IsOldCategory As Boolean
         Get
@@ -166,6 +173,7 @@ Partial Public Class SalesRowViewModel
             ' Items, purities and rate refresh only when the resolved metal actually differs from
             ' the current one.
             If SetProperty(_metal, resolvedMetal, "Metal") Then
+                OnPropertyChanged("IsSilverRow")
                 UpdateRowItemsList()
                 UpdateRowPuritiesList()
                 UpdateRateFromPurity()
