@@ -319,6 +319,47 @@ End Property
         End Set
     End Property
 
+    ''' <summary>
+    ''' The service window's grid columns over SalesServiceRowViewModel. Its code-behind finds them
+    ''' by header or position (0 service, 2 GST %, 3 value, 4 CGST, 5 SGST, 7 Rdof) and reads the
+    ''' ComboBox or TextBox of the cell being edited. Built anew on each read: a column belongs to one
+    ''' grid, and each opening of the window is a new grid.
+    ''' </summary>
+    Public ReadOnly Property SalesServiceColumns As ObservableCollection(Of DataGridColumn)
+        Get
+            Dim service = ServiceColumn("Services", "Service", False, Nothing)
+            Dim combo As New FrameworkElementFactory(GetType(ComboBox))
+            combo.SetValue(ComboBox.IsEditableProperty, True)
+            combo.SetValue(ComboBox.ItemsSourceProperty, ServicesList)
+            combo.SetBinding(ComboBox.TextProperty, New Binding("Service") With {.UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged})
+            service.CellEditingTemplate = New DataTemplate With {.VisualTree = combo}
+            ' The delete button is the window's own DeleteButtonTemplate, found from the cell.
+            Dim delete As New FrameworkElementFactory(GetType(ContentControl))
+            delete.SetBinding(ContentControl.ContentProperty, New Binding())
+            delete.SetResourceReference(ContentControl.ContentTemplateProperty, "DeleteButtonTemplate")
+            Return New ObservableCollection(Of DataGridColumn) From {
+                service, ServiceColumn("Bill No", "BillNo", False, Nothing), ServiceColumn("GST %", "GstPer", False),
+                ServiceColumn("Value", "Value", False), ServiceColumn(ServiceCGSTHeader, "CGST", False),
+                ServiceColumn(ServiceSGSTHeader, "SGST", False), ServiceColumn("Total", "Total", True),
+                ServiceColumn("Rdof", "Rdof", False), ServiceColumn("Net Amount", "NetAmount", True),
+                New DataGridTemplateColumn With {.IsReadOnly = True, .Width = DataGridLength.Auto, .CellTemplate = New DataTemplate With {.VisualTree = delete}}}
+        End Get
+    End Property
+
+    ''' <summary>A service grid column: the value shown as text and, unless read-only, edited in a TextBox.</summary>
+    Private Function ServiceColumn(header As String, path As String, isReadOnly As Boolean, Optional format As String = "N2") As DataGridTemplateColumn
+        Dim text As New FrameworkElementFactory(GetType(TextBlock))
+        text.SetBinding(TextBlock.TextProperty, New Binding(path) With {.StringFormat = format})
+        Dim column As New DataGridTemplateColumn With {.Header = header, .SortMemberPath = path, .IsReadOnly = isReadOnly,
+            .Width = New DataGridLength(1, DataGridLengthUnitType.Star), .CellTemplate = New DataTemplate With {.VisualTree = text}}
+        If Not isReadOnly Then
+            Dim edit As New FrameworkElementFactory(GetType(TextBox))
+            edit.SetBinding(TextBox.TextProperty, New Binding(path) With {.StringFormat = format, .UpdateSourceTrigger = UpdateSourceTrigger.PropertyChanged})
+            column.CellEditingTemplate = New DataTemplate With {.VisualTree = edit}
+        End If
+        Return column
+    End Function
+
     '------------------------------------------------------------------------
 
     ' =========================================================
