@@ -72,6 +72,23 @@ Public Class SalesTests
     End Sub
 
     <Fact>
+    Public Sub ItemGridRow_TypedByHand_IsSavedAndRecalled()
+        Dim vm = OpenSalesEntry(Gold)
+        vm.SelectedSupplier = Customer(vm, "S9001")
+        ' The grid's Add row, then its Design, CustDesign, Gypcs, Gwt and Less cells.
+        vm.AddRowCommand.Execute(Nothing)
+        Dim row = vm.IssueRows.Single()
+        row.ItemName = "RING" : row.Make = "PLAIN" : row.Unit = 2 : row.Grwt = 2.5D : row.Stwt = 0.5D
+        ' The metal, purity and rate come from the bill category, so the row passes the grid's check.
+        Assert.True(row.IsValidRow(""))
+
+        Dim sale = Save(vm, row)
+        Dim line = GarsaVia.DBHelper.ExecuteSalesGeneralDataSet("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = sale("BillInvoiceNo"), .Id = 0L}).Tables(1).Rows.Cast(Of DataRow)().Single()
+        Assert.Equal({"", "RING", "PLAIN", "GOLD"}, {"Barcode", "ItemName", "Make", "Metal"}.Select(Function(c) line(c).ToString()))
+        Assert.Equal({2D, 2.5D, 0.5D, 2D, 6000D, 12000D}, {"Unit", "Grwt", "Stwt", "Ntwt", "Rate", "RowAmount"}.Select(Function(c) CDec(line(c))))
+    End Sub
+
+    <Fact>
     Public Sub Sale_IsFoundInTheReportAndPrintedToAnInvoicePdf()
         Dim vm = OpenSalesEntry(Gold)
         vm.SelectedSupplier = Customer(vm, "S9001")
