@@ -209,6 +209,24 @@ Public Class RefiningViewModel
         End Set
     End Property
 
+    ''' <summary>The refined gold the chain returns: the last process's received weight.</summary>
+    Public ReadOnly Property RetTwt As Decimal
+        Get
+            Return If(ProcessesGrid.Count = 0, 0D, ProcessesGrid.Last().Recwt)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The fine gold the assay finds in the bill, e.g. 100.00 g at 91.60% is 91.60 g fine; until a
+    ''' purity is typed, the request the save would make.
+    ''' </summary>
+    Public ReadOnly Property AssNote As String
+        Get
+            If AssPty <= 0 Then Return "Please enter a valid Assay Purity value."
+            Return $"{TotalNtwt:F2} g at {AssPty:F2}% = {Math.Round(TotalNtwt * AssPty / 100, 2):F2} g fine"
+        End Get
+    End Property
+
     ' --- Commands ---
     Public Property SaveCommand As RelayCommand
     Public Property ClearCommand As RelayCommand
@@ -350,6 +368,8 @@ Public Class RefiningViewModel
             ' Reordering the grid therefore changes every weight below the moved row.
             currentIsswt = item.Recwt
         Next
+        OnPropertyChanged(NameOf(RetTwt))
+        OnPropertyChanged(NameOf(AssNote))
     End Sub
 
     Private Sub ClearPurchaseDetails()
@@ -691,5 +711,65 @@ Public Class RefiningViewModel
                 Me.SetProperty(_difwt, value, "Difwt")
             End Set
         End Property
+
+        ''' <summary>The loss as a share of the issued weight and of the bill's net (assigned) weight.</summary>
+        Public ReadOnly Property LossPercent As Decimal
+            Get
+                Return If(Isswt = 0, 0D, Math.Round(Loss / Isswt * 100, 2))
+            End Get
+        End Property
+
+        Public ReadOnly Property AssTotalPercent As Decimal
+            Get
+                Dim total = If(_parentVM Is Nothing, 0D, _parentVM.TotalNtwt)
+                Return If(total = 0, 0D, Math.Round(Loss / total * 100, 2))
+            End Get
+        End Property
+
+        ''' <summary>The weight the process gains (+) or loses (-).</summary>
+        Public ReadOnly Property Profit_and_Loss As Decimal
+            Get
+                Return Recwt - Isswt
+            End Get
+        End Property
+
+        Public ReadOnly Property Status As String
+            Get
+                Return If(IsPurity, "Purity", "Manual")
+            End Get
+        End Property
+
+        ' Cell colours: light red for a loss, light green for a gain.
+        Public ReadOnly Property LossBrush As String
+            Get
+                Return Shade(-Loss)
+            End Get
+        End Property
+
+        Public ReadOnly Property LossPercentBrush As String
+            Get
+                Return Shade(-Loss)
+            End Get
+        End Property
+
+        Public ReadOnly Property Profit_and_LossBrush As String
+            Get
+                Return Shade(Profit_and_Loss)
+            End Get
+        End Property
+
+        Private Shared Function Shade(gain As Decimal) As String
+            Return If(gain < 0, "#FFFFCDD2", If(gain > 0, "#FFC8E6C9", "Transparent"))
+        End Function
+
+        ''' <summary>The figures above follow the weights they are worked from.</summary>
+        Protected Overrides Sub OnPropertyChanged(Optional propertyName As String = Nothing)
+            MyBase.OnPropertyChanged(propertyName)
+            If propertyName = "Isswt" OrElse propertyName = "Recwt" OrElse propertyName = "Loss" Then
+                For Each name In {"LossPercent", "AssTotalPercent", "Profit_and_Loss", "LossBrush", "LossPercentBrush", "Profit_and_LossBrush"}
+                    MyBase.OnPropertyChanged(name)
+                Next
+            End If
+        End Sub
     End Class
 End Class
