@@ -144,6 +144,10 @@ Partial Public Class IssueEntryViewModel
                     summaryItemRow.Dct = itemGrp.Sum(Function(r) r.Dct)
                     summaryItemRow.Ntwt = itemGrp.Sum(Function(r) r.Ntwt)
                     summaryItemRow.Tagwt = 0D
+                    summaryItemRow.Dno = itemGrp.Sum(Function(r) r.Dno)
+                    summaryItemRow.Adwt = itemGrp.Sum(Function(r) r.Adwt)
+                    summaryItemRow.Dchg = itemGrp.Sum(Function(r) r.Dchg)
+                    summaryItemRow.TotalValue = itemGrp.Sum(Function(r) r.TotalValue)
 
                     groupedItems.Add(summaryItemRow)
                 End If
@@ -164,6 +168,11 @@ Partial Public Class IssueEntryViewModel
                     summaryItemRow.Dct = itemGrp.Sum(Function(r) r.Dct)
                     summaryItemRow.Ntwt = itemGrp.Sum(Function(r) r.Ntwt)
                     summaryItemRow.Tagwt = itemGrp.Sum(Function(r) r.Tagwt)
+                    summaryItemRow.Dno = itemGrp.Sum(Function(r) r.Dno)
+                    summaryItemRow.Adwt = itemGrp.Sum(Function(r) r.Adwt)
+                    summaryItemRow.Dchg = itemGrp.Sum(Function(r) r.Dchg)
+                    summaryItemRow.PurCost = itemGrp.Sum(Function(r) r.PurCost)
+                    summaryItemRow.TotalValue = itemGrp.Sum(Function(r) r.TotalValue)
 
                     groupedItems.Add(summaryItemRow)
                 End If

@@ -359,10 +359,23 @@ Partial Public Class IssueRowViewModel
         End Get
         Set(value As Decimal)
             If SetProperty(_dchg, value, NameOf(Dchg)) Then
+                OnPropertyChanged(NameOf(Dflg))
                 Recalculate()
             End If
         End Set
     End Property
+    ''' <summary>The tick in the grid's Dchg column: the line carries a diamond charge.</summary>
+    Public ReadOnly Property Dflg As Boolean
+        Get
+            Return Dchg <> 0D
+        End Get
+    End Property
+    ''' <summary>
+    ''' The grid's Design and Repair columns. No barcode, recall or save of an issue line carries
+    ''' either, so they stay blank and unticked unless set.
+    ''' </summary>
+    Public Property Design As String = ""
+    Public Property Rprid As Boolean
     Public Property Mchg As Decimal
         Get
             Return _mchg

@@ -11,6 +11,11 @@ Public Class ItemSummaryRow
     Public Property Dct As Decimal
     Public Property Ntwt As Decimal
     Public Property Tagwt As Decimal
+    Public Property Dno As Decimal
+    Public Property Adwt As Decimal
+    Public Property Dchg As Decimal
+    Public Property PurCost As Decimal
+    Public Property TotalValue As Decimal
 End Class
 
 Public Class IssueSummaryRowViewModel
