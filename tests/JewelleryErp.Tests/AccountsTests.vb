@@ -204,6 +204,31 @@ Public Class AccountsTests
     End Sub
 
     <Fact>
+    Public Sub CreditAndDebitNotes_PostTheirVouchers_AgainstTheInvoiceCategoryLedgers()
+        Ledger("TCUS1", "TEST CUSTOMER", "A1130", "CUSTOMER")
+        Ledger("TSUP1", "TEST SUPPLIER", "L2110", "SUPPLIER")
+        Ledger("TSAL1", "TEST SALES", "I4110", "GENERAL")
+        Ledger("TPUR1", "TEST PURCHASE", "E5110", "GENERAL")
+        Ledger("TGST1", "TEST GST", "L2120", "GENERAL")
+        Sql("INSERT INTO tbl_Categories (CategoryId, CategoryName, SaleIntraAcCode, SaleCgstAcCode, SaleSgstAcCode, PurIntraAcCode,
+                 PurCgstAcCode, PurSgstAcCode) VALUES (990, 'TEST NOTES', 'TSAL1', 'TGST1', 'TGST1', 'TPUR1', 'TGST1', 'TGST1');
+             INSERT INTO tbl_Sales (BillInvoiceNo, BillDate, BillCategory, CustomerId) VALUES ('TS-1', CURDATE(), 'TEST NOTES', 'TCUS1');
+             INSERT INTO tbl_Purchase_Master (BillInvoiceNo, BillDate, BillCategory, SupplierId, DocType)
+             VALUES ('TP-1', CURDATE(), 'TEST NOTES', 'TSUP1', 'PURCHASE');")
+        ' NoteEntryViewModel.ExecuteSaveNote's payload: a sales return credits the customer, a purchase return debits the supplier.
+        Assert.NotEqual(DBNull.Value, Note("SALES_CREDIT", "TCUS1", "TS-1", 1000D, 30D)("VoucherId"))
+        Assert.NotEqual(DBNull.Value, Note("PURCHASE_DEBIT", "TSUP1", "TP-1", 2000D, 60D)("VoucherId"))
+
+        Dim statement As New LedgerReportViewModel()
+        statement.SelectedLedgerCode = "TCUS1"
+        Assert.Equal((-1030D, 1030D), (statement.ClosingBalance, statement.TotalCredit))
+        statement.SelectedLedgerCode = "TSUP1"
+        Assert.Equal((2060D, 2060D), (statement.ClosingBalance, statement.TotalDebit))
+        Dim closing = New ClosingBalanceViewModel().AccountsList.ToDictionary(Function(r) r.AcCode, Function(r) r.ClosingBalance)
+        Assert.Equal({-1030D, 2060D, 1000D, -2000D, -30D}, {"TCUS1", "TSUP1", "TSAL1", "TPUR1", "TGST1"}.Select(Function(c) closing(c)))
+    End Sub
+
+    <Fact>
     Public Sub BalanceSheet_DuesOverdueAndOnTime()
         Ledger("TCUS1", "TEST CUSTOMER", "A1130", "CUSTOMER", creditDays:=10)
         Ledger("TSAL1", "TEST SALES", "I4110", "GENERAL")
@@ -317,6 +342,17 @@ Public Class AccountsTests
               INSERT INTO tbl_Acc_Voucher_Lines (VoucherId, `LineNo`, AcCode, DrAmount, CrAmount)
               VALUES (LAST_INSERT_ID(), 1, '{customer}', {amount}, 0), (LAST_INSERT_ID(), 2, 'TSAL1', 0, {amount});")
     End Sub
+
+    ''' <summary>SAVE_NOTE as NoteEntryViewModel sends it, one line, the tax split CGST / SGST; the answer row.</summary>
+    Private Shared Function Note(category As String, party As String, invoice As String, taxable As Decimal, gst As Decimal) As DataRow
+        Return GarsaVia.DBHelper.ExecuteCDNotes("SAVE_NOTE", New With {.OpMode = "SAVE_NOTE", .BranchId = 1, .NoteNo = "",
+            .NoteDate = Today.ToString("yyyy-MM-dd"), .NoteCategory = category, .AdjustmentType = "GOODS_RETURN", .PartyType = "",
+            .PartyName = party, .PartyAcCode = party, .OriginalInvoiceNo = invoice, .OriginalInvoiceDate = Today.ToString("yyyy-MM-dd"),
+            .Reason = "RETURN", .TotGrwt = 0D, .TotNetwt = 0D, .TaxableAmount = taxable, .CgstAmount = gst / 2, .SgstAmount = gst / 2,
+            .IgstAmount = 0D, .TotalAmount = taxable + gst, .Remarks = "", .IsGoodsReturn = 0, .Items = New List(Of Object) From {
+                New With {.ItemDescription = "RING", .Category = "TEST NOTES", .TaxableValue = taxable, .GstRate = 3D,
+                          .CgstAmount = gst / 2, .SgstAmount = gst / 2, .IgstAmount = 0D, .TotalAmount = taxable + gst}}}).Rows(0)
+    End Function
 
     ''' <summary>The customer receipt's bills as OnCustomerChanged builds them.</summary>
     Private Shared Function Bills(customer As String) As List(Of BillAllocationItem)

@@ -8,8 +8,16 @@
 --   GENERATE_NOTE_NO    NoteCategory, NoteDate -> the next note number (a preview)
 --   SAVE_NOTE           saves the note and Items[]; a goods-return sales credit note brings the
 --                       goods back into their registers, a goods-return purchase debit note
---                       sends them out (tbl_Stock_Movements, DocType NOTE). Answers NoteNo and
---                       VoucherId (no accounts voucher is posted here: NULL).
+--                       sends them out (tbl_Stock_Movements, DocType NOTE). A note with a party
+--                       posts its voucher (tbl_Acc_Vouchers / tbl_Acc_Voucher_Lines, VoucherType
+--                       CREDIT NOTE / DEBIT NOTE, SourceType NOTE, SourceId the NoteId) the way
+--                       sp_Sales_PostVoucher / sp_Purchase_Post post the original invoice, in the
+--                       first SALES / PURCHASE daybook: the party with TotalAmount (debited by a
+--                       debit note, credited by a credit note), the invoice category's sales /
+--                       purchase ledger (Inter when the note carries IGST, else Intra) with the
+--                       rest after tax and its CGST / SGST / IGST ledgers of that side with the
+--                       note's tax, all on the other side. Answers NoteNo and VoucherId (NULL when
+--                       the note names no party).
 -- Note numbers come from sp_GetNextSequenceNumber: document type = NoteCategory, prefix CN (sales
 -- credit), DN (sales debit), PDN (purchase debit), PCN (purchase credit), the financial year.
 DELIMITER $$
@@ -118,6 +126,10 @@ BEGIN
             DECLARE v_branch INT DEFAULT IFNULL(JSON_VALUE(p_data, '$.BranchId'), 1);
             DECLARE v_party VARCHAR(30) DEFAULT TRIM(IFNULL(JSON_VALUE(p_data, '$.PartyAcCode'), ''));
             DECLARE v_id BIGINT;
+            DECLARE v_vid BIGINT DEFAULT NULL;
+            DECLARE v_pdr TINYINT DEFAULT IF(v_cat LIKE '%DEBIT', 1, 0);
+            DECLARE v_tot, v_cgst, v_sgst, v_igst DECIMAL(16,2);
+            DECLARE v_ac, v_cgstAc, v_sgstAc, v_igstAc VARCHAR(30) DEFAULT '';
             DECLARE EXIT HANDLER FOR SQLEXCEPTION
             BEGIN
                 ROLLBACK;
@@ -219,9 +231,47 @@ BEGIN
                 LEFT JOIN tbl_Metals mt ON mt.MetalId = x.MetalId;
             END IF;
 
+            IF v_party <> '' THEN
+                SELECT TotalAmount, CgstAmount, SgstAmount, IgstAmount INTO v_tot, v_cgst, v_sgst, v_igst
+                FROM tbl_CD_Notes WHERE NoteId = v_id;
+                IF v_type = 'Sales' THEN
+                    SELECT IFNULL(IF(v_igst <> 0, c.SaleInterAcCode, c.SaleIntraAcCode), ''), IFNULL(c.SaleCgstAcCode, ''),
+                           IFNULL(c.SaleSgstAcCode, ''), IFNULL(c.SaleIgstAcCode, '')
+                      INTO v_ac, v_cgstAc, v_sgstAc, v_igstAc
+                    FROM tbl_Sales s LEFT JOIN tbl_Categories c ON c.CategoryName = s.BillCategory
+                    WHERE s.BillInvoiceNo = v_inv ORDER BY s.SalesId DESC LIMIT 1;
+                ELSE
+                    SELECT IFNULL(IF(v_igst <> 0, c.PurInterAcCode, c.PurIntraAcCode), ''), IFNULL(c.PurCgstAcCode, ''),
+                           IFNULL(c.PurSgstAcCode, ''), IFNULL(c.PurIgstAcCode, '')
+                      INTO v_ac, v_cgstAc, v_sgstAc, v_igstAc
+                    FROM tbl_Purchase_Master m LEFT JOIN tbl_Categories c ON c.CategoryName = m.BillCategory
+                    WHERE m.BillInvoiceNo = v_inv AND m.DocType = 'PURCHASE' AND m.SupplierId = v_party
+                    ORDER BY m.PurchaseId DESC LIMIT 1;
+                END IF;
+
+                INSERT INTO tbl_Acc_Vouchers (BranchId, DaybookId, VoucherNo, VoucherType, VoucherDate, RefNo, RefDate,
+                    Narration, Amount, SourceType, SourceId)
+                VALUES (v_branch, IFNULL((SELECT MIN(DaybookId) FROM tbl_Acc_Daybooks WHERE DaybookType = UPPER(v_type)), 0),
+                        v_no, IF(v_pdr = 1, 'DEBIT NOTE', 'CREDIT NOTE'), v_date, v_inv,
+                        DATE(LEFT(NULLIF(JSON_VALUE(p_data, '$.OriginalInvoiceDate'), ''), 10)),
+                        CONCAT(REPLACE(v_cat, '_', ' '), ' NOTE ', v_no, ' AGAINST ', v_inv), v_tot, 'NOTE', v_id);
+                SET v_vid = LAST_INSERT_ID();
+
+                INSERT INTO tbl_Acc_Voucher_Lines (VoucherId, `LineNo`, AcCode, DrAmount, CrAmount, Narration)
+                SELECT v_vid, ROW_NUMBER() OVER (ORDER BY x.Ord), x.AcCode, IF(x.Dr = 1, x.Amt, 0), IF(x.Dr = 1, 0, x.Amt),
+                       x.Narration
+                FROM (
+                    SELECT 1 AS Ord, v_party AS AcCode, v_pdr AS Dr, v_tot AS Amt, 'NOTE AMOUNT' AS Narration
+                    UNION ALL SELECT 2, v_ac, 1 - v_pdr, v_tot - v_cgst - v_sgst - v_igst, UPPER(v_type)
+                    UNION ALL SELECT 3, v_cgstAc, 1 - v_pdr, v_cgst, 'CGST' FROM DUAL WHERE v_cgst <> 0
+                    UNION ALL SELECT 4, v_sgstAc, 1 - v_pdr, v_sgst, 'SGST' FROM DUAL WHERE v_sgst <> 0
+                    UNION ALL SELECT 5, v_igstAc, 1 - v_pdr, v_igst, 'IGST' FROM DUAL WHERE v_igst <> 0
+                ) x;
+            END IF;
+
             COMMIT;
 
-            SELECT v_no AS NoteNo, NULL AS VoucherId, v_id AS NoteId, 'SUCCESS' AS Status;
+            SELECT v_no AS NoteNo, v_vid AS VoucherId, v_id AS NoteId, 'SUCCESS' AS Status;
         END;
 
     ELSE
