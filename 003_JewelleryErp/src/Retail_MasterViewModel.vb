@@ -2249,6 +2249,7 @@ Public Class Retail_MasterViewModel
                 {"CustomerId", If(SelectedCustomer IsNot Nothing, SelectedCustomer.AcCode, "")},
                 {"SchemeId", If(String.IsNullOrEmpty(SchemeId), "", SchemeId.Trim())},
                 {"SchemeAmount", SchemeAmount},
+                {"GrossAmt", GrandTotal},
                 {"Sales", salesItemsList},
                 {"Purchase", purchaseItemsList},
                 {"Return", salesReturnList},

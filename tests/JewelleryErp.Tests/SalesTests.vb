@@ -464,7 +464,7 @@ Public Class SalesTests
             {"Metal", "GOLD"}, {"Item", "RING"}, {"Make", "PLAIN"}, {"Unit", 1}, {"Grwt", 8D}, {"Ntwt", 8D}, {"Amount", 48600D}})
         Dim result = GarsaVia.DBHelper.ExecuteRetail("SAVE_ALL", New Dictionary(Of String, Object) From {
             {"OpMode", "SAVE_ALL"}, {"Tid", tid}, {"Sman", "1001"}, {"AP", "05"}, {"SP", "00"}, {"CustomerId", customerId},
-            {"SchemeId", ""}, {"SchemeAmount", 0D}, {"Sales", sales},
+            {"SchemeId", ""}, {"SchemeAmount", 0D}, {"GrossAmt", pos.GrandTotal}, {"Sales", sales},
             {"Purchase", New List(Of Object) From {New Dictionary(Of String, Object) From {{"Slno", 1}, {"ItemName", Gold},
                 {"Grwt", 0.5D}, {"Rate", 6000D}, {"Ntwt", 0.5D}, {"Amount", 3000D}, {"TaxOldType", ""}}}},
             {"Return", If(returned Is Nothing, New List(Of Object), New List(Of Object) From {New Dictionary(Of String, Object) From {

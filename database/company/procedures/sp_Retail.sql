@@ -1,8 +1,8 @@
 -- sp_Retail (company database): the retail point-of-sale trials and counter billing.
 --   GET_MAX_TID            StartId, EndId -> the highest trial number in that range, counting the
 --                          scheme trials too (one value, NULL if none)
---   SAVE_ALL               Tid, Sman, AP, SP, CustomerId, SchemeId, SchemeAmount, Sales[], Purchase[],
---                          Return[], Order[] -> writes the trial (its lines replaced), Status / Message;
+--   SAVE_ALL               Tid, Sman, AP, SP, CustomerId, SchemeId, SchemeAmount, GrossAmt, Sales[],
+--                          Purchase[], Return[], Order[] -> writes the trial (its lines replaced), Status / Message;
 --                          a confirmed trial is not changed (Status ERROR)
 --   CONFIRM_TRIAL          Tid, CustomerId, SchemeId, SchemeAmount -> the trial becomes a completed
 --                          sale, posted to stock (sp_Sales_PostStock POS); refused when a tag it sells
@@ -25,7 +25,6 @@ BEGIN
     DECLARE v_name VARCHAR(100);
     DECLARE v_msg VARCHAR(500);
     DECLARE v_bad VARCHAR(50);
-    DECLARE v_amt, v_gst, v_cess DECIMAL(24,8);
 
     DECLARE EXIT HANDLER FOR SQLEXCEPTION
     BEGIN
@@ -127,28 +126,8 @@ BEGIN
                     Remarks VARCHAR(500) PATH '$.Remarks')) j
             ORDER BY j.rn;
 
-            -- GrossAmt: the grand total as the point of sale makes it (Retail_MasterViewModel.UpdateTotals):
-            -- sales - old gold - returns + advances - scheme amount, plus the sales' GST and cess less the
-            -- returns' (at their item's rates, as GET_ITEM_TAX_RATES), the tax to the paisa and the total to
-            -- the rupee, a midpoint to the even figure as Math.Round does.
-            SELECT IFNULL(SUM(Amount), 0), IFNULL(SUM(Amount * GstPer / 100), 0), IFNULL(SUM(Amount * CessPer / 100), 0)
-            INTO v_amt, v_gst, v_cess FROM TempTran WHERE Tid = v_tid;
-            SELECT v_amt - IFNULL(SUM(r.Amount), 0), v_gst - IFNULL(SUM(r.Amount * IFNULL(h.GSTPercent, 0) / 100), 0),
-                   v_cess - IFNULL(SUM(r.Amount * IFNULL(h.CessPercent, 0) / 100), 0)
-            INTO v_amt, v_gst, v_cess
-            FROM tbl_Trial_Return r
-            LEFT JOIN tbl_Hsn h ON h.HSNID = (SELECT c.HSNID FROM tbl_Items i
-                JOIN tbl_Item_Categories ic ON ic.ItemCode = i.ItemCode JOIN tbl_Categories c ON c.CategoryId = ic.CategoryId
-                WHERE i.ItemName = r.Item ORDER BY c.CategoryId LIMIT 1)
-            WHERE r.Tid = v_tid;
-            SELECT v_amt - m.SchemeAmount - (SELECT IFNULL(SUM(Amount), 0) FROM tbl_Trial_Purchase WHERE Tid = v_tid)
-                   + (SELECT IFNULL(SUM(Amount), 0) FROM tbl_Trial_Order WHERE Tid = v_tid)
-                   + IF(v_gst * 100 - FLOOR(v_gst * 100) = 0.5, 2 * ROUND(v_gst / 2, 2), ROUND(v_gst, 2))
-                   + IF(v_cess * 100 - FLOOR(v_cess * 100) = 0.5, 2 * ROUND(v_cess / 2, 2), ROUND(v_cess, 2))
-            INTO v_amt FROM tbl_Trial_Master m WHERE m.Tid = v_tid;
-            UPDATE tbl_Trial_Master
-            SET GrossAmt = IF(v_amt - FLOOR(v_amt) = 0.5, 2 * ROUND(v_amt / 2), ROUND(v_amt))
-            WHERE Tid = v_tid;
+            -- GrossAmt: the grand total the point of sale made of these rows (Retail_MasterViewModel.GrandTotal).
+            UPDATE tbl_Trial_Master SET GrossAmt = IFNULL(JSON_VALUE(p_data, '$.GrossAmt'), 0) WHERE Tid = v_tid;
 
             COMMIT;
             SELECT 'SUCCESS' AS Status, CONCAT('Trial ', v_tid, ' saved.') AS Message;
