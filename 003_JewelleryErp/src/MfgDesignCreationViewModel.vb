@@ -32,6 +32,11 @@ Public Class MfgDesignCreationViewModel
     Public Property CategoriesList As New ObservableCollection(Of String)
 
     Public Property AvailableStones As New ObservableCollection(Of String)
+    ' The stone grid's pickers: the colours, qualities (classifications) and shapes of the stone
+    ' names master.
+    Public Property Colors As New ObservableCollection(Of String)
+    Public Property Qualities As New ObservableCollection(Of String)
+    Public Property Shapes As New ObservableCollection(Of String)
     Private _allDesignsHistory As New List(Of MfgDesignModel)
     Public Property FilteredDesignHistory As New ObservableCollection(Of MfgDesignModel)
 
@@ -103,11 +108,19 @@ Public Class MfgDesignCreationViewModel
         End Get
         Set(value As String)
             If SetProperty(_category, value, NameOf(Category)) Then
+                OnPropertyChanged(NameOf(IsDiamondMode))
                 ' Category changed, update design code and filter history list
                 UpdateDesignCodeFromItemAndCategory()
                 FilterDesignHistory()
             End If
         End Set
+    End Property
+
+    ' The stone grid's diamond weight column is shown for a diamond category.
+    Public ReadOnly Property IsDiamondMode As Boolean
+        Get
+            Return DataCache.IsDiamondCategory(_category)
+        End Get
     End Property
 
     Private _grossWt As Decimal = 0D
@@ -318,6 +331,7 @@ Public Class MfgDesignCreationViewModel
         Set(value As System.Windows.Media.Imaging.BitmapImage)
             If SetProperty(_originalImageSource, value, NameOf(OriginalImageSource)) Then
                 OnPropertyChanged(NameOf(HasOriginalImage))
+                OnPropertyChanged(NameOf(DesignImages))
             End If
         End Set
     End Property
@@ -345,6 +359,19 @@ Public Class MfgDesignCreationViewModel
     Public ReadOnly Property HasOriginalImage As Boolean
         Get
             Return _originalImageSource IsNot Nothing
+        End Get
+    End Property
+
+    ' The sketch previews: the design's own image, and its rendered thumbnail.
+    Public ReadOnly Property DesignImages As List(Of System.Windows.Media.Imaging.BitmapImage)
+        Get
+            Return If(HasOriginalImage, New List(Of System.Windows.Media.Imaging.BitmapImage) From {_originalImageSource}, New List(Of System.Windows.Media.Imaging.BitmapImage))
+        End Get
+    End Property
+
+    Public ReadOnly Property RenderedDesignImages As List(Of System.Windows.Media.Imaging.BitmapImage)
+        Get
+            Return If(HasThumbnail, New List(Of System.Windows.Media.Imaging.BitmapImage) From {_thumbnailSource}, New List(Of System.Windows.Media.Imaging.BitmapImage))
         End Get
     End Property
 
@@ -497,6 +524,7 @@ Public Class MfgDesignCreationViewModel
         Set(value As System.Windows.Media.Imaging.BitmapImage)
             If SetProperty(_thumbnailSource, value, NameOf(ThumbnailSource)) Then
                 OnPropertyChanged(NameOf(HasThumbnail))
+                OnPropertyChanged(NameOf(RenderedDesignImages))
             End If
         End Set
     End Property
@@ -892,6 +920,85 @@ Public Class MfgDesignCreationViewModel
     End Property
 
     ' ==========================================
+    ' 7. APPROVED DESIGN SPECIFICATIONS
+    ' ==========================================
+    ' Shown for a saved design (IsEditMode). Metal and karat are the design's own metal and carat
+    ' purity; the karats offered are the purity master's for that metal.
+    Private _metal As String = "GOLD"
+    Public Property Metal As String
+        Get
+            Return _metal
+        End Get
+        Set(value As String)
+            If SetProperty(_metal, value, NameOf(Metal)) Then OnPropertyChanged(NameOf(KaratsList))
+        End Set
+    End Property
+
+    Private _caratPurity As String = "18K"
+    Public Property CaratPurity As String
+        Get
+            Return _caratPurity
+        End Get
+        Set(value As String)
+            SetProperty(_caratPurity, value, NameOf(CaratPurity))
+        End Set
+    End Property
+
+    Public ReadOnly Property KaratsList As List(Of String)
+        Get
+            Return DataCache.GetPuritiesByMetal(_metal)
+        End Get
+    End Property
+
+    ' Pieces of the design's diamond and colour-stone rows.
+    Public ReadOnly Property DiamondPcs As Integer
+        Get
+            Return Stones.Where(Function(s) Not s.IsColorStone).Sum(Function(s) s.StoneNos)
+        End Get
+    End Property
+
+    Public ReadOnly Property ColorstonePcs As Integer
+        Get
+            Return Stones.Where(Function(s) s.IsColorStone).Sum(Function(s) s.StoneNos)
+        End Get
+    End Property
+
+    ' The program knows no branch city, so the karat row takes its Kolkata-or-unknown form (colour
+    ' box), never the Surat one (purity box).
+    Public ReadOnly Property IsKolkataOrUnknown As Boolean = True
+    Public ReadOnly Property IsSurat As Boolean = False
+
+    ' Figures nothing in the program keeps or computes: each holds what is typed, and is not saved.
+    Public Property JobImpression As String = ""
+    Public Property JobCode As String = ""
+    Public Property KtColor As String = ""
+    Public Property KtPurity As String = ""
+    Public Property MetalMCT As String = ""
+    Public Property MetalWstg As String = ""
+    Public Property MetalIGST As String = ""
+    Public Property MetalCGST As String = ""
+    Public Property MetalSGST As String = ""
+    Public Property DiamondQuality As String = ""
+    Public Property DiamondWt As String = ""
+    Public Property DiamondF6 As String = ""
+    Public Property DiamondF5 As String = ""
+    Public Property DiamondRate As String = ""
+    Public Property DiamondGst As String = ""
+    Public Property ColorstoneQuality As String = ""
+    Public Property ColorstoneWt As String = ""
+    Public Property ColorstoneF6 As String = ""
+    Public Property ColorstoneF5 As String = ""
+    Public Property ColorstoneRate As String = ""
+    Public Property ColorstoneGst As String = ""
+    Public Property OthersName As String = ""
+    Public Property OthersPcs As String = ""
+    Public Property OthersWt As String = ""
+    Public Property OthersF6 As String = ""
+    Public Property OthersF5 As String = ""
+    Public Property OthersRate As String = ""
+    Public Property Gst As String = ""
+
+    ' ==========================================
     ' 8. MESSAGES & STATUSES
     ' ==========================================
     Private _statusMessage As String = ""
@@ -953,6 +1060,7 @@ Public Class MfgDesignCreationViewModel
     Public Property RenderTryOnCommand As RelayCommand
     Public Property ApplyTryOnAsMainImageCommand As RelayCommand
     Public Property ExportTryOnImageCommand As RelayCommand
+    Public Property OpenEnquirySidebarCommand As RelayCommand
 
     Private Sub InitializeCommands()
         AddStoneCommand = New RelayCommand(AddressOf ExecuteAddStone)
@@ -983,6 +1091,8 @@ Public Class MfgDesignCreationViewModel
         ExportTryOnImageCommand = New RelayCommand(AddressOf ExecuteExportTryOnImage)
 
         EditHistoryDesignCommand = New RelayCommand(AddressOf ExecuteEditHistoryDesign)
+        ' Nothing in the program keeps enquiries, so the Enquires button can only say so.
+        OpenEnquirySidebarCommand = New RelayCommand(Sub() StatusMessage = "No enquiries: the program keeps none.")
     End Sub
 
     ' ==========================================
@@ -1061,6 +1171,7 @@ Public Class MfgDesignCreationViewModel
 
             ' Clear previous map entries to prevent duplicate copies and ensure all items are mapped exactly once
             MfgDesignStoneModel.StoneTypeMap.Clear()
+            Colors.Clear() : Qualities.Clear() : Shapes.Clear()
 
             For Each sName In DataCache.GetStoneNames()
                 If Not String.IsNullOrWhiteSpace(sName) AndAlso Not AvailableStones.Contains(sName.Trim()) Then
@@ -1081,6 +1192,9 @@ Public Class MfgDesignCreationViewModel
                             MfgDesignStoneModel.StoneTypeMap(catalogItem.StoneName) = catalogItem.StoneTypeCode
                         End If
                     End If
+                    For Each pick In {(Colors, catalogItem.ColorName), (Qualities, catalogItem.Classification), (Shapes, catalogItem.StoneShape)}
+                        If Not String.IsNullOrWhiteSpace(pick.Item2) AndAlso Not pick.Item1.Contains(pick.Item2) Then pick.Item1.Add(pick.Item2)
+                    Next
                 Next
             Catch
                 ' Silent fallback handling
@@ -1291,6 +1405,8 @@ Public Class MfgDesignCreationViewModel
             OnPropertyChanged(NameOf(Category))
             DesignCode = design.DesignCode
             QrId = design.QrId
+            Metal = design.MetalName
+            CaratPurity = design.CaratPurity
 
             ' GrossWt is set and then the text is set to the same formatted value. The text setter
             ' reparses it, so both stay in step.
@@ -1492,6 +1608,8 @@ Public Class MfgDesignCreationViewModel
 
         ' The bracketed figure counts all grid rows, including blank ones.
         GridTotalSummary = $"Total  {TotalStoneNos:F3} [{Stones.Count}]"
+        OnPropertyChanged(NameOf(DiamondPcs))
+        OnPropertyChanged(NameOf(ColorstonePcs))
     End Sub
 
     ' ==========================================
@@ -2408,6 +2526,8 @@ Public Class MfgDesignCreationViewModel
     Private Sub ExecuteResetForm(param As Object)
         Item = ""
         Category = ""
+        Metal = "GOLD"
+        CaratPurity = "18K"
         GrossWt = 0D
         GrossWtText = ""
         NetWt = 0D
@@ -2518,8 +2638,8 @@ Public Class MfgDesignCreationViewModel
                 .QrId = QrId,
                 .ItemName = Item.Trim(),
                 .CategoryName = Category.Trim(),
-                .MetalName = "GOLD", ' Defaulting to GOLD
-                .CaratPurity = "18K", ' Defaulting to 18K
+                .MetalName = Metal,
+                .CaratPurity = CaratPurity,
                 .GrossWt = GrossWt,
                 .NetWt = NetWt,
                 .DiamondCts = TotalDiamondStnWgt,

@@ -304,6 +304,13 @@ Public Class MfgDesignStoneModel
             End If
         End Set
     End Property
+
+    ' What the grid's colour, quality, shape and remark cells hold for the row, picked from the
+    ' stone masters or typed. No design table column keeps them, so they are not saved.
+    Public Property ColorName As String = ""
+    Public Property Quality As String = ""
+    Public Property Shape As String = ""
+    Public Property Remarks As String = ""
 #End Region
 
 #Region "Combined Stone Weight Text Properties (DataGrid editing)"
