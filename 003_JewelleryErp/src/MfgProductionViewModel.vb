@@ -541,6 +541,14 @@ Public Class MfgProductionViewModel
     ' ── JOB STAGES & LIVE QUANTITY GRID ──────────────────────────────────────
     Public Property JobStagesList As ObservableCollection(Of MfgProcessStageModel) = New ObservableCollection(Of MfgProcessStageModel)()
 
+    ' The gold weight form's cards: the job's stages, three to a row.
+    Public ReadOnly Property GoldWtRows As List(Of List(Of MfgStageWtCard))
+        Get
+            Dim cards = JobStagesList.Select(Function(st) New MfgStageWtCard(st)).ToList()
+            Return Enumerable.Range(0, (cards.Count + 2) \ 3).Select(Function(r) cards.Skip(r * 3).Take(3).ToList()).ToList()
+        End Get
+    End Property
+
     Public Property MappedWorkersForStageList As ObservableCollection(Of MfgMappedWorkerGridRow) = New ObservableCollection(Of MfgMappedWorkerGridRow)()
 
     Public Property JobStonesList As ObservableCollection(Of MfgStoneItemModel) = New ObservableCollection(Of MfgStoneItemModel)()
@@ -1667,6 +1675,7 @@ Public Class MfgProductionViewModel
         For Each s In stages
             JobStagesList.Add(s)
         Next
+        OnPropertyChanged(NameOf(GoldWtRows))
 
         ' 2. Populate Gold Alloy Issue Transactions History
         GoldIssuesHistoryList.Clear()
