@@ -53,6 +53,7 @@ Public Class BarcodingViewModel
         StonesDetailsCommand = New RelayCommand(AddressOf StonesDetails)
         FinaliseCommand = New RelayCommand(AddressOf FinalisePurchaseClick)
         ReportsCommand = New RelayCommand(AddressOf ShowReports)
+        OpenLookupCommand = New RelayCommand(AddressOf ShowPurchasePopup)
 
         ' Initialize Summaries
         UpdateSummaries()
@@ -468,6 +469,7 @@ Public Class BarcodingViewModel
     Public Property StonesDetailsCommand As RelayCommand
     Public Property FinaliseCommand As RelayCommand
     Public Property ReportsCommand As RelayCommand
+    Public Property OpenLookupCommand As RelayCommand
 
 #Region "Selected Fields"
     Private _searchText As String = ""
@@ -788,6 +790,11 @@ Public Class BarcodingViewModel
             OnPropertyChanged(NameOf(SlSchgText))
         End Set
     End Property
+
+    ' The tag window's additional charge box. No tag column (or save payload key) holds such a
+    ' charge, so the value stays on this view model and is not saved with the tag.
+    Public Property Adchg As Decimal?
+    Public Property IsAdchgEnabled As Boolean = True
 
     Private _slDchg As Decimal? = Nothing
     Public Property SlDchg As Decimal?

@@ -94,12 +94,12 @@ Public Class ItemsViewModel
     End Property
 
     Private _recordCountText As String = "Loading..."
-    Public Property [RecordCountText] As String
+    Public Property RecordCountText As String
         Get
             Return _recordCountText
         End Get
         Set(value As String)
-            SetProperty(_recordCountText, value, NameOf([RecordCountText]))
+            SetProperty(_recordCountText, value, NameOf(RecordCountText))
         End Set
     End Property
 

@@ -477,6 +477,8 @@ Public Class OldPurchaseEntryViewModel
     ' Rows
 
     Public Property PurchaseRows As ObservableCollection(Of PurchaseRowViewModel)
+    ' The clarity column's list. No master holds clarities, so it starts empty (the box takes typing).
+    Public Property Clarities As New ObservableCollection(Of String)
     Public Property ServiceRows As ObservableCollection(Of ServiceRowViewModel)
 
     Public Property PuritiesTable As DataTable

@@ -28,6 +28,10 @@ Partial Public Class PurchaseRowViewModel
         End Set
     End Property
 
+    ' The old purchase grid's clarity column. No detail column or save payload key holds it, so
+    ' it is not saved with the bill.
+    Public Property Clarity As String
+
     Public Property Dno As Integer
         Get
             Return _dno
