@@ -203,6 +203,7 @@ Public Class OldPurchaseReportViewModel
             ' Only a null value falls back to today's date.
             headerData.BillDate = If(IsDBNull(headerRow("BillDate")), Date.Today.ToString("dd-MM-yyyy"), Convert.ToDateTime(headerRow("BillDate")).ToString("dd-MM-yyyy"))
             headerData.TotalAmount = If(ds.Tables(0).Columns.Contains("TotalAmount") AndAlso Not IsDBNull(headerRow("TotalAmount")), Convert.ToDecimal(headerRow("TotalAmount")), 0D)
+            headerData.RoundOff = If(ds.Tables(0).Columns.Contains("RoundOff") AndAlso Not IsDBNull(headerRow("RoundOff")), Convert.ToDecimal(headerRow("RoundOff")), 0D)
             ' When NetAmount is absent or null, the bill shows TotalAmount as the net figure.
             headerData.NetAmount = If(ds.Tables(0).Columns.Contains("NetAmount") AndAlso Not IsDBNull(headerRow("NetAmount")), Convert.ToDecimal(headerRow("NetAmount")), headerData.TotalAmount)
             headerData.BranchId = 1

@@ -602,6 +602,39 @@ Public Class PurchaseTests
         Assert.Equal(1, vm.TotalCount)
     End Sub
 
+    <Fact>
+    Public Sub OldPurchaseReprint_ShowsTheSavedRoundOff()
+        Dim entry As New OldPurchaseEntryViewModel()
+        entry.SupplierName = "RAVI"
+        entry.PurchaseRows(0).Grwt = 4D
+        entry.PurchaseRows(0).Rate = 5000D
+        entry.UpdateTotals()
+        entry.RoundOff = 0.5D
+        SaveOld(entry, Sub(p) GarsaVia.DBHelper.ExecuteOldPurchase("SAVE_OLD_PURCHASE", p))
+        Dim report As New OldPurchaseReportViewModel() With {.SearchQuery = "ravi"}
+        report.SearchCommand.Execute(Nothing)
+        Dim billNo = report.OldPurchasesList.Cast(Of DataRowView).Single()("BillInvoiceNo").ToString()
+
+        ' Print writes the bill to Invoices (then opens a WPF viewer); its template reads the fonts
+        ' folder, here $HOME/.fonts holding a Linux font under the names it asks for.
+        Dim pdf = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Invoices", $"OldPurchaseInvoice_{billNo.Replace("/", "_")}.pdf")
+        If File.Exists(pdf) Then File.Delete(pdf)
+        Dim home = Environment.GetEnvironmentVariable("HOME")
+        Dim fonts = Path.Combine(Path.GetTempPath(), "erp_oldbill_fonts")
+        Directory.CreateDirectory(Path.Combine(fonts, ".fonts"))
+        For Each name In {"segoeui.ttf", "segoeuib.ttf", "segoeuii.ttf", "seguisb.ttf"}
+            File.Copy(SalesTests.FontFile, Path.Combine(fonts, ".fonts", name), True)
+        Next
+        Try
+            Environment.SetEnvironmentVariable("HOME", fonts)
+            UntilWpf(Sub() report.PrintBillCommand.Execute(billNo))
+        Finally
+            Environment.SetEnvironmentVariable("HOME", home)
+        End Try
+        Dim text = SalesTests.PdfStrings(pdf)
+        Assert.Equal(("0.50", "₹ 20,000.50"), (text(text.IndexOf("Round off") + 1), text(text.IndexOf("Round off") + 3)))
+    End Sub
+
     ' ---------------------------------------------------------------------------------------------
     '  Helpers
     ' ---------------------------------------------------------------------------------------------

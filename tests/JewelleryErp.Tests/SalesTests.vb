@@ -415,7 +415,7 @@ Public Class SalesTests
         Assert.Equal("SUCCESS", result.Rows(0)("Status").ToString())
     End Sub
 
-    Private Shared ReadOnly FontFile As String = "/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf"
+    Friend Shared ReadOnly FontFile As String = "/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf"
 
     ''' <summary>
     ''' The sales report's Print (PrintInvoiceAction) beneath its WPF parts: the invoice as
@@ -459,7 +459,7 @@ Public Class SalesTests
     ''' The text strings a PDF's pages show, decoded through the ToUnicode maps of its embedded
     ''' fonts (iTextSharp writes one bfrange line per glyph used).
     ''' </summary>
-    Private Shared Function PdfStrings(pdf As String) As List(Of String)
+    Friend Shared Function PdfStrings(pdf As String) As List(Of String)
         Dim reader As New iTextSharp.text.pdf.PdfReader(pdf)
         Dim glyphs As New Dictionary(Of Integer, Char)
         For i = 1 To reader.XrefSize - 1
