@@ -122,7 +122,7 @@ Public Class OldPurchaseReportViewModel
                     ' example, weights 10.5, null and 4.25 total 14.75.
                     tGrwt += If(dt.Columns.Contains("TotalGrwt") AndAlso Not IsDBNull(row("TotalGrwt")), Convert.ToDecimal(row("TotalGrwt")), 0)
                     tNtwt += If(dt.Columns.Contains("TotalNtwt") AndAlso Not IsDBNull(row("TotalNtwt")), Convert.ToDecimal(row("TotalNtwt")), 0)
-                    tNetAmount += If(dt.Columns.Contains("TotalAmount") AndAlso Not IsDBNull(row("TotalAmount")), Convert.ToDecimal(row("TotalAmount")), 0)
+                    tNetAmount += If(dt.Columns.Contains("NetAmount") AndAlso Not IsDBNull(row("NetAmount")), Convert.ToDecimal(row("NetAmount")), 0)
                 Next
                 ' The count includes rows whose weights or amounts were null.
                 TotalCount = dt.Rows.Count

@@ -603,7 +603,7 @@ Public Class PurchaseTests
     End Sub
 
     <Fact>
-    Public Sub OldPurchaseReprint_ShowsTheSavedRoundOff()
+    Public Sub OldPurchaseReport_NetTotalAndReprintCarryTheSavedRoundOff()
         Dim entry As New OldPurchaseEntryViewModel()
         entry.SupplierName = "RAVI"
         entry.PurchaseRows(0).Grwt = 4D
@@ -614,6 +614,7 @@ Public Class PurchaseTests
         Dim report As New OldPurchaseReportViewModel() With {.SearchQuery = "ravi"}
         report.SearchCommand.Execute(Nothing)
         Dim billNo = report.OldPurchasesList.Cast(Of DataRowView).Single()("BillInvoiceNo").ToString()
+        Assert.Equal(20000.5D, report.TotalNetAmount)
 
         ' Print writes the bill to Invoices (then opens a WPF viewer); its template reads the fonts
         ' folder, here $HOME/.fonts holding a Linux font under the names it asks for.
