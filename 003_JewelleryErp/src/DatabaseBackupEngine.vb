@@ -483,6 +483,10 @@ Public Class DatabaseBackupEngine
                                                                           ElseIf TypeOf value Is DateTime Then
                                                                               Dim dtValue = CType(value, DateTime)
                                                                               sbInserts.Append($"'{dtValue:yyyy-MM-dd HH:mm:ss}'")
+                                                                          ElseIf TypeOf value Is MySql.Data.Types.MySqlDateTime Then
+                                                                              ' AllowZeroDateTime hands dates over as MySqlDateTime; its text is culture-formatted, which the server reads as 0000-00-00.
+                                                                              Dim mdtValue = CType(value, MySql.Data.Types.MySqlDateTime)
+                                                                              sbInserts.Append(If(mdtValue.IsValidDateTime, $"'{mdtValue.GetDateTime():yyyy-MM-dd HH:mm:ss}'", "'0000-00-00 00:00:00'"))
                                                                           ElseIf TypeOf value Is TimeSpan Then
                                                                               Dim tsValue = CType(value, TimeSpan)
                                                                               sbInserts.Append($"'{tsValue:hh\:mm\:ss}'")

@@ -149,6 +149,8 @@ Public Class AdministrationTests
             Assert.Equal(result.TotalTables, tables.Count)
             Assert.Equal(tables, TableRowCounts(restored))
             Assert.Equal(24L, tables("tbl_Acc_Groups"))
+            ' ...with their dates (the seeded process stages carry created_at).
+            Assert.Equal(tables("tbl_Mfg_Processes"), CLng(Scalar($"SELECT COUNT(*) FROM `{restored}`.tbl_Mfg_Processes r JOIN tbl_Mfg_Processes p ON p.process_code = r.process_code AND p.created_at = r.created_at")))
         Finally
             If Directory.Exists(folder) Then Directory.Delete(folder, True)
         End Try
