@@ -122,7 +122,7 @@ Public Class OldPurchaseReportViewModel
                     ' example, weights 10.5, null and 4.25 total 14.75.
                     tGrwt += If(dt.Columns.Contains("TotalGrwt") AndAlso Not IsDBNull(row("TotalGrwt")), Convert.ToDecimal(row("TotalGrwt")), 0)
                     tNtwt += If(dt.Columns.Contains("TotalNtwt") AndAlso Not IsDBNull(row("TotalNtwt")), Convert.ToDecimal(row("TotalNtwt")), 0)
-                    tNetAmount += If(dt.Columns.Contains("TotalAmount") AndAlso Not IsDBNull(row("TotalAmount")), Convert.ToDecimal(row("TotalAmount")), 0)
+                    tNetAmount += If(dt.Columns.Contains("NetAmount") AndAlso Not IsDBNull(row("NetAmount")), Convert.ToDecimal(row("NetAmount")), 0)
                 Next
                 ' The count includes rows whose weights or amounts were null.
                 TotalCount = dt.Rows.Count
@@ -203,6 +203,7 @@ Public Class OldPurchaseReportViewModel
             ' Only a null value falls back to today's date.
             headerData.BillDate = If(IsDBNull(headerRow("BillDate")), Date.Today.ToString("dd-MM-yyyy"), Convert.ToDateTime(headerRow("BillDate")).ToString("dd-MM-yyyy"))
             headerData.TotalAmount = If(ds.Tables(0).Columns.Contains("TotalAmount") AndAlso Not IsDBNull(headerRow("TotalAmount")), Convert.ToDecimal(headerRow("TotalAmount")), 0D)
+            headerData.RoundOff = If(ds.Tables(0).Columns.Contains("RoundOff") AndAlso Not IsDBNull(headerRow("RoundOff")), Convert.ToDecimal(headerRow("RoundOff")), 0D)
             ' When NetAmount is absent or null, the bill shows TotalAmount as the net figure.
             headerData.NetAmount = If(ds.Tables(0).Columns.Contains("NetAmount") AndAlso Not IsDBNull(headerRow("NetAmount")), Convert.ToDecimal(headerRow("NetAmount")), headerData.TotalAmount)
             headerData.BranchId = 1
