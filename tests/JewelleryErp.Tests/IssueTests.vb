@@ -234,13 +234,13 @@ Public Class IssueTests
         receipt.SummaryRows(0).Grwt = 8D
         UntilWpf(AddressOf receipt.SaveEntry)
 
-        ' The screen's constructor stops at its filter lists (WPF); the statement loads as Search does.
+        ' The screen's constructor stops at its filter lists (WPF); the register and dates are set as
+        ' the filter row sets them, then searched.
         Dim reg = Partly(Of StockRegisterViewModel)()
-        reg.IsRefinedGold = False
         reg.SelectedRegisterName = "GOLD REGISTER"
         reg.FromDate = StockRegisterViewModel.GetFinYearStartDate(Date.Today)
         reg.ToDate = Date.Today
-        reg.LoadData()
+        reg.SearchCommand.Execute(Nothing)
         Assert.Equal((100D, 8D, 10D), (reg.OpeningBalanceGross, reg.TotalReceiptGross, reg.TotalIssueGross))
         Assert.Equal(reg.OpeningBalanceGross + reg.TotalReceiptGross - reg.TotalIssueGross, reg.ClosingBalanceGross)
         Assert.Equal(reg.ClosingBalanceGross, reg.RegisterList.Last().BalanceGrossWt)
@@ -278,16 +278,17 @@ Public Class IssueTests
         Dim vm As New RefiningViewModel()
         vm.SelectedPurchase = vm.PurchaseBills.Cast(Of DataRowView)().Single(Function(r) r("BillInvoiceNo").ToString() = "MG/1")
         Assert.Equal({"PURIFICATION", "REFINING"}, vm.ProcessesGrid.Select(Function(p) p.ProcessName))
+        Assert.True(vm.SaveCommand.CanExecute(Nothing))
         vm.AssPtyString = "92"
-        vm.ProcessesGrid(1).Recwt = vm.ProcessesGrid(1).Isswt - 0.5D
+        vm.ProcessesGrid(1).LossString = "0.5"
         Assert.True(UntilWpf(Sub() vm.SaveCommand.Execute(Nothing)))
 
         Dim saleNo = Scalar("SELECT SaleInvoiceNo FROM tbl_Refining_Header WHERE Purbillno = 'MG/1'").ToString()
         Assert.NotEmpty(saleNo)
         Dim again As New RefiningViewModel()
         again.SelectedPurchase = again.PurchaseBills.Cast(Of DataRowView)().Single(Function(r) r("BillInvoiceNo").ToString() = "MG/1")
-        Assert.True(again.IsEditMode)
-        Assert.Equal(92D, again.AssPty)
+        Assert.Equal("Update", again.SaveButtonText)
+        Assert.Equal((92D, 0.5D), (again.AssPty, again.ProcessesGrid(1).Loss))
 
     End Sub
 
