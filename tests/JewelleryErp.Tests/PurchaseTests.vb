@@ -277,19 +277,22 @@ Public Class PurchaseTests
     <Fact>
     Public Sub CustomTag_OffersTheTagMasterWithItsTolerance()
         ' CustomTagViewModel takes its window (WPF): its own members run on an instance made without it.
-        Sql("UPDATE tbl_Tags SET CorrFactor = 0.010 WHERE TagCode = 1")
+        Sql("UPDATE tbl_Tags SET CorrFactor = 0.010 WHERE TagCode = 1; INSERT INTO tbl_Tags (TagCode, TagName, TagWt, CorrFactor) VALUES (2, 'STUDDED', 0.080, 0.005)")
         Dim vm = Uninitialized(Of CustomTagViewModel)()
         CallPrivate(vm, "LoadAvailableTags")
-        Assert.Equal({"PLAIN"}, vm.AvailableTags.Select(Function(t) t.TagName))
-        Assert.Equal((1, 0.05D, 0.01D), (vm.SelectedTag.TagCode, vm.ExistingTagWt, vm.CorrFactorDisplay))
+        Assert.Equal({"PLAIN", "STUDDED"}, vm.AvailableTags.Select(Function(t) t.TagName))
+
+        ' The window's list: choosing a tag shows its tolerance.
+        vm.SelectedTag = vm.AvailableTags.Single(Function(t) t.TagName = "STUDDED")
+        Assert.Equal(0.005D, vm.CorrFactorDisplay)
 
         ' A weight outside the tag's tolerance is not kept; one within it is kept on this PC.
-        vm.NewTagWt = 0.065D
+        vm.NewTagWt = 0.09D
         UntilWpf(Sub() vm.Save())
-        Assert.Equal("", RegistryHelper.ReadValue("Tagwts", "TagWt_1"))
-        vm.NewTagWt = 0.058D
+        Assert.Equal("", RegistryHelper.ReadValue("Tagwts", "TagWt_2"))
+        vm.NewTagWt = 0.084D
         UntilWpf(Sub() vm.Save())
-        Assert.Equal("0.058", RegistryHelper.ReadValue("Tagwts", "TagWt_1"))
+        Assert.Equal(("0.084", ""), (RegistryHelper.ReadValue("Tagwts", "TagWt_2"), RegistryHelper.ReadValue("Tagwts", "TagWt_1")))
     End Sub
 
     <Fact>
