@@ -636,6 +636,24 @@ Public Class PurchaseTests
         Assert.Equal(("0.50", "₹ 20,000.50"), (text(text.IndexOf("Round off") + 1), text(text.IndexOf("Round off") + 3)))
     End Sub
 
+    <Fact>
+    Public Sub OldPurchaseEntry_ElevenBillsInARowGetElevenNumbers()
+        ' Each opening offers the next number and the save keeps it: the tenth was once cut to /1, overwriting the first.
+        Dim billNos As New List(Of String)
+        For i = 1 To 11
+            Dim vm As New OldPurchaseEntryViewModel()
+            vm.SupplierName = $"CUSTOMER {i}"
+            vm.PurchaseRows(0).Grwt = i
+            vm.PurchaseRows(0).Rate = 5000D
+            vm.UpdateTotals()
+            billNos.Add(vm.BillInvoiceNo)
+            SaveOld(vm, Sub(p) GarsaVia.DBHelper.ExecuteOldPurchase("SAVE_OLD_PURCHASE", p))
+        Next
+        Assert.Equal(11, billNos.Distinct().Count())
+        Assert.EndsWith("/11", billNos.Last())
+        Assert.Equal(11L, CLng(Scalar("SELECT COUNT(*) FROM tbl_Purchase_Master WHERE DocType = 'OLD_PURCHASE'")))
+    End Sub
+
     ' ---------------------------------------------------------------------------------------------
     '  Helpers
     ' ---------------------------------------------------------------------------------------------

@@ -112,7 +112,7 @@ BEGIN
                 SET v_startno = '1';
             END IF;
             SET @OldGoldBillNo = CONCAT(v_stem, '/',
-                IF(v_last IS NULL, v_startno, LPAD(v_last + 1, IF(LEFT(v_startno, 1) = '0', CHAR_LENGTH(v_startno), 1), '0')));
+                IF(v_last IS NULL, v_startno, LPAD(v_last + 1, GREATEST(CHAR_LENGTH(v_last + 1), IF(LEFT(v_startno, 1) = '0', CHAR_LENGTH(v_startno), 1)), '0')));
             SELECT @OldGoldBillNo AS OldGoldBillNo;
         END;
 
