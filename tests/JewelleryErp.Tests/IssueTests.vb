@@ -305,17 +305,25 @@ Public Class IssueTests
     End Sub
 
     <Fact>
-    Public Sub RegisterMaster_SavedAndListed()
+    Public Sub RegisterMaster_SavedListedAndDeleted()
         Dim vm As New RegisterMasterViewModel()
-        vm.ClearForm()
         vm.RegisterCode = "dr"
         vm.RegisterName = "Diamond Register"
+        vm.GroupName = "STONES & GEMS"
         Assert.True(UntilWpf(Sub() vm.SaveCommand.Execute(Nothing)))
         Dim again As New RegisterMasterViewModel()
-        Assert.Contains("DIAMOND REGISTER", Column(again.RegistersList, "RegisterName"))
+        again.SelectedGroupFilter = "STONES & GEMS"
+        again.SelectedRegister = RowOf(again.RegistersList, "RegisterName", "DIAMOND REGISTER")
+        Assert.Equal(("DR", "STONES & GEMS"), (again.RegisterCode, again.GroupName))
         ' A second register under the same code is refused.
         Dim dup = GarsaVia.DBHelper.ExecuteSettingsAdvanced("REGISTER_MASTER", "SAVE", New With {.RegisterID = 0, .RegisterCode = "DR", .RegisterName = "OTHER"})
         Assert.NotEqual("SUCCESS", dup.Rows(0)("Status").ToString())
+        ' Delete stops at its confirmation; Yes sends the selected register, as below.
+        Assert.True(UntilWpf(Sub() again.DeleteCommand.Execute(Nothing)))
+        Dim deleted = GarsaVia.DBHelper.ExecuteSettingsAdvanced("REGISTER_MASTER", "DELETE", New With {.RegisterID = again.RegisterId, .RegisterName = again.RegisterName})
+        Assert.Equal("SUCCESS", deleted.Rows(0)("Status").ToString())
+        again.RefreshCommand.Execute(Nothing)
+        Assert.DoesNotContain("DIAMOND REGISTER", Column(again.RegistersList, "RegisterName"))
     End Sub
 
     ' ---- helpers -----------------------------------------------------------------------------

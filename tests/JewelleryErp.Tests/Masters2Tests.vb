@@ -185,16 +185,22 @@ Public Class Masters2Tests
     Public Sub BillPurities_SaveReloadDelete()
         Sql("DELETE FROM tbl_Bill_Purities")
         Save("BILL_PURITY", New With {.BPurityId = 0, .MetalId = 1, .BPurity = 91.6D})
-        Save("BILL_PURITY", New With {.BPurityId = 0, .MetalId = 1, .BPurity = 75D})
 
         Dim vm = Open(Of BillPuritiesViewModel)(Function(w) w.ShowBillPuritiesCommand)
         Assert.Contains(vm.MetalsList.Cast(Of DataRowView), Function(r) r("MetalName").ToString() = "GOLD")
+        ' The footer's Save (its success message needs WPF), then its Refresh.
+        vm.SelectedMetalId = 1
+        vm.BPurity = 75D
+        Assert.True(UntilWpf(Sub() vm.SaveCommand.Execute(Nothing)))
+        vm.RefreshCommand.Execute(Nothing)
         Assert.Equal("2 Purities", vm.RecordCountText)
         vm.SelectedPurity = vm.PuritiesList(0)
         Assert.Equal((1, 91.6D), (vm.SelectedMetalId, vm.BPurity))
 
         Assert.Contains("already exists", Refused(Sub() Save("BILL_PURITY", New With {.BPurityId = 0, .MetalId = 1, .BPurity = 75D})))
 
+        ' Delete stops at its confirmation; Yes sends the selected purity's id, as below.
+        Assert.True(UntilWpf(Sub() vm.DeleteCommand.Execute(Nothing)))
         Delete("BILL_PURITY", New With {.BPurityId = vm.BPurityId})
         vm.RefreshCommand.Execute(Nothing)
         Assert.Equal({75D}, vm.PuritiesList.Cast(Of DataRowView).Select(Function(r) Convert.ToDecimal(r("BPurity"))))
