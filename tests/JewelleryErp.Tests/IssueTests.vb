@@ -130,8 +130,9 @@ Public Class IssueTests
         Dim saved = SaveIssue(sale)
         Assert.True(saved.ok, saved.sData)
 
-        ' The note screen: its constructor numbers the note; search, item load and save show
-        ' message boxes on failure, so their calls are sent as the view model sends them.
+        ' The note screen: its constructor numbers the note. Search, item load and save each call
+        ' MessageBox.Show in their own body, so beneath WPF none of them runs at all (the method fails
+        ' as it is compiled); their calls are sent as the view model sends them.
         Dim note = Partly(Of NoteEntryViewModel)()
         Assert.False(String.IsNullOrEmpty(note.NoteNo))
         Dim search = Function(text As String) GarsaVia.DBHelper.ExecuteCDNotes("SEARCH_INVOICES", New With {.NoteCategory = note.NoteCategory,
@@ -150,6 +151,10 @@ Public Class IssueTests
                 .CgstAmount = 15D, .SgstAmount = 15D, .IgstAmount = 0D, .TotalAmount = 1030D, .MetalId = 1}}})
         Assert.Equal(note.NoteNo, res.Rows(0)("NoteNo").ToString())
         Assert.Equal(1030D, Convert.ToDecimal(search(saved.sData).Rows(0)("AdjustedAmount")))
+        ' The note's voucher credits the party's ledger statement.
+        Dim statement As New LedgerReportViewModel()
+        statement.SelectedLedgerCode = inv("PartyAcCode").ToString()
+        Assert.Equal(1030D, statement.TotalCredit)
     End Sub
 
     <Fact>
