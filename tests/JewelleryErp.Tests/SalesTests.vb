@@ -73,19 +73,29 @@ Public Class SalesTests
 
     <Fact>
     Public Sub ItemGridRow_TypedByHand_IsSavedAndRecalled()
+        ' SalesEntryView's header: category (put in place by OpenSalesEntry, as its setter first
+        ' cancels the grids' edits through WPF), type, Bill To, purpose and date.
         Dim vm = OpenSalesEntry(Gold)
         vm.SelectedSupplier = Customer(vm, "S9001")
-        ' The grid's Add row, then its Design, CustDesign, Gypcs, Gwt and Less cells.
-        vm.AddRowCommand.Execute(Nothing)
-        Dim row = vm.IssueRows.Single()
-        row.ItemName = "RING" : row.Make = "PLAIN" : row.Unit = 2 : row.Grwt = 2.5D : row.Stwt = 0.5D
-        ' The metal, purity and rate come from the bill category, so the row passes the grid's check.
-        Assert.True(row.IsValidRow(""))
+        vm.SelectedPurpose = vm.PurposesList.Single(Function(p) p.PurposeName = "FOR SALE")
+        Dim billDate = FinancialYearHelper.GetCurFinYearStartDate()
+        vm.IssueDate = billDate
+        ' Two rows by the grid's Add row, then its Design, CustDesign, Gypcs, Gwt and Less cells; the
+        ' metal, purity and rate come from the bill category, so the first row lets the second be added.
+        For Each typed In {(2, 2.5D, 0.5D), (1, 4D, 0D)}
+            vm.AddRowCommand.Execute(Nothing)
+            Dim row = vm.IssueRows.Last()
+            row.ItemName = "RING" : row.Make = "PLAIN" : row.Unit = typed.Item1 : row.Grwt = typed.Item2 : row.Stwt = typed.Item3
+        Next
 
-        Dim sale = Save(vm, row)
-        Dim line = GarsaVia.DBHelper.ExecuteSalesGeneralDataSet("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = sale("BillInvoiceNo"), .Id = 0L}).Tables(1).Rows.Cast(Of DataRow)().Single()
-        Assert.Equal({"", "RING", "PLAIN", "GOLD"}, {"Barcode", "ItemName", "Make", "Metal"}.Select(Function(c) line(c).ToString()))
-        Assert.Equal({2D, 2.5D, 0.5D, 2D, 6000D, 12000D}, {"Unit", "Grwt", "Stwt", "Ntwt", "Rate", "RowAmount"}.Select(Function(c) CDec(line(c))))
+        ' Save: SaveEntry finds the header complete and hands on the rows with weight.
+        Dim sale = Save(vm, vm.IssueRows.ToArray())
+        Assert.Equal({"LOCAL JEWELS", billDate.ToString("d")}, {sale("CustomerName").ToString(), CDate(sale("BillDate")).ToString("d")})
+        Assert.Equal({36000D}, Amounts(sale, "TaxableValue"))
+        Dim lines = GarsaVia.DBHelper.ExecuteSalesGeneralDataSet("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = sale("BillInvoiceNo"), .Id = 0L}).Tables(1).Rows.Cast(Of DataRow)()
+        Assert.Equal({"", "RING", "PLAIN", "GOLD"}, {"Barcode", "ItemName", "Make", "Metal"}.Select(Function(c) lines(0)(c).ToString()))
+        Assert.Equal({2D, 2.5D, 0.5D, 2D, 6000D, 12000D}, {"Unit", "Grwt", "Stwt", "Ntwt", "Rate", "RowAmount"}.Select(Function(c) CDec(lines(0)(c))))
+        Assert.Equal({1D, 4D, 24000D}, {"Unit", "Grwt", "RowAmount"}.Select(Function(c) CDec(lines(1)(c))))
     End Sub
 
     <Fact>
