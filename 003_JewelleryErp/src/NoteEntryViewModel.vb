@@ -281,7 +281,7 @@ Public Class NoteEntryViewModel
                 Next
             End If
         Catch ex As Exception
-            MessageBox.Show("Error searching invoices: " & ex.Message, "Search Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBoxHelper.MsgBox("Error searching invoices: " & ex.Message, MsgBoxStyle.Critical, "Search Error")
         End Try
     End Sub
 
@@ -401,7 +401,7 @@ Public Class NoteEntryViewModel
             TotalItemsCount = InvoiceItems.Count
             RecalculateTotals()
         Catch ex As Exception
-            MessageBox.Show("Error loading invoice items: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBoxHelper.MsgBox("Error loading invoice items: " & ex.Message, MsgBoxStyle.Critical, "Error")
         End Try
     End Sub
 #End Region
@@ -811,18 +811,18 @@ Public Class NoteEntryViewModel
     Private Sub ExecuteSaveNote()
         ' Validation rules check
         If String.IsNullOrWhiteSpace(OriginalInvoiceNo) Then
-            MessageBox.Show("Please select an original invoice from the table first.", "Validation Warning", MessageBoxButton.OK, MessageBoxImage.Warning)
+            MessageBoxHelper.MsgBox("Please select an original invoice from the table first.", MsgBoxStyle.Exclamation, "Validation Warning")
             Return
         End If
 
         ' A grand total of exactly zero is rejected as well as a negative one.
         If InvoiceItems.Count = 0 OrElse GrandTotal <= 0 Then
-            MessageBox.Show("Please enter at least one item with a valid return amount.", "Validation Warning", MessageBoxButton.OK, MessageBoxImage.Warning)
+            MessageBoxHelper.MsgBox("Please enter at least one item with a valid return amount.", MsgBoxStyle.Exclamation, "Validation Warning")
             Return
         End If
 
         If String.IsNullOrWhiteSpace(SelectedReason) Then
-            MessageBox.Show("Please select a Reason for Adjustment.", "Validation Warning", MessageBoxButton.OK, MessageBoxImage.Warning)
+            MessageBoxHelper.MsgBox("Please select a Reason for Adjustment.", MsgBoxStyle.Exclamation, "Validation Warning")
             Return
         End If
 
@@ -901,12 +901,7 @@ Public Class NoteEntryViewModel
 
                 Dim stockMsg As String = If(IsGoodsReturn, vbCrLf & "• Stock updated in Inventory.", vbCrLf & "• Stock remained unchanged (Value only).")
 
-                MessageBox.Show(
-                    $"Note '{notNoResp}' for ₹{GrandTotal:N2} saved and posted successfully!{stockMsg}{vbCrLf}• Double-entry voucher #{voucherId} posted to Accounts.",
-                    "Note Posted Successfully",
-                    MessageBoxButton.OK,
-                    MessageBoxImage.Information
-                )
+                MessageBoxHelper.MsgBox($"Note '{notNoResp}' for ₹{GrandTotal:N2} saved and posted successfully!{stockMsg}{vbCrLf}• Double-entry voucher #{voucherId} posted to Accounts.", MsgBoxStyle.Information, "Note Posted Successfully")
 
                 ' Clear layout and refresh invoice grids
                 ExecuteClearForm()
@@ -917,7 +912,7 @@ Public Class NoteEntryViewModel
                 Throw New Exception("No response received from stored procedure sp_CDNotes.")
             End If
         Catch ex As Exception
-            MessageBox.Show("Error saving and posting note: " & ex.Message, "Save Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBoxHelper.MsgBox("Error saving and posting note: " & ex.Message, MsgBoxStyle.Critical, "Save Error")
         End Try
     End Sub
 #End Region

@@ -127,34 +127,29 @@ Public Class IssueTests
         Dim sale = IssueWithRow("FOR SALE", "G1001")
         sale.TaxableValue = 60000D
         sale.NetAmount = 61800D
+        sale.IssueRows(0).Rate = 6000D
         Dim saved = SaveIssue(sale)
         Assert.True(saved.ok, saved.sData)
 
-        ' The note screen: its constructor numbers the note. Search, item load and save each call
-        ' MessageBox.Show in their own body, so beneath WPF none of them runs at all (the method fails
-        ' as it is compiled); their calls are sent as the view model sends them.
-        Dim note = Partly(Of NoteEntryViewModel)()
-        Assert.False(String.IsNullOrEmpty(note.NoteNo))
-        Dim search = Function(text As String) GarsaVia.DBHelper.ExecuteCDNotes("SEARCH_INVOICES", New With {.NoteCategory = note.NoteCategory,
-            .FromDate = note.FromDate.ToString("yyyy-MM-dd"), .ToDate = note.ToDate.ToString("yyyy-MM-dd"), .SearchText = text, .BranchId = 1})
-        Dim inv = search("").AsEnumerable().Single(Function(r) r("InvoiceNo").ToString() = saved.sData)
-        Dim items = GarsaVia.DBHelper.ExecuteCDNotes("LOAD_INVOICE_ITEMS", New With {.InvoiceId = inv("InvoiceId"), .InvoiceType = inv("InvoiceType")})
-        Assert.Equal(10D, Convert.ToDecimal(items.Rows(0)("Grwt")))
+        ' The note screen as its view drives it: category, search, the invoice chosen from the grid,
+        ' a returned line, the reason, Save (its closing message box is WPF).
+        Dim note As New NoteEntryViewModel()
+        note.IsSalesCredit = True
+        note.SearchText = saved.sData
+        note.SearchInvoicesCommand.Execute(Nothing)
+        note.SelectedInvoice = note.InvoicesList.Single()
+        Assert.Equal((saved.sData, "CUSTOMER"), (note.OriginalInvoiceNo, note.SelectedPartyType))
+        note.InvoiceItems.Single().ReturnQty = 1D
+        Assert.True(note.GrandTotal > 0D)
+        note.SelectedReason = note.ReasonsList(0)
+        Assert.True(UntilWpf(Sub() note.SaveNoteCommand.Execute(Nothing)))
 
-        Dim res = GarsaVia.DBHelper.ExecuteCDNotes("SAVE_NOTE", New With {.OpMode = "SAVE_NOTE", .BranchId = 1, .NoteNo = note.NoteNo,
-            .NoteDate = Date.Today.ToString("yyyy-MM-dd"), .NoteCategory = note.NoteCategory, .AdjustmentType = "GOODS_RETURN",
-            .PartyType = "CUSTOMER", .PartyName = inv("PartyName"), .PartyAcCode = inv("PartyAcCode"), .OriginalInvoiceNo = saved.sData,
-            .OriginalInvoiceDate = Date.Today.ToString("yyyy-MM-dd"), .Reason = "RETURN", .TotGrwt = 10D, .TotNetwt = 9.5D,
-            .TaxableAmount = 1000D, .CgstAmount = 15D, .SgstAmount = 15D, .IgstAmount = 0D, .TotalAmount = 1030D, .Remarks = "",
-            .IsGoodsReturn = 0, .Items = New List(Of Object) From {New With {.ReturnQty = 1D, .ItemDescription = "RING",
-                .Category = "GOLD ORNAMENTS", .Purity = "91.6", .Unit = 1D, .Grwt = 10D, .TaxableValue = 1000D, .GstRate = 3D,
-                .CgstAmount = 15D, .SgstAmount = 15D, .IgstAmount = 0D, .TotalAmount = 1030D, .MetalId = 1}}})
-        Assert.Equal(note.NoteNo, res.Rows(0)("NoteNo").ToString())
-        Assert.Equal(1030D, Convert.ToDecimal(search(saved.sData).Rows(0)("AdjustedAmount")))
+        note.SearchInvoicesCommand.Execute(Nothing)
+        Assert.Equal(note.GrandTotal, note.InvoicesList.Single().AdjustedAmount)
         ' The note's voucher credits the party's ledger statement.
         Dim statement As New LedgerReportViewModel()
-        statement.SelectedLedgerCode = inv("PartyAcCode").ToString()
-        Assert.Equal(1030D, statement.TotalCredit)
+        statement.SelectedLedgerCode = note.SelectedPartyAcCode
+        Assert.Equal(note.GrandTotal, statement.TotalCredit)
     End Sub
 
     <Fact>
