@@ -24,16 +24,15 @@ Public Class IssueTests
         Dim saved = SaveIssue(issue)
         Assert.True(saved.ok, saved.sData)
 
+        ' The receipt screen's header and Save button: the party lists its pending vouchers.
         Dim receipt As New ReceiptEntryViewModel()
         receipt.SelectedSupplier = receipt.SuppliersList.Single(Function(s) s.AcCode = "K001")
-        receipt.LoadPendingIssueVouchers()
         receipt.SelectedIssueVoucher = receipt.PendingIssueVouchers.Single(Function(p) p.DocumentNo = saved.sData)
         Assert.Equal(10D, receipt.SummaryRows.Sum(Function(r) r.Grwt))
-        Assert.True(UntilWpf(AddressOf receipt.SaveEntry))
+        Assert.True(UntilWpf(Sub() receipt.SaveCommand.Execute(Nothing)))
 
         Dim again As New ReceiptEntryViewModel()
         again.SelectedSupplier = again.SuppliersList.Single(Function(s) s.AcCode = "K001")
-        again.LoadPendingIssueVouchers()
         Assert.Empty(again.PendingIssueVouchers)
 
         Dim issues As New IssueReportViewModel()
@@ -84,16 +83,20 @@ Public Class IssueTests
     <Fact>
     Public Sub ReceiptEdit_RecallsItsRows()
         Dim saved = SaveIssue(IssueWithRow("FOR JOB WORK", "G1001"))
+        ' Received in two rows through the summary grid (F9 adds the second) and the Save button.
         Dim receipt = PulledReceipt()
         Dim receiptNo = receipt.ReceiptNo
-        UntilWpf(AddressOf receipt.SaveEntry)
+        receipt.SummaryRows(0).Grwt = 6D
+        receipt.AddRowCommand.Execute(Nothing)
+        receipt.SummaryRows(1).Grwt = 4D
+        UntilWpf(Sub() receipt.SaveCommand.Execute(Nothing))
 
         Dim edit As New ReceiptEntryViewModel()
         edit.LoadTransactionForEdit(receiptNo)
         Assert.Equal((receiptNo, saved.sData), (edit.ReceiptNo, edit.IssueVoucherNo))
-        Assert.Equal(10D, edit.SummaryRows.Sum(Function(r) r.Grwt))
+        Assert.Equal({6D, 4D}, edit.SummaryRows.Select(Function(r) r.Grwt))
         ' Saved again in place, the receipt still clears the voucher (a new receipt is not offered it).
-        UntilWpf(AddressOf edit.SaveEntry)
+        UntilWpf(Sub() edit.SaveCommand.Execute(Nothing))
         Assert.Equal(1L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM tbl_Receipt_Header")))
         Dim fresh As New ReceiptEntryViewModel()
         fresh.LoadPendingIssueVouchers()
@@ -318,6 +321,26 @@ Public Class IssueTests
         Assert.NotEqual("SUCCESS", dup.Rows(0)("Status").ToString())
     End Sub
 
+    <Fact>
+    Public Sub IssueOfUntaggedStock_ByWeightThroughTheSummaryRow()
+        ' The barcode grid left blank, the Summary tab's row (ClearForm's blank one) typed.
+        Dim issue = IssueWithRow("FOR JOB WORK", "")
+        issue.AddSummaryRow()
+        Dim sum = issue.SummaryRows.Single()
+        sum.Unit = 2 : sum.Grwt = 12.5D : sum.Stwt = 0.5D : sum.Purity = "91.6" : sum.Rate = 6000D
+        Assert.True(issue.IsBarcodeGridEmpty())
+        ' SaveEntry (its method reaches the WPF dispatcher) turns each summary row with Grwt into
+        ' an item row of the category's metal, item and make, and saves those.
+        Dim cat = issue.BillCategory
+        Dim metal = issue.ResolveMetalNameForCategory(cat), item = issue.GetDefaultItemForCategory(cat)
+        Dim rebuilt As New IssueRowViewModel(issue) With {.SlNo = sum.SlNo, .Unit = sum.Unit, .Metal = metal, .ItemName = item,
+            .Make = issue.GetDefaultMakeForCategory(cat, metal, item), .Purity = sum.Purity, .Grwt = sum.Grwt, .Stwt = sum.Stwt,
+            .Ntwt = sum.Ntwt, .Rate = sum.Rate, .TotalValue = sum.TotalValue}
+        Dim saved = SaveIssue(issue, {rebuilt})
+        Assert.True(saved.ok, saved.sData)
+        Assert.Equal("2 12.500 0.500 12.000 91.6 6000.00", Scalar("SELECT CONCAT_WS(' ', Unit, Grwt, Stwt, Ntwt, Purity, Rate) FROM tbl_Issue_Details"))
+    End Sub
+
     ' ---- helpers -----------------------------------------------------------------------------
 
     ''' <summary>
@@ -341,18 +364,17 @@ Public Class IssueTests
         Return vm
     End Function
 
-    ''' <summary>What SaveEntry's deferred save runs: _dataAccess.SaveIssueVoucher over ItemRows.</summary>
-    Private Shared Function SaveIssue(vm As IssueEntryViewModel) As (ok As Boolean, sData As String)
-        SetProperty(vm, "ItemRows", vm.IssueRows.ToList())
+    ''' <summary>What SaveEntry's deferred save runs: _dataAccess.SaveIssueVoucher over ItemRows (the barcode grid's rows, or those given).</summary>
+    Private Shared Function SaveIssue(vm As IssueEntryViewModel, Optional rows As IssueRowViewModel() = Nothing) As (ok As Boolean, sData As String)
+        SetProperty(vm, "ItemRows", If(rows, vm.IssueRows.ToArray()).ToList())
         Dim access = GetField(vm, "_dataAccess")
         Return CType(CallPrivate(access, "SaveIssueVoucher", vm), ValueTuple(Of Boolean, String))
     End Function
 
-    ''' <summary>A receipt for K001 with the party's pending issue voucher pulled in.</summary>
+    ''' <summary>A receipt for K001 with the party's pending issue voucher pulled in, as its header's supplier box and DC No. list do.</summary>
     Private Shared Function PulledReceipt() As ReceiptEntryViewModel
         Dim receipt As New ReceiptEntryViewModel()
         receipt.SelectedSupplier = receipt.SuppliersList.Single(Function(s) s.AcCode = "K001")
-        receipt.LoadPendingIssueVouchers()
         receipt.SelectedIssueVoucher = receipt.PendingIssueVouchers.Single()
         Return receipt
     End Function
