@@ -548,4 +548,22 @@ Public Class SalesTests
         Return $"{start Mod 100:00}-{(start + 1) Mod 100:00}"
     End Function
 
+    ''' <summary>
+    ''' The point of sale's sales grid: its code-behind walks the columns by index (Barcode 1, a manual
+    ''' row's first cell 3, Stwt last at 14), so the XAML defines them in that order on the row's members.
+    ''' </summary>
+    <Fact>
+    Public Sub PosSalesGrid_ColumnsFollowTheKeyboardFlow()
+        Dim grid = Xml.Linq.XDocument.Load(Path.Combine(DatabaseFixture.RepoRoot, "003_JewelleryErp", "src", "Retail_Sales.xaml")).
+            Descendants().Single(Function(e) e.Name.LocalName = "DataGrid")
+        Assert.Equal("False", grid.Attribute("AutoGenerateColumns")?.Value)
+        Dim columns = grid.Elements().Single(Function(e) e.Name.LocalName = "DataGrid.Columns").Elements().ToList()
+        Dim paths = columns.Select(Function(c) Text.RegularExpressions.Regex.Match(c.ToString(), "\{Binding (\w+)").Groups(1).Value).ToList()
+        Assert.Equal(15, paths.Count)
+        Assert.Equal({"Barcode", "Barcode", "Metal", "Stwt"}, {columns(1).Attribute("Header").Value, paths(1), paths(3), paths(14)})
+        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(String.Concat(columns), "\{Binding (\w+)")
+            Assert.NotNull(GetType(Retail_SalesViewModel).GetProperty(m.Groups(1).Value))
+        Next
+    End Sub
+
 End Class
