@@ -451,8 +451,8 @@ Partial Public Class Retail_Sales
             Dim currentCell = grid.CurrentCell
             If currentCell.Column IsNot Nothing Then
                 Dim colIndex = grid.Columns.IndexOf(currentCell.Column)
-                ' Only handle F1 if on Barcode column (column index 7)
-                If colIndex = 7 Then ' Barcode column index (after Sale Type column added)
+                ' Only handle F1 if on Barcode column (column index 1)
+                If colIndex = 1 Then ' Barcode column
                     Dim row = TryCast(grid.SelectedItem, Retail_SalesViewModel)
                     If row IsNot Nothing AndAlso row.IsBarcodeScanned AndAlso row.CheckCanEditForBarcode() Then
                         e.Handled = True

@@ -336,7 +336,8 @@ Public Class IssueTests
         Dim issue = IssueWithRow("FOR JOB WORK", "")
         issue.AddSummaryRow()
         Dim sum = issue.SummaryRows.Single()
-        sum.Unit = 2 : sum.Grwt = 12.5D : sum.Stwt = 0.5D : sum.Purity = "91.6" : sum.Rate = 6000D
+        sum.Unit = 2 : sum.Grwt = 12.5D : sum.Stwt = 0.5D : sum.Rate = 6000D
+        sum.Purity = sum.RowPuritiesList.Single(Function(p) p = "18") ' the view's Purity cell picks from this list
         Assert.True(issue.IsBarcodeGridEmpty())
         ' SaveEntry (its method reaches the WPF dispatcher) turns each summary row with Grwt into
         ' an item row of the category's metal, item and make, and saves those.
@@ -347,7 +348,7 @@ Public Class IssueTests
             .Ntwt = sum.Ntwt, .Rate = sum.Rate, .TotalValue = sum.TotalValue}
         Dim saved = SaveIssue(issue, {rebuilt})
         Assert.True(saved.ok, saved.sData)
-        Assert.Equal("2 12.500 0.500 12.000 91.6 6000.00", Scalar("SELECT CONCAT_WS(' ', Unit, Grwt, Stwt, Ntwt, Purity, Rate) FROM tbl_Issue_Details"))
+        Assert.Equal("2 12.500 0.500 12.000 18 6000.00", Scalar("SELECT CONCAT_WS(' ', Unit, Grwt, Stwt, Ntwt, Purity, Rate) FROM tbl_Issue_Details"))
     End Sub
 
     ' ---- helpers -----------------------------------------------------------------------------

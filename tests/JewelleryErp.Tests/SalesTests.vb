@@ -574,6 +574,10 @@ Public Class SalesTests
         For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(String.Concat(columns), "\{Binding (\w+)")
             Assert.NotNull(GetType(Retail_SalesViewModel).GetProperty(m.Groups(1).Value))
         Next
+        ' F1 opens the edit bar only on the column its code-behind names: that must be the Barcode column.
+        Dim codeBehind = File.ReadAllText(Path.Combine(DatabaseFixture.RepoRoot, "003_JewelleryErp", "src", "Retail_Sales.xaml.vb"))
+        Dim f1Column = CInt(Text.RegularExpressions.Regex.Match(codeBehind, "If e\.Key = Key\.F1 Then[\s\S]*?If colIndex = (\d+)").Groups(1).Value)
+        Assert.Equal("Barcode", columns(f1Column).Attribute("Header").Value)
     End Sub
 
 End Class
