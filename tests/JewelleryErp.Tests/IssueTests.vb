@@ -23,24 +23,32 @@ Public Class IssueTests
         Assert.Equal((10D, 9.5D), (issue.IssueRows(0).Grwt, issue.IssueRows(0).Ntwt))
         Dim saved = SaveIssue(issue)
         Assert.True(saved.ok, saved.sData)
+        Dim plain = IssueWithRow("FOR JOB WORK", "")
+        plain.IssueRows(0).Grwt = 4D
+        Dim second = SaveIssue(plain)
+        Assert.True(second.ok, second.sData)
 
-        ' The receipt screen's header and Save button: the party lists its pending vouchers.
-        Dim receipt As New ReceiptEntryViewModel()
-        receipt.SelectedSupplier = receipt.SuppliersList.Single(Function(s) s.AcCode = "K001")
-        receipt.SelectedIssueVoucher = receipt.PendingIssueVouchers.Single(Function(p) p.DocumentNo = saved.sData)
-        Assert.Equal(10D, receipt.SummaryRows.Sum(Function(r) r.Grwt))
-        Assert.True(UntilWpf(Sub() receipt.SaveCommand.Execute(Nothing)))
+        ' The receipt screen's header and Save button: the party lists its pending vouchers; each is
+        ' received in turn under the number the screen offers.
+        Dim offered As New List(Of String)
+        For Each voucher In {saved.sData, second.sData}
+            Dim receipt As New ReceiptEntryViewModel()
+            receipt.SelectedSupplier = receipt.SuppliersList.Single(Function(s) s.AcCode = "K001")
+            receipt.SelectedIssueVoucher = receipt.PendingIssueVouchers.Single(Function(p) p.DocumentNo = voucher)
+            offered.Add(receipt.ReceiptNo)
+            Assert.True(UntilWpf(Sub() receipt.SaveCommand.Execute(Nothing)))
+        Next
 
         Dim again As New ReceiptEntryViewModel()
         again.SelectedSupplier = again.SuppliersList.Single(Function(s) s.AcCode = "K001")
         Assert.Empty(again.PendingIssueVouchers)
 
         Dim issues As New IssueReportViewModel()
-        Assert.Equal({saved.sData}, Column(issues.SalesList, "BillInvoiceNo"))
+        Assert.Equal({saved.sData, second.sData}, Column(issues.SalesList, "BillInvoiceNo").OrderBy(Function(n) n))
         Dim receipts = Partly(Of ReceiptReportViewModel)()
         receipts.LoadReceipts()
-        Assert.Equal(1, receipts.TotalCount)
-        Assert.Equal(10D, receipts.TotalGrossWt)
+        Assert.Equal(offered.OrderBy(Function(n) n), Column(receipts.ReceiptsList, "ReceiptNo").OrderBy(Function(n) n))
+        Assert.Equal(14D, receipts.TotalGrossWt)
     End Sub
 
     <Fact>

@@ -4,7 +4,8 @@
 -- which then leaves the pending list; the pieces of a same-stock-return voucher (approval,
 -- hallmarking, repair) are back in stock. A new receipt numbered as the screen previewed it
 -- takes that number of sp_GetNextSequenceNumber (RECEIPT, the category's prefix, the branch
--- code, the financial year); a number typed by hand is kept as it is.
+-- code, the financial year, else the prefix, branch code and year the number itself reads);
+-- a number typed by hand is kept as it is.
 -- Every row comes into its category's register
 -- (tbl_Stock_Movements). Refused, with Status ERROR and a Message: no party, no number, no row,
 -- a number another receipt has, a voucher another receipt has already cleared.
@@ -95,6 +96,14 @@ BEGIN
             SET v_fy = CONCAT(LPAD(MOD(YEAR(v_date) - IF(MONTH(v_date) < 4, 1, 0), 100), 2, '0'), '-',
                               LPAD(MOD(YEAR(v_date) + IF(MONTH(v_date) < 4, 0, 1), 100), 2, '0'));
             CALL sp_GetNextSequenceNumber('PEEK:RECEIPT', v_bcode, v_fy, v_prefix, v_next);
+            -- A number previewed under another series (loading a voucher sets its category without
+            -- a new preview) advances the series it reads: <prefix>/<branch code>/<year>/<0001>.
+            IF v_next <> v_no THEN
+                SET v_prefix = LEFT(SUBSTRING_INDEX(v_no, '/', 1), 20);
+                SET v_bcode = IF(v_no LIKE '%/%/%/%', LEFT(SUBSTRING_INDEX(SUBSTRING_INDEX(v_no, '/', 2), '/', -1), 20), '');
+                SET v_fy = LEFT(SUBSTRING_INDEX(SUBSTRING_INDEX(v_no, '/', -2), '/', 1), 10);
+                CALL sp_GetNextSequenceNumber('PEEK:RECEIPT', v_bcode, v_fy, v_prefix, v_next);
+            END IF;
             IF v_next = v_no THEN
                 CALL sp_GetNextSequenceNumber('RECEIPT', v_bcode, v_fy, v_prefix, v_next);
             END IF;
