@@ -273,8 +273,9 @@ Public Class IssueTests
     Public Sub Refining_ProcessSavedWithItsSaleBill()
         Sql("INSERT INTO tbl_Purchase_Master (PurchaseId, SupplierId, BillInvoiceNo, BillDate, BillCategory, BillRate, TaxableValue)
              VALUES (501, 'R001', 'MG/1', CURDATE(), 'MELTED GOLD', 6000, 600000)",
-            "INSERT INTO tbl_Purchase_Details (PurchaseId, SlNo, Grwt, Ntwt) VALUES (501, 1, 100, 100)",
+            "INSERT INTO tbl_Purchase_Details (PurchaseId, SlNo, Grwt, Ntwt, Purity) VALUES (501, 1, 100.6, 100, '91.6')",
             "INSERT INTO tbl_Categories (CategoryId, CategoryName, MetalId, RegisterName) VALUES (2, 'MELTED GOLD', 1, 'GOLD REGISTER')",
+            "CALL sp_Purchase_Post(501, 1)",
             "DELETE FROM tbl_Base_Process",
             "INSERT INTO tbl_Base_Process (PID, Process, Categories, Purity) VALUES (1, 'PURIFICATION', 'MELTED GOLD', 'YES'), (2, 'REFINING', 'MELTED GOLD', 'NO')",
             "INSERT INTO tbl_Refine_Settings (SupplierId, RefChg, GstRate) VALUES ('R001', 6, 18)")
@@ -293,6 +294,14 @@ Public Class IssueTests
         Assert.Equal("Update", again.SaveButtonText)
         Assert.Equal((92D, 0.5D), (again.AssPty, again.ProcessesGrid(1).Loss))
 
+        ' The bill's register filtered on its purity: its net weight gone out, 0.6 g left.
+        Dim reg = Partly(Of StockRegisterViewModel)()
+        reg.SelectedRegisterName = "GOLD REGISTER"
+        reg.SelectedPurity = "91.6"
+        reg.FromDate = Date.Today
+        reg.ToDate = Date.Today
+        reg.SearchCommand.Execute(Nothing)
+        Assert.Equal((100.6D, 100D, 0.6D), (reg.TotalReceiptGross, reg.TotalIssueGross, reg.ClosingBalanceGross))
     End Sub
 
     <Fact>

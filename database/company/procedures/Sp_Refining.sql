@@ -8,8 +8,8 @@
 --                       sp_GetNextSequenceNumber, SALES, the bill category's BillPrefix or RFS)
 --                       and answers its figures for the invoice print.
 -- Stock (tbl_Stock_Movements, DocType REFINING): the bill's net weight leaves the register of the
--- bill's category and enters the REFINED GOLD REGISTER with the purification and process losses;
--- the sold refined weight leaves it again.
+-- bill's category at the purity it came in with (the bill's first line) and enters the REFINED GOLD
+-- REGISTER with the purification and process losses; the sold refined weight leaves it again.
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE Sp_Refining(IN p_data LONGTEXT)
 BEGIN
@@ -191,7 +191,9 @@ BEGIN
                 (BranchId, TrDate, DocType, DocId, DocNo, RefNo, RegisterId, RegisterName, Category, Metal, Purity,
                  PartyCode, PartyName, OutGrwt, OutNtwt)
             SELECT v_branch, v_date, 'REFINING', v_id, v_bill, v_bill, rm.RegisterID, x.RegisterName, v_cat,
-                   IFNULL(x.MetalName, 'GOLD'), '', v_sup, IFNULL(l.AcName, ''), v_isswt, v_isswt
+                   IFNULL(x.MetalName, 'GOLD'),
+                   IFNULL((SELECT d.Purity FROM tbl_Purchase_Details d WHERE d.PurchaseId = v_pid ORDER BY d.SlNo LIMIT 1), ''),
+                   v_sup, IFNULL(l.AcName, ''), v_isswt, v_isswt
             FROM (SELECT COALESCE(NULLIF(TRIM(c.RegisterName), ''), CONCAT(v_cat, ' REGISTER')) AS RegisterName, mt.MetalName
                   FROM (SELECT 1 AS one) o
                   LEFT JOIN tbl_Categories c ON c.CategoryName = v_cat
