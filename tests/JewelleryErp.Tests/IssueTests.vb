@@ -156,6 +156,28 @@ Public Class IssueTests
     End Sub
 
     <Fact>
+    Public Sub Note_GoodsReturnOfOnePieceOfALine_CreditsThatPiece()
+        ' A line of two pieces (24.200 g, making 2000); one of them (12.100 g, making 1000) comes back.
+        Dim sale = IssueWithRow("FOR SALE", "G1001")
+        Dim line = sale.IssueRows(0)
+        line.Unit = 2 : line.Grwt = 24.2D : line.Stwt = 0D : line.Rate = 6000D : line.Mchg = 2000D
+        Dim saved = SaveIssue(sale)
+        Assert.True(saved.ok, saved.sData)
+
+        Dim note As New NoteEntryViewModel()
+        note.IsSalesCredit = True
+        note.SearchText = saved.sData
+        note.SearchInvoicesCommand.Execute(Nothing)
+        note.SelectedInvoice = note.InvoicesList.Single()
+        Dim row = note.InvoiceItems.Single()
+        row.ReturnQty = 1D : row.Grwt = 12.1D : row.Mchg = 1000D
+        Assert.True(UntilWpf(Sub() note.SaveNoteCommand.Execute(Nothing)))
+        ' 12.100 x 6000 + 1000 = 73600.00 and 3% GST: 75808.00, half the line's 151616.00.
+        note.SearchInvoicesCommand.Execute(Nothing)
+        Assert.Equal(75808D, note.InvoicesList.Single().AdjustedAmount)
+    End Sub
+
+    <Fact>
     Public Sub ChallanFromTheSalesScreen_IsAnIssue_SaleFromTheIssueScreen_IsASale()
         ' The Sales screen's save (SaveEntry hands the payload and the scanned row to ViewModelSales)
         ' with a purpose that is not a sale: the receipt pulls the challan and the issue report lists it.
