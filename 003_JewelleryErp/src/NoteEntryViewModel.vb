@@ -321,6 +321,8 @@ Public Class NoteEntryViewModel
             ' InvoiceItems is already cleared and the header fields set before this call. If the
             ' load fails, the header shows the invoice while the grid stays empty.
             Dim dt As DataTable = DBHelper.ExecuteCDNotes("LOAD_INVOICE_ITEMS", st)
+            ' The note is split as the invoice is: IGST when any of its lines carries IGST.
+            IsInterstate = dt IsNot Nothing AndAlso dt.Select("IGSTAmount > 0").Length > 0
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 Dim slNo As Integer = 1
                 For Each row As DataRow In dt.Rows

@@ -156,6 +156,33 @@ Public Class IssueTests
     End Sub
 
     <Fact>
+    Public Sub Note_ValueDifferenceOnAnIgstInvoice_IsIgstOnly()
+        ' A sale to a party of another state carries IGST; the category names its interstate ledgers.
+        Sql("UPDATE tbl_Categories SET SaleInterAcCode = 'SINTER', SaleIgstAcCode = 'OIGST' WHERE CategoryId = 1")
+        Dim sale = IssueWithRow("FOR SALE", "G1001")
+        sale.IssueRows(0).Rate = 6000D
+        sale.IsLocalSupplier = False
+        sale.IGSTAmount = 1710D
+        Dim saved = SaveIssue(sale)
+
+        ' A sales debit note for a rate 100 higher on the 9.5 g line.
+        Dim note As New NoteEntryViewModel()
+        note.IsSalesDebit = True
+        note.SearchText = saved.sData
+        note.SearchInvoicesCommand.Execute(Nothing)
+        note.SelectedInvoice = note.InvoicesList.Single()
+        note.IsValueDifference = True
+        note.InvoiceItems.Single().NewRate = 6100D
+        note.SelectedReason = note.ReasonsList(0)
+        Assert.True(UntilWpf(Sub() note.SaveNoteCommand.Execute(Nothing)))
+        Assert.Equal((0D, 0D, 28.5D), (note.CgstAmount, note.SgstAmount, note.IgstAmount))
+        Assert.Equal("K001 978.50 0.00; SINTER 0.00 950.00; OIGST 0.00 28.50", Scalar(
+            "SELECT GROUP_CONCAT(l.AcCode, ' ', l.DrAmount, ' ', l.CrAmount ORDER BY l.`LineNo` SEPARATOR '; ') " &
+            "FROM tbl_Acc_Voucher_Lines l JOIN tbl_Acc_Vouchers v ON v.VoucherId = l.VoucherId " &
+            "WHERE v.SourceType = 'NOTE' AND v.SourceId = (SELECT NoteId FROM tbl_CD_Notes)"))
+    End Sub
+
+    <Fact>
     Public Sub ChallanFromTheSalesScreen_IsAnIssue_SaleFromTheIssueScreen_IsASale()
         ' The Sales screen's save (SaveEntry hands the payload and the scanned row to ViewModelSales)
         ' with a purpose that is not a sale: the receipt pulls the challan and the issue report lists it.
