@@ -165,10 +165,11 @@ Public Class IssueTests
 
     <Fact>
     Public Sub Note_GoodsReturnOfOnePieceOfALine_CreditsThatPiece()
-        ' A line of two pieces (24.200 g, making 2000); one of them (12.100 g, making 1000) comes back.
+        ' A line of two pieces (24.200 g, making 2000, stone charge 1800); one of them (12.100 g,
+        ' making 1000, stone charge 900) comes back.
         Dim sale = IssueWithRow("FOR SALE", "G1001")
         Dim line = sale.IssueRows(0)
-        line.Unit = 2 : line.Grwt = 24.2D : line.Stwt = 0D : line.Rate = 6000D : line.Mchg = 2000D
+        line.Unit = 2 : line.Grwt = 24.2D : line.Stwt = 0D : line.Rate = 6000D : line.Mchg = 2000D : line.Schg = 1800D
         Dim saved = SaveIssue(sale)
         Assert.True(saved.ok, saved.sData)
 
@@ -178,11 +179,17 @@ Public Class IssueTests
         note.SearchInvoicesCommand.Execute(Nothing)
         note.SelectedInvoice = note.InvoicesList.Single()
         Dim row = note.InvoiceItems.Single()
-        row.ReturnQty = 1D : row.Grwt = 12.1D : row.Mchg = 1000D
+        row.ReturnQty = 1D : row.Grwt = 12.1D : row.Mchg = 1000D : row.Schg = 900D
         Assert.True(UntilWpf(Sub() note.SaveNoteCommand.Execute(Nothing)))
-        ' 12.100 x 6000 + 1000 = 73600.00 and 3% GST: 75808.00, half the line's 151616.00.
+        ' 12.100 x 6000 + 1000 + 900 = 74500.00 and 3% GST: 76735.00, half the line's 153470.00.
         note.SearchInvoicesCommand.Execute(Nothing)
-        Assert.Equal(75808D, note.InvoicesList.Single().AdjustedAmount)
+        Assert.Equal(76735D, note.InvoicesList.Single().AdjustedAmount)
+        ' The members typed above are editable cells of the view's item grid.
+        Dim editable = Xml.Linq.XDocument.Load(Path.Combine(DatabaseFixture.RepoRoot, "003_JewelleryErp", "src", "NoteEntryView.xaml")).
+            Descendants().Single(Function(e) e.Attributes().Any(Function(a) a.Name.LocalName = "Name" AndAlso a.Value = "ItemsGrid")).
+            Descendants().Where(Function(e) e.Name.LocalName = "DataGridTextColumn" AndAlso e.Attribute("IsReadOnly") Is Nothing).
+            Select(Function(e) Text.RegularExpressions.Regex.Match(e.Attribute("Binding").Value, "\{Binding (\w+)").Groups(1).Value)
+        Assert.Subset(editable.ToHashSet(), {"ReturnQty", "Grwt", "Mchg", "Schg"}.ToHashSet())
     End Sub
 
     <Fact>
@@ -329,8 +336,8 @@ Public Class IssueTests
     <Fact>
     Public Sub Refining_ProcessSavedWithItsSaleBill()
         Sql("INSERT INTO tbl_Purchase_Master (PurchaseId, SupplierId, BillInvoiceNo, BillDate, BillCategory, BillRate, TaxableValue)
-             VALUES (501, 'R001', 'MG/1', CURDATE(), 'MELTED GOLD', 6000, 600000)",
-            "INSERT INTO tbl_Purchase_Details (PurchaseId, SlNo, Grwt, Ntwt, Purity) VALUES (501, 1, 100.6, 100, '91.6')",
+             VALUES (501, 'R001', 'MG/1', CURDATE(), 'MELTED GOLD', 6000, 630000)",
+            "INSERT INTO tbl_Purchase_Details (PurchaseId, SlNo, Grwt, Ntwt, Purity) VALUES (501, 1, 100.6, 100, '91.6'), (501, 2, 5, 5, '75')",
             "INSERT INTO tbl_Categories (CategoryId, CategoryName, MetalId, RegisterName) VALUES (2, 'MELTED GOLD', 1, 'GOLD REGISTER')",
             "CALL sp_Purchase_Post(501, 1)",
             "DELETE FROM tbl_Base_Process",
@@ -351,14 +358,17 @@ Public Class IssueTests
         Assert.Equal("Update", again.SaveButtonText)
         Assert.Equal((92D, 0.5D), (again.AssPty, again.ProcessesGrid(1).Loss))
 
-        ' The bill's register filtered on its purity: its net weight gone out, 0.6 g left.
+        ' The bill's register, under each of its purities and unfiltered: gone out as it came in.
         Dim reg = Partly(Of StockRegisterViewModel)()
         reg.SelectedRegisterName = "GOLD REGISTER"
-        reg.SelectedPurity = "91.6"
         reg.FromDate = Date.Today
         reg.ToDate = Date.Today
-        reg.SearchCommand.Execute(Nothing)
-        Assert.Equal((100.6D, 100D, 0.6D), (reg.TotalReceiptGross, reg.TotalIssueGross, reg.ClosingBalanceGross))
+        For Each purity In {"91.6", "75", "-- ALL PURITIES --"}
+            reg.SelectedPurity = purity
+            reg.SearchCommand.Execute(Nothing)
+            Assert.Equal((reg.TotalReceiptGross, 0D, 0D), (reg.TotalIssueGross, reg.ClosingBalanceGross, reg.ClosingBalanceNet))
+        Next
+        Assert.Equal(105.6D, reg.TotalReceiptGross)
     End Sub
 
     <Fact>

@@ -7,9 +7,9 @@
 --                       settings, raises the refined-gold sale bill back to him (numbered by
 --                       sp_GetNextSequenceNumber, SALES, the bill category's BillPrefix or RFS)
 --                       and answers its figures for the invoice print.
--- Stock (tbl_Stock_Movements, DocType REFINING): the bill's net weight leaves the register of the
--- bill's category at the purity it came in with (the bill's first line) and enters the REFINED GOLD
--- REGISTER with the purification and process losses; the sold refined weight leaves it again.
+-- Stock (tbl_Stock_Movements, DocType REFINING): the bill leaves the register of its category as it
+-- came in (one row per purity of its lines, their gross and net weights); its net weight enters the
+-- REFINED GOLD REGISTER with the purification and process losses; the sold refined weight leaves it again.
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE Sp_Refining(IN p_data LONGTEXT)
 BEGIN
@@ -191,13 +191,13 @@ BEGIN
                 (BranchId, TrDate, DocType, DocId, DocNo, RefNo, RegisterId, RegisterName, Category, Metal, Purity,
                  PartyCode, PartyName, OutGrwt, OutNtwt)
             SELECT v_branch, v_date, 'REFINING', v_id, v_bill, v_bill, rm.RegisterID, x.RegisterName, v_cat,
-                   IFNULL(x.MetalName, 'GOLD'),
-                   IFNULL((SELECT d.Purity FROM tbl_Purchase_Details d WHERE d.PurchaseId = v_pid ORDER BY d.SlNo LIMIT 1), ''),
-                   v_sup, IFNULL(l.AcName, ''), v_isswt, v_isswt
+                   IFNULL(x.MetalName, 'GOLD'), d.Purity, v_sup, IFNULL(l.AcName, ''), d.Grwt, d.Ntwt
             FROM (SELECT COALESCE(NULLIF(TRIM(c.RegisterName), ''), CONCAT(v_cat, ' REGISTER')) AS RegisterName, mt.MetalName
                   FROM (SELECT 1 AS one) o
                   LEFT JOIN tbl_Categories c ON c.CategoryName = v_cat
                   LEFT JOIN tbl_Metals mt ON mt.MetalId = c.MetalId) x
+            JOIN (SELECT Purity, SUM(Grwt) AS Grwt, SUM(Ntwt) AS Ntwt FROM tbl_Purchase_Details
+                  WHERE PurchaseId = v_pid GROUP BY Purity) d
             LEFT JOIN tbl_Register_Master rm ON rm.RegisterName = x.RegisterName
             LEFT JOIN tbl_Acc_Ledgers l ON l.AcCode = v_sup;
             INSERT INTO tbl_Stock_Movements
