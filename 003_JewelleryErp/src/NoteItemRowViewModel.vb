@@ -375,8 +375,9 @@ Public Class NoteItemRowViewModel
             If Grwt > 0 Then
                 ' The result is rounded to 3 decimals and floored at 0. For example, Grwt
                 ' 10.500, Stwt 0.400, Dct 1.5 and Adwt 0.050 give 10.500 - 0.400 - 0.300 -
-                ' 0.050 = 9.750.
-                _netwt = Math.Max(0D, Math.Round(Grwt - Stwt - (Dct * 0.2D) - Adwt, 3))
+                ' 0.050 = 9.750. In a diamond category Stwt is carats (/ 5), as the sale takes it.
+                Dim stoneGrams As Decimal = If(DataCache.IsDiamondCategory(Category), Stwt / 5D, Stwt)
+                _netwt = Math.Max(0D, Math.Round(Grwt - stoneGrams - (Dct * 0.2D) - Adwt, 3))
                 OnPropertyChanged(NameOf(Netwt))
             End If
             ' The row is priced by weight when Netwt is above 0, otherwise by Unit. For

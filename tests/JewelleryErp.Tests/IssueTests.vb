@@ -193,6 +193,35 @@ Public Class IssueTests
     End Sub
 
     <Fact>
+    Public Sub Note_GoodsReturnOfADiamondLine_TakesStoneWeightAsCarats()
+        ' A pair in a diamond category: 10.000 g less 2.50 ct of stones and 1.00 ct of diamonds is
+        ' 9.300 g; at 7150 with making 1500 and diamond charge 30000 the line is 97995.00.
+        Dim sale = IssueWithRow("FOR SALE", "D1001", "DIAMOND JEWELLERY")
+        Dim line = sale.IssueRows(0)
+        line.Unit = 2 : line.Grwt = 10D : line.Stwt = 2.5D : line.Dct = 1D : line.Rate = 7150D : line.Mchg = 1500D : line.Dchg = 30000D
+        Dim saved = SaveIssue(sale)
+        Assert.True(saved.ok, saved.sData)
+
+        Dim note As New NoteEntryViewModel()
+        note.IsSalesCredit = True
+        note.SearchText = saved.sData
+        note.SearchInvoicesCommand.Execute(Nothing)
+        note.SelectedInvoice = note.InvoicesList.Single()
+        Dim row = note.InvoiceItems.Single()
+        ' One piece typed is priced as the sale prices it: 4.650 g, half the line.
+        row.ReturnQty = 1D : row.Grwt = 5D : row.Stwt = 1.25D : row.Dct = 0.5D : row.Mchg = 750D : row.Dchg = 15000D
+        Assert.Equal((4.65D, 48997.5D), (row.Netwt, row.TaxableValue))
+
+        ' Loaded whole, the line comes back at the invoice's net weight, to stock and the register.
+        note.SelectedInvoice = Nothing
+        note.SelectedInvoice = note.InvoicesList.Single()
+        Assert.Equal((9.3D, 97995D), (note.InvoiceItems.Single().Netwt, note.InvoiceItems.Single().TaxableValue))
+        note.SelectedReason = note.ReasonsList(0)
+        Assert.True(UntilWpf(Sub() note.SaveNoteCommand.Execute(Nothing)))
+        Assert.Equal("9.300 9.300", Scalar("SELECT CONCAT_WS(' ', (SELECT Netwt FROM tbl_CD_Note_Items), (SELECT InNtwt FROM tbl_Stock_Movements WHERE DocType = 'NOTE'))"))
+    End Sub
+
+    <Fact>
     Public Sub Note_ValueDifferenceOnAnIgstInvoice_IsIgstOnly()
         ' A sale to a party of another state carries IGST; the category names its interstate ledgers.
         Sql("UPDATE tbl_Categories SET SaleInterAcCode = 'SINTER', SaleIgstAcCode = 'OIGST' WHERE CategoryId = 1")
