@@ -144,11 +144,7 @@ Public Class IssueTests
 
         ' The note screen as its view drives it: category, search, the invoice chosen from the grid,
         ' a returned line, the reason, Save (its closing message box is WPF).
-        Dim note As New NoteEntryViewModel()
-        note.IsSalesCredit = True
-        note.SearchText = saved.sData
-        note.SearchInvoicesCommand.Execute(Nothing)
-        note.SelectedInvoice = note.InvoicesList.Single()
+        Dim note = SalesNoteOn(saved.sData)
         Assert.Equal((saved.sData, "CUSTOMER"), (note.OriginalInvoiceNo, note.SelectedPartyType))
         note.InvoiceItems.Single().ReturnQty = 1D
         Assert.True(note.GrandTotal > 0D)
@@ -173,11 +169,7 @@ Public Class IssueTests
         Dim saved = SaveIssue(sale)
         Assert.True(saved.ok, saved.sData)
 
-        Dim note As New NoteEntryViewModel()
-        note.IsSalesCredit = True
-        note.SearchText = saved.sData
-        note.SearchInvoicesCommand.Execute(Nothing)
-        note.SelectedInvoice = note.InvoicesList.Single()
+        Dim note = SalesNoteOn(saved.sData)
         Dim row = note.InvoiceItems.Single()
         row.ReturnQty = 1D : row.Grwt = 12.1D : row.Mchg = 1000D : row.Schg = 900D
         Assert.True(UntilWpf(Sub() note.SaveNoteCommand.Execute(Nothing)))
@@ -202,11 +194,7 @@ Public Class IssueTests
         Dim saved = SaveIssue(sale)
         Assert.True(saved.ok, saved.sData)
 
-        Dim note As New NoteEntryViewModel()
-        note.IsSalesCredit = True
-        note.SearchText = saved.sData
-        note.SearchInvoicesCommand.Execute(Nothing)
-        note.SelectedInvoice = note.InvoicesList.Single()
+        Dim note = SalesNoteOn(saved.sData)
         Dim row = note.InvoiceItems.Single()
         ' One piece typed is priced as the sale prices it: 4.650 g, half the line.
         row.ReturnQty = 1D : row.Grwt = 5D : row.Stwt = 1.25D : row.Dct = 0.5D : row.Mchg = 750D : row.Dchg = 15000D
@@ -232,11 +220,7 @@ Public Class IssueTests
         Dim saved = SaveIssue(sale)
 
         ' A sales debit note for a rate 100 higher on the 9.5 g line.
-        Dim note As New NoteEntryViewModel()
-        note.IsSalesDebit = True
-        note.SearchText = saved.sData
-        note.SearchInvoicesCommand.Execute(Nothing)
-        note.SelectedInvoice = note.InvoicesList.Single()
+        Dim note = SalesNoteOn(saved.sData, debit:=True)
         note.IsValueDifference = True
         note.InvoiceItems.Single().NewRate = 6100D
         note.SelectedReason = note.ReasonsList(0)
@@ -484,6 +468,16 @@ Public Class IssueTests
         SetProperty(vm, "ItemRows", If(rows, vm.IssueRows.ToArray()).ToList())
         Dim access = GetField(vm, "_dataAccess")
         Return CType(CallPrivate(access, "SaveIssueVoucher", vm), ValueTuple(Of Boolean, String))
+    End Function
+
+    ''' <summary>The Credit / Debit Note screen on a sales invoice: its type chosen, the number searched and the invoice picked.</summary>
+    Private Shared Function SalesNoteOn(invoiceNo As String, Optional debit As Boolean = False) As NoteEntryViewModel
+        Dim note As New NoteEntryViewModel()
+        If debit Then note.IsSalesDebit = True Else note.IsSalesCredit = True
+        note.SearchText = invoiceNo
+        note.SearchInvoicesCommand.Execute(Nothing)
+        note.SelectedInvoice = note.InvoicesList.Single()
+        Return note
     End Function
 
     ''' <summary>A receipt for K001 with the party's pending issue voucher pulled in, as its header's supplier box and DC No. list do.</summary>
