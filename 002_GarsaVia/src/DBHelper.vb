@@ -58,8 +58,13 @@ Public Class DBHelper
             database = dbName.ToLowerInvariant()
         End If
 
-        Dim connStr As String = $"Server={Server};Port={Port};Database={database};" &
-                                $"User Id={UserId};Password={Password};" &
+        Dim builder As New MySqlConnectionStringBuilder()
+        builder("Server") = Server
+        builder("Port") = Port
+        builder("Database") = database
+        builder("User Id") = UserId
+        builder("Password") = Password
+        Dim connStr As String = builder.ConnectionString & ";" &
                                 "Convert Zero Datetime=True;AllowUserVariables=True;" &
                                 If(OperatingSystem.IsWindows(), "KeepAlive=30;", "") & "Connection Timeout=15;"
 
@@ -210,8 +215,9 @@ Public Class DBHelper
                     Return
                 End If
             Catch
-                ' Fall back to XML parsing
+                ' Not a parameter dictionary; no parameters are added
             End Try
+            Return
         End If
 
         Dim doc As New XmlDocument
@@ -618,7 +624,7 @@ Public Class DBHelper
                 If Integer.TryParse(result, val) Then
                     Return val
                 End If
-                Return 1
+                Throw New Exception(result)
             Else
                 Return ExecuteProcedureNonQuery(sql, parameters)
             End If
@@ -629,7 +635,7 @@ Public Class DBHelper
             If Integer.TryParse(result, val) Then
                 Return val
             End If
-            Return 1
+            Throw New Exception(result)
         End If
     End Function
 

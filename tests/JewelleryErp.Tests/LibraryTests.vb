@@ -71,4 +71,9 @@ Public Class LibraryTests
         Assert.Contains("Bill number already used", ex.Message)
     End Sub
 
+    <Fact>
+    Public Sub ExecuteNonQuery_FailedStatementThrows()
+        Assert.ThrowsAny(Of Exception)(Function() DBHelper.ExecuteNonQuery("INSERT INTO test_items (NoSuchColumn) VALUES (1)"))
+    End Sub
+
 End Class
