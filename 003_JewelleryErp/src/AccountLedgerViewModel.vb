@@ -891,9 +891,9 @@ Partial Public Class AccountLedgerViewModel
 		Try
 			Dim filters As New List(Of String)()
 			If Not String.IsNullOrWhiteSpace(SearchText) Then
-				' Quotes are doubled, and [ and % are bracketed so they match literally in a
+				' Quotes are doubled, and [, % and * are bracketed so they match literally in a
 				' DataView LIKE. For example, O'NEIL becomes O''NEIL and 50% becomes 50[%].
-				Dim escaped = SearchText.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]")
+				Dim escaped = SearchText.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
 				' All six columns, including Gname, must exist in the ledgers table. Otherwise the
 				' filter raises, and the count text falls back to the total.
 				filters.Add(String.Format("(AcCode LIKE '%{0}%' OR AcName LIKE '%{1}%' OR Gname LIKE '%{2}%' OR GSTIN LIKE '%{3}%' OR Mobile LIKE '%{4}%' OR LedgerType LIKE '%{5}%')", escaped, escaped, escaped, escaped, escaped, escaped))
@@ -1221,7 +1221,7 @@ Partial Public Class AccountLedgerViewModel
 				Dim responseJson = Await client.GetStringAsync(apiUrl)
 				If String.IsNullOrEmpty(responseJson) Then Return
 
-				Dim jsonDoc = JsonDocument.Parse(responseJson)
+				Using jsonDoc = JsonDocument.Parse(responseJson)
 				Dim rootArr = jsonDoc.RootElement
 				If rootArr.ValueKind = JsonValueKind.Array AndAlso rootArr.GetArrayLength() > 0 Then
 					Dim firstRes = rootArr(0)
@@ -1235,15 +1235,21 @@ Partial Public Class AccountLedgerViewModel
 							Dim postDistrict = firstPo.GetProperty("District").GetString()
 							Dim postState = firstPo.GetProperty("State").GetString()
 							Dim postName = firstPo.GetProperty("Name").GetString()
+							Dim poNames As New List(Of String)()
+							For Each poItem In postOffices.EnumerateArray()
+								Dim name As String = poItem.GetProperty("Name").GetString()
+								If Not String.IsNullOrEmpty(name) Then
+									poNames.Add(name.ToUpper())
+								End If
+							Next
 
 							' Switch to UI Thread dispatcher to update Observable Collection
 							Application.Current.Dispatcher.BeginInvoke(New Action(Sub()
+																					  ' Results for a pin that is no longer shown are ignored.
+																					  If _pin.Trim() <> pincode Then Return
 																					  PostOfficesList.Clear()
-																					  For Each poItem In postOffices.EnumerateArray()
-																						  Dim name As String = poItem.GetProperty("Name").GetString()
-																						  If Not String.IsNullOrEmpty(name) Then
-																							  PostOfficesList.Add(name.ToUpper())
-																						  End If
+																					  For Each poName In poNames
+																						  PostOfficesList.Add(poName)
 																					  Next
 
 																					  ' Post takes the first office name listed. postName
@@ -1271,6 +1277,7 @@ Partial Public Class AccountLedgerViewModel
 						End If
 					End If
 				End If
+				End Using
 			End Using
 		Catch ex As Exception
 
