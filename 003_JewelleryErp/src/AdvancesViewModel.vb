@@ -1,6 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Data
 Imports System.Text.Json
+Imports System.Text.RegularExpressions
 
 Partial Public Class AdvancesViewModel
     Inherits ViewModelBase
@@ -146,7 +147,7 @@ Partial Public Class AdvancesViewModel
         If Not String.IsNullOrWhiteSpace(_searchText) Then
             ' Doubling single quotes keeps the search text inside the RowFilter string
             ' literal.
-            Dim cleanPhone As String = _searchText.Trim().Replace("'", "''")
+            Dim cleanPhone As String = Regex.Replace(_searchText.Trim().Replace("'", "''"), "[\[\]%*]", "[$0]")
             dv.RowFilter = $"AdvName LIKE '%{cleanPhone}%' OR AdvType LIKE '%{cleanPhone}%'"
         End If
 

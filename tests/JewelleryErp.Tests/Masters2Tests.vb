@@ -74,6 +74,11 @@ Public Class Masters2Tests
         Advance(New Dictionary(Of String, Object) From {{"OpMode", "DELETE"}, {"AdvId", 1}})
         vm.RefreshCommand.Execute(Nothing)
         Assert.Equal({"SILVER BOOKING"}, vm.AdvancesList.Cast(Of DataRowView).Select(Function(r) r("AdvName").ToString()))
+
+        Advance(AdvanceRow(3, "GOLD 50% ADVANCE"))
+        vm.RefreshCommand.Execute(Nothing)
+        vm.SearchText = "50% adv"
+        Assert.Equal("1 of 2 Advances", vm.RecordCountText)
     End Sub
 
     <Fact>
