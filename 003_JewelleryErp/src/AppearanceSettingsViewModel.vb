@@ -36,7 +36,10 @@ Public Class AppearanceSettingsViewModel
                 ' Parsing here keeps the sliders and the picker on the chosen colour when it comes
                 ' from the hex text or the swatch command.
                 If Not _isUpdatingInternal Then ParseHexColor(value)
-                ApplyAndSaveThemeColor(_themeColor)
+                ' Only text that parsed to the current RGB channels is saved and applied.
+                If If(value, "").Trim().TrimStart("#"c).ToUpperInvariant() = $"{_colorR:X2}{_colorG:X2}{_colorB:X2}" Then
+                    ApplyAndSaveThemeColor(_themeColor)
+                End If
             End If
         End Set
     End Property
@@ -164,7 +167,8 @@ Public Class AppearanceSettingsViewModel
             Using key = Registry.CurrentUser.OpenSubKey("SOFTWARE\TalneRa", False)
                 If key IsNot Nothing Then
                     Dim valFont = key.GetValue("FontSize")
-                    If valFont IsNot Nothing Then Double.TryParse(valFont.ToString(), savedFont)
+                    Dim parsedFont As Double
+                    If valFont IsNot Nothing AndAlso Double.TryParse(valFont.ToString(), parsedFont) Then savedFont = parsedFont
 
                     Dim valTheme = key.GetValue("ThemeColor")
                     If valTheme IsNot Nothing Then savedTheme = valTheme.ToString()
