@@ -717,6 +717,7 @@ Public Class AzureDocumentIntelligenceService
             Dim maxRetries = 60
             Dim attempt = 0
             Dim jsonResponse As String = ""
+            Dim succeeded As Boolean = False
 
             ' The worst case is 60 waits of 1.2 s, about 72 s of delay, plus each request's own
             ' time. Statuses other than succeeded or failed keep the loop going. On succeeded,
@@ -746,6 +747,7 @@ Public Class AzureDocumentIntelligenceService
                             ' matter.
                             Dim status = statusElement.GetProperty("status").GetString().ToLower()
                             If status = "succeeded" Then
+                                succeeded = True
                                 Exit Do
                             ElseIf status = "failed" Then
                                 Dim errorMsg = "Azure analysis failed."
@@ -760,7 +762,7 @@ Public Class AzureDocumentIntelligenceService
                 End Using
             Loop
 
-            If attempt >= maxRetries Then
+            If Not succeeded Then
                 Throw New TimeoutException("Azure Document Intelligence analysis timed out after 60 seconds.")
             End If
 
