@@ -20,7 +20,7 @@ Partial Public Class BalanceBar
     ''' <summary>Primary color (metal = gold fill)</summary>
     Public Shared ReadOnly Value1ColorProperty As DependencyProperty =
         DependencyProperty.Register("Value1Color", GetType(Brush), GetType(BalanceBar),
-            New PropertyMetadata(New SolidColorBrush(Color.FromRgb(239, 229, 197))))
+            New PropertyMetadata(New SolidColorBrush(Color.FromRgb(239, 229, 197)), AddressOf OnValuePropertyChanged))
 
     ''' <summary>Secondary color (fine = green fill)</summary>
     Public Shared ReadOnly Value2ColorProperty As DependencyProperty =
@@ -67,8 +67,8 @@ Partial Public Class BalanceBar
 
     ''' <summary>
     ''' The XAML binds this value rather than Value1Color, so the empty state can show white without
-    ''' overwriting the caller's Value1Color. It is refreshed from Value1Color only when Value1 or
-    ''' Value2 changes, or at construction.
+    ''' overwriting the caller's Value1Color. It is refreshed from Value1Color when Value1, Value2
+    ''' or Value1Color changes, or at construction.
     ''' </summary>
     Public Shared ReadOnly CurrentVal1ColorProperty As DependencyProperty =
         DependencyProperty.Register("CurrentVal1Color", GetType(Brush), GetType(BalanceBar), New PropertyMetadata(Nothing))
