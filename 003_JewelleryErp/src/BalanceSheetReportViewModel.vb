@@ -245,7 +245,7 @@ Public Class BalanceSheetReportViewModel
                                              Convert.ToString(row("AcName")), "")
 
                     ' Skip cash/blank parties
-                    If String.IsNullOrWhiteSpace(partyName) OrElse partyName.ToUpper().Contains("CASH") Then
+                    If String.IsNullOrWhiteSpace(partyName) OrElse System.Text.RegularExpressions.Regex.IsMatch(partyName, "\bCASH\b", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                         Continue For
                     End If
 
