@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Text.RegularExpressions
 Imports GarsaVia
 
 ''' <summary>
@@ -240,7 +241,7 @@ Public Class BarcodeSeriesViewModel
         If Not String.IsNullOrWhiteSpace(_searchText) Then
             ' Doubling single quotes keeps the text inside the filter literal. For example, Main's
             ' becomes 'Main''s'.
-            Dim filterText As String = _searchText.Trim().Replace("'", "''")
+            Dim filterText As String = Regex.Replace(_searchText.Trim().Replace("'", "''"), "[\[\]%*]", "[$0]")
             ' Numbers are compared as text, so "100" also matches 1000 or 2100.
             dv.RowFilter =
                 $"BranchName LIKE '%{filterText}%' OR " &
