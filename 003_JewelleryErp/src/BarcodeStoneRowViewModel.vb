@@ -145,7 +145,10 @@ Public Class BarcodeStoneRowViewModel
             Return _pChg
         End Get
         Set(value As Decimal)
-            SetProperty(_pChg, value, NameOf(PChg))
+            If SetProperty(_pChg, value, NameOf(PChg)) Then
+                OnPropertyChanged(NameOf(PChgText))
+                OnPropertyChanged(NameOf(SChg))
+            End If
         End Set
     End Property
     Private _pChg As Decimal = 0
