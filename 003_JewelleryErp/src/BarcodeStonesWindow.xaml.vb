@@ -120,7 +120,8 @@ Public Class BarcodeStonesWindow
                 End If
             Next
         Catch ex As Exception
-            ' Handle error silently
+            ' Report the error; the lists keep whatever was collected before it.
+            MessageBoxHelper.MsgBox("Could not load the stone list: " & ex.Message, MsgBoxStyle.Exclamation, "Error")
         End Try
 
         ' Runs even after a failed query, so AllStones is always replaced and never left from a
@@ -465,7 +466,7 @@ Public Class BarcodeStonesWindow
             If presenter IsNot Nothing Then
                 Dim cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 If cell Is Nothing Then
-                    grid.ScrollIntoView(row, grid.Columns(colIdx))
+                    grid.ScrollIntoView(row.Item, grid.Columns(colIdx))
                     grid.UpdateLayout()
                     cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 End If
@@ -487,15 +488,20 @@ Public Class BarcodeStonesWindow
         Next
 
         ' Returns at the first invalid row, so DialogResult becomes True only when every row
-        ' passes. Nos is not checked here.
+        ' passes. Nos is checked only where the stone type requires it.
         For Each s In StonesCollection
             ' Enable validation for all cells before saving
             s.IsValidationActive = True
 
             Dim validationError As String = ""
 
+            Dim selectedStone = BarcodeStoneRowViewModel.AllStones.FirstOrDefault(Function(st) st.StoneName.Equals(s.StoneName, StringComparison.OrdinalIgnoreCase))
+            Dim isStoneNoRequired As Boolean = StoneNameCatalogService.IsStoneNoRequiredForStone(s.StoneName, If(selectedStone IsNot Nothing, selectedStone.StoneType, ""))
+
             If String.IsNullOrEmpty(s.StoneName) Then
                 validationError = "Please select a Stone Name."
+            ElseIf isStoneNoRequired AndAlso s.Nos <= 0 Then
+                validationError = $"Stone Nos (quantity) for '{s.StoneName}' is required for this stone."
             ElseIf s.Cts <= 0 Then
                 validationError = $"Cts (weight) for '{s.StoneName}' must be greater than zero."
             ElseIf s.PChg <= 0 Then
