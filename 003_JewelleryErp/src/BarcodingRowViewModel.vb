@@ -581,9 +581,9 @@ Partial Public Class BarcodingRowViewModel
             Return _StoneDetails
         End Get
         Set(value As ObservableCollection(Of BarcodeStoneRowViewModel))
-            ' Unlike the other properties, assigning a new collection raises no PropertyChanged,
+            ' Like the other properties, assigning a new collection raises PropertyChanged,
             ' and Nothing is accepted as given.
-            _StoneDetails = value
+            SetProperty(_StoneDetails, value, "StoneDetails")
         End Set
     End Property
 
