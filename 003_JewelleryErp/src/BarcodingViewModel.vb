@@ -914,11 +914,11 @@ Public Class BarcodingViewModel
         ' Recalculate Schg based on current Stwt if a formula is active
         Dim ratio As Decimal
         ' A ratio formula ending in '*' is applied again whenever a weight changes. Here the ratio
-        ' multiplies StwtDisplay, so "250*" with a displayed stone weight of 2.000 gives 500. The
+        ' multiplies Stwt, so "250*" with a stone weight of 2.000 gives 500. The
         ' result goes straight to _slSchg so that the formula text is kept.
         If IsSlSchgAsterisk AndAlso
            Not String.IsNullOrEmpty(_slSchgFormula) AndAlso Decimal.TryParse(_slSchgFormula.Substring(0, _slSchgFormula.Length - 1).Trim(), ratio) Then
-            _slSchg = Math.Round(ratio * StwtDisplay.GetValueOrDefault(0), 0)
+            _slSchg = Math.Round(ratio * Stwt.GetValueOrDefault(0), 0)
             OnPropertyChanged(NameOf(SlSchg))
             OnPropertyChanged(NameOf(SlSchgText))
         End If
@@ -958,8 +958,8 @@ Public Class BarcodingViewModel
         End If
 
         ' Only the first rule that applies sets the sales making charge: MC% of net value first,
-        ' then a fixed piece rate, then a selling rate times net weight, then PurMChg times net
-        ' weight, and 0 otherwise. For example, with MC% 12, net 8 and rate 6,000: 8 × 6,000 × 12
+        ' then a fixed piece rate, then a selling rate times net weight, then PurMChg as it is,
+        ' and 0 otherwise. For example, with MC% 12, net 8 and rate 6,000: 8 × 6,000 × 12
         ' / 100 = 5,760.
         If SelectedMCPer.GetValueOrDefault(0) > 0 AndAlso SelectedPendingItem IsNot Nothing Then
             SlMChg = (Ntwt.GetValueOrDefault(0) * SelectedPendingItem.Rate) * (SelectedMCPer.GetValueOrDefault(0) / 100)
@@ -968,7 +968,7 @@ Public Class BarcodingViewModel
         ElseIf SellingGramRs > 0 Then
             SlMChg = SellingGramRs * Ntwt.GetValueOrDefault(0)
         ElseIf PurMChg.GetValueOrDefault(0) > 0 Then
-            SlMChg = PurMChg.GetValueOrDefault(0) * Ntwt.GetValueOrDefault(0)
+            SlMChg = PurMChg.GetValueOrDefault(0)
         Else
             SlMChg = 0
         End If
@@ -1246,10 +1246,10 @@ Public Class BarcodingViewModel
                 ResetFields()
                 RaiseEvent RequestFocusToGrwt(True)
             Else
-                ' The new tag's SlNo is the current tag count plus 1.
+                ' The new tag's SlNo is one above the highest SlNo in the list.
                 Dim nextBarcode = GenerateNextBarcode(registryValues.branchId, registryValues.terNo)
                 Dim newTag = New BarcodingRowViewModel() With {
-                    .SlNo = BarcodedTags.Count + 1,
+                    .SlNo = If(BarcodedTags.Count > 0, BarcodedTags.Max(Function(t) t.SlNo), 0) + 1,
                     .PurchaseDetailSlNo = targetPiece.SlNo,
                     .PurchaseId = CInt(SelectedPurchase.PurchaseId),
                     .Description = SelectedItemName,
@@ -1436,12 +1436,12 @@ Public Class BarcodingViewModel
 
     Public Function GenerateNextBarcode(branchId As Integer, terNo As Integer) As String
         ' The result is chosen in this order: the NextBarcode text as given; otherwise "B" plus
-        ' NextNumber, so 100042 gives "B100042"; otherwise "B100001", including after any
-        ' exception.
+        ' NextNumber, so 100042 gives "B100042"; otherwise "B100001". An exception is
+        ' reported and passed to the caller.
         Dim nextNumber As Long = 100001
         Try
             ' Use the centralized "Function / Procedure" program so the algorithm resides in the Database.
-            ' If the procedure "GENERATE_NEXT_BARCODE" times out or is missing, it will throw an exception and we will fallback below.
+            ' If the procedure "GENERATE_NEXT_BARCODE" times out or is missing, it will throw an exception that is reported and passed on below.
             Dim p1 = New With {.BranchId = branchId, .TerNo = terNo}
 
             Dim ds As DataTable = GarsaVia.DBHelper.ExecuteBarcoding("GENERATE_NEXT_BARCODE", p1)
@@ -1465,8 +1465,9 @@ Public Class BarcodingViewModel
                 End If
             End If
         Catch ex As Exception
-            ' Fallback to hardcoded logic if the procedure/function 'GENERATE_NEXT_BARCODE' is not yet created in the DB
-            nextNumber = 100001
+            ' Report the failure and pass it on, so that no fixed barcode is handed out
+            MessageBoxHelper.MsgBox("Error generating barcode: " & ex.Message, MsgBoxStyle.Critical, "Barcode Generation")
+            Throw
         End Try
 
         Return "B" & nextNumber.ToString()
@@ -1528,8 +1529,9 @@ Public Class BarcodingViewModel
             }
             GarsaVia.DBHelper.ExecuteBarcoding("SAVE_TEMP_BARCODE", p1)
         Catch ex As Exception
-            ' Errors are reported here and not rethrown.
+            ' Errors are reported here and then rethrown.
             MessageBoxHelper.MsgBox("Error saving barcode to database: " & ex.Message, MsgBoxStyle.Critical, "Database Error")
+            Throw
         End Try
     End Sub
 

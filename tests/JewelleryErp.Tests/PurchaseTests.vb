@@ -275,6 +275,20 @@ Public Class PurchaseTests
     End Sub
 
     <Fact>
+    Public Sub Tag_WithoutSellingRules_TakesThePurchaseMakingChargeAsItIs()
+        Dim id = Save(NewBill("KGH/62", "S1001", (10D, 6000D, 500D)))
+        Dim bc As New BarcodingViewModel()
+        bc.SelectedPurchase = bc.AllPurchases.Single(Function(p) p.PurchaseId = id)
+        bc.SelectedPendingItem = bc.PendingItems.Single()
+        bc.SelectedMCPer = 0D
+        bc.SlPieceRate = 0D
+        bc.SellingGramRs = 0D
+        bc.Grwt = 5D
+        ' Half the line's weight carries half its making charge: 500 / 10 x 5.
+        Assert.Equal((250D, 250D), (bc.PurMChg.Value, bc.SlMChg.Value))
+    End Sub
+
+    <Fact>
     Public Sub CustomTag_OffersTheTagMasterWithItsTolerance()
         ' CustomTagViewModel takes its window (WPF): its own members run on an instance made without it.
         Sql("UPDATE tbl_Tags SET CorrFactor = 0.010 WHERE TagCode = 1; INSERT INTO tbl_Tags (TagCode, TagName, TagWt, CorrFactor) VALUES (2, 'STUDDED', 0.080, 0.005)")
