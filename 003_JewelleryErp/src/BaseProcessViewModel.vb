@@ -1,5 +1,6 @@
 Imports System.Collections.ObjectModel
 Imports System.Data
+Imports System.Text.RegularExpressions
 Imports GarsaVia
 
 ''' <summary>
@@ -214,6 +215,7 @@ Public Class BaseProcessViewModel
             ' Single quotes are doubled so the RowFilter literal stays valid, e.g. O'NEIL becomes
             ' O''NEIL.
             Dim search = _searchText.Trim().Replace("'", "''")
+            search = Regex.Replace(search, "[\[\]*%]", "[$0]")
             dv.RowFilter = $"Process LIKE '%{search}%' OR Categories LIKE '%{search}%'"
         End If
         ProcessesList = dv
