@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Text.RegularExpressions
 Imports GarsaVia
 
 ''' <summary>
@@ -153,7 +154,7 @@ Public Class BillPuritiesViewModel
 
         Dim dv As New DataView(_allPuritiesTable)
         If Not String.IsNullOrWhiteSpace(_searchText) Then
-            Dim search = _searchText.Trim().Replace("'", "''")
+            Dim search = Regex.Replace(_searchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]")
             ' BPurity is numeric, so it is converted to text for LIKE; searching "91" finds a
             ' purity of 91.6. Quotes were doubled above to keep the literal valid.
             dv.RowFilter = $"MetalName LIKE '%{search}%' OR Convert(BPurity, 'System.String') LIKE '%{search}%'"
