@@ -655,14 +655,13 @@ Public Class BranchesViewModel
             Else
                 ' Single quotes are doubled for the RowFilter string literal. For example, O'NEIL
                 ' becomes 'O''NEIL'.
-                Dim t = SearchText.Trim().Replace("'", "''")
+                Dim t = System.Text.RegularExpressions.Regex.Replace(SearchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]")
                 ' Only BranchCode, BranchName, District and Phone are searched.
                 BranchesList.RowFilter = String.Format("BranchCode LIKE '%{0}%' OR BranchName LIKE '%{0}%' OR District LIKE '%{0}%' OR Phone LIKE '%{0}%'", t)
             End If
             UpdateRecordCount()
         Catch ex As Exception
-            ' If the expression is rejected, for example a * or % in the middle of the text, every
-            ' row is shown instead.
+            ' If the expression is rejected, every row is shown instead.
             BranchesList.RowFilter = ""
             UpdateRecordCount()
         End Try
@@ -769,7 +768,7 @@ Public Class BranchesViewModel
                     .IsActive = If(IsActive, 1, 0),
                     .PrintLogoOnly = If(PrintLogoOnly, 1, 0)
                 })
-                ' This is called only after a successful save, and delete does not call it.
+                ' This is called only after a successful save or delete.
                 BranchHelper.GetAllBranches(True)
                 LoadData()
                 ' LoadData clears the form only when a row was selected. ClearForm also covers a
@@ -789,6 +788,7 @@ Public Class BranchesViewModel
                         ' The delete uses the selected row's BranchId, not the BranchId property
                         ' shown in the form.
                         DBHelper.ExecuteSettingsAdvancedNonQuery("BRANCH", "DELETE", New With {.BranchId = Convert.ToInt32(SelectedBranch("BranchId"))})
+                        BranchHelper.GetAllBranches(True)
                         LoadData()
                         ClearForm()
                         MessageBoxHelper.MsgBox("Branch deleted successfully.", MsgBoxStyle.Information, "Deleted")
