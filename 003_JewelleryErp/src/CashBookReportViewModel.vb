@@ -258,7 +258,11 @@ Public Class CashBookReportViewModel
     Private Sub LoadCashAccounts()
         Try
             Dim table As DataTable = DBHelper.ExecuteAccBook("GET_ACCOUNTS", Nothing)
-            If table Is Nothing Then table = New DataTable()
+            If table Is Nothing Then
+                table = New DataTable()
+                table.Columns.Add("AcCode", GetType(String))
+                table.Columns.Add("DisplayName", GetType(String))
+            End If
 
             Dim row As DataRow = table.NewRow()
             row("AcCode") = ""
@@ -404,7 +408,7 @@ Public Class CashBookReportViewModel
 
         Dim view As New DataView(_rawTable)
         ' Single quotes are doubled so the text stays inside the RowFilter string literal.
-        Dim text As String = If(SearchText IsNot Nothing, SearchText.Trim().Replace("'", "''"), "")
+        Dim text As String = If(SearchText IsNot Nothing, EscapeLikeValue(SearchText.Trim().Replace("'", "''")), "")
         If Not String.IsNullOrWhiteSpace(text) Then
             ' Every column named here must exist in the transaction table, or assigning RowFilter
             ' throws.
@@ -462,5 +466,17 @@ Public Class CashBookReportViewModel
             GrandTotalCredit = grandC
         End If
     End Sub
+
+    Private Shared Function EscapeLikeValue(value As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        For Each c As Char In value
+            If c = "*"c OrElse c = "%"c OrElse c = "["c OrElse c = "]"c Then
+                sb.Append("["c).Append(c).Append("]"c)
+            Else
+                sb.Append(c)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
 
 End Class
