@@ -1311,11 +1311,10 @@ Public Class CategoriesViewModel
                 If String.IsNullOrWhiteSpace(SearchText) Then
                     _rawCategoriesTable.DefaultView.RowFilter = ""
                 Else
-                    ' Escapes the text for a DataView RowFilter LIKE: quotes are doubled, and [
-                    ' and % are bracketed, so O'NE becomes O''NE and 5% becomes 5[%]. The [
-                    ' replacement must run first, or the brackets added around % would be escaped
-                    ' again.
-                    Dim safeSearch As String = SearchText.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]")
+                    ' Escapes the text for a DataView RowFilter LIKE: quotes are doubled, and [, ],
+                    ' * and % are bracketed in a single pass, so O'NE becomes O''NE and 5% becomes
+                    ' 5[%].
+                    Dim safeSearch As String = System.Text.RegularExpressions.Regex.Replace(SearchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]")
                     ' The filter needs CategoryName, MetalName and RegisterName columns.
                     ' CategoryId is converted to text so typing an id also matches; for example,
                     ' "1" matches 1, 10 and 21.
@@ -1377,6 +1376,8 @@ Public Class CategoriesViewModel
         ' the BOS prefix changes.
         BosPrefix = ""
         RegisterName = ""
+        LogoBase64 = ""
+        SignatureBase64 = ""
         BillMode = "BOTH"
         ReceiptType = "TAX_INVOICE"
         ReceiptTaxInvoice = True
