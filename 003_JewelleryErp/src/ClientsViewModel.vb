@@ -12,6 +12,7 @@ Partial Public Class ClientsViewModel
     Private _selectedClient As SchemeClientBasicModel
     Private _clientSchemesList As New ObservableCollection(Of SchemeClientCartModel)()
     Private _selectedScheme As SchemeClientCartModel
+    Private _schemesLoadVersion As Integer = 0
     Private _searchText As String = ""
     Private _isBusy As Boolean = False
     Private _statusMessage As String = ""
@@ -471,7 +472,8 @@ Partial Public Class ClientsViewModel
         EditDistrict = c.District
         EditCity = c.City
         EditState = c.State
-        EditPincode = c.Pincode
+        ' Stored directly so that only the lookup below, which keeps saved values, runs.
+        SetProperty(_editPincode, If(c.Pincode, "").ToUpper(), "EditPincode")
 
         ' Seeding the list with the saved post office lets the selector show it before the postal
         ' lookup returns.
@@ -508,7 +510,7 @@ Partial Public Class ClientsViewModel
                                                   ' "EG0043". A code with no digits counts as 0. With
                                                   ' no clients the code is "EG0001". D4 pads to at
                                                   ' least four digits, so 10000 becomes "EG10000".
-                                                  Dim numPart As String = New String(c.EgCode.Where(Function(ch) Char.IsDigit(ch)).ToArray())
+                                                  Dim numPart As String = New String(If(c.EgCode, "").Where(Function(ch) Char.IsDigit(ch)).ToArray())
                                                   Dim numParsed As Integer
                                                   If Integer.TryParse(numPart, numParsed) Then
                                                       Return numParsed
@@ -592,6 +594,8 @@ Partial Public Class ClientsViewModel
     End Sub
 
     Public Async Sub LoadClientSchemesAsync(egcode As String, mobile As String)
+        _schemesLoadVersion += 1
+        Dim loadVersion As Integer = _schemesLoadVersion
         ClientSchemesList.Clear()
         SelectedScheme = Nothing
 
@@ -611,6 +615,7 @@ Partial Public Class ClientsViewModel
             ' zero.
             Dim searchKey As String = If(Not String.IsNullOrEmpty(egcode), egcode, mobile)
             Dim results = Await Task.Run(Function() SchemeDataService.SearchSchemes(searchKey, "", "", ""))
+            If loadVersion <> _schemesLoadVersion Then Return
             If results IsNot Nothing Then
                 For Each s In results
                     ClientSchemesList.Add(s)
@@ -624,7 +629,11 @@ Partial Public Class ClientsViewModel
                 SelectedClientTotalPaid = ClientSchemesList.Sum(Function(s) s.TotalPaidAmount)
                 SelectedClientTotalWeight = ClientSchemesList.Sum(Function(s) s.GoldWeightAccumulated)
             End If
-        Catch
+        Catch ex As Exception
+            If loadVersion = _schemesLoadVersion Then
+                StatusMessage = "Error loading schemes: " & ex.Message
+                IsSuccessStatus = False
+            End If
         End Try
     End Sub
 
@@ -773,15 +782,15 @@ Partial Public Class ClientsViewModel
                 ' The saved client is found by code, ignoring case, but only among rows that pass
                 ' the current search. When the search hides it, the first visible client is
                 ' selected instead.
-                Dim matchedClient = ClientsList.FirstOrDefault(Function(c) c.EgCode.Equals(updateEgCode, StringComparison.OrdinalIgnoreCase))
+                Dim matchedClient = ClientsList.FirstOrDefault(Function(c) String.Equals(c.EgCode, updateEgCode, StringComparison.OrdinalIgnoreCase))
                 If matchedClient IsNot Nothing Then
                     SelectedClient = matchedClient
                 ElseIf ClientsList.Count > 0 Then
                     SelectedClient = ClientsList.First()
                 End If
             Else
-                StatusMessage = "Saved profile to database."
-                IsSuccessStatus = True
+                StatusMessage = "Failed to save client profile."
+                IsSuccessStatus = False
             End If
         Catch ex As Exception
             StatusMessage = "Error saving client: " & ex.Message

@@ -73,6 +73,12 @@ Public Class SchemesTests
         Assert.Equal(1, vm.TotalClientsCount)
         Assert.Equal({"14GS100000"}, vm.ClientSchemesList.Select(Function(s) s.SchNo))
         Assert.Equal((1, 1000D), (vm.SelectedClientActiveSchemes, vm.SelectedClientTotalPaid))
+
+        ' A profile the data service does not save (no client code) is not reported as saved.
+        Pump.Run(Sub()
+                     vm.EditEgCode = "" : vm.SaveClientCommand.Execute(Nothing)
+                 End Sub)
+        Assert.False(vm.IsSuccessStatus, vm.StatusMessage)
     End Sub
 
     <Fact>
