@@ -115,6 +115,7 @@ Partial Public Class ClosingBalanceViewModel
 
     Public Sub LoadBalances()
         Try
+            StatusMessage = ""
             AccountsList.Clear()
 
             ' The date is passed as year-month-day text, not as a Date value.
@@ -143,11 +144,13 @@ Partial Public Class ClosingBalanceViewModel
                 Next
             End If
 
-            ' If anything above throws, this is skipped, so the visible rows and totals keep their
-            ' previous values.
+            ' If anything above throws, this is skipped, and the Catch clears the visible rows and
+            ' totals instead.
             ApplyFilter()
 
         Catch ex As Exception
+            AccountsList.Clear()
+            ApplyFilter()
             StatusMessage = "Error loading closing balances: " & ex.Message
         End Try
     End Sub
