@@ -23,7 +23,12 @@ Public Class CompanyDatabaseProvisioner
     Private Shared Function GetRootConnectionString(Optional dbName As String = Nothing) As String
         ' AllowUserVariables=True lets command text that contains @variables, such as routine and
         ' trigger bodies, run without MySql.Data treating them as missing parameters.
-        Dim connStr As String = String.Format("Server={0};Port={1};User Id={2};Password={3};Convert Zero Datetime=True;AllowUserVariables=True;Connection Timeout=30;", DBHelper.Server, DBHelper.Port, DBHelper.UserId, DBHelper.Password)
+        Dim builder As New MySqlConnectionStringBuilder()
+        builder("Server") = DBHelper.Server
+        builder("Port") = DBHelper.Port
+        builder("User Id") = DBHelper.UserId
+        builder("Password") = DBHelper.Password
+        Dim connStr As String = builder.ConnectionString & ";Convert Zero Datetime=True;AllowUserVariables=True;Connection Timeout=30;"
         If Not String.IsNullOrWhiteSpace(dbName) Then
             connStr &= String.Format("Database={0};", dbName.Trim().ToLowerInvariant())
         End If
@@ -155,6 +160,25 @@ Public Class CompanyDatabaseProvisioner
                                                       cmdData.ExecuteNonQuery()
                                                   End Using
                                               End If
+                                          Next
+
+                                          ' Foreign keys are added once every table exists in the target.
+                                          Dim fkStatements As New List(Of String)
+                                          Using cmd As New MySqlCommand("SELECT k.table_name, k.constraint_name, GROUP_CONCAT(CONCAT('`', k.column_name, '`') ORDER BY k.ordinal_position), k.referenced_table_schema, k.referenced_table_name, GROUP_CONCAT(CONCAT('`', k.referenced_column_name, '`') ORDER BY k.ordinal_position), r.update_rule, r.delete_rule FROM information_schema.key_column_usage k JOIN information_schema.referential_constraints r ON r.constraint_schema = k.constraint_schema AND r.constraint_name = k.constraint_name AND r.table_name = k.table_name WHERE k.table_schema = @sDb AND k.referenced_table_name IS NOT NULL GROUP BY k.table_name, k.constraint_name, k.referenced_table_schema, k.referenced_table_name, r.update_rule, r.delete_rule ORDER BY k.table_name, k.constraint_name;", conn)
+                                              cmd.Parameters.AddWithValue("@sDb", sDb)
+                                              Using reader As MySqlDataReader = cmd.ExecuteReader()
+                                                  While reader.Read()
+                                                      Dim refSchema As String = reader.GetString(3)
+                                                      If refSchema.Equals(sDb, StringComparison.OrdinalIgnoreCase) Then refSchema = tDb
+                                                      fkStatements.Add($"ALTER TABLE `{tDb}`.`{reader.GetString(0)}` ADD CONSTRAINT `{reader.GetString(1)}` FOREIGN KEY ({reader.GetString(2)}) REFERENCES `{refSchema}`.`{reader.GetString(4)}` ({reader.GetString(5)}) ON UPDATE {reader.GetString(6)} ON DELETE {reader.GetString(7)};")
+                                                  End While
+                                              End Using
+                                          End Using
+                                          For Each fkSql In fkStatements
+                                              Using cmd As New MySqlCommand(fkSql, conn)
+                                                  cmd.CommandTimeout = 300
+                                                  cmd.ExecuteNonQuery()
+                                              End Using
                                           Next
                                           result.TablesCount = tableCounter
 
