@@ -100,6 +100,7 @@ Public Class CompanySectionItem
             .Category = Category,
             .IconKind = IconKind,
             .Description = Description,
+            .ParentSectionKey = ParentSectionKey,
             .IsEnabled = IsEnabled
         }
     End Function
