@@ -13,7 +13,13 @@ Public Class CompanySectionService
     ''' Connections give up after 15 seconds.
     ''' </summary>
     Private Shared Function GetCommonConnectionString() As String
-        Return $"Server={DBHelper.Server};Port={DBHelper.Port};Database=common;User Id={DBHelper.UserId};Password={DBHelper.Password};Convert Zero Datetime=True;AllowUserVariables=True;Connection Timeout=15;"
+        Dim builder As New MySqlConnectionStringBuilder()
+        builder("Server") = DBHelper.Server
+        builder("Port") = DBHelper.Port
+        builder("Database") = "common"
+        builder("User Id") = DBHelper.UserId
+        builder("Password") = DBHelper.Password
+        Return builder.ConnectionString & ";Convert Zero Datetime=True;AllowUserVariables=True;Connection Timeout=15;"
     End Function
 
     ''' <summary>Add all stored-procedure parameters to the command.</summary>
@@ -238,13 +244,14 @@ Public Class CompanySectionService
             Using conn As New MySqlConnection(GetCommonConnectionString())
                 conn.Open()
                 Using cmd As New MySqlCommand("sp_Ctrl_ManageCompanySections", conn)
-                    ' Failures are swallowed and the caller gets no signal. An empty JSON string
+                    ' Failures are passed on to the caller. An empty JSON string
                     ' reaches the procedure as DB NULL.
                     AddProcParameters(cmd, "SAVE_USER_PERMS", userId:=userId, userName:=userName, menuPerms:=menuPermissionsJson)
                     cmd.ExecuteNonQuery()
                 End Using
             End Using
         Catch
+            Throw
         End Try
     End Sub
 
