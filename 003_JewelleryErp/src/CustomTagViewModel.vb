@@ -102,6 +102,7 @@ Public Class CustomTagViewModel
         Catch ex As Exception
             ' After a failed query no tag is selected, so Save stops at the tag check.
             AvailableTags = New List(Of TagLookupItem)
+            MessageBoxHelper.MsgBox("Error loading tag types: " & ex.Message, MsgBoxStyle.Critical, "Error")
         End Try
     End Sub
 
