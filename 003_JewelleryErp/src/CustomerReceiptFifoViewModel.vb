@@ -383,10 +383,10 @@ Public Class CustomerReceiptFifoViewModel
                 ' With no stored sequence, numbering starts at prefix-year-0001.
                 VoucherNo = $"{prefix}-{year}-0001"
             End If
-        Catch
-            ' Any failure gives an RCT- number with minute resolution, so two failures in the same
-            ' minute produce the same number.
-            VoucherNo = $"RCT-{Date.Now:yyyyMMdd-HHmm}"
+        Catch ex As Exception
+            ' Any failure leaves the voucher number blank, and Save fetches it again before posting.
+            VoucherNo = ""
+            MessageBoxHelper.MsgBox("Error generating voucher number: " & ex.Message, MsgBoxStyle.Critical, "Error")
         End Try
     End Sub
 
@@ -462,6 +462,10 @@ Public Class CustomerReceiptFifoViewModel
             CalculateFifoAllocation()
 
         Catch ex As Exception
+            OutstandingBills.Clear()
+            TotalCustomerDue = 0D
+            TotalAllocatedAmount = 0D
+            RemainingCustomerDue = 0D
             MessageBox.Show("Error loading customer outstanding bills: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
@@ -516,6 +520,11 @@ Public Class CustomerReceiptFifoViewModel
         If String.IsNullOrWhiteSpace(SelectedDepositAcCode) Then
             MessageBox.Show("Please select a Cash or Bank Account to deposit funds.", "Validation Error", MessageBoxButton.OK, MessageBoxImage.Warning)
             Return
+        End If
+
+        If String.IsNullOrWhiteSpace(VoucherNo) Then
+            GenerateVoucherNo()
+            If String.IsNullOrWhiteSpace(VoucherNo) Then Return
         End If
 
         Dim result As MessageBoxResult = MessageBox.Show(
