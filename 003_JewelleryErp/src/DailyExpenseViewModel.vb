@@ -348,7 +348,7 @@ Partial Public Class DailyExpenseViewModel
         Catch
             ' Any exception, including a database failure, gives an EXP- number outside the CP/BP
             ' series.
-            VoucherNo = $"EXP-{Date.Today:yyyyMMdd-HHmm}"
+            VoucherNo = $"EXP-{Date.Now:yyyyMMdd-HHmm}"
         End Try
     End Sub
 
