@@ -3,6 +3,12 @@ Imports System.Text.Json
 Imports System.Text.Json.Nodes
 Public Class DailyRateView
 
+    Private Sub DailyRateView_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        ' The screen being shown takes over the live rate updates.
+        Dim vm = TryCast(e.NewValue, DailyRateViewModel)
+        If vm IsNot Nothing Then vm.AttachRatesListener()
+    End Sub
+
     Private Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
         Dim tb = TryCast(sender, TextBox)
         If tb IsNot Nothing Then tb.SelectAll()

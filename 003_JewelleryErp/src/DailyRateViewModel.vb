@@ -117,6 +117,9 @@ Public Class DailyRateViewModel
     Public Property RefreshAkgsmaCommand As RelayCommand
     Public Property ConfirmAndApplyAkgsmaCommand As RelayCommand
 
+    ' The view model currently attached to the service's RatesUpdated event.
+    Private Shared _activeRatesListener As DailyRateViewModel
+
     ''' <summary>
     ''' LoadData must run before LoadInitialFromDb and LoadAkgsmaRatesAsync, because their
     ''' SyncErpRatesToAkgsmaRows compares against the lists it fills. The handler is attached before
@@ -132,8 +135,8 @@ Public Class DailyRateViewModel
         RefreshAkgsmaCommand = New RelayCommand(Sub() LoadAkgsmaRatesAsync(True), Nothing)
         ConfirmAndApplyAkgsmaCommand = New RelayCommand(AddressOf ConfirmAndApplyAkgsmaRates, Nothing)
 
-        ' Listen to updates from central monitoring service
-        AddHandler AkgsmaRateService.Instance.RatesUpdated, AddressOf OnAkgsmaRatesUpdated
+        ' Listen to updates from central monitoring service; only the shown screen stays attached
+        AttachRatesListener()
 
         ' Start central background monitoring
         AkgsmaRateService.Instance.StartBackgroundMonitoring(5)
@@ -148,7 +151,7 @@ Public Class DailyRateViewModel
     ''' yields three rows, even when no standard gold metal exists.
     ''' </summary>
     Public Sub LoadData()
-        ' Any exception from here on ends the load silently, for example Convert.ToInt32 on a null
+        ' Any exception from here on ends the load with an error status, for example Convert.ToInt32 on a null
         ' MetalId or PurityId. The lists keep whatever was added before it, and
         ' SyncErpRatesToAkgsmaRows still runs afterwards.
         Try
@@ -159,15 +162,16 @@ Public Class DailyRateViewModel
             Dim dtMetal As DataTable = Nothing
             Dim dtPurity As DataTable = Nothing
             Try
-                ' Table 0 holds metals and table 1 purities. A failed or empty query leaves both
+                ' Table 0 holds metals and table 1 purities. An empty query leaves both
                 ' Nothing, so only the three standard gold rows are shown, all at rate 0 with id
-                ' 0.
+                ' 0. A failed query ends the load with the lists empty.
                 Dim ds = DBHelper.ExecuteRateDataSet("SELECT", Nothing)
                 If ds IsNot Nothing Then
                     If ds.Tables.Count > 0 Then dtMetal = ds.Tables(0)
                     If ds.Tables.Count > 1 Then dtPurity = ds.Tables(1)
                 End If
             Catch
+                Throw
             End Try
 
             ' Collect metal IDs that have explicit purity entries
@@ -593,7 +597,9 @@ Public Class DailyRateViewModel
             End If
 
         Catch ex As Exception
-            ' Handle silently
+            ' Report the load failure on the screen
+            StatusMessage = "Error loading board rates: " & ex.Message
+            IsSuccess = False
         End Try
 
         ' Sync loaded ERP rates into any bound AKGSMA target items
@@ -650,6 +656,19 @@ Public Class DailyRateViewModel
     End Function
 
 #Region "AKGSMA Live Monitoring & Compare"
+
+    ''' <summary>
+    ''' Moves the service's RatesUpdated handler to this view model. The view calls it again
+    ''' whenever it shows this view model, so a screen reopened with Back receives updates again.
+    ''' </summary>
+    Public Sub AttachRatesListener()
+        If _activeRatesListener Is Me Then Return
+        If _activeRatesListener IsNot Nothing Then
+            RemoveHandler AkgsmaRateService.Instance.RatesUpdated, AddressOf _activeRatesListener.OnAkgsmaRatesUpdated
+        End If
+        AddHandler AkgsmaRateService.Instance.RatesUpdated, AddressOf OnAkgsmaRatesUpdated
+        _activeRatesListener = Me
+    End Sub
 
     ''' <summary>
     ''' BeginInvoke queues the update and returns at once, so the service is not held up. Without an
