@@ -418,6 +418,7 @@ Public Class DataCache
             taxMap(catName) = (gst, cess)
         Next
         _categoryTaxRatesMap = taxMap
+        _itemTaxRatesMap = New Dictionary(Of String, (GstRate As Decimal, CessRate As Decimal))(StringComparer.OrdinalIgnoreCase)
     End Sub
 
     Public Shared Sub RefreshCategories()
@@ -965,9 +966,9 @@ Public Class DataCache
             End If
         End If
 
-        ' First row with valid GSTPercent fallback if no category name matching
-        If igstRate = 0 AndAlso cgstRate = 0 AndAlso sgstRate = 0 Then
-            If _categoriesTable IsNot Nothing Then
+        ' First row with valid GSTPercent fallback when the table has no category names to match
+        If igstRate = 0 AndAlso cgstRate = 0 AndAlso sgstRate = 0 AndAlso Not String.IsNullOrWhiteSpace(categoryName) Then
+            If _categoriesTable IsNot Nothing AndAlso Not _categoriesTable.Columns.Contains("CategoryName") Then
                 For Each row As DataRow In _categoriesTable.Rows
                     If row.Table.Columns.Contains("GSTPercent") AndAlso Not IsDBNull(row("GSTPercent")) Then
                         Dim p As Decimal = Convert.ToDecimal(row("GSTPercent"))
@@ -1074,8 +1075,8 @@ Public Class DataCache
         If String.IsNullOrWhiteSpace(itemName) Then Return False
         Dim upperItemName As String = itemName.Trim().ToUpper()
 
-        ' This map is filled only by lookups. Clear empties it, but repopulating categories or
-        ' items does not.
+        ' This map is filled only by lookups. Clear empties it, and repopulating categories
+        ' replaces it.
         If _itemTaxRatesMap.ContainsKey(upperItemName) Then
             Dim rates = _itemTaxRatesMap(upperItemName)
             gstPercent = rates.GstRate

@@ -305,4 +305,20 @@ Public Class Masters2Tests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DataCache_CategoryWithoutGst_TakesNoOtherCategorysRate()
+        Dim cats As New DataTable()
+        cats.Columns.Add("CategoryName")
+        cats.Columns.Add("GSTPercent", GetType(Decimal))
+        cats.Rows.Add("DC SILVER", 3D)
+        cats.Rows.Add("DC GOLD", 0D)
+        DataCache.PopulateCategories(cats)
+        Try
+            Assert.Equal(3D, DataCache.GetCategoryGstRates("DC SILVER").IGST)
+            Assert.Equal(0D, DataCache.GetCategoryGstRates("DC GOLD").IGST)
+        Finally
+            DataCache.Clear()
+        End Try
+    End Sub
+
 End Class
