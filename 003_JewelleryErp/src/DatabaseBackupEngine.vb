@@ -38,14 +38,11 @@ Public Class DatabaseBackupEngine
 
             Dim isSuperAdmin As Boolean = String.Equals(userRole, "SUPER", StringComparison.OrdinalIgnoreCase) _
                 OrElse String.Equals(userRole, "SUPER_ADMIN", StringComparison.OrdinalIgnoreCase) _
-                OrElse String.Equals(userRole, "SUPER ADMIN", StringComparison.OrdinalIgnoreCase) _
-                OrElse String.Equals(userName, "Super", StringComparison.OrdinalIgnoreCase) _
-                OrElse String.Equals(userName, "Super Admin", StringComparison.OrdinalIgnoreCase)
+                OrElse String.Equals(userRole, "SUPER ADMIN", StringComparison.OrdinalIgnoreCase)
 
             Dim isCompanyAdmin As Boolean = String.Equals(userRole, "COMPANY_ADMIN", StringComparison.OrdinalIgnoreCase) _
                 OrElse String.Equals(userRole, "COMPANY ADMIN", StringComparison.OrdinalIgnoreCase) _
-                OrElse String.Equals(userRole, "ADMIN", StringComparison.OrdinalIgnoreCase) _
-                OrElse String.Equals(userName, "admin", StringComparison.OrdinalIgnoreCase)
+                OrElse String.Equals(userRole, "ADMIN", StringComparison.OrdinalIgnoreCase)
 
             Return isSuperAdmin OrElse isCompanyAdmin
         Catch
@@ -78,9 +75,7 @@ Public Class DatabaseBackupEngine
 
             Return String.Equals(userRole, "SUPER", StringComparison.OrdinalIgnoreCase) _
                 OrElse String.Equals(userRole, "SUPER_ADMIN", StringComparison.OrdinalIgnoreCase) _
-                OrElse String.Equals(userRole, "SUPER ADMIN", StringComparison.OrdinalIgnoreCase) _
-                OrElse String.Equals(userName, "Super", StringComparison.OrdinalIgnoreCase) _
-                OrElse String.Equals(userName, "Super Admin", StringComparison.OrdinalIgnoreCase)
+                OrElse String.Equals(userRole, "SUPER ADMIN", StringComparison.OrdinalIgnoreCase)
         Catch
             Return False
         End Try
@@ -489,7 +484,9 @@ Public Class DatabaseBackupEngine
                                                                               sbInserts.Append(If(mdtValue.IsValidDateTime, $"'{mdtValue.GetDateTime():yyyy-MM-dd HH:mm:ss}'", "'0000-00-00 00:00:00'"))
                                                                           ElseIf TypeOf value Is TimeSpan Then
                                                                               Dim tsValue = CType(value, TimeSpan)
-                                                                              sbInserts.Append($"'{tsValue:hh\:mm\:ss}'")
+                                                                              Dim tsAbs = tsValue.Duration()
+                                                                              Dim tsSign = If(tsValue.Ticks < 0, "-", "")
+                                                                              sbInserts.Append($"'{tsSign}{CLng(Math.Truncate(tsAbs.TotalHours))}:{tsAbs:mm\:ss}'")
                                                                           ElseIf TypeOf value Is SByte OrElse TypeOf value Is Byte OrElse TypeOf value Is Int16 OrElse TypeOf value Is UInt16 OrElse TypeOf value Is Int32 OrElse TypeOf value Is UInt32 OrElse TypeOf value Is Int64 OrElse TypeOf value Is UInt64 OrElse TypeOf value Is Decimal OrElse TypeOf value Is Double OrElse TypeOf value Is Single Then
                                                                               sbInserts.Append(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture))
                                                                           Else

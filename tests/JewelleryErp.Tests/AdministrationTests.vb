@@ -133,6 +133,7 @@ Public Class AdministrationTests
         Dim restored = "erp_restore_" & Guid.NewGuid().ToString("N").Substring(0, 10)
         _databases.Add(restored)
         Try
+            Exec("CREATE TABLE tbl_test_spans (Id INT PRIMARY KEY, Span TIME); INSERT INTO tbl_test_spans VALUES (1, '26:15:00'), (2, '-01:30:00')")
             Dim result = DatabaseBackupEngine.BackupDatabaseAsync(profile, folder, True, True, "Vault#2024", Nothing, Threading.CancellationToken.None).Result
             Assert.True(result.Success, result.Message)
             Assert.EndsWith(".zip.enc", result.FilePath)
@@ -151,7 +152,10 @@ Public Class AdministrationTests
             Assert.Equal(24L, tables("tbl_Acc_Groups"))
             ' ...with their dates (the seeded process stages carry created_at).
             Assert.Equal(tables("tbl_Mfg_Processes"), CLng(Scalar($"SELECT COUNT(*) FROM `{restored}`.tbl_Mfg_Processes r JOIN tbl_Mfg_Processes p ON p.process_code = r.process_code AND p.created_at = r.created_at")))
+            ' ...and their durations, a day and more or negative.
+            Assert.Equal(2, Scalar($"SELECT COUNT(*) FROM `{restored}`.tbl_test_spans r JOIN tbl_test_spans s ON s.Id = r.Id AND s.Span = r.Span"))
         Finally
+            Exec("DROP TABLE IF EXISTS tbl_test_spans")
             If Directory.Exists(folder) Then Directory.Delete(folder, True)
         End Try
     End Sub
