@@ -184,7 +184,7 @@ Public Class DatabaseBackupProfile
         builder.Database = Database
         builder.UserID = UserId
         builder.Password = Password
-        builder.ConvertZeroDateTime = True
+        builder.ConvertZeroDateTime = ConvertZeroDatetime
         builder.AllowZeroDateTime = True
         builder.ConnectionTimeout = 30
         ' The connection gets 30 seconds to open, while each command gets 600 seconds so long
