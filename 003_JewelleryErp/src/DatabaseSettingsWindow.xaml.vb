@@ -27,9 +27,15 @@ Public Class DatabaseSettingsWindow
 
     Private Sub BtnTestConnection_Click(sender As Object, e As RoutedEventArgs)
         ' Step 1: Test connection string validity with Master database
-        Dim masterConnString = $"Server={txtHost.Text};Port={txtPort.Text};Database=mysql;Uid={txtUser.Text};Pwd={txtPassword.Password};"
-
         Try
+            Dim masterConnBuilder As New MySqlConnectionStringBuilder()
+            masterConnBuilder("Server") = txtHost.Text
+            masterConnBuilder("Port") = txtPort.Text
+            masterConnBuilder("Database") = "mysql"
+            masterConnBuilder("Uid") = txtUser.Text
+            masterConnBuilder("Pwd") = txtPassword.Password
+            Dim masterConnString = masterConnBuilder.ConnectionString
+
             ' Connecting to the built-in mysql schema checks host, port and credentials apart from
             ' the target database, so a missing database is reported separately from a login
             ' failure.
@@ -70,10 +76,17 @@ Public Class DatabaseSettingsWindow
         Dim port As String = If(String.IsNullOrWhiteSpace(txtPort.Text), "3306", txtPort.Text)
 
         ' Step 1: Validate credentials and database existence against Master (mysql) database
-        Dim masterConnString = $"Server={txtHost.Text};Port={port};Database=mysql;Uid={txtUser.Text};Pwd={txtPassword.Password};"
         Dim selectedDb = txtDatabaseName.Text
 
         Try
+            Dim masterConnBuilder As New MySqlConnectionStringBuilder()
+            masterConnBuilder("Server") = txtHost.Text
+            masterConnBuilder("Port") = port
+            masterConnBuilder("Database") = "mysql"
+            masterConnBuilder("Uid") = txtUser.Text
+            masterConnBuilder("Pwd") = txtPassword.Password
+            Dim masterConnString = masterConnBuilder.ConnectionString
+
             Using conn = New MySqlConnection(masterConnString)
                 conn.Open()
 
