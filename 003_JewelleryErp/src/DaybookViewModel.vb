@@ -213,7 +213,11 @@ Public Class DaybookViewModel
     Private Sub LoadDaybooks()
         Try
             Dim dt As DataTable = DBHelper.ExecuteAccReports("DAYBOOK_LIST", Nothing)
-            If dt Is Nothing Then dt = New DataTable()
+            If dt Is Nothing Then
+                dt = New DataTable()
+                dt.Columns.Add("DaybookId", GetType(Integer))
+                dt.Columns.Add("DaybookName", GetType(String))
+            End If
 
             ' Row 0 of the list, id 0, stands for all daybooks. The table must have DaybookId and
             ' DaybookName columns.
