@@ -290,6 +290,7 @@ Partial Public Class DocumentUploadViewModel
         ' Cropping updates an existing record through its doc_id. Unsaved items (DocId 0 or less)
         ' are ignored.
         If SelectedDocument Is Nothing OrElse SelectedDocument.DocId <= 0 Then Return
+        Dim doc As DocumentItem = SelectedDocument
 
         Try
             IsBusy = True
@@ -314,11 +315,11 @@ Partial Public Class DocumentUploadViewModel
             Dim compressedBytes As Byte() = Nothing
 
             ' Update existing record
-            Dim docId As Long = SelectedDocument.DocId
+            Dim docId As Long = doc.DocId
             ' These values are read on the UI thread before the awaits, so the save uses the
             ' document that was selected when cropping began.
-            Dim docName As String = SelectedDocument.DocName
-            Dim remarks As String = SelectedDocument.Remarks
+            Dim docName As String = doc.DocName
+            Dim remarks As String = doc.Remarks
 
             ' Compress bytes using existing logic in a thread
             Await Task.Run(Sub()
@@ -353,14 +354,16 @@ Partial Public Class DocumentUploadViewModel
                 ' and compares case-sensitively. A missing column throws and is reported by the
                 ' Catch below.
                 If saveRes.Rows(0)("Status").ToString() = "SUCCESS" Then
-                    SelectedDocument.FileBase64 = b64Str
-                    SelectedDocument.FileSize = compressedBytes.Length
+                    doc.FileBase64 = b64Str
+                    doc.FileSize = compressedBytes.Length
                     ' Both cached images are cleared after FileBase64 changes, and FullImage is
                     ' read back straight after for the preview.
-                    SelectedDocument.Thumbnail = Nothing
-                    SelectedDocument.FullImage = Nothing
+                    doc.Thumbnail = Nothing
+                    doc.FullImage = Nothing
 
-                    SelectedImageSource = SelectedDocument.FullImage
+                    If doc Is SelectedDocument Then
+                        SelectedImageSource = doc.FullImage
+                    End If
                     IsCropping = False
                     ResetZoomAndRotation()
                     StatusMessage = "Document cropped and saved successfully."
