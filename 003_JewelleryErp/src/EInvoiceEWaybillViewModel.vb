@@ -326,6 +326,7 @@ Public Class EInvoiceEWaybillViewModel
                 End If
             End If
         Catch ex As Exception
+            Throw
         End Try
         Return ""
     End Function
@@ -369,7 +370,13 @@ Public Class EInvoiceEWaybillViewModel
         If item Is Nothing Then Return
         ' ENFORCE SEQUENTIAL E-INVOICE: Must e-invoice earlier bills before later ones.
         If item.DocType = "E-INVOICE" Then
-            Dim blocker = GetEarlierPendingBill(item)
+            Dim blocker As String = ""
+            Try
+                blocker = GetEarlierPendingBill(item)
+            Catch ex As Exception
+                MessageBox.Show("Could not verify the e-invoice sequence: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                Return
+            End Try
             If Not String.IsNullOrEmpty(blocker) Then
                 MessageBox.Show(
                     "E-Invoice must be done in sequential bill number order. Skipping a bill is prohibited." & vbCrLf & vbCrLf &
