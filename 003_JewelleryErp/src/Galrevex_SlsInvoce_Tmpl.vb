@@ -365,7 +365,7 @@ Public Class Galrevex_SlsInvoce_Tmpl
 
             recConsCell = PhraseCell(New Phrase("Details of Receiver(Billed to)", New Font(baseFontBoldItalic, 9)), Element.ALIGN_LEFT)
             recConsTable.AddCell(recConsCell)
-            recConsCell = PhraseCell(New Phrase("Details of Consignee(Shipped to)", New Font(baseFontBoldItalic, 9)), Element.ALIGN_MIDDLE)
+            recConsCell = PhraseCell(New Phrase("Details of Consignee(Shipped to)", New Font(baseFontBoldItalic, 9)), Element.ALIGN_LEFT)
             recConsTable.AddCell(recConsCell)
             recConsCell.MinimumHeight = 15
 
@@ -441,7 +441,7 @@ Public Class Galrevex_SlsInvoce_Tmpl
                 lCell.FixedHeight = 13
                 rcAddrTable.AddCell(lCell)
 
-                lCell = PhraseCell(New Phrase(If(shipLines(lineIdx) = "", "", blSpace & shipLines(lineIdx)), New Font(baseFont, 8)), Element.ALIGN_MIDDLE)
+                lCell = PhraseCell(New Phrase(If(shipLines(lineIdx) = "", "", blSpace & shipLines(lineIdx)), New Font(baseFont, 8)), Element.ALIGN_LEFT)
                 lCell.BorderWidth = 0.5
                 lCell.FixedHeight = 13
                 rcAddrTable.AddCell(lCell)
@@ -987,7 +987,7 @@ Public Class Galrevex_SlsInvoce_Tmpl
             amtWordsTbl.LockedWidth = True
             Dim amtWcell As PdfPCell
             amtWcell = PhraseCell(New Phrase(AmountToWords(header.TotalAmount), New Font(baseFont, 9)), Element.ALIGN_LEFT)
-            amtWcell.VerticalAlignment = Element.ALIGN_LEFT : amtWcell.MinimumHeight = 15
+            amtWcell.VerticalAlignment = Element.ALIGN_MIDDLE : amtWcell.MinimumHeight = 15
             amtWordsTbl.AddCell(amtWcell)
             amtWordsTbl.WriteSelectedRows(0, -1, 40, doc.Top - 682 + logoYOffset, writer.DirectContent)
 
@@ -1169,13 +1169,15 @@ Public Class Galrevex_SlsInvoce_Tmpl
             GenerateInvoice(outputPath, header, rows)
             Return True
         Catch ex As Exception
+            System.Diagnostics.Trace.TraceError(ex.ToString())
             Return False
         End Try
     End Function
 
     Public Sub Print(data As InvoicePrintData) Implements IInvoiceTemplate.Print
         ' The file name is unique only to the second, so a second print within the same second
-        ' overwrites the same file. Nothing is printed when generation fails.
+        ' overwrites the same file. Nothing is printed when generation fails, and the error is written to
+        ' the trace log.
         Dim tempPdf As String = Path.Combine(Path.GetTempPath(), $"GalrevexSales_{Date.Now:yyyyMMdd_HHmmss}.pdf")
         If GeneratePdf(tempPdf, data) Then
             PrinterSettingsManager.PrintPdfDocument(tempPdf)
