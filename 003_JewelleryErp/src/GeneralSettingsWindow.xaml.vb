@@ -56,7 +56,8 @@ Partial Public Class GeneralSettingsViewModel
         ' Read saved font size
         Dim fStr As String = RegistryHelper.GetFontSize()
         If Not String.IsNullOrWhiteSpace(fStr) Then
-            Double.TryParse(fStr, defaultSize)
+            Dim parsedSize As Double
+            If Double.TryParse(fStr, parsedSize) Then defaultSize = parsedSize
         End If
 
         ' Initialize backing fields directly
