@@ -81,7 +81,7 @@ Public Class IconViewerControl
             })
         Next
 
-        _filteredIcons = New ObservableCollection(Of IconItem)(_allIcons)
+        FilteredIcons = New ObservableCollection(Of IconItem)(_allIcons)
     End Sub
 
     Private Sub ApplyFilter()
@@ -123,6 +123,7 @@ Public Class IconViewerControl
         ' fades.
         _toastTimer.Stop()
         ToastTextBlock.Text = message
+        ToastBorder.BeginAnimation(UIElement.OpacityProperty, Nothing)
         ToastBorder.Opacity = 1
         _toastTimer.Start()
     End Sub
