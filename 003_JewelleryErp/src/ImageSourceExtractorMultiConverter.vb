@@ -24,7 +24,7 @@ Public Class ImageSourceExtractorMultiConverter
         ' Caso 1: Si el item o el path viene vacío, ocultar o retornar vacío
         If item Is Nothing OrElse String.IsNullOrWhiteSpace(pathName) Then
             ' A whitespace-only name counts as missing.
-            Return If(isVisibilityMode, Visibility.Collapsed, Visibility.Visible)
+            Return If(isVisibilityMode, CObj(Visibility.Collapsed), Nothing)
         End If
 
         ' Caso 2: Intentar obtener la propiedad del objeto
