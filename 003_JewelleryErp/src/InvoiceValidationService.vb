@@ -24,10 +24,10 @@ Public Class InvoiceValidationService
             messages.Add(New ValidationMessageDto("CustomerGSTIN", "Customer GSTIN does not match Indian GSTIN format.", False))
         End If
 
-        ' Stays True when either GSTIN is shorter than two characters, so the tax-type checks
+        ' Stays True unless both GSTINs match the format, so the tax-type checks
         ' below then assume a same-state invoice.
         Dim sameState As Boolean = True
-        If sGSTIN.Length >= 2 AndAlso cGSTIN.Length >= 2 Then
+        If gstRegex.IsMatch(sGSTIN) AndAlso gstRegex.IsMatch(cGSTIN) Then
             Dim sCode = sGSTIN.Substring(0, 2)
             Dim cCode = cGSTIN.Substring(0, 2)
             If sCode <> cCode Then
