@@ -9,13 +9,18 @@ Imports System.Windows.Threading
 Partial Public Class IssueEntryView
     Inherits UserControl
 
+    Private Shared _textBoxClassHandlersRegistered As Boolean = False
+
     Public Sub New()
         Try
             Me.InitializeComponent()
             ' Class handlers apply to every TextBox in the application, not only those inside this
-            ' view, and each construction registers them once more.
-            EventManager.RegisterClassHandler(GetType(TextBox), UIElement.GotFocusEvent, New RoutedEventHandler(AddressOf TextBox_GotFocus))
-            EventManager.RegisterClassHandler(GetType(TextBox), UIElement.PreviewMouseLeftButtonDownEvent, New MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
+            ' view, and are registered once for the whole application.
+            If Not _textBoxClassHandlersRegistered Then
+                EventManager.RegisterClassHandler(GetType(TextBox), UIElement.GotFocusEvent, New RoutedEventHandler(AddressOf TextBox_GotFocus))
+                EventManager.RegisterClassHandler(GetType(TextBox), UIElement.PreviewMouseLeftButtonDownEvent, New MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
+                _textBoxClassHandlersRegistered = True
+            End If
         Catch ex As System.Exception
             MessageBox.Show("Exception: " & ex.Message & vbCrLf & "Stack Trace: " & ex.StackTrace, "Error inside IssueEntryView New", MessageBoxButton.OK, MessageBoxImage.Error)
             If ex.InnerException IsNot Nothing Then
@@ -563,7 +568,7 @@ Partial Public Class IssueEntryView
                     If cell Is Nothing Then
                         ' Cell containers can be virtualized too, so the column is scrolled into
                         ' view before retrying.
-                        If colIdx < grid.Columns.Count Then grid.ScrollIntoView(rowContainer, grid.Columns(colIdx))
+                        If colIdx < grid.Columns.Count Then grid.ScrollIntoView(rowContainer.Item, grid.Columns(colIdx))
                         grid.UpdateLayout()
                         cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                     End If
@@ -636,7 +641,7 @@ Partial Public Class IssueEntryView
         End If
     End Sub
 
-    Private Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
+    Private Shared Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
         Dim txtBox = TryCast(sender, TextBox)
         If txtBox IsNot Nothing AndAlso Not txtBox.IsReadOnly Then
             ' Selecting everything on focus lets typing replace the value.
@@ -644,7 +649,7 @@ Partial Public Class IssueEntryView
         End If
     End Sub
 
-    Private Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
+    Private Shared Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         Dim txtBox = TryCast(sender, TextBox)
         If txtBox IsNot Nothing AndAlso Not txtBox.IsFocused AndAlso Not txtBox.IsReadOnly Then
             ' Handling the first click on an unfocused box stops the mouse from placing the caret
