@@ -1007,7 +1007,8 @@ Partial Public Class IssueEntryViewModel
                 Next
             End If
         Catch ex As Exception
-            ' Silently fail - autocomplete will just have no suppliers
+            ' Tell the user the supplier list could not be loaded; autocomplete keeps what was read
+            MessageBoxHelper.MsgBox("Could not load suppliers: " & ex.Message, MsgBoxStyle.Exclamation, "Suppliers")
         End Try
 
         ' This runs even after an exception, so SuppliersList is never Nothing. After a failure it
