@@ -214,9 +214,9 @@ Partial Public Class IssueEntryViewModel
         ServicesTotalValue = totalSerValue
         ServicesTotalCGST = totalSerCGST
         ServicesTotalSGST = totalSerSGST
-        ' For a non-local supplier only the service CGST column is counted here. IGSTAmount below
+        ' Both service GST columns are counted here for every supplier. IGSTAmount below
         ' adds both columns.
-        ServicesTotalGST = If(IsLocalSupplier, totalSerCGST + totalSerSGST, totalSerCGST)
+        ServicesTotalGST = totalSerCGST + totalSerSGST
         ServicesTotalTotal = totalSerTotal
         ServicesTotalRdof = totalSerRdof
         ServicesTotalNetAmount = totalSerNetAmount
