@@ -74,6 +74,7 @@ Partial Public Class IssueEntryViewModel
         End Get
         Set(value As IssueSummaryRowViewModel)
             _SelectedSummaryRow = value
+            OnPropertyChanged(NameOf(SelectedSummaryRow))
         End Set
     End Property
 
@@ -465,10 +466,12 @@ Partial Public Class IssueEntryViewModel
             End If
             ' 3. If there is a selected row that already has data, add a new row below it for clean isolation.
             Dim currentRow = SelectedRow
-            ' AddRow refuses to add when the last row fails validation. In that case LastOrDefault
-            ' returns the existing last row.
+            ' AddRow refuses to add when the last row fails validation. In that case the pull stops
+            ' without changing any row.
             If currentRow Is Nothing OrElse currentRow.HasBarcode OrElse currentRow.Grwt > 0D Then
+                Dim countBefore = IssueRows.Count
                 AddRow()
+                If IssueRows.Count = countBefore Then Return
                 currentRow = IssueRows.LastOrDefault()
             End If
 
