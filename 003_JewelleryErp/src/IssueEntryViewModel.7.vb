@@ -11,9 +11,9 @@ Partial Public Class IssueEntryViewModel
             MessageBoxHelper.MsgBox("Issue To (Party) is required.", MsgBoxStyle.Exclamation, "Validation Error")
             Return
         End If
-        ' IsNullOrEmpty lets a whitespace-only category through. Such a category takes the "GOLD"
-        ' fallbacks in the row defaulting below.
-        If String.IsNullOrEmpty(BillCategory) Then
+        ' IsNullOrWhiteSpace also rejects a whitespace-only category, which would otherwise take
+        ' the "GOLD" fallbacks in the row defaulting below.
+        If String.IsNullOrWhiteSpace(BillCategory) Then
             MessageBoxHelper.MsgBox("Category is required.", MsgBoxStyle.Exclamation, "Validation Error")
             Return
         End If
