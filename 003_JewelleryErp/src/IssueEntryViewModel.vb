@@ -162,7 +162,7 @@ Partial Public Class IssueEntryViewModel
 
             ' The name and cache checks run first. When neither decides, every read of this
             ' property runs GET_CATEGORY_META, so each binding refresh or loop read costs a query.
-            ' Any exception is swallowed and the result becomes False.
+            ' Any exception is traced and the result becomes False.
             Try
                 Dim metaTable As DataTable = DBHelper.ExecuteIssueGeneral("GET_CATEGORY_META", New With {.CategoryName = BillCategory})
                 ' A missing column, an empty result or a DBNull here falls through to False rather
@@ -171,6 +171,7 @@ Partial Public Class IssueEntryViewModel
                     Return Convert.ToInt32(metaTable.Rows(0)("IsDiamond")) <> 0
                 End If
             Catch ex As Exception
+                System.Diagnostics.Trace.TraceError("IsDiamondCategory lookup failed for '" & BillCategory & "': " & ex.ToString())
             End Try
 
             Return False
@@ -238,6 +239,7 @@ Partial Public Class IssueEntryViewModel
                     Return Convert.ToInt32(metaTable.Rows(0)("AllowAddWeight")) <> 0
                 End If
             Catch ex As Exception
+                System.Diagnostics.Trace.TraceError("IsAlloyVisible lookup failed for '" & BillCategory & "': " & ex.ToString())
             End Try
 
             Return False
@@ -282,6 +284,7 @@ Partial Public Class IssueEntryViewModel
                     Return True
                 End If
             Catch ex As Exception
+                System.Diagnostics.Trace.TraceError("IsOldCategory lookup failed for '" & BillCategory & "': " & ex.ToString())
             End Try
 
             Return False
