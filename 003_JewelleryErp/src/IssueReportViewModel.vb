@@ -236,10 +236,10 @@ Public Class IssueReportViewModel
             If searchSup = "-- ALL SUPPLIERS --" Then searchSup = ""
 
             If String.IsNullOrEmpty(searchCustName) AndAlso Not String.IsNullOrEmpty(searchSup) Then
-                ' Equals is covered by IndexOf, so the first supplier in list order whose name
-                ' contains the text wins. An earlier partial match beats a later exact one. The
-                ' AcCode check keeps the "-- ALL SUPPLIERS --" entry from matching.
-                Dim sup = SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso (s.Name.Equals(searchSup, StringComparison.OrdinalIgnoreCase) OrElse s.Name.IndexOf(searchSup, StringComparison.OrdinalIgnoreCase) >= 0))
+                ' Only a supplier whose whole name equals the text resolves a code. Partial text
+                ' is left to the free-text search. The AcCode check keeps the
+                ' "-- ALL SUPPLIERS --" entry from matching.
+                Dim sup = SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso s.Name.Equals(searchSup, StringComparison.OrdinalIgnoreCase))
                 If sup IsNot Nothing Then searchCustName = sup.AcCode
             End If
 
