@@ -541,6 +541,10 @@ Partial Public Class IssueRowViewModel
         _rate = 0D
         _ntwt = 0D
         _totalValue = 0D
+        _schg = 0D
+        _dchg = 0D
+        _mchg = 0D
+        _othChg = 0D
 
         OnPropertyChanged(NameOf(Barcode))
         OnPropertyChanged(NameOf(Huid))
@@ -558,6 +562,10 @@ Partial Public Class IssueRowViewModel
         OnPropertyChanged(NameOf(Rate))
         OnPropertyChanged(NameOf(Unit))
         OnPropertyChanged(NameOf(TotalValue))
+        OnPropertyChanged(NameOf(Schg))
+        OnPropertyChanged(NameOf(Dchg))
+        OnPropertyChanged(NameOf(Mchg))
+        OnPropertyChanged(NameOf(OthChg))
         OnPropertyChanged(NameOf(HasBarcode))
         OnPropertyChanged(NameOf(IsManualEntry))
 
@@ -715,8 +723,8 @@ Partial Public Class IssueRowViewModel
                 Decimal.TryParse(currentPurity, purityVal)
                 Dim result = GarsaVia.DBHelper.ExecuteIssueGeneralScalar("RESOLVE_RATE", New With {.MetalName = currentMetal, .Purity = currentPurity, .PurityVal = purityVal})
                 If result IsNot Nothing AndAlso Not IsDBNull(result) Then
-                    ' Going through the setter recalculates the line. An exception leaves the old
-                    ' rate in place.
+                    ' Going through the setter recalculates the line. An exception sets the rate
+                    ' to 0.
                     Rate = Convert.ToDecimal(result)
                 Else
                     ' No matching rate, or a missing metal or purity below, sets 0, which
@@ -727,6 +735,7 @@ Partial Public Class IssueRowViewModel
                 Rate = 0D
             End If
         Catch ex As Exception
+            Rate = 0D
         End Try
     End Sub
 #End Region
@@ -802,9 +811,9 @@ Partial Public Class IssueRowViewModel
                 Next
             End If
             ' Preserve current purity value even if not in the filtered list
+            Dim purityStr As String = _purity
             If Not String.IsNullOrWhiteSpace(_purity) Then
                 Dim purityDec As Decimal
-                Dim purityStr As String = _purity
                 If Decimal.TryParse(_purity, purityDec) Then
                     purityStr = purityDec.ToString("0.##", CultureInfo.InvariantCulture)
                 End If
@@ -815,7 +824,7 @@ Partial Public Class IssueRowViewModel
             If RowPuritiesList.Count > 0 Then
                 ' An empty or unlisted purity takes the first entry through the setter, which also
                 ' refreshes the rate.
-                If String.IsNullOrWhiteSpace(_purity) OrElse Not RowPuritiesList.Contains(_purity) Then
+                If String.IsNullOrWhiteSpace(_purity) OrElse Not RowPuritiesList.Contains(purityStr) Then
                     Purity = RowPuritiesList(0)
                 End If
             End If
@@ -839,9 +848,9 @@ Partial Public Class IssueRowViewModel
             If Not String.IsNullOrWhiteSpace(_itemName) AndAlso Not RowItemsList.Contains(_itemName.ToUpper()) Then
                 RowItemsList.Add(_itemName.ToUpper())
             End If
-            ' ItemName is cleared when the list lacks it exactly as stored. Clearing goes through
+            ' ItemName is cleared when the list lacks it in upper case. Clearing goes through
             ' the setter, which also rebuilds the makes.
-            If Not RowItemsList.Contains(_itemName) Then
+            If Not RowItemsList.Contains(If(_itemName, "").ToUpper()) Then
                 ItemName = ""
             End If
             ' Update Makes based on Item (Master Data)
@@ -867,7 +876,7 @@ Partial Public Class IssueRowViewModel
             If Not String.IsNullOrWhiteSpace(_make) AndAlso Not RowMakesList.Contains(_make.ToUpper()) Then
                 RowMakesList.Add(_make.ToUpper())
             End If
-            If Not RowMakesList.Contains(_make) Then
+            If Not RowMakesList.Contains(If(_make, "").ToUpper()) Then
                 Make = ""
             End If
         Catch ex As Exception

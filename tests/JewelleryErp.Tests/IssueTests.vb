@@ -440,6 +440,14 @@ Public Class IssueTests
         Assert.Equal("2 12.500 0.500 12.000 18 6000.00", Scalar("SELECT CONCAT_WS(' ', Unit, Grwt, Stwt, Ntwt, Purity, Rate) FROM tbl_Issue_Details"))
     End Sub
 
+    <Fact>
+    Public Sub IssueRow_ClearedWithItsCharges_TotalsZero()
+        Dim row = IssueWithRow("FOR JOB WORK", "").IssueRows(0)
+        row.Grwt = 5D : row.Rate = 6000D : row.Schg = 100D : row.Mchg = 250D
+        row.ClearRow()
+        Assert.Equal((0D, 0D, 0D), (row.Schg, row.Mchg, row.TotalValue))
+    End Sub
+
     ' ---- helpers -----------------------------------------------------------------------------
 
     ''' <summary>
