@@ -155,8 +155,9 @@ Public Class IssueServiceModalWindow
                 e.Handled = True
                 ' Commit any active edit and close the dialog
                 Try
-                    grid.CommitEdit(DataGridEditingUnit.Row, True)
+                    If Not grid.CommitEdit(DataGridEditingUnit.Row, True) Then Return
                 Catch
+                    Return
                 End Try
                 BtnApply_Click(Nothing, Nothing)
             Case Key.Delete
@@ -340,7 +341,7 @@ Public Class IssueServiceModalWindow
                 If cell Is Nothing Then
                     ' The cell container may not be generated yet, so the row is scrolled into
                     ' view and the lookup tried once more. The result can still be Nothing.
-                    grid.ScrollIntoView(rowContainer, grid.Columns(column))
+                    grid.ScrollIntoView(rowContainer.Item, grid.Columns(column))
                     cell = CType(presenter.ItemContainerGenerator.ContainerFromIndex(column), DataGridCell)
                 End If
                 Return cell
