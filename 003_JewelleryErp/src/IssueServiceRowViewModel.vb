@@ -47,7 +47,7 @@ Public Class IssueServiceRowViewModel
             If Me.SetProperty(_service, value, NameOf(Service)) Then
                 ' A blank or "0" bill number takes the parent's invoice number when a service is
                 ' picked.
-                If String.IsNullOrWhiteSpace(Me.BillNo) OrElse Me.BillNo = "0" Then
+                If _parent IsNot Nothing AndAlso (String.IsNullOrWhiteSpace(Me.BillNo) OrElse Me.BillNo = "0") Then
                     Me.BillNo = _parent.BillInvoiceNo
                 End If
                 UpdateGstFromService()
@@ -139,8 +139,8 @@ Public Class IssueServiceRowViewModel
         End Get
         Private Set(value As Decimal)
             If Me.SetProperty(_netAmount, value, NameOf(NetAmount)) Then
-                ' Every net amount change asks the parent to refresh its totals.
-                _parent.UpdateTotals()
+                ' Every net amount change asks the parent, if any, to refresh its totals.
+                If _parent IsNot Nothing Then _parent.UpdateTotals()
             End If
         End Set
     End Property
