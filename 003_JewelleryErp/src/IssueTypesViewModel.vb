@@ -475,6 +475,7 @@ Public Class IssueTypesViewModel
             End If
         Catch ex As Exception
             ' The rule list stays empty on failure
+            MessageBoxHelper.MsgBox($"Error loading workflow rules: {ex.Message}", MsgBoxStyle.Critical, "Database Error")
         End Try
     End Sub
 
@@ -522,6 +523,7 @@ Public Class IssueTypesViewModel
                 Next
             End If
         Catch ex As Exception
+            MessageBoxHelper.MsgBox($"Error loading categories: {ex.Message}", MsgBoxStyle.Critical, "Database Error")
         End Try
     End Sub
 
@@ -607,8 +609,9 @@ Public Class IssueTypesViewModel
         If Not String.IsNullOrWhiteSpace(_searchText) Then
             ' Single quotes are doubled for the filter literal, so "O'NEIL" becomes 'O''NEIL'.
             ' ToCategory is not searched.
-            Dim safe = _searchText.Trim().Replace("'", "''")
-            dv.RowFilter = $"IssueLabel LIKE '%{safe}%' OR ReceiptLabel LIKE '%{safe}%' OR WorkflowDisplay LIKE '%{safe}%' OR FromCategory LIKE '%{safe}%'"
+            Dim safe = EscapeLikeValue(_searchText.Trim())
+            Dim labelCol As String = If(_allTypesTable.Columns.Contains("IssueLabel"), "IssueLabel", "PurposeName")
+            dv.RowFilter = $"{labelCol} LIKE '%{safe}%' OR ReceiptLabel LIKE '%{safe}%' OR WorkflowDisplay LIKE '%{safe}%' OR FromCategory LIKE '%{safe}%'"
         End If
 
         ' A new view is built on every change rather than refiltering the old one.
@@ -624,6 +627,20 @@ Public Class IssueTypesViewModel
             RecordCountText = $"{filteredCount} of {totalCount} Types"
         End If
     End Sub
+
+    Private Shared Function EscapeLikeValue(value As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        For Each ch As Char In value
+            If ch = "["c OrElse ch = "]"c OrElse ch = "*"c OrElse ch = "%"c Then
+                sb.Append("["c).Append(ch).Append("]"c)
+            ElseIf ch = "'"c Then
+                sb.Append("''")
+            Else
+                sb.Append(ch)
+            End If
+        Next
+        Return sb.ToString()
+    End Function
 
     Public Sub ClearForm()
         SelectedType = Nothing
