@@ -211,7 +211,11 @@ Public Class JournalBookViewModel
 
             ' 2. Extract Table from DataSet (Index 1 for Multi-table result)
             ' In Journal Book, the first table is Opening Balance, second is Voucher Entries
+            OpeningBalance = 0
             If ds IsNot Nothing AndAlso ds.Tables.Count >= 2 Then
+                If ds.Tables(0).Rows.Count > 0 AndAlso ds.Tables(0).Columns.Count > 0 AndAlso Not IsDBNull(ds.Tables(0).Rows(0)(0)) Then
+                    OpeningBalance = Convert.ToDecimal(ds.Tables(0).Rows(0)(0))
+                End If
                 ' When two or more tables come back, the second one holds the vouchers. A single
                 ' table is used as the vouchers table.
                 _vouchersTable = ds.Tables(1)
@@ -248,9 +252,9 @@ Public Class JournalBookViewModel
 
         Dim dv As New DataView(_vouchersTable)
 
-        ' The text is trimmed, and single quotes are doubled so they stay inside the RowFilter
-        ' string literal.
-        Dim searchStr As String = If(SearchText IsNot Nothing, SearchText.Trim().Replace("'", "''"), "")
+        ' The text is trimmed, single quotes are doubled so they stay inside the RowFilter
+        ' string literal, and LIKE wildcard and bracket characters are matched literally.
+        Dim searchStr As String = If(SearchText IsNot Nothing, EscapeLikeValue(SearchText.Trim()), "")
 
         If Not String.IsNullOrWhiteSpace(searchStr) Then
             ' Every named column must exist in the result table, or setting RowFilter raises an
@@ -321,5 +325,20 @@ Public Class JournalBookViewModel
     ''' </summary>
     Private Function IsNullOrEmpty(dt As DataTable) As Boolean
         Return dt Is Nothing OrElse dt.Rows.Count = 0
+    End Function
+
+    Private Function EscapeLikeValue(value As String) As String
+        Dim sb As New System.Text.StringBuilder()
+        For Each c As Char In value
+            Select Case c
+                Case "["c, "]"c, "%"c, "*"c
+                    sb.Append("[").Append(c).Append("]")
+                Case "'"c
+                    sb.Append("''")
+                Case Else
+                    sb.Append(c)
+            End Select
+        Next
+        Return sb.ToString()
     End Function
 End Class
