@@ -42,7 +42,8 @@ Public Class KeyboardShortcutsHelpWindow
                 helpWindow.ShowDialog()
             End If
         Catch ex As Exception
-
+            System.Diagnostics.Trace.TraceError("KeyboardShortcutsHelpWindow.ShowHelp: " & ex.ToString())
+            MessageBox.Show("Unable to open the keyboard shortcuts help." & Environment.NewLine & ex.Message, "Keyboard Shortcuts", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 End Class
