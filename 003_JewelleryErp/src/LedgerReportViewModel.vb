@@ -327,8 +327,9 @@ Public Class LedgerReportViewModel
 
         Dim dv As New DataView(_rawTable)
 
-        ' The text is trimmed, and single quotes are doubled for the RowFilter string literal.
-        Dim searchStr As String = If(SearchText IsNot Nothing, SearchText.Trim().Replace("'", "''"), "")
+        ' The text is trimmed, single quotes are doubled for the RowFilter string literal, and LIKE
+        ' wildcard characters are bracketed so they match literally.
+        Dim searchStr As String = If(SearchText IsNot Nothing, EscapeLikeValue(SearchText.Trim()), "")
         If Not String.IsNullOrWhiteSpace(searchStr) Then
             ' Every named column must exist in the statement table, or setting RowFilter raises an
             ' error.
@@ -392,4 +393,19 @@ Public Class LedgerReportViewModel
             GrandTotalCredit = effectiveCr
         End If
     End Sub
+
+    Private Shared Function EscapeLikeValue(value As String) As String
+        Dim sb As New System.Text.StringBuilder(value.Length)
+        For Each c As Char In value
+            Select Case c
+                Case "*"c, "%"c, "["c, "]"c
+                    sb.Append("["c).Append(c).Append("]"c)
+                Case "'"c
+                    sb.Append("''")
+                Case Else
+                    sb.Append(c)
+            End Select
+        Next
+        Return sb.ToString()
+    End Function
 End Class
