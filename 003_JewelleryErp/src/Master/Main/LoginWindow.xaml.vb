@@ -466,18 +466,30 @@ Partial Public Class LoginWindow
         If comp IsNot Nothing AndAlso comp.UserId > 0 Then
             _authenticatedUserId = comp.UserId
         End If
-        ApplySessionUserPermissions(userRow, comp)
+        Try
+            ApplySessionUserPermissions(userRow, comp)
 
-        ' warmup RAM cache on background thread
-        Await Task.Run(Sub()
-                           ' Clear any stale query-level cache from the previous session
-                           ' so the incoming company starts clean.
-                           DataCache.Clear()
-                           ' Warm the branch cache
-                           BranchHelper.GetAllBranches(True)
-                           ' Pre-load lookup tables into the RAM cache
-                           DataCache.RefreshAll()
-                       End Sub)
+            ' warmup RAM cache on background thread
+            Await Task.Run(Sub()
+                               ' Clear any stale query-level cache from the previous session
+                               ' so the incoming company starts clean.
+                               DataCache.Clear()
+                               ' Warm the branch cache
+                               BranchHelper.GetAllBranches(True)
+                               ' Pre-load lookup tables into the RAM cache
+                               DataCache.RefreshAll()
+                           End Sub)
+        Catch ex As Exception
+            pnlLoginLoadingOverlay.Visibility = Visibility.Collapsed
+            btnProceedCompany.IsEnabled = True
+            btnBackToLogin.IsEnabled = True
+            btnLogin.IsEnabled = True
+            btnCancel.IsEnabled = True
+            Dim errLabel = If(pnlCompanySelection.Visibility = Visibility.Visible, lblCompanyError, lblError)
+            errLabel.Text = "Unable to load company session: " & DBHelper.SanitizeDbErrorMessage(ex.Message)
+            errLabel.Visibility = Visibility.Visible
+            Return
+        End Try
 
         ' Yielding at Background priority lets pending layout and rendering run before MainWindow
         ' is built.
