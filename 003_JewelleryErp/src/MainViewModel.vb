@@ -590,6 +590,7 @@ Public Class MainViewModel
         OnPropertyChanged(NameOf(CanAccessInwardWholesale))
         OnPropertyChanged(NameOf(CanAccessConfiguration))
         OnPropertyChanged(NameOf(CanManageUsers))
+        OnPropertyChanged(NameOf(CanAccessBackup))
 
         ' Notify Views
         OnPropertyChanged(NameOf(CanAccessRateView))
@@ -1875,6 +1876,7 @@ Public Class MainViewModel
             ' Execute the provided load action
             loadAction.Invoke()
         Catch ex As Exception
+            MsgBox($"Unable to open '{title}': {ex.Message}", MsgBoxStyle.Critical, "Error")
         Finally
             ' Hide the overlay when the load action completes
             IsNavigatingLoading = False
