@@ -85,7 +85,11 @@ Public Class MakesViewModel
                         For Each catItem In CategoriesList
                             catItem.IsSelected = checkedCats.Contains(catItem.CategoryId)
                         Next
-                    Catch
+                    Catch ex As Exception
+                        For Each catItem In CategoriesList
+                            catItem.IsSelected = False
+                        Next
+                        MessageBoxHelper.MsgBox("Error loading make categories: " & ex.Message, MsgBoxStyle.Critical, "Database Error")
                     End Try
                 Else
                     ' With no selection, the form returns to defaults: code 0, empty name, GENERAL
@@ -207,7 +211,7 @@ Public Class MakesViewModel
                 MakesList.RowFilter = ""
             Else
                 ' Single quotes are doubled so the text stays inside the RowFilter string literal.
-                Dim filterText As String = SearchText.Trim().Replace("'", "''")
+                Dim filterText As String = System.Text.RegularExpressions.Regex.Replace(SearchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]")
                 Dim searchCode As Integer
                 ' Numeric input also matches the exact code. "12" finds code 12 plus any name or
                 ' group containing "12".
