@@ -412,8 +412,8 @@ Partial Public Class ManualEInvoiceViewModel
 
         ' Stage 2: Ask the database directly (catches out-of-view pending bills outside filter range)
         Try
-            ' The id is sent as SalesId, so this check applies only to E-INVOICE rows. Any
-            ' failure here is swallowed and counts as "no earlier pending bill".
+            ' The id is sent as SalesId, so this check applies only to E-INVOICE rows. A
+            ' failure here is thrown on, so the export or save stops.
             Dim dt As DataTable = DBHelper.ExecuteEinvoice("CHECK_EINVOICE_SEQUENCE", New With {.SalesId = item.Id})
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 Dim row = dt.Rows(0)
@@ -424,7 +424,7 @@ Partial Public Class ManualEInvoiceViewModel
                 End If
             End If
         Catch ex As Exception
-            ' Safe fallback
+            Throw
         End Try
 
         Return ""
@@ -629,14 +629,14 @@ Partial Public Class ManualEInvoiceViewModel
     ''' </summary>
     Private Function GenerateNicCompliantJson(items As List(Of ManualEInvoiceItem)) As String
         Dim sellerName As String = BranchHelper.GetCurrentBranchAndDistrict().Item1
-        ' This literal is used only when the branch lookup fails or returns a blank GSTIN.
-        Dim sellerGst As String = "32AAAAA0000A1Z5"
+        ' This stays blank when the branch lookup fails or returns a blank GSTIN.
+        Dim sellerGst As String = ""
 
         ' Query fresh GSTIN of the seller branch from the database before generating bulk files
         Try
             Dim sellerDt As DataTable = DBHelper.ExecuteEinvoice("GET_SELLER_BRANCH", Nothing)
-            ' A null or blank GSTIN from the database keeps the value above. A lookup error is
-            ' ignored for the same reason.
+            ' A null or blank GSTIN from the database keeps the value above. A lookup error
+            ' also leaves it blank.
             If sellerDt IsNot Nothing AndAlso sellerDt.Rows.Count > 0 AndAlso Not IsDBNull(sellerDt.Rows(0)("GSTIN")) Then
                 Dim freshGst = sellerDt.Rows(0)("GSTIN").ToString().Trim()
                 If Not String.IsNullOrWhiteSpace(freshGst) Then
@@ -644,8 +644,11 @@ Partial Public Class ManualEInvoiceViewModel
                 End If
             End If
         Catch
-            ' Continue using active default GSTIN as fallback
+            ' A lookup error leaves the GSTIN blank and is reported below
         End Try
+        If String.IsNullOrWhiteSpace(sellerGst) Then
+            Throw New InvalidOperationException("Seller GSTIN could not be read from the branch record.")
+        End If
 
         Dim billsList As New List(Of Object)
 
@@ -768,6 +771,14 @@ Partial Public Class ManualEInvoiceViewModel
                 End If
             End If
 
+            ' The seller state code is "32", so a buyer in the same state splits the tax into
+            ' CGST and SGST.
+            Dim buyerStcd As String = If(item.GstNo.Length >= 2, item.GstNo.Substring(0, 2), "32")
+            Dim isIntraState As Boolean = (buyerStcd = "32")
+            Dim hdrCgst As Decimal = If(isIntraState, Math.Round(item.GstAmount / 2D, 2), 0D)
+            Dim hdrSgst As Decimal = If(isIntraState, item.GstAmount - hdrCgst, 0D)
+            Dim hdrIgst As Decimal = If(isIntraState, 0D, item.GstAmount)
+
             ' When a bill has no detail rows, one line is built from the header totals so that
             ' ItemList is never empty.
             If itemListArray.Count = 0 Then
@@ -782,9 +793,9 @@ Partial Public Class ManualEInvoiceViewModel
                     {"TotAmt", item.Amount},
                     {"AssAmt", item.Amount},
                     {"GstRt", 3.00},
-                    {"IgstAmt", item.GstAmount},
-                    {"CgstAmt", 0D},
-                    {"SgstAmt", 0D},
+                    {"IgstAmt", hdrIgst},
+                    {"CgstAmt", hdrCgst},
+                    {"SgstAmt", hdrSgst},
                     {"TotItemVal", item.TotalValue}
                 }
                 itemListArray.Add(itmDict)
@@ -794,9 +805,9 @@ Partial Public Class ManualEInvoiceViewModel
             ' The value totals always come from the header row, not from summing ItemList.
             invDict("ValDtls") = New Dictionary(Of String, Object) From {
                 {"AssVal", item.Amount},
-                {"CgstVal", 0D},
-                {"SgstVal", 0D},
-                {"IgstVal", item.GstAmount},
+                {"CgstVal", hdrCgst},
+                {"SgstVal", hdrSgst},
+                {"IgstVal", hdrIgst},
                 {"RndOffAmt", 0D},
                 {"TotInvVal", item.TotalValue}
             }
@@ -871,7 +882,7 @@ Partial Public Class ManualEInvoiceViewModel
                 For Each row In selectedItems
                     ' Text fields are wrapped in quotes and numbers are left bare. The field
                     ' order must stay in step with the header line above.
-                    sb.AppendLine($"""{row.BillNo}"",""{row.TrDate}"",""{row.DocType}"",""{row.PartyName}"",""{row.GstNo}"",{row.Grwt},{row.Ntwt},{row.Amount},{row.GstAmount},{row.TotalValue},""{row.Status}"",""{row.Irn}"",""{row.EwayBillNo}""")
+                    sb.AppendLine($"""{row.BillNo}"",""{row.TrDate}"",""{row.DocType}"",""{EscapeCsvQuotes(row.PartyName)}"",""{row.GstNo}"",{row.Grwt},{row.Ntwt},{row.Amount},{row.GstAmount},{row.TotalValue},""{row.Status}"",""{row.Irn}"",""{row.EwayBillNo}""")
                 Next
 
                 File.WriteAllText(dlg.FileName, sb.ToString(), Encoding.UTF8)
@@ -972,7 +983,8 @@ Partial Public Class ManualEInvoiceViewModel
 
         ' A bill number column is mandatory (checked below). The other columns are optional
         ' and read as empty when absent.
-        Dim idxBillNo As Integer = FindColumnIndex(cols, "BillNo", "DocNo", "No", "BillInvoiceNo", "InvoiceNo", "Document Number", "Bill / Voucher No")
+        Dim idxBillNo As Integer = FindColumnIndex(cols, "BillNo", "DocNo", "BillInvoiceNo", "InvoiceNo", "Document Number", "Bill / Voucher No")
+        If idxBillNo = -1 Then idxBillNo = FindColumnIndex(cols, "No")
         Dim idxIrn As Integer = FindColumnIndex(cols, "Irn", "IRN", "Invoice Reference Number")
         Dim idxAckNo As Integer = FindColumnIndex(cols, "AckNo", "Ack No", "Acknowledgement No")
         Dim idxAckDate As Integer = FindColumnIndex(cols, "AckDate", "Ack Date", "Acknowledgement Date")
@@ -1144,5 +1156,9 @@ Partial Public Class ManualEInvoiceViewModel
             End If
         Next
         Return 0D
+    End Function
+
+    Private Function EscapeCsvQuotes(value As String) As String
+        Return If(value, "").Replace("""", """""")
     End Function
 End Class

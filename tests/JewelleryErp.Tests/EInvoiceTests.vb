@@ -148,6 +148,8 @@ Public Class EInvoiceTests
         Assert.Equal((sale.BillNo, SellerGstin, BuyerGstin, "CHAIN"),
                      (bill("DocDtls")("No").ToString(), bill("SellerDtls")("Gstin").ToString(), bill("BuyerDtls")("Gstin").ToString(),
                       bill("ItemList")(0)("PrdDesc").ToString()))
+        ' A same-state bill splits its tax into CGST and SGST.
+        Assert.Equal((1500D, 1500D, 0D), (bill("ValDtls")("CgstVal").GetValue(Of Decimal)(), bill("ValDtls")("SgstVal").GetValue(Of Decimal)(), bill("ValDtls")("IgstVal").GetValue(Of Decimal)()))
 
         ' The portal answers each bill with its IRN, acknowledgement and signed QR code.
         bill("Irn") = "f3a9c1d2e4b5a6978877665544332211ffeeddccbbaa00998877665544332211"
