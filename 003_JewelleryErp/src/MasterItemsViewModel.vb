@@ -222,17 +222,21 @@ Public Class MasterItemsViewModel
         Set(value As Integer?)
             If Me.SetProperty(_selectedCategoryId, value, "SelectedCategoryId") Then
                 Dim isDiamondCategory As Boolean = False
+                Dim hasStoredFlag As Boolean = False
                 If value.HasValue AndAlso CategoriesLookup IsNot Nothing Then
                     For Each row As DataRowView In CategoriesLookup
                         If Convert.ToInt32(row("CategoryId")) = value.Value Then
                             If row.Row.Table.Columns.Contains("IsDiamond") AndAlso Not IsDBNull(row("IsDiamond")) Then
                                 isDiamondCategory = Convert.ToBoolean(row("IsDiamond"))
+                                hasStoredFlag = True
                             End If
                             Exit For
                         End If
                     Next
                 End If
-                isDiamondCategory = value.HasValue AndAlso (value.Value = 2 OrElse value.Value = 3 OrElse value.Value = 4 OrElse value.Value = 6)
+                If Not hasStoredFlag Then
+                    isDiamondCategory = value.HasValue AndAlso (value.Value = 2 OrElse value.Value = 3 OrElse value.Value = 4 OrElse value.Value = 6)
+                End If
                 ' Setting IsDiamond also raises IsNotDiamond. A diamond category keeps GramRs and
                 ' zeroes UnitRate, and any other category does the reverse, so a new rule carries
                 ' only one of the two rates.
@@ -266,11 +270,11 @@ Public Class MasterItemsViewModel
             If Not String.IsNullOrEmpty(SearchItemText) Then
                 ' Single quotes are doubled to keep the RowFilter string literal intact. For
                 ' example, the text O'Neil becomes ItemName LIKE '%O''Neil%'.
-                filterStr &= $" AND ItemName LIKE '%{SearchItemText.Replace("'", "''")}%'"
+                filterStr &= $" AND ItemName LIKE '%{System.Text.RegularExpressions.Regex.Replace(SearchItemText.Replace("'", "''"), "[\[\]*%]", "[$0]")}%'"
             End If
 
             If Not String.IsNullOrEmpty(SearchMakeText) Then
-                filterStr &= $" AND MakeName LIKE '%{SearchMakeText.Replace("'", "''")}%'"
+                filterStr &= $" AND MakeName LIKE '%{System.Text.RegularExpressions.Regex.Replace(SearchMakeText.Replace("'", "''"), "[\[\]*%]", "[$0]")}%'"
             End If
 
             _masterItemsList.RowFilter = filterStr
