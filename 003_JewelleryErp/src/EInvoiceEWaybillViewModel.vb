@@ -332,7 +332,12 @@ Public Class EInvoiceEWaybillViewModel
     End Function
 
     Private Sub LoadApiSettings()
-        Dim s = MastersIndiaApiService.LoadSettings()
+        Dim s As MastersIndiaApiService.MastersIndiaSettings
+        Try
+            s = MastersIndiaApiService.LoadSettings()
+        Catch ex As Exception
+            Return
+        End Try
         ApiClientId = s.ClientId
         ApiClientSecret = s.ClientSecret
         ApiGstin = s.Gstin

@@ -24,8 +24,7 @@ Public Class MastersIndiaApiService
     End Class
 
     ''' <summary>
-    ''' Reads only the first row. Any database error yields the defaults: BranchId 1, IsSandbox True
-    ''' and the default base URL.
+    ''' Reads only the first row. Any database error is passed on to the caller.
     ''' </summary>
     Public Shared Function LoadSettings() As MastersIndiaSettings
         Dim s As New MastersIndiaSettings()
@@ -34,8 +33,8 @@ Public Class MastersIndiaApiService
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 Dim r = dt.Rows(0)
                 s.SettingId = Convert.ToInt32(r("SettingId"))
-                ' SettingId has no DBNull guard. If it throws, the catch returns the defaults for
-                ' every field.
+                ' SettingId has no DBNull guard. If it throws, the error is passed on to the
+                ' caller.
                 s.BranchId = If(IsDBNull(r("BranchId")), 1, Convert.ToInt32(r("BranchId")))
                 ' DBNull.ToString() gives "", so a null ClientId or Gstin later selects the local
                 ' fallback.
@@ -49,7 +48,7 @@ Public Class MastersIndiaApiService
                                   "https://api.mastersindia.co", r("ApiBaseUrl").ToString())
             End If
         Catch ex As Exception
-
+            Throw
         End Try
         Return s
     End Function
@@ -93,10 +92,8 @@ Public Class MastersIndiaApiService
             If String.IsNullOrWhiteSpace(settings.ClientId) OrElse String.IsNullOrWhiteSpace(settings.Gstin) Then
                 ' Fallback to sandbox behavior if no config
                 Dim mockIrn = "INV" & DateTime.Now.ToString("yyyyMMddHHmmss") & salesId.ToString()
-                ' For present-day dates Ticks has 18 digits, so these first 10 digits change only
-                ' once every 10^8 ticks (10 seconds). Two fallback calls inside that window get
-                ' the same AckNo.
-                Dim mockAckNo = "ACK" & DateTime.Now.Ticks.ToString().Substring(0, 10)
+                ' The last 10 digits of Ticks change with every tick.
+                Dim mockAckNo = "ACK" & (DateTime.Now.Ticks Mod 10000000000L).ToString("D10")
                 DBHelper.ExecuteEinvoice("UPDATE_EINVOICE_STATUS", New With {.SalesId = salesId, .Status = "GENERATED", .Irn = mockIrn, .AckNo = mockAckNo})
                 Return (True, "E-Invoice Generated Successfully (Sandbox Mode). IRN: " & mockIrn, mockIrn)
             End If
