@@ -213,7 +213,7 @@ Public Sub ExecuteOpenJobInProduction(Optional param As Object = Nothing)
 End Sub
 
     Public Sub LoadDashboardData()
-        ' Any exception ends the load with no message. Values and lists already filled keep their
+        ' Any exception ends the load and shows a message. Values and lists already filled keep their
         ' new contents. A list cleared before its fetch stays empty.
         Try
             ' 1. Fetch compiled dashboard counts
@@ -384,7 +384,7 @@ End Sub
             End If
 
         Catch ex As Exception
-            ' Silent catch
+            MsgBox("Dashboard data could not be loaded: " & ex.Message, MsgBoxStyle.Exclamation, "Manufacturing Dashboard")
         End Try
     End Sub
 
