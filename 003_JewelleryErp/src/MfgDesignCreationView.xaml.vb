@@ -700,7 +700,7 @@ Public Class MfgDesignCreationView
             If presenter IsNot Nothing Then
                 Dim cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 If cell Is Nothing Then
-                    grid.ScrollIntoView(row, grid.Columns(colIdx))
+                    grid.ScrollIntoView(row.Item, grid.Columns(colIdx))
                     grid.UpdateLayout()
                     cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 End If
