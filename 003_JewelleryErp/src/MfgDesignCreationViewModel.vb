@@ -1461,6 +1461,18 @@ Public Class MfgDesignCreationViewModel
             ' OriginalImageBase64 and is re-saved from there.
             OriginalImageSource = DirectCast(design.ThumbnailImageSource, System.Windows.Media.Imaging.BitmapImage)
             ThumbnailSource = DirectCast(design.ThumbnailImageSource, System.Windows.Media.Imaging.BitmapImage)
+            StlFileName = If(design.StlFileName, "")
+            StlFileSize = design.StlFileSize
+            Dim dHead As DataTable = If(dsD IsNot Nothing AndAlso dsD.Tables.Count > 0 AndAlso dsD.Tables(0).Rows.Count > 0, dsD.Tables(0), Nothing)
+            StlFileBase64 = If(dHead IsNot Nothing AndAlso dHead.Columns.Contains("stl_file_base64") AndAlso Not IsDBNull(dHead.Rows(0)("stl_file_base64")), dHead.Rows(0)("stl_file_base64").ToString(), If(design.StlFileBase64, ""))
+            StlStatsText = ""
+            Active3dModel = Nothing
+            _cachedTryOnJewelleryRender = Nothing
+            TechChartFileName = If(design.TechChartName, "")
+            TechChartFileType = If(design.TechChartType, "")
+            TechChartBase64 = If(dHead IsNot Nothing AndAlso dHead.Columns.Contains("tech_chart_base64") AndAlso Not IsDBNull(dHead.Rows(0)("tech_chart_base64")), dHead.Rows(0)("tech_chart_base64").ToString(), If(design.TechChartBase64, ""))
+            TechChartFileSize = If(String.IsNullOrEmpty(TechChartBase64), 0, Convert.FromBase64String(TechChartBase64).Length)
+            TechChartImageSource = Nothing
             OnPropertyChanged(NameOf(OriginalImageSource))
             OnPropertyChanged(NameOf(HasOriginalImage))
             OnPropertyChanged(NameOf(ThumbnailSource))
@@ -1489,7 +1501,9 @@ Public Class MfgDesignCreationViewModel
             End If
 
             FilterDesignHistory()
-        Catch
+        Catch ex As Exception
+            StatusMessage = "Error loading design history: " & ex.Message
+            IsSuccessMessage = False
         End Try
     End Sub
 
@@ -1607,7 +1621,7 @@ Public Class MfgDesignCreationViewModel
         NetWt = Math.Round(calculatedNetWt, 3)
 
         ' The bracketed figure counts all grid rows, including blank ones.
-        GridTotalSummary = $"Total  {TotalStoneNos:F3} [{Stones.Count}]"
+        GridTotalSummary = $"Total  {TotalStoneWgtCts:F3} [{Stones.Count}]"
         OnPropertyChanged(NameOf(DiamondPcs))
         OnPropertyChanged(NameOf(ColorstonePcs))
     End Sub
@@ -1717,6 +1731,7 @@ Public Class MfgDesignCreationViewModel
         StlFileBase64 = ""
         StlStatsText = ""
         Active3dModel = Nothing
+        _cachedTryOnJewelleryRender = Nothing
         SelectedAssetTabIndex = 0
         StatusMessage = "Design image cleared."
         IsSuccessMessage = True
@@ -1853,6 +1868,7 @@ Public Class MfgDesignCreationViewModel
         StlFileBase64 = ""
         StlStatsText = ""
         Active3dModel = Nothing
+        _cachedTryOnJewelleryRender = Nothing
         StatusMessage = "STL 3D file cleared."
         IsSuccessMessage = True
     End Sub
