@@ -420,7 +420,10 @@ Public Class MfgProcessStageModel
             Return _unitsIn
         End Get
         Set(value As Integer)
-            SetProperty(_unitsIn, value, NameOf(UnitsIn))
+            If SetProperty(_unitsIn, value, NameOf(UnitsIn)) Then
+                OnPropertyChanged(NameOf(UnitsInDisplay))
+                OnPropertyChanged(NameOf(PurityOrStoneSummaryDisplay))
+            End If
         End Set
     End Property
 
@@ -474,7 +477,10 @@ Public Class MfgProcessStageModel
             Return _accessoriesAdded
         End Get
         Set(value As Decimal)
-            If SetProperty(_accessoriesAdded, value, NameOf(AccessoriesAdded)) Then RecalculateLoss()
+            If SetProperty(_accessoriesAdded, value, NameOf(AccessoriesAdded)) Then
+                RecalculateLoss()
+                OnPropertyChanged(NameOf(PurityOrStoneSummaryDisplay))
+            End If
         End Set
     End Property
 
@@ -483,7 +489,10 @@ Public Class MfgProcessStageModel
             Return _stoneWtAdded
         End Get
         Set(value As Decimal)
-            If SetProperty(_stoneWtAdded, value, NameOf(StoneWtAdded)) Then RecalculateLoss()
+            If SetProperty(_stoneWtAdded, value, NameOf(StoneWtAdded)) Then
+                RecalculateLoss()
+                OnPropertyChanged(NameOf(PurityOrStoneSummaryDisplay))
+            End If
         End Set
     End Property
 
@@ -492,7 +501,9 @@ Public Class MfgProcessStageModel
             Return _unitsOut
         End Get
         Set(value As Integer)
-            SetProperty(_unitsOut, value, NameOf(UnitsOut))
+            If SetProperty(_unitsOut, value, NameOf(UnitsOut)) Then
+                OnPropertyChanged(NameOf(UnitsOutDisplay))
+            End If
         End Set
     End Property
 
@@ -582,7 +593,9 @@ Public Class MfgProcessStageModel
             Return _allowedLossPct
         End Get
         Set(value As Decimal)
-            SetProperty(_allowedLossPct, value, NameOf(AllowedLossPct))
+            If SetProperty(_allowedLossPct, value, NameOf(AllowedLossPct)) Then
+                OnPropertyChanged(NameOf(IsLossExceeded))
+            End If
         End Set
     End Property
 
