@@ -137,6 +137,7 @@ Public Class MfgJobModel
         Set(value As String)
             ' DesignDisplayText shows the code, so a new code needs a refresh of that text.
             If Me.SetProperty(_designCode, value, NameOf(DesignCode)) Then
+                OnPropertyChanged(NameOf(HasDesignAttached))
                 OnPropertyChanged(NameOf(DesignDisplayText))
             End If
         End Set
