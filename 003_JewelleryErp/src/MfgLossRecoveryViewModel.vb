@@ -493,7 +493,11 @@ Partial Public Class MfgLossRecoveryViewModel
             Dim result = _service.SaveLossRecovery(SelectedPendingLoss.LossId, RecoveredWt, RecoveredPurity, WriteOffWt, CentralRegisterId, RecoveryRemarks)
 
             ' Reload records
-            LoadPendingLosses()
+            Try
+                LoadPendingLosses()
+            Catch reloadEx As Exception
+                MessageBox.Show("Loss Recovery was posted, but the pending list could not be refreshed: " & reloadEx.Message, "Loss Recovery Refresh", MessageBoxButton.OK, MessageBoxImage.Warning)
+            End Try
 
             MessageBox.Show(result & String.Format("{0}Recovered metal has been credited to Central Melted Gold Register (7=MGR).", Environment.NewLine), "Loss Recovery Posted", MessageBoxButton.OK, MessageBoxImage.Information)
 
