@@ -1,4 +1,5 @@
 Imports System.Collections.ObjectModel
+Imports System.Globalization
 Imports System.Windows
 
 Public Class MfgProductionViewModel
@@ -622,6 +623,7 @@ Public Class MfgProductionViewModel
             End If
 
             ' Preselect the worker: explicit choice, then the stage's artisan id, then its name
+            SelectedMappedWorker = Nothing
             If preselectedWorker IsNot Nothing Then
                 SelectedMappedWorker = MappedWorkersForStageList.FirstOrDefault(Function(w) w.WorkerId = preselectedWorker.WorkerId)
             ElseIf SelectedStage.ArtisanId.HasValue AndAlso SelectedStage.ArtisanId.Value > 0 Then
@@ -1551,6 +1553,7 @@ Public Class MfgProductionViewModel
     End Function
 
     Private Sub CopyJobToForm(src As MfgJobModel)
+        Dim jobChanged As Boolean = CurrentJob Is Nothing OrElse CurrentJob.JobId <> src.JobId
         CurrentJob = New MfgJobModel() With {
             .JobId = src.JobId,
             .JobNo = src.JobNo,
@@ -1587,6 +1590,9 @@ Public Class MfgProductionViewModel
         GoldIssueTargetPurity = If(src.TargetPurity > 0, src.TargetPurity, 91.6D)
         GoldIssueTargetColour = If(Not String.IsNullOrWhiteSpace(src.TargetColour), src.TargetColour, "Yellow Gold")
 
+        If jobChanged Then
+            GoldIssueStdWt = 0
+        End If
         If GoldIssueStdWt <= 0 AndAlso src.TargetGrossWt > 0 Then
             GoldIssueStdWt = src.TargetGrossWt
         End If
@@ -1798,8 +1804,11 @@ Public Class MfgProductionViewModel
             Next
         End If
 
-        If SelectedStage Is Nothing AndAlso JobStagesList.Count > 0 Then
-            SelectedStage = JobStagesList(0)
+        If JobStagesList.Count > 0 Then
+            Dim keepProcessId As Integer = If(SelectedStage IsNot Nothing, SelectedStage.ProcessId, 0)
+            SelectedStage = If(JobStagesList.FirstOrDefault(Function(s) s.ProcessId = keepProcessId), JobStagesList(0))
+        Else
+            SelectedStage = Nothing
         End If
     End Sub
 
@@ -2015,7 +2024,10 @@ Public Class MfgProductionViewModel
             ' 1. Serialize breakdown recipe preview lists to JSON string array
             Dim jsonBuilder As New List(Of String)()
             For Each r In AlloyBreakdownPreviewList
-                jsonBuilder.Add($"{{""component"":""{r.ComponentName}"",""ratioPct"":{r.ComponentRatioPct},""weightGrams"":{r.CalculatedWeight}}}")
+                Dim compName As String = r.ComponentName.Replace("\", "\\").Replace("""", "\""")
+                Dim ratioStr As String = r.ComponentRatioPct.ToString(CultureInfo.InvariantCulture)
+                Dim wtStr As String = r.CalculatedWeight.ToString(CultureInfo.InvariantCulture)
+                jsonBuilder.Add($"{{""component"":""{compName}"",""ratioPct"":{ratioStr},""weightGrams"":{wtStr}}}")
             Next
             Dim alloyJson As String = "[" & String.Join(",", jsonBuilder) & "]"
 
@@ -2042,6 +2054,9 @@ Public Class MfgProductionViewModel
 
             ' 4. Post the issue via the service
             Dim resultMsg As String = _service.IssueGoldAndAlloy(issueObj)
+            Dim postedReqAlloy As Decimal = GoldIssueRequiredAlloyWt
+            Dim postedTotalWt As Decimal = GoldIssueExpectedTotalWt
+            Dim postedPurity As Decimal = GoldIssueExpectedPurity
 
             ' 5. Refresh central lookups and trigger full inline detail reload metrics
             LoadMasterLookups()
@@ -2054,8 +2069,8 @@ Public Class MfgProductionViewModel
             IsGoldIssuePanelOpen = False
 
             MessageBox.Show($"{resultMsg}{Environment.NewLine}" &
-                            $"Required Alloy (Formula): {GoldIssueRequiredAlloyWt:N3} g{Environment.NewLine}" &
-                            $"Expected Total Output: {GoldIssueExpectedTotalWt:N3} g @ {GoldIssueExpectedPurity:N2}%",
+                            $"Required Alloy (Formula): {postedReqAlloy:N3} g{Environment.NewLine}" &
+                            $"Expected Total Output: {postedTotalWt:N3} g @ {postedPurity:N2}%",
                             "Central Stock Issued", MessageBoxButton.OK, MessageBoxImage.Information)
 
         Catch ex As Exception
