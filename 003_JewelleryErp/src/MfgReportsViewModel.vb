@@ -234,7 +234,8 @@ Public Class MfgReportsViewModel
             For Each artisan As MfgArtisanModel In _service.GetArtisans(False)
                 WorkersFilterList.Add(artisan)
             Next
-        Catch
+        Catch ex As Exception
+            MsgBox("Error loading report filters: " & ex.Message, MsgBoxStyle.Critical, "Report Error")
         End Try
     End Sub
 
