@@ -48,15 +48,15 @@ Public Class MfgStlProcessor
             ' CInt throws OverflowException if the header count exceeds Integer.MaxValue.
             isBinary = True : triCount = CInt(binaryTriCount)
         Else
-            Dim header = System.Text.Encoding.ASCII.GetString(bytes, 0, Math.Min(bytes.Length, 80)).TrimStart()
-            If header.ToLower().StartsWith("solid") Then isBinary = False Else isBinary = True : triCount = CInt(binaryTriCount)
+            Dim header = System.Text.Encoding.UTF8.GetString(bytes, 0, Math.Min(bytes.Length, 80)).TrimStart(ChrW(&HFEFF)).TrimStart()
+            If header.ToLower().StartsWith("solid") Then isBinary = False Else isBinary = True : triCount = CInt(Math.Min(binaryTriCount, CUInt((bytes.Length - 84) \ 50)))
         End If
 
         If isBinary Then
             positions.Capacity = Math.Max(3, triCount * 3)
             Dim offset = 84
             For i As Integer = 0 To triCount - 1
-                ' Stops on a truncated record. triCount keeps the header value, and
+                ' Stops on a truncated record. triCount is not reduced here, and
                 ' positions.Count \ 3 is the number actually read.
                 If offset + 50 > bytes.Length Then Exit For
                 ' The 12-byte stored normal at the record start is skipped. Normals are rebuilt
@@ -289,9 +289,9 @@ Public Class MfgStlProcessor
         For i As Integer = 0 To transformedVerts.Length - 1 Step 3
             Dim p = transformedVerts(i)
             If p.Y >= crownRimY Then
-                ' Distance from the origin in the XY plane. It depends on the vertices being
+                ' Distance from the origin in the XZ plane. It depends on the vertices being
                 ' centred on the origin.
-                Dim r = Math.Sqrt(p.X * p.X + p.Y * p.Y)
+                Dim r = Math.Sqrt(p.X * p.X + p.Z * p.Z)
                 ' Exclude central pinnacle prongs to prevent dropping seats on protruding tiny spikes
                 If r >= height * 0.36 Then
                     Dim gx = CInt(Math.Floor((p.X - tMinX) / cellSize))
