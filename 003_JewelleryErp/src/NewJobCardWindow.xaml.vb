@@ -93,7 +93,7 @@ Public Class NewJobCardWindow
                 Case "22K"
                     VM.CurrentJob.TargetPurity = 91.6D
                 Case "18K"
-                    VM.CurrentJob.TargetPurity = 75.5D
+                    VM.CurrentJob.TargetPurity = 75D
                 Case "14K"
                     VM.CurrentJob.TargetPurity = 58.5D
             End Select
