@@ -233,6 +233,8 @@ Partial Public Class OldGoldRulesViewModel
             ' Single quotes are doubled so they stay inside the RowFilter string literal. For
             ' example, a'b becomes a''b.
             Dim filterText As String = _searchText.Trim().Replace("'", "''")
+            ' Wildcards and brackets are wrapped in brackets so they match literally.
+            filterText = System.Text.RegularExpressions.Regex.Replace(filterText, "[\[\]*%]", "[$0]")
             ' This matches text contained anywhere in either column.
             dv.RowFilter = $"OldItem LIKE '%{filterText}%' OR OldType LIKE '%{filterText}%'"
         End If
