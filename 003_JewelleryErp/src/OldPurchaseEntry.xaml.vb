@@ -192,12 +192,20 @@ Public Class OldPurchaseEntry
     End Function
 
 
+    ''' <summary>
+    ''' Class handlers apply process-wide, so they are registered only once.
+    ''' </summary>
+    Private Shared _textBoxClassHandlersRegistered As Boolean = False
+
     Public Sub New()
         InitializeComponent()
-        ' Register GotFocus event handler to select all text when TextBox receives focus
-        EventManager.RegisterClassHandler(GetType(TextBox), UIElement.GotFocusEvent, New RoutedEventHandler(AddressOf TextBox_GotFocus))
-        ' Register PreviewMouseLeftButtonDown to handle focus when TextBox is not focused yet
-        EventManager.RegisterClassHandler(GetType(TextBox), UIElement.PreviewMouseLeftButtonDownEvent, New MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
+        If Not _textBoxClassHandlersRegistered Then
+            _textBoxClassHandlersRegistered = True
+            ' Register GotFocus event handler to select all text when TextBox receives focus
+            EventManager.RegisterClassHandler(GetType(TextBox), UIElement.GotFocusEvent, New RoutedEventHandler(AddressOf TextBox_GotFocus))
+            ' Register PreviewMouseLeftButtonDown to handle focus when TextBox is not focused yet
+            EventManager.RegisterClassHandler(GetType(TextBox), UIElement.PreviewMouseLeftButtonDownEvent, New MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
+        End If
     End Sub
 
     ''' <summary>
@@ -416,7 +424,7 @@ Public Class OldPurchaseEntry
                 If firstEditableColumn IsNot Nothing Then
                     Dim firstColIdx As Integer = grid.Columns.IndexOf(firstEditableColumn)
                     grid.SelectedIndex = nextRowIdx
-                    grid.CurrentCell = New DataGridCellInfo(currentRowItem, firstEditableColumn)
+                    grid.CurrentCell = New DataGridCellInfo(grid.Items(nextRowIdx), firstEditableColumn)
                     FocusAndEditCell(grid, nextRowIdx, firstColIdx)
                 End If
             Else
@@ -651,7 +659,7 @@ Public Class OldPurchaseEntry
                 If cell Is Nothing Then
                     ' Columns are virtualized as well, so the cell may need its own scroll before
                     ' its container exists. Nothing is returned if it still does not exist.
-                    grid.ScrollIntoView(row, grid.Columns(colIdx))
+                    grid.ScrollIntoView(row.Item, grid.Columns(colIdx))
                     grid.UpdateLayout()
                     cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 End If
@@ -725,7 +733,7 @@ Public Class OldPurchaseEntry
     ''' <summary>
     ''' Handles GotFocus event to select all text when TextBox receives focus
     ''' </summary>
-    Private Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
+    Private Shared Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
         Dim txt = TryCast(sender, TextBox)
         If txt IsNot Nothing AndAlso Not txt.IsReadOnly Then
             txt.SelectAll()
@@ -735,7 +743,7 @@ Public Class OldPurchaseEntry
     ''' <summary>
     ''' Handles PreviewMouseLeftButtonDown to focus TextBox when clicked (before GotFocus)
     ''' </summary>
-    Private Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
+    Private Shared Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         Dim txt = TryCast(sender, TextBox)
         If txt IsNot Nothing AndAlso Not txt.IsFocused AndAlso Not txt.IsReadOnly Then
             ' Set focus and mark event as handled so GotFocus will trigger SelectAll
@@ -797,7 +805,7 @@ Public Class OldPurchaseEntry
                     Dim parsedVal As Decimal
                     ' The current culture is tried first, then the invariant culture, so "1.5"
                     ' still parses where the decimal separator is a comma.
-                    If Decimal.TryParse(numStr, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.CurrentCulture, parsedVal) OrElse
+                    If Decimal.TryParse(numStr, System.Globalization.NumberStyles.Any And Not System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.CurrentCulture, parsedVal) OrElse
                        Decimal.TryParse(numStr, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture, parsedVal) Then
 
                         Dim row = TryCast(e.Row.Item, PurchaseRowViewModel)
