@@ -1,4 +1,6 @@
 Imports System.Collections.ObjectModel
+Imports System.ComponentModel
+Imports System.Linq
 Imports GarsaVia
 
 Partial Public Class OpeningBalanceRowModel
@@ -227,6 +229,7 @@ Partial Public Class OpeningBalanceViewModel
                         .OpGold = Convert.ToDecimal(row("OpGold")),
                         .OpSilver = Convert.ToDecimal(row("OpSilver"))
                     })
+                    AddHandler AccountsList(AccountsList.Count - 1).PropertyChanged, AddressOf OnRowPropertyChanged
                 Next
             End If
 
@@ -234,6 +237,19 @@ Partial Public Class OpeningBalanceViewModel
         Catch ex As Exception
             StatusMessage = "Error loading opening balances: " & ex.Message
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Keeps the totals of the visible rows current when an amount is edited in the grid.
+    ''' </summary>
+    Private Sub OnRowPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+        Select Case e.PropertyName
+            Case "OpeningDr", "OpeningCr", "OpGold", "OpSilver"
+                TotalDr = FilteredAccounts.Sum(Function(r) r.OpeningDr)
+                TotalCr = FilteredAccounts.Sum(Function(r) r.OpeningCr)
+                TotalGold = FilteredAccounts.Sum(Function(r) r.OpGold)
+                TotalSilver = FilteredAccounts.Sum(Function(r) r.OpSilver)
+        End Select
     End Sub
 
     ''' <summary>

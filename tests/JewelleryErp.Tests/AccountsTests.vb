@@ -79,6 +79,7 @@ Public Class AccountsTests
         party.OpeningDr = 2500D
         party.OpGold = 10.5D
         opening.AccountsList.Single(Function(r) r.AcCode = "C1001").OpeningDr = 1000D
+        Assert.Equal((3500D, 10.5D), (opening.TotalDr, opening.TotalGold))
         ' SaveOpeningBalances: every row of the list as one Records batch.
         GarsaVia.DBHelper.ExecuteAccBalanceSheet("SAVE_OPENING", New Dictionary(Of String, Object) From {{"Records",
             opening.AccountsList.Select(Function(r) New Dictionary(Of String, Object) From {
