@@ -155,7 +155,8 @@ Public Partial Class QuickLedgerModal
                 Dim response As String = Await client.GetStringAsync(url)
 
                 If Not String.IsNullOrEmpty(response) Then
-                    Dim root = JsonDocument.Parse(response).RootElement
+                    Using doc As JsonDocument = JsonDocument.Parse(response)
+                    Dim root = doc.RootElement
 
                     If root.ValueKind = JsonValueKind.Array AndAlso root.GetArrayLength() > 0 Then
                         Dim firstItem = root(0)
@@ -172,6 +173,8 @@ Public Partial Class QuickLedgerModal
                                 Dim state As String = firstPO.GetProperty("State").GetString()
 
                                 Me.Dispatcher.Invoke(Sub()
+                                                         ' Results for a pin that is no longer shown are ignored.
+                                                         If txtPin.Text.Trim() <> pincode Then Return
                                                          cmbPost.Items.Clear()
 
                                                          For Each poNode In postOfficeArray.EnumerateArray()
@@ -218,6 +221,7 @@ Public Partial Class QuickLedgerModal
                             End If
                         End If
                     End If
+                    End Using
                 End If
             End Using
         Catch
