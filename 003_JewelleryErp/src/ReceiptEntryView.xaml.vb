@@ -7,6 +7,8 @@ Imports System.Windows.Media
 Partial Public Class ReceiptEntryView
     Inherits UserControl
 
+    Private Shared _textBoxClassHandlersRegistered As Boolean
+
     ''' <summary>
     ''' Errors during construction are shown in a message box instead of thrown, so the view is
     ''' still created even if initialisation only partly ran.
@@ -16,13 +18,16 @@ Partial Public Class ReceiptEntryView
         ' view.
         Try
             InitializeComponent()
-            ' Global select-on-focus for TextBoxes
-            EventManager.RegisterClassHandler(GetType(TextBox), UIElement.GotFocusEvent,
-                New RoutedEventHandler(AddressOf TextBox_GotFocus))
-            ' A first click on an unfocused TextBox only focuses it and is marked handled. Without
-            ' this, the caret placement from the click would undo the select-all done on focus.
-            EventManager.RegisterClassHandler(GetType(TextBox), UIElement.PreviewMouseLeftButtonDownEvent,
-                New MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
+            If Not _textBoxClassHandlersRegistered Then
+                _textBoxClassHandlersRegistered = True
+                ' Global select-on-focus for TextBoxes
+                EventManager.RegisterClassHandler(GetType(TextBox), UIElement.GotFocusEvent,
+                    New RoutedEventHandler(AddressOf TextBox_GotFocus))
+                ' A first click on an unfocused TextBox only focuses it and is marked handled. Without
+                ' this, the caret placement from the click would undo the select-all done on focus.
+                EventManager.RegisterClassHandler(GetType(TextBox), UIElement.PreviewMouseLeftButtonDownEvent,
+                    New MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
+            End If
         Catch ex As Exception
             MessageBox.Show("Exception: " & ex.Message & vbCrLf & "Stack Trace: " & ex.StackTrace, "Error inside ReceiptEntryView New", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
@@ -89,12 +94,12 @@ Partial Public Class ReceiptEntryView
     ''' <summary>
     ''' Selecting everything on focus lets typed input replace the whole value.
     ''' </summary>
-    Private Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
+    Private Shared Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
         Dim tb = TryCast(sender, TextBox)
         If tb IsNot Nothing Then tb.SelectAll()
     End Sub
 
-    Private Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
+    Private Shared Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         Dim tb = TryCast(sender, TextBox)
         If tb IsNot Nothing AndAlso Not tb.IsKeyboardFocusWithin Then
             tb.Focus()
@@ -537,7 +542,7 @@ Partial Public Class ReceiptEntryView
                     Dim cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                     If cell Is Nothing Then
                         If colIdx < grid.Columns.Count Then
-                            grid.ScrollIntoView(row, grid.Columns(colIdx))
+                            grid.ScrollIntoView(row.Item, grid.Columns(colIdx))
                         End If
                         grid.UpdateLayout()
                         cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
