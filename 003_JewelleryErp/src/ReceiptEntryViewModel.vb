@@ -1429,24 +1429,17 @@ Public Class ReceiptEntryViewModel
                 Next
             End If
 
-            ' When no row qualifies, a fixed list of four parties is used so that the list is
-            ' never empty.
-            If list.Count = 0 Then
-                list.Add(New SupplierItem("S0001", 1, "Sample Supplier A", "suppliera@mail.example", "9000000001", "32AAAAA0000A1Z5", "Main Road", "Thrissur", "", "", "680001", "Thrissur", "KERALA", "32", 0D, 0D, ""))
-                list.Add(New SupplierItem("S0002", 1, "Sample Supplier B", "supplierb@mail.example", "9000000002", "32BBBBB0000B1Z6", "Round North", "Thrissur", "", "", "680001", "Thrissur", "KERALA", "32", 0D, 0D, ""))
-                list.Add(New SupplierItem("S0003", 1, "Sample Supplier C", "supplierc@mail.example", "9000000003", "32CCCCC0000C1Z7", "Ram Mohan Road", "Kozhikode", "", "", "673004", "Kozhikode", "KERALA", "32", 0D, 0D, ""))
-                list.Add(New SupplierItem("S0004", 1, "Sample Supplier D", "supplierd@mail.example", "9000000004", "32DDDDD0000D1Z8", "MG Road", "Ernakulam", "", "", "682016", "Ernakulam", "KERALA", "32", 0D, 0D, ""))
-            End If
             ' Any exception leaves SuppliersList as it was, which is the empty list set in the
             ' constructor.
             SuppliersList = list
-        Catch
+        Catch ex As Exception
+            MessageBoxHelper.MsgBox("Error loading suppliers: " & ex.Message, MsgBoxStyle.Exclamation, Nothing)
         End Try
     End Sub
 
     ''' <summary>
     ''' Loads purities, categories, metals, items, makes and services. Any failure outside the
-    ''' service block stops the rest silently.
+    ''' service block stops the rest and shows a message.
     ''' </summary>
     Private Sub LoadMasterData()
         Try
@@ -1548,7 +1541,8 @@ Public Class ReceiptEntryViewModel
 
             ' This runs LoadReceiptTypes a second time after the one in the constructor.
             LoadReceiptTypes()
-        Catch
+        Catch ex As Exception
+            MessageBoxHelper.MsgBox("Error loading master data: " & ex.Message, MsgBoxStyle.Exclamation, Nothing)
         End Try
     End Sub
 
@@ -2105,7 +2099,10 @@ Public Class ReceiptEntryViewModel
             ' Step 4: Generate the Preview (Uses PeekNextDocumentNumber to prevent sequence consumption)
             _receiptNo = SequenceManager.PeekNextDocumentNumber("RECEIPT", branchCode, fy, prefix)
             OnPropertyChanged("ReceiptNo")
-        Catch
+        Catch ex As Exception
+            _receiptNo = ""
+            OnPropertyChanged("ReceiptNo")
+            MessageBoxHelper.MsgBox("Error generating Receipt No: " & ex.Message, MsgBoxStyle.Exclamation, Nothing)
         End Try
     End Sub
 
@@ -2428,17 +2425,17 @@ Public Class ReceiptEntryViewModel
             ' ones. SlNo is renumbered 1..n over those rows only.
             For Each row In SummaryRows.Where(Function(sr) sr.Grwt > 0 OrElse sr.Unit > 0)
                 ' Metal is set for the whole receipt from the header category, SILVER or else
-                ' GOLD, not per row. Touch, Pure and Achg are sent as zero, and Tagwt repeats
-                ' Grwt.
+                ' GOLD, not per row. Touch, Pure and Achg are taken from the row, and Tagwt
+                ' repeats Grwt.
                 itemsData.Add(New With {
                     .SlNo = itemSeq, .Barcode = "", .Huid = "", .Metal = If(BillCategory.ToUpper().Contains("SILVER"), "SILVER", "GOLD"),
                     .Category = row.Category, .Item = row.Category, .Make = "", .HSN = "",
                     .Unit = row.Unit, .Grwt = row.Grwt, .Stwt = row.Stwt,
                     .Dct = row.Dct, .Dno = row.Dno, .Adwt = row.Adwt, .Ntwt = row.Ntwt,
                     .Purity = If(row.Purity, "22"),
-                    .Touch = 0D, .Pure = 0D,
+                    .Touch = row.Touch, .Pure = row.Pure,
                     .Rate = row.Rate, .TotalValue = row.TotalValue,
-                    .Schg = row.Schg, .Dchg = row.Dchg, .Achg = 0D, .Mchg = row.Mchg, .OthChg = row.OthChg, .Tagwt = row.Grwt
+                    .Schg = row.Schg, .Dchg = row.Dchg, .Achg = row.Achg, .Mchg = row.Mchg, .OthChg = row.OthChg, .Tagwt = row.Grwt
                 })
                 itemSeq += 1
             Next
@@ -2540,7 +2537,11 @@ Public Class ReceiptEntryViewModel
             Purpose = If(Not IsDBNull(h("Purpose")), h("Purpose").ToString(), "MAKING")
             ' A non-blank number loads that voucher into the form. The header weights, party and
             ' rows set below come after it so that the stored receipt's values take their place.
+            Dim keepCategory As String = _billCategory, keepType As String = _receiptType, keepPurpose As String = _purpose
             IssueVoucherNo = If(Not IsDBNull(h("IssueVoucherNo")), h("IssueVoucherNo").ToString(), "")
+            _billCategory = keepCategory : OnPropertyChanged("BillCategory") : UpdateCategorySettings()
+            _receiptType = keepType : OnPropertyChanged("ReceiptType")
+            Purpose = keepPurpose
             IssuedGrossWt = If(Not IsDBNull(h("IssuedGrossWt")), Convert.ToDecimal(h("IssuedGrossWt")), 0D)
             IssuedNetWt = If(Not IsDBNull(h("IssuedNetWt")), Convert.ToDecimal(h("IssuedNetWt")), 0D)
             ' UpdateTotals at the end recomputes LossWt as issued minus received gross, replacing

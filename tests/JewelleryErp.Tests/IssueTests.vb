@@ -98,6 +98,7 @@ Public Class IssueTests
         receipt.AddRowCommand.Execute(Nothing)
         receipt.SummaryRows(1).Grwt = 4D
         UntilWpf(Sub() receipt.SaveCommand.Execute(Nothing))
+        Assert.Equal(receipt.SummaryRows.Sum(Function(r) r.Pure), Convert.ToDecimal(Scalar("SELECT SUM(Pure) FROM tbl_Receipt_Details")))
 
         Dim edit As New ReceiptEntryViewModel()
         edit.LoadTransactionForEdit(receiptNo)
