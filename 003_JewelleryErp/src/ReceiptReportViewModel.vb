@@ -273,8 +273,8 @@ Public Class ReceiptReportViewModel
             If String.IsNullOrEmpty(supplierCode) AndAlso Not String.IsNullOrEmpty(supplierName) Then
                 ' Case-insensitive containment, first hit in list order. Entries with an empty
                 ' AcCode, including the placeholder, are skipped. An exact name later in the list
-                ' does not beat an earlier partial one.
-                Dim supplier = SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso (s.Name.Equals(supplierName, StringComparison.OrdinalIgnoreCase) OrElse s.Name.IndexOf(supplierName, StringComparison.OrdinalIgnoreCase) >= 0))
+                ' beats an earlier partial one.
+                Dim supplier = If(SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso s.Name.Equals(supplierName, StringComparison.OrdinalIgnoreCase)), SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso s.Name.IndexOf(supplierName, StringComparison.OrdinalIgnoreCase) >= 0))
                 If supplier IsNot Nothing Then
                     supplierCode = supplier.AcCode
                 End If
