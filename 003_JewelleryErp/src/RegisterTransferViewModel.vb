@@ -56,6 +56,7 @@ Partial Public Class RegisterTransferViewModel
             Return _selectedFromRegisterId
         End Get
         Set(value As Integer)
+            Dim previousFromId As Integer = _selectedFromRegisterId
             If SetProperty(_selectedFromRegisterId, value, "SelectedFromRegisterId") Then
                 ' Zero means no register is chosen, so two cleared selections do not warn. The
                 ' warning does not reject the value; ScanBarcode and SaveTransfer refuse a
@@ -70,6 +71,8 @@ Partial Public Class RegisterTransferViewModel
                     ' totals, so the next scan sets a new lock.
                     If MessageBox.Show("Changing the source register will clear the currently scanned items. Do you want to proceed?", "Confirm Clear", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
                         ClearScannedItems()
+                    Else
+                        SetProperty(_selectedFromRegisterId, previousFromId, "SelectedFromRegisterId")
                     End If
                 End If
             End If
@@ -445,8 +448,9 @@ Partial Public Class RegisterTransferViewModel
 
         Catch ex As Exception
             ' Any failure lands here, including a missing column or a value Convert cannot turn
-            ' into a number. Children added earlier in the bundle loop stay in the list, but
-            ' totals are not recalculated for them.
+            ' into a number. Children added earlier in the bundle loop stay in the list, and
+            ' totals are recalculated for them.
+            CalculateTotals()
             MessageBox.Show($"Error scanning barcode: {ex.Message}", "Database Error", MessageBoxButton.OK, MessageBoxImage.Error)
             BarcodeText = ""
         End Try
