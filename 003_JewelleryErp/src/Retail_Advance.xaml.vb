@@ -319,7 +319,7 @@ Public Class Retail_Advance
         ' Typing on an idle cell starts editing and replaces the value with the typed character.
         ' Handled stops the key from reaching the grid too. The editor is seeded later because it
         ' is built only after BeginEdit.
-        If IsTypingKey(e.Key) Then
+        If IsTypingKey(e.Key) AndAlso (System.Windows.Input.Keyboard.Modifiers And (System.Windows.Input.ModifierKeys.Control Or System.Windows.Input.ModifierKeys.Alt)) = System.Windows.Input.ModifierKeys.None Then
             Dim currentCellInfo = grid.CurrentCell
             If currentCellInfo.Column IsNot Nothing Then
                 ' The row comes from SelectedItem rather than CurrentCell.Item; the navigation
@@ -400,7 +400,13 @@ Public Class Retail_Advance
         ElseIf e.Key = Input.Key.Left OrElse e.Key = Input.Key.Right OrElse e.Key = Input.Key.Up OrElse e.Key = Input.Key.Down Then
             Dim focusedElement = TryCast(System.Windows.Input.Keyboard.FocusedElement, UIElement)
             If focusedElement IsNot Nothing Then
-                Dim comboBox = FindVisualParent(Of ComboBox)(focusedElement)
+                Dim comboBox = TryCast(focusedElement, ComboBox)
+                If comboBox Is Nothing Then comboBox = FindVisualParent(Of ComboBox)(focusedElement)
+                If comboBox Is Nothing Then
+                    Dim listItem = TryCast(focusedElement, ComboBoxItem)
+                    If listItem Is Nothing Then listItem = FindVisualParent(Of ComboBoxItem)(focusedElement)
+                    If listItem IsNot Nothing Then comboBox = TryCast(ItemsControl.ItemsControlFromItemContainer(listItem), ComboBox)
+                End If
                 ' Up/Down inside a combo belong to the combo. Left/Right do too while its list is
                 ' open.
                 If comboBox IsNot Nothing AndAlso (e.Key = Input.Key.Up OrElse e.Key = Input.Key.Down OrElse comboBox.IsDropDownOpen) Then
@@ -599,7 +605,7 @@ Public Class Retail_Advance
             If presenter IsNot Nothing Then
                 Dim cellContainer = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 If cellContainer Is Nothing Then
-                    grid.ScrollIntoView(rowContainer, grid.Columns(colIdx))
+                    grid.ScrollIntoView(grid.Items(rowIdx), grid.Columns(colIdx))
                     cellContainer = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 End If
                 Return cellContainer
