@@ -214,6 +214,14 @@ Public Class Retail_AdvanceViewModel
                 End If
                 ' Raising Amount makes bindings re-query the error for the new minimum.
                 OnPropertyChanged(NameOf(Amount))
+            Else
+                AdvType = ""
+                _minAmount = 0
+                _minPercent = 0
+                _maxPercent = 100
+                _validDays = 0
+                OnPropertyChanged(NameOf(SystemDuedate))
+                OnPropertyChanged(NameOf(Amount))
             End If
         Catch ex As Exception
         End Try
