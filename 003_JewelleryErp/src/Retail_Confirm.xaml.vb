@@ -69,7 +69,7 @@ Public Class Retail_ConfirmPaymentItem
                 ' The reference is replaced only when it is empty or looks generated. Any text
                 ' ending in COUNTER or REF counts as generated, so a typed reference ending that
                 ' way is replaced too.
-                If String.IsNullOrEmpty(currentRef) OrElse currentRef = "CASH COUNTER" OrElse currentRef.EndsWith("COUNTER") OrElse currentRef.EndsWith("REF") OrElse currentRef.Contains("PENDING") OrElse currentRef = "CHEQUE NO / BANK" Then
+                If String.IsNullOrEmpty(currentRef) OrElse currentRef = "CASH COUNTER" OrElse currentRef.EndsWith("COUNTER") OrElse currentRef.EndsWith("REF") OrElse currentRef.Contains("PENDING") OrElse currentRef = "CHEQUE NO / BANK" OrElse ((currentRef.StartsWith("UPI [") OrElse currentRef.StartsWith("CARD [")) AndAlso currentRef.EndsWith("] - CLICK CONNECT")) OrElse currentRef = "BANK API / NEFT / RTGS" Then
                     Select Case (If(value, "")).Trim().ToUpper()
                         Case "CASH"
                             ReferenceDetails = "CASH COUNTER"
