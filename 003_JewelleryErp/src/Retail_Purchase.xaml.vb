@@ -304,7 +304,7 @@ Public Class Retail_Purchase
         If grid Is Nothing Then Return
 
         ' Handle Typing on Non-Editing Cell
-        If IsTypingKey(e.Key) Then
+        If IsTypingKey(e.Key) AndAlso (System.Windows.Input.Keyboard.Modifiers And (System.Windows.Input.ModifierKeys.Control Or System.Windows.Input.ModifierKeys.Alt)) = System.Windows.Input.ModifierKeys.None Then
             Dim cellInfo = grid.CurrentCell
             If cellInfo.Column IsNot Nothing Then
                 ' The row index comes from SelectedItem, not from CurrentCell. The navigation
@@ -402,7 +402,13 @@ Public Class Retail_Purchase
             ' Check if the focused editor should handle the key itself
             Dim activeData = TryCast(Keyboard.FocusedElement, UIElement)
             If activeData IsNot Nothing Then
-                Dim cmb = Me.FindVisualParent(Of ComboBox)(activeData)
+                Dim cmb = TryCast(activeData, ComboBox)
+                If cmb Is Nothing Then cmb = Me.FindVisualParent(Of ComboBox)(activeData)
+                If cmb Is Nothing Then
+                    Dim listItem = TryCast(activeData, ComboBoxItem)
+                    If listItem Is Nothing Then listItem = Me.FindVisualParent(Of ComboBoxItem)(activeData)
+                    If listItem IsNot Nothing Then cmb = TryCast(ItemsControl.ItemsControlFromItemContainer(listItem), ComboBox)
+                End If
                 ' ComboBox handles Up/Down and navigation inside an open dropdown
                 If cmb IsNot Nothing AndAlso (e.Key = Key.Up OrElse e.Key = Key.Down OrElse cmb.IsDropDownOpen) Then Return
 
@@ -644,7 +650,7 @@ Public Class Retail_Purchase
                 If cell Is Nothing Then
                     ' Cells can also be virtualized by column, so the row is scrolled to the
                     ' column before the second lookup.
-                    grid.ScrollIntoView(row, grid.Columns(colIdx))
+                    grid.ScrollIntoView(row.Item, grid.Columns(colIdx))
                 End If
                 Return TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
             End If
