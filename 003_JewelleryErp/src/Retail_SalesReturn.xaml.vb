@@ -344,6 +344,8 @@ Partial Public Class Retail_SalesReturn
     ''' considered, so letters always arrive lowercase.
     ''' </summary>
     Private Function IsTypingKey(pressedKey As Key) As Boolean
+        ' Ctrl shortcuts are left to their normal handling
+        If (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control Then Return False
         ' Alphanumeric keys, numpad digits, Backspace, decimal point and minus
         If (pressedKey >= Key.A AndAlso pressedKey <= Key.Z) OrElse
            (pressedKey >= Key.D0 AndAlso pressedKey <= Key.D9) OrElse
@@ -680,9 +682,12 @@ Partial Public Class Retail_SalesReturn
             Dim prevRowIdx = grid.Items.IndexOf(grid.SelectedItem) - 1
             If prevRowIdx >= 0 Then
                 Dim lastEditableColumn As DataGridColumn = Nothing
+                Dim prevRow = TryCast(grid.Items(prevRowIdx), Retail_SalesViewModel)
                 For i As Integer = grid.Columns.Count - 1 To 0 Step -1
                     Dim col = grid.Columns(i)
-                    If Not col.IsReadOnly AndAlso col.Visibility = Visibility.Visible Then
+                    ' Skip column 14 for rows without stone weight
+                    If Not col.IsReadOnly AndAlso col.Visibility = Visibility.Visible AndAlso
+                       (i <> 14 OrElse prevRow Is Nothing OrElse Decimal.Compare(prevRow.Stwt, 0D) > 0) Then
                         lastEditableColumn = col
                         Exit For
                     End If
@@ -735,7 +740,7 @@ Partial Public Class Retail_SalesReturn
                 ' container for every column index.
                 Dim cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 If cell Is Nothing Then
-                    grid.ScrollIntoView(row, grid.Columns(colIdx))
+                    grid.ScrollIntoView(row.Item, grid.Columns(colIdx))
                     cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 End If
                 Return cell
