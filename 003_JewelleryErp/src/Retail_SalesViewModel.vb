@@ -706,7 +706,7 @@ Partial Public Class Retail_SalesViewModel
             For Each existingRow In _parent.SalesRows
                 If existingRow IsNot Me AndAlso
                     Not String.IsNullOrEmpty(existingRow.Barcode) AndAlso
-                    existingRow.Barcode.Equals(bc.Trim(), StringComparison.OrdinalIgnoreCase) Then
+                    existingRow.Barcode.Trim().Equals(bc.Trim(), StringComparison.OrdinalIgnoreCase) Then
                     MessageBox.Show($"Barcode '{bc}' is already added in this trial (Row {existingRow.SlNo})!",
                                     "Duplicate Barcode", MessageBoxButton.OK, MessageBoxImage.Warning)
                     ClearRow()
@@ -1184,19 +1184,19 @@ Partial Public Class Retail_SalesViewModel
     Public Sub RecalculateCost()
         ' For Fixed bills (default) the charged metal cost is simply Ntwt x Rate.
         ' Pure x Rate was wrong for Fixed bills where Rate is a flat per-gram charge (e.g. 9000/gm)
-        ' not the raw gold price. Only Unfixed bills computed cost as Pure x Rate because the rate
-        ' represented the market gold rate and cost = actual purity content x market rate.
+        ' not the raw gold price. Unfixed bills also use Ntwt x Rate, because RecalculateRate
+        ' already scales their rate by Touch.
         If _parent IsNot Nothing AndAlso String.Equals(_parent.BillMode, "Fixed", StringComparison.OrdinalIgnoreCase) Then
             ' Example: Ntwt 9.1 at Rate 6000 gives 54600 whatever the Touch.
             MtlCost = Ntwt * Rate
             Return
         End If
 
-        ' Outside Fixed mode a zero Touch falls back to net weight, so a row without purity still
+        ' In other modes a zero Touch falls back to net weight, so a row without purity still
         ' gets a cost. Example: Ntwt 9.1 at Touch 91.67 gives Pure 8.342 and, at Rate 6000,
         ' MtlCost 50052.
-        If Touch = 0D Then
-            ' If Touch is 0, use Ntwt * Rate
+        If Touch = 0D OrElse (_parent IsNot Nothing AndAlso String.Equals(_parent.BillMode, "Unfixed", StringComparison.OrdinalIgnoreCase)) Then
+            ' If Touch is 0, or the rate already carries the Touch, use Ntwt * Rate
             MtlCost = Ntwt * Rate
         Else
             ' Otherwise use Pure * Rate

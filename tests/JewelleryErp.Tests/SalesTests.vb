@@ -324,6 +324,20 @@ Public Class SalesTests
         Assert.Equal(51700D, ring.TotalAmount)
     End Sub
 
+    <Fact>
+    Public Sub PosRow_UnfixedBill_MetalCostIsNetWeightAtTheTouchRate()
+        ' An Unfixed bill's rate already carries the row's touch (RecalculateRate).
+        Dim pos As New Retail_MasterViewModel()
+        Dim ring As New Retail_SalesViewModel(pos) With {.Metal = "GOLD", .ItemName = "RING", .Make = "PLAIN", .Purity = "22"}
+        pos.SalesRows.Add(ring)
+        ring.Grwt = 5
+        pos.BillMode = "Unfixed"
+        pos.BillPurity = "100"
+        pos.BillRate = 10300
+        Assert.InRange(ring.Touch, 1D, 99.99D)
+        Assert.Equal(5D * ring.Rate, ring.MtlCost)
+    End Sub
+
     ''' <summary>
     ''' Retail_Master's menu buttons run MenuCommand, whose ExecuteMenuOption shows WPF message boxes,
     ''' so its branches are driven here: 1-4 open their screen through the salesman prompt, 8 the confirm card.
