@@ -6,13 +6,18 @@ Imports System.Windows.Media
 
 Partial Public Class SalesEntryView
     Inherits UserControl
+    Private Shared _textBoxClassHandlersRegistered As Boolean = False
     Public Sub New()
         Try
             InitializeComponent()
             ' App-wide GotFocus handler: select all text when a TextBox receives focus (e.g. Tab or click from another control)
-            EventManager.RegisterClassHandler(GetType(TextBox), GotFocusEvent, New RoutedEventHandler(AddressOf TextBox_GotFocus))
-            ' Handler for PreviewMouseLeftButtonDown to handle initial click on TextBox
-            EventManager.RegisterClassHandler(GetType(TextBox), PreviewMouseLeftButtonDownEvent, New MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
+            ' Class handlers are registered only once per application.
+            If Not _textBoxClassHandlersRegistered Then
+                EventManager.RegisterClassHandler(GetType(TextBox), GotFocusEvent, New RoutedEventHandler(AddressOf TextBox_GotFocus))
+                ' Handler for PreviewMouseLeftButtonDown to handle initial click on TextBox
+                EventManager.RegisterClassHandler(GetType(TextBox), PreviewMouseLeftButtonDownEvent, New MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
+                _textBoxClassHandlersRegistered = True
+            End If
         Catch ex As Exception
             ' The error is shown to the user and then rethrown, so construction still fails for
             ' the caller.
@@ -849,7 +854,7 @@ Partial Public Class SalesEntryView
                     If cell Is Nothing Then
                         ' Scroll to the cell to ensure it's materialized
                         If colIdx < grid.Columns.Count Then
-                            grid.ScrollIntoView(rowContainer, grid.Columns(colIdx))
+                            grid.ScrollIntoView(rowContainer.Item, grid.Columns(colIdx))
                         End If
                         grid.UpdateLayout()
                         ' Try getting the cell again
@@ -1129,7 +1134,7 @@ Partial Public Class SalesEntryView
 #Region "DataGrid focus"
     ' Handle focus for TextBox controls
     ' When an editable TextBox gets focus, select all its text
-    Private Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
+    Private Shared Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
         Dim txt = TryCast(sender, TextBox)
         If txt IsNot Nothing Then
             ' Only select all text on GotFocus if this is an editable TextBox
@@ -1143,7 +1148,7 @@ Partial Public Class SalesEntryView
 
     ' Global handler: When clicking on a TextBox (from another control), give it focus
     ' This ensures TextBox gets focus on the single click; GotFocus then selects all text
-    Private Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
+    Private Shared Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         Dim txt = TryCast(sender, TextBox)
         If txt IsNot Nothing Then
             ' If the TextBox is not focused and not read-only, give it focus
