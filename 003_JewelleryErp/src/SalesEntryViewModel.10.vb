@@ -396,6 +396,8 @@ Public Class SalesSummaryRowViewModel
                     If scalarRes IsNot Nothing AndAlso Not IsDBNull(scalarRes) Then
                         ' Goes through the setter, so the line total is recalculated.
                         Rate = Convert.ToDecimal(scalarRes)
+                    Else
+                        Rate = 0D
                     End If
 
                     ' If still no rate found, fall back to DataCache
@@ -410,6 +412,7 @@ Public Class SalesSummaryRowViewModel
                     End If
 
                 Catch ex As Exception
+                    Rate = 0D
                 End Try
             End If
         End If

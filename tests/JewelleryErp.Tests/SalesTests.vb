@@ -146,6 +146,10 @@ Public Class SalesTests
         vm.SummaryRows.Add(summary)
         summary.Grwt = 2
         Assert.Equal({"22", "12000.00"}, {summary.Purity, summary.TotalValue.ToString()})
+        ' A purity the rate lookup does not price takes the cached rate, not the one before.
+        summary.Purity = "18"
+        Assert.Equal(DataCache.GetPurityRate("GOLD", "18"), summary.Rate)
+        summary.Purity = "22"
 
         ' SaveEntry with an empty barcode grid: the header from the summary rows rebuilt with the
         ' category's metal, item and make; the lines handed with category, weight and rate alone.
