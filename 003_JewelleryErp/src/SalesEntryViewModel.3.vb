@@ -49,9 +49,10 @@ Partial Public Class SalesEntryViewModel
                 Next
             End If
         Catch ex As Exception
+            MsgBox("Unable to load suppliers: " & ex.Message, MsgBoxStyle.Exclamation, "Sales Entry")
+            Return
         End Try
-        ' This is assigned even after an exception, so the list holds whatever rows were added
-        ' before the failure, possibly none.
+        ' This is assigned only when loading completes without an exception.
         SuppliersList = list
     End Sub
 
@@ -136,9 +137,11 @@ Partial Public Class SalesEntryViewModel
                     Next
                     End If
                 Catch ex As Exception
-                    ' Handle exception silently
+                    ' Report the services load error
+                    MsgBox("Unable to load services: " & ex.Message, MsgBoxStyle.Exclamation, "Sales Entry")
                 End Try
         Catch ex As Exception
+            MsgBox("Unable to load metals, categories and makes: " & ex.Message, MsgBoxStyle.Exclamation, "Sales Entry")
         End Try
     End Sub
 
@@ -308,6 +311,7 @@ Partial Public Class SalesEntryViewModel
             End If
 
         Catch ex As Exception
+            MsgBox("Unable to load issue types and purposes: " & ex.Message, MsgBoxStyle.Exclamation, "Sales Entry")
         End Try
     End Sub
 
