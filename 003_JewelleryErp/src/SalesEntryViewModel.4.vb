@@ -69,7 +69,7 @@ Partial Public Class SalesEntryViewModel
             If IsSameAsBillingAddress Then
                 ShippingName = SelectedSupplier.Name
                 ShippingAddress1 = AddressLine1
-                ShippingAddress2 = "" ' No 3rd line
+                ShippingAddress2 = AddressLine2
                 ShippingAddress3 = BillingPlacePin
                 ShippingGstin = GSTNumber
             End If
