@@ -218,7 +218,7 @@ Partial Public Class SalesEntryViewModel
         ServicesTotalValue = totalServiceValue
         ServicesTotalCGST = totalServiceCgst
         ServicesTotalSGST = totalServiceSgst
-        ServicesTotalGST = If(IsLocalSupplier, totalServiceCgst + totalServiceSgst, totalServiceCgst)
+        ServicesTotalGST = totalServiceCgst + totalServiceSgst
         ServicesTotalTotal = totalTotal
         ServicesTotalRdof = totalRdof
         ServicesTotalNetAmount = totalNetAmount
