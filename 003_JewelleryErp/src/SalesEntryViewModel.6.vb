@@ -518,7 +518,9 @@ Partial Public Class SalesEntryViewModel
             ' The selected row is reused only when it has no barcode and no gross weight.
             ' Otherwise AddRow runs, which can decline if the last row is invalid.
             If targetRow Is Nothing OrElse targetRow.HasBarcode OrElse targetRow.Grwt > 0 Then
+                Dim rowCountBefore As Integer = IssueRows.Count
                 AddRow()
+                If IssueRows.Count = rowCountBefore Then Return
                 targetRow = IssueRows.LastOrDefault()
             End If
 
