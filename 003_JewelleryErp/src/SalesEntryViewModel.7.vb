@@ -291,12 +291,12 @@ Partial Public Class SalesEntryViewModel
                             Dim totalCGST As Decimal = cVal
                             Dim totalSGST As Decimal = sVal
                             ' For a non-local party, the IGST amount is split into the CGST and
-                            ' SGST fields. Math.Round rounds half to even, so 36.25 becomes 18.12
-                            ' each, which sums to 36.24. This relies on IsLocalSupplier as set
-                            ' from the header totals above.
+                            ' SGST fields. CGST takes the rounded half and SGST the remainder, so
+                            ' 36.25 becomes 18.12 and 18.13, which sums to 36.25. This relies on
+                            ' IsLocalSupplier as set from the header totals above.
                             If Not IsLocalSupplier AndAlso iVal > 0 Then
                                 totalCGST = Math.Round(iVal / 2, 2)
-                                totalSGST = Math.Round(iVal / 2, 2)
+                                totalSGST = iVal - totalCGST
                             End If
 
                             Dim sr As New SalesServiceRowViewModel(Me) With {
