@@ -231,11 +231,12 @@ Partial Public Class SalesEntryViewModel
         ' pending rendering. That lets the saving message and busy state appear before the
         ' database work blocks the screen.
         Application.Current.Dispatcher.BeginInvoke(DispatcherPriority.Background, New Action(Sub()
+                                                       Dim conn As MySqlConnection = Nothing
                                                        Try
                                                            ' One connection serves both the re-check and
                                                            ' ViewModelSales. It is closed explicitly on each
                                                            ' path that returns normally.
-                                                           Dim conn As New MySqlConnection(DataCache.ConnectionString)
+                                                           conn = New MySqlConnection(DataCache.ConnectionString)
                                                            conn.Open()
 
                                                            ' Re-verify Bill/Invoice No at save time
@@ -262,25 +263,38 @@ Partial Public Class SalesEntryViewModel
                                                            saveView.Header = SalesPayload(activeRows, saveFromSummary)
 
                                                            saveView.SalesItemsList?.Clear()
-                                                           ' This loop reads SummaryRows again, not activeRows,
-                                                           ' and keeps rows with Ntwt > 0. Validation kept
-                                                           ' summary rows with Grwt > 0, so a row with gross
-                                                           ' weight and zero net weight passes validation but
-                                                           ' is not saved.
+                                                           ' This loop reads SummaryRows again with the same
+                                                           ' Grwt > 0 filter used to build activeRows, so each
+                                                           ' kept summary row pairs with its validated row.
                                                            If saveFromSummary Then
+                                                               Dim sIdx As Integer = 0
                                                                For Each sRow In SummaryRows
-                                                                   If sRow.Ntwt > 0 Then
-                                                                       ' Summary items carry only category, unit, gross
-                                                                       ' weight and rate, with Value set to 0. Metal, item,
-                                                                       ' make and purity are left to the save routine.
+                                                                   If sRow.Grwt > 0 Then
+                                                                       ' Summary items take the category from the summary
+                                                                       ' row and all other values from the validated row.
+                                                                       Dim src = activeRows(sIdx)
+                                                                       sIdx += 1
                                                                        Dim item As New SalesItems(saveView)
                                                                        Dim cat = If(Not String.IsNullOrWhiteSpace(sRow.Category), sRow.Category, BillCategory)
                                                                        Dim defaultMetal = ResolveMetalNameForCategory(cat)
                                                                        item.Category = cat
-                                                                       item.Unit = sRow.Unit
-                                                                       item.Grwt = sRow.Grwt
-                                                                       item.Rate = sRow.Rate
-                                                                       item.Value = 0
+                                                                       item.Unit = src.Unit
+                                                                       item.Grwt = src.Grwt
+                                                                       item.Rate = src.Rate
+                                                                       item.Value = src.TotalValue
+                                                                       item.Schg = src.Schg
+                                                                       item.Dchg = src.Dchg
+                                                                       item.Mchg = src.Mchg
+                                                                       item.OthChg = src.OthChg
+                                                                       item.Stwt = src.Stwt
+                                                                       item.Dno = src.Dno
+                                                                       item.Dct = src.Dct
+                                                                       item.Adwt = src.Adwt
+                                                                       item.Ntwt = src.Ntwt
+                                                                       item.MetalName = src.Metal
+                                                                       item.ItemName = src.ItemName
+                                                                       item.MakeName = src.Make
+                                                                       item.PurityName = src.Purity
                                                                        ' Each item is tied to this screen's IssueId as its
                                                                        ' parent and saved to ISSUE_ITEMS, with no bill
                                                                        ' number and serial 0.
@@ -354,6 +368,7 @@ Partial Public Class SalesEntryViewModel
                                                            ' Any exception during the save shows its message
                                                            ' and leaves the screen open.
                                                            MessageBoxHelper.MsgBox("Error saving: " & ex.Message)
+                                                           If conn IsNot Nothing Then conn.Close()
                                                            Application.Current.Dispatcher.Invoke(Sub() IsSaving = False)
                                                        End Try
                                                    End Sub))
