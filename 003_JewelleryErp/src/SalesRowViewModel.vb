@@ -485,6 +485,7 @@ Partial Public Class SalesRowViewModel
                 ' Weights and amounts go straight into the fields, so no setter runs Recalculate
                 ' while the row is half loaded. One Recalculate runs at the end, after all the
                 ' notifications.
+                _isNtwtManuallyEdited = False
                 _grwt = If(IsDBNull(row("Grwt")), 0D, Convert.ToDecimal(row("Grwt")))
                 _stwt = If(IsDBNull(row("Stwt")), 0D, Convert.ToDecimal(row("Stwt")))
                 _dno = If(IsDBNull(row("Dno")), 0D, Convert.ToDecimal(row("Dno")))
@@ -772,7 +773,7 @@ Partial Public Class SalesRowViewModel
             Dim metalName As String = _metal
             Dim purityStr As String = _purity
             ' Missing metal or purity sets Rate to 0. Rate goes through its setter, so Ntwt and
-            ' TotalValue are recomputed. If the lookup throws, Rate keeps its old value.
+            ' TotalValue are recomputed. If the lookup throws, Rate is also set to 0.
             If Not String.IsNullOrWhiteSpace(metalName) AndAlso Not String.IsNullOrWhiteSpace(purityStr) Then
                 Dim purityVal As Decimal = 0
                 Decimal.TryParse(purityStr, purityVal)
@@ -790,6 +791,7 @@ Partial Public Class SalesRowViewModel
                 Me.Rate = 0
             End If
         Catch ex As Exception
+            Me.Rate = 0
         End Try
     End Sub
 
@@ -873,6 +875,10 @@ Partial Public Class SalesRowViewModel
                 If Decimal.TryParse(_purity, displayValue) Then
                     displayStr = displayValue.ToString("0.##", System.Globalization.CultureInfo.InvariantCulture)
                 End If
+                If displayStr <> _purity Then
+                    _purity = displayStr
+                    OnPropertyChanged("Purity")
+                End If
 
                 ' The current purity is added in its 0.## form so the ComboBox can still show it
                 ' when the metal does not offer it.
@@ -912,7 +918,7 @@ Partial Public Class SalesRowViewModel
                 RowItemsList.Add(_itemName.ToUpper())
             End If
             ' If current value is no longer valid in per-row list, clear it (validation handles error display)
-            If Not RowItemsList.Contains(_itemName) Then
+            If Not RowItemsList.Contains(If(_itemName, "").ToUpper()) Then
                 ' Clearing ItemName goes through its setter, which refreshes the makes and the
                 ' parent totals.
                 ItemName = ""
@@ -948,7 +954,7 @@ Partial Public Class SalesRowViewModel
                 RowMakesList.Add(_make.ToUpper())
             End If
             ' If current value is no longer valid in per-row list, clear it (validation handles error display)
-            If Not RowMakesList.Contains(_make) Then
+            If Not RowMakesList.Contains(If(_make, "").ToUpper()) Then
                 ' This uses the setter, so the blank is resolved and raised like a typed value.
                 Make = ""
             End If

@@ -61,6 +61,10 @@ Public Class SalesTests
         typed.Grwt = 2.5D
         Assert.Equal({"GOLD", "RING", "PLAIN"}, {typed.Metal, typed.ItemName, typed.Make})
         Assert.Equal(15000D, typed.TotalValue)
+        ' Names typed in lower case stay when the row's lists are refreshed.
+        Dim lower As New SalesRowViewModel(vm) With {.Metal = "GOLD", .ItemName = "ring", .Make = "plain"}
+        lower.UpdateRowLists()
+        Assert.Equal({"ring", "plain"}, {lower.ItemName, lower.Make})
 
         ' The remote diamond pull reads the same lookup for the party of the tag.
         Dim pulled = GarsaVia.DBHelper.ExecuteSalesGeneral("GET_BARCODE_INFO", New Dictionary(Of String, Object) From {{"Barcode", "T1001"}})
