@@ -291,6 +291,8 @@ Partial Public Class ScaleSettingsViewModel
 
             IsTesting = True
         Catch ex As Exception
+            StatusText = "Disconnected"
+            ConnectionLightColor = New System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromRgb(161, 159, 159))
             System.Windows.MessageBox.Show("Error starting test: " & ex.Message, "Error",
                                            System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
         End Try
