@@ -11,9 +11,10 @@ Public Class SchemeDataService
     ''' </summary>
     Public Shared Sub EnsureSchemeTablesAndProcedures()
         Try
-            ' Any failure is discarded, so callers get no signal whether setup ran.
+            ' Any failure is reported in a message box.
             DBHelper.ExecuteSchemes("INIT_TABLES", Nothing)
         Catch ex As Exception
+            MsgBox("Error setting up scheme tables and procedures: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
     End Sub
 
@@ -67,9 +68,9 @@ Public Class SchemeDataService
                 Return activeList
             End If
         Catch ex As Exception
-            ' GetSchemeDefinitions handles its own failures and returns an empty list. So this
+            ' GetSchemeDefinitions reports its own failures and returns what it read. So this
             ' dialog only appears for errors raised while mapping definitions below. A failed
-            ' query shows no message and simply yields no schemes.
+            ' query shows its own message and yields no schemes.
             MessageBox.Show("Error loading active schemes from scheme_set_name: " & ex.Message, "Scheme Data Error", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
         ' If mapping throws part way through the loop, the schemes added before the failure are
@@ -86,7 +87,7 @@ Public Class SchemeDataService
 
         Try
             ' When several customers share the mobile number, only the first row is used. Any
-            ' failure returns Nothing, the same as no match.
+            ' failure shows an error message and then returns Nothing.
             Dim table = DBHelper.ExecuteSchemes("LOOKUP_CUSTOMER", New With {.mobile_number = mobile.Trim()})
             If table IsNot Nothing AndAlso table.Rows.Count > 0 Then
                 Dim row = table.Rows(0)
@@ -117,6 +118,7 @@ Public Class SchemeDataService
                 }
             End If
         Catch ex As Exception
+            MsgBox("Error looking up customer by mobile: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
         Return Nothing
     End Function
@@ -352,7 +354,7 @@ Public Class SchemeDataService
             Dim dt = DBHelper.ExecuteSchemes("GET_AGENTS", New With {.keyword = If(keyword, "").Trim()})
             If dt IsNot Nothing Then
                 ' A row that fails conversion, such as one with a null agent_id, ends the loop.
-                ' The agents read before it are still returned, with no sign of the failure.
+                ' The agents read before it are still returned after an error message.
                 For Each row As DataRow In dt.Rows
                     Dim agent As New SchemeAgentModel With {
                         .AgentId = Convert.ToInt32(row("agent_id")),
@@ -389,7 +391,8 @@ Public Class SchemeDataService
                 Next
             End If
         Catch ex As Exception
-            ' Silent error
+            ' Report the error
+            MsgBox("Error loading agents: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
         Return list
     End Function
@@ -476,6 +479,7 @@ Public Class SchemeDataService
                 Next
             End If
         Catch ex As Exception
+            MsgBox("Error loading agent customers: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
         Return list
     End Function
@@ -613,6 +617,7 @@ Public Class SchemeDataService
                 Next
             End If
         Catch ex As Exception
+            MsgBox("Error searching schemes: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
         Return list
     End Function
@@ -736,10 +741,12 @@ Public Class SchemeDataService
                             payments.Add(pay)
                         Next
                     End If
-                Catch
+                Catch ex As Exception
+                    MsgBox("Error reading scheme payments: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
                 End Try
             End If
-        Catch
+        Catch ex As Exception
+            MsgBox("Error loading scheme details: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
 
         Return Tuple.Create(card, customer, payments)
@@ -811,6 +818,7 @@ Public Class SchemeDataService
                 Next
             End If
         Catch ex As Exception
+            MsgBox("Error loading payment history: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
         Return logList
     End Function
@@ -822,8 +830,8 @@ Public Class SchemeDataService
         Dim stats As New SchemeDashboardStatsModel()
         Try
             Dim dt = DBHelper.ExecuteSchemes("GET_DASHBOARD_STATS", New With {.branch = If(branch, "")})
-            ' With no row, or on any failure, the new stats object is returned untouched. That
-            ' looks the same as a branch with no activity.
+            ' With no row the new stats object is returned untouched. On a failure an error
+            ' message is shown before the untouched object is returned.
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
                 Dim row = dt.Rows(0)
                 ' The active-scheme count is read from the total_active_accounts column.
@@ -837,6 +845,7 @@ Public Class SchemeDataService
                 stats.TodayPendingEmis = If(dt.Columns.Contains("today_pending_emis") AndAlso Not IsDBNull(row("today_pending_emis")), Convert.ToInt32(row("today_pending_emis")), 0)
             End If
         Catch ex As Exception
+            MsgBox("Error loading dashboard stats: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
         Return stats
     End Function
@@ -852,7 +861,7 @@ Public Class SchemeDataService
             Dim dt = DBHelper.ExecuteSchemes("GET_SCHEME_DEFINITIONS", Nothing)
             If dt IsNot Nothing Then
                 ' A row that fails to convert ends the loop. The definitions read before it are
-                ' returned, and the caller cannot tell this from a complete list.
+                ' returned after an error message is shown.
                 For Each row As DataRow In dt.Rows
                     ' Missing or null columns take fixed values: emidate 10, exdays 5, duration
                     ' 11, emi_min 500, emi_var 100, emi_max 100000, fine 0 with mode PER, bra_mode
@@ -887,6 +896,7 @@ Public Class SchemeDataService
                 Next
             End If
         Catch ex As Exception
+            MsgBox("Error loading scheme definitions: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
         Return list
     End Function
@@ -988,6 +998,7 @@ Public Class SchemeDataService
                 Next
             End If
         Catch ex As Exception
+            MsgBox("Error loading branch scheme codes: " & ex.Message, MsgBoxStyle.Critical, "Scheme Data Error")
         End Try
         Return list
     End Function
