@@ -151,7 +151,9 @@ Public Class SchemeDefinitionModel
             Return _fine
         End Get
         Set(value As Decimal)
-            Me.SetProperty(_fine, value, "Fine")
+            If Me.SetProperty(_fine, value, "Fine") Then
+                OnPropertyChanged("FineDisplay")
+            End If
         End Set
     End Property
 
@@ -160,7 +162,9 @@ Public Class SchemeDefinitionModel
             Return _fineMode
         End Get
         Set(value As String)
-            Me.SetProperty(_fineMode, value, "FineMode")
+            If Me.SetProperty(_fineMode, value, "FineMode") Then
+                OnPropertyChanged("FineDisplay")
+            End If
         End Set
     End Property
 
