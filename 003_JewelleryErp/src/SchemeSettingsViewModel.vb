@@ -1395,24 +1395,35 @@ Public Class SchemeSettingsViewModel
             ' An empty path counts as failure. Nothing is stored and the start number does not
             ' move, so the same numbers are offered again.
             If Not String.IsNullOrWhiteSpace(pdfPath) Then
+                Dim saveFailed As Boolean = False
+                Dim saveMessage As String = ""
                 '- Only update the database when the values fit Int32 (as defined in the SQL table schema)
                 If printFromNo <= Integer.MaxValue AndAlso printToNo <= Integer.MaxValue Then
                     selScheme.BraScr = CInt(printFromNo)
                     selScheme.BraFro = CInt(printToNo)
 
                     '- Persist updated sequence values to the database
-                    Await Task.Run(Function() SchemeDataService.SaveSchemeDefinition(selScheme))
+                    Dim saveResult = Await Task.Run(Function() SchemeDataService.SaveSchemeDefinition(selScheme))
+                    If Not saveResult.Item1 Then
+                        saveFailed = True
+                        saveMessage = saveResult.Item2
+                    End If
                 End If
 
                 '- Regardless of DB schema limits, a successful PDF generation updates the UI values
-                '  for next-batch auto-increment and displays the success message.
+                '  for next-batch auto-increment and displays the result message.
                 PrintPreviousEndNo = printToNo
                 ' This goes through the setter, which recalculates PrintEndNo with the same count.
                 ' For example, after printing 111–120 with a count of 10, the next range is
                 ' 121–130.
                 PrintStartNo = printToNo + 1L
-                StatusMessage = $"Printed {PrintCount} Application Form(s) ({branchPrefix}{printFromNo} to {branchPrefix}{printToNo}). Next Starting No updated to {PrintStartNo}."
-                IsSuccessStatus = True
+                If saveFailed Then
+                    StatusMessage = $"Printed {PrintCount} Application Form(s) ({branchPrefix}{printFromNo} to {branchPrefix}{printToNo}), but saving the printed range failed: {saveMessage}"
+                    IsSuccessStatus = False
+                Else
+                    StatusMessage = $"Printed {PrintCount} Application Form(s) ({branchPrefix}{printFromNo} to {branchPrefix}{printToNo}). Next Starting No updated to {PrintStartNo}."
+                    IsSuccessStatus = True
+                End If
             Else
                 StatusMessage = "Failed to generate Application Forms PDF."
                 IsSuccessStatus = False
