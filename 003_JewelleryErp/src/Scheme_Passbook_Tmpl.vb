@@ -167,7 +167,7 @@ Public Class Scheme_Passbook_Tmpl
                 Process.Start(New ProcessStartInfo(outputPath) With {.UseShellExecute = True})
             End If
         Catch ex As Exception
-
+            ShowPrintError("Unable to print passbook: " & ex.Message, "Passbook Print Error")
         End Try
     End Sub
 
@@ -206,7 +206,7 @@ Public Class Scheme_Passbook_Tmpl
         header.IsWeightMode = isWeightScheme
         header.EmiTargetDay = resolvedEmiDay
         ' The barcode value is ChitNo, then EgCode, then SchNo.
-        header.ChitNo = If(Not String.IsNullOrWhiteSpace(cart.ChitNo), cart.ChitNo.Trim(), If(Not String.IsNullOrWhiteSpace(cart.EgCode), cart.EgCode.Trim(), cart.SchNo.Trim()))
+        header.ChitNo = If(Not String.IsNullOrWhiteSpace(cart.ChitNo), cart.ChitNo.Trim(), If(Not String.IsNullOrWhiteSpace(cart.EgCode), cart.EgCode.Trim(), If(cart.SchNo, "").Trim()))
         header.SchNo = If(cart.SchNo, "").Trim()
         header.EgCode = If(cart.EgCode, "").Trim()
         header.CustomerName = If(Not String.IsNullOrWhiteSpace(cart.CustomerName), cart.CustomerName.Trim(), If(basic?.CustomerName, "").Trim())
