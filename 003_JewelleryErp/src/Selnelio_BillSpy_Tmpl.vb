@@ -10,6 +10,8 @@ Imports System.IO
 Public Class Selnelio_BillSpy_Tmpl
     Implements IInvoiceTemplate
 
+    Private lastGenerateError As String = ""
+
     Public Shared Sub GenerateInvoice(outputPath As String, header As OldPurchaseHeaderData, rows As List(Of OldPurchaseRowData))
         ' ── Branch data ──────────────────────────────────────────────────────
         Dim branchName As String = ""
@@ -303,7 +305,7 @@ Public Class Selnelio_BillSpy_Tmpl
 
             detailOfSellerCell = PhraseCell(New Phrase("Details of Seller / Customer", New Font(gstBold, 9)), Element.ALIGN_LEFT)
             Details_Of_Seller.AddCell(detailOfSellerCell)
-            detailOfSellerCell = PhraseCell(New Phrase("Purchased By (Consignee)", New Font(gstBold, 9)), Element.ALIGN_MIDDLE)
+            detailOfSellerCell = PhraseCell(New Phrase("Purchased By (Consignee)", New Font(gstBold, 9)), Element.ALIGN_LEFT)
             Details_Of_Seller.AddCell(detailOfSellerCell)
             detailOfSellerCell.MinimumHeight = 15
 
@@ -353,7 +355,7 @@ Public Class Selnelio_BillSpy_Tmpl
                 detailOfSellerCell.BorderWidth = 0.5F
                 detailOfSellerCell.FixedHeight = 13
                 DetailOfSeller1stCol.AddCell(detailOfSellerCell)
-                detailOfSellerCell = PhraseCell(New Phrase(If(detailofSeller(detailCount) = "", "", addrprefix & detailofSeller(detailCount)), New Font(bf, 8)), Element.ALIGN_MIDDLE)
+                detailOfSellerCell = PhraseCell(New Phrase(If(detailofSeller(detailCount) = "", "", addrprefix & detailofSeller(detailCount)), New Font(bf, 8)), Element.ALIGN_LEFT)
                 detailOfSellerCell.BorderWidth = 0.5F
                 detailOfSellerCell.FixedHeight = 13
                 DetailOfSeller1stCol.AddCell(detailOfSellerCell)
@@ -814,6 +816,7 @@ Public Class Selnelio_BillSpy_Tmpl
     ''' file. No exception reaches the caller.
     ''' </summary>
     Public Function GeneratePdf(outputPath As String, data As InvoicePrintData) As Boolean Implements IInvoiceTemplate.GeneratePdf
+        lastGenerateError = ""
         Try
             If data IsNot Nothing Then
                 ' TryCast gives Nothing for a header or row list of another type, which sends it
@@ -867,17 +870,20 @@ Public Class Selnelio_BillSpy_Tmpl
             End If
             Return False
         Catch ex As Exception
+            lastGenerateError = ex.Message
             Return False
         End Try
     End Function
 
     Public Sub Print(data As InvoicePrintData) Implements IInvoiceTemplate.Print
         ' The file name has one-second resolution, so two prints within the same second write the
-        ' same file. When GeneratePdf returns False, nothing is printed and no error is raised.
+        ' same file. When GeneratePdf returns False, nothing is printed and a message is shown.
         Dim tempPdfPath As String = Path.Combine(Path.GetTempPath(), $"BillOfSupply_{DateTime.Now:yyyyMMdd_HHmmss}.pdf")
 
         If GeneratePdf(tempPdfPath, data) Then
             PrinterSettingsManager.PrintPdfDocument(tempPdfPath)
+        Else
+            MsgBox("The bill could not be generated. " & lastGenerateError, MsgBoxStyle.Exclamation)
         End If
     End Sub
 
