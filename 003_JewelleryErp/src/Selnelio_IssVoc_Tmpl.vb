@@ -356,9 +356,9 @@ Public Class Selnelio_IssVoc_Tmpl
             Dim cellaa As New PdfPCell()
             cellaa = PhraseCell(New Phrase("Issued To / Artisan Details", New iTextSharp.text.Font(bfBoldCour, 9)), Element.ALIGN_LEFT)
             ptbl3.AddCell(cellaa)
-            cellaa = PhraseCell(New Phrase("Consignee / Delivery Address", New iTextSharp.text.Font(bfBoldCour, 9)), Element.ALIGN_MIDDLE)
-            ptbl3.AddCell(cellaa)
+            cellaa = PhraseCell(New Phrase("Consignee / Delivery Address", New iTextSharp.text.Font(bfBoldCour, 9)), Element.ALIGN_CENTER)
             cellaa.MinimumHeight = 15
+            ptbl3.AddCell(cellaa)
             Dim custAddr1 As String = header.CustomerAddress1
             Dim custAddr2 As String = header.CustomerAddress2
             If String.IsNullOrEmpty(custAddr1) AndAlso Not String.IsNullOrEmpty(header.CustomerAddress) Then custAddr1 = header.CustomerAddress
@@ -421,7 +421,7 @@ Public Class Selnelio_IssVoc_Tmpl
                 lh.FixedHeight = 13
                 hl.AddCell(lh)
 
-                lh = PhraseCell(New Phrase(If(dts(i) = "", "", clts & dts(i)), New iTextSharp.text.Font(bfBase, 8)), Element.ALIGN_MIDDLE)
+                lh = PhraseCell(New Phrase(If(dts(i) = "", "", clts & dts(i)), New iTextSharp.text.Font(bfBase, 8)), Element.ALIGN_CENTER)
                 lh.BorderWidth = 0.5F
                 lh.FixedHeight = 13
                 hl.AddCell(lh)
@@ -672,6 +672,7 @@ Public Class Selnelio_IssVoc_Tmpl
                     End If
                 End If
             Catch exdepds As Exception
+                hasSvc = False
             End Try
             Dim rightTbl As New PdfPTable(1)
             rightTbl.WidthPercentage = 100.0F
