@@ -87,6 +87,7 @@ Public Class Selnelio_PurVoc_Tmpl
         Dim doc = New Document(PageSize.A4, 20, 20, 30, 30)
         ' FileMode.Create truncates any existing file at this path.
         Dim fs = New FileStream(outputPath, FileMode.Create)
+        Try
         Dim writer = PdfWriter.GetInstance(doc, fs)
         doc.Open()
 
@@ -525,6 +526,15 @@ Public Class Selnelio_PurVoc_Tmpl
 
         ' doc.Close must run first because it writes the PDF trailer before the stream is closed.
         doc.Close() : fs.Close()
+        Catch
+            Try
+                If doc.IsOpen() Then doc.Close()
+            Catch
+            End Try
+            fs.Close()
+            File.Delete(outputPath)
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
