@@ -405,9 +405,9 @@ Public Class Selnelio_Slsinv_Tmpl
             Dim addCell As New PdfPCell()
             addCell = PhraseCell(New Phrase("Details of Receiver(Billed to)", New Font(baseFontBold, 9)), 0)
             addressTable.AddCell(addCell)
-            addCell = PhraseCell(New Phrase("Details of Consignee(Shipped to)", New Font(baseFontBold, 9)), 5)
-            addressTable.AddCell(addCell)
+            addCell = PhraseCell(New Phrase("Details of Consignee(Shipped to)", New Font(baseFontBold, 9)), 0)
             addCell.MinimumHeight = 15
+            addressTable.AddCell(addCell)
 
             ' ── Parse CustomerAddress1 / CustomerAddress2 for fine-grained control ──
             Dim custAddr1 As String = header.CustomerAddress1
@@ -452,9 +452,9 @@ Public Class Selnelio_Slsinv_Tmpl
             If Not String.IsNullOrWhiteSpace(header.CustomerState) OrElse Not String.IsNullOrWhiteSpace(header.CustomerStateCode) Then
                 receiverLines.Add($"STATE : {header.CustomerState} STATE CODE : {header.CustomerStateCode}")
             End If
-            ' The list is padded to 6 so the loop below can index 0 to 5. Any line past the sixth
-            ' is dropped. For example, name, two address lines, city-pin, district, GSTIN and
-            ' state make 7 lines, and the state line is not printed.
+            ' The list is padded to 6, and later to the consignee count, so the loop below can index
+            ' every line. For example, name, two address lines, city-pin, district, GSTIN and
+            ' state make 7 lines, and all 7 are printed.
             While receiverLines.Count < 6 : receiverLines.Add("") : End While
 
             ' ── Right column: Consignee / Shipped to ──
@@ -476,15 +476,18 @@ Public Class Selnelio_Slsinv_Tmpl
                 consigneeLines.Add($"STATE : {shipState},  STATE CODE : {shipStateCode}")
             End If
             While consigneeLines.Count < 6 : consigneeLines.Add("") : End While
+            Dim addrLineCount As Integer = Math.Max(receiverLines.Count, consigneeLines.Count)
+            While receiverLines.Count < addrLineCount : receiverLines.Add("") : End While
+            While consigneeLines.Count < addrLineCount : consigneeLines.Add("") : End While
 
             Dim innerAddrTable As New PdfPTable(2)
             innerAddrTable.HorizontalAlignment = Element.ALIGN_LEFT
             innerAddrTable.TotalWidth = 515
             innerAddrTable.LockedWidth = True
 
-            ' There are 6 rows of 13 points, 78 in all, running from 600 down to 522 below the
-            ' address headings.
-            For i As Integer = 0 To 5
+            ' There is one 13-point row per line, at least 6 rows (78 points, from 600 down to 522)
+            ' below the address headings.
+            For i As Integer = 0 To addrLineCount - 1
                 ' Left sub-column
                 Dim leftCell As New PdfPCell()
                 leftCell = PhraseCell(New Phrase(If(receiverLines(i) = "", "", indent & receiverLines(i)), New Font(baseFont, 8)), 0)
@@ -494,7 +497,7 @@ Public Class Selnelio_Slsinv_Tmpl
 
                 ' Right sub-column
                 Dim rightCell As New PdfPCell()
-                rightCell = PhraseCell(New Phrase(If(consigneeLines(i) = "", "", indent & consigneeLines(i)), New Font(baseFont, 8)), 5)
+                rightCell = PhraseCell(New Phrase(If(consigneeLines(i) = "", "", indent & consigneeLines(i)), New Font(baseFont, 8)), 0)
                 rightCell.BorderWidth = 0.5F
                 rightCell.FixedHeight = 13
                 innerAddrTable.AddCell(rightCell)
@@ -1129,7 +1132,7 @@ Public Class Selnelio_Slsinv_Tmpl
             totalSectionTable.LockedWidth = True
 
             Dim totalCell As PdfPCell = PhraseCell(New Phrase(AmountToWords(header.TotalAmount), New Font(baseFont, 9)), 0)
-            totalCell.VerticalAlignment = Element.ALIGN_LEFT
+            totalCell.VerticalAlignment = Element.ALIGN_TOP
             totalCell.MinimumHeight = 15
             totalSectionTable.AddCell(totalCell)
 
@@ -1334,6 +1337,7 @@ Public Class Selnelio_Slsinv_Tmpl
             End If
             Return False
         Catch ex As Exception
+            System.Diagnostics.Trace.TraceError(ex.ToString())
             Return False
         End Try
     End Function
@@ -1342,8 +1346,8 @@ Public Class Selnelio_Slsinv_Tmpl
         ' The name has one-second resolution, so two prints in the same second share a path, and
         ' FileMode.Create overwrites the first file.
         Dim tempPath As String = Path.Combine(Path.GetTempPath(), $"SelnelioSales_{Date.Now:yyyyMMdd_HHmmss}.pdf")
-        ' The printer is called only after generation succeeds. A failure skips printing without
-        ' any message.
+        ' The printer is called only after generation succeeds. A failure skips printing, and the
+        ' error is written to the trace log.
         If GeneratePdf(tempPath, data) Then PrinterSettingsManager.PrintPdfDocument(tempPath)
     End Sub
 
