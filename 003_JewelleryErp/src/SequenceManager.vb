@@ -38,6 +38,7 @@ Public Class SequenceManager
                         End Using
                     End Using
                 End SyncLock
+                retryCount += 1
             Catch ex As Exception
                 retryCount += 1
                 If retryCount >= maxRetries Then
