@@ -83,6 +83,7 @@ Partial Public Class SettingsViewModel
         Set(value As ViewModelBase)
             ' Pause scale test when user switches away, if currently scanning
             If _currentViewModel IsNot Nothing AndAlso
+               value IsNot _currentViewModel AndAlso
                TypeOf _currentViewModel Is ScaleSettingsViewModel Then
                 DirectCast(_currentViewModel, ScaleSettingsViewModel).StopTesting()
             End If
