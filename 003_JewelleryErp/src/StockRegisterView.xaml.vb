@@ -160,6 +160,7 @@ Public Class StockRegisterView
             End If
             webView.CoreWebView2.Navigate((New Uri(tempPath)).AbsoluteUri)
         Catch ex As Exception
+            MessageBox.Show("Unable to refresh the PDF preview: " & ex.Message, "Stock Register", MessageBoxButton.OK, MessageBoxImage.Warning)
         End Try
     End Sub
 
