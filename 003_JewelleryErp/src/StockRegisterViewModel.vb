@@ -798,7 +798,7 @@ Public Class StockRegisterViewModel
                     ' Create and add Transaction Row
                     Dim newRow As New StockRegisterRow With {
                         .Sl = rowSerialCount,
-                        .TrDate = Convert.ToDateTime(tr("ProcessDate")),
+                        .TrDate = If(IsDBNull(tr("ProcessDate")), DateTime.MinValue, Convert.ToDateTime(tr("ProcessDate"))),
                         .RowType = "TRANSACTION",
                         .ReceiptParty = If(IsDBNull(tr("SupplierName")), "", tr("SupplierName").ToString()),
                         .ReceiptVoucherNo = If(IsDBNull(tr("Purbillno")), "", tr("Purbillno").ToString()),
@@ -868,7 +868,7 @@ Public Class StockRegisterViewModel
                     ' Create and add Transaction Row
                     Dim newRow As New StockRegisterRow With {
                         .Sl = rowSerialCount,
-                        .TrDate = Convert.ToDateTime(tr("ProcessDate")),
+                        .TrDate = If(IsDBNull(tr("ProcessDate")), DateTime.MinValue, Convert.ToDateTime(tr("ProcessDate"))),
                         .RowType = "TRANSACTION",
                         .ReceiptParty = If(recGross > 0 OrElse recNet > 0, If(IsDBNull(tr("SupplierName")), "", tr("SupplierName").ToString()), ""),
                         .ReceiptVoucherNo = If(recGross > 0 OrElse recNet > 0, If(IsDBNull(tr("RefNo")), "", tr("RefNo").ToString()), ""),
@@ -906,6 +906,7 @@ Public Class StockRegisterViewModel
             ' bindings to the property itself, whose instance never changes here.
             OnPropertyChanged(NameOf(Me.RegisterList))
         Catch ex As Exception
+            MessageBoxHelper.MsgBox("Error loading data: " & ex.Message, MsgBoxStyle.Critical, "System Error")
         End Try
     End Sub
 
