@@ -338,10 +338,12 @@ Public Class StockReportViewModel
             allRow("BranchId") = 0
             allRow("BranchName") = "-- ALL BRANCHES --"
             dt.Rows.InsertAt(allRow, 0)
-            ' Any failure while loading branches is swallowed, and BranchesList then stays
-            ' Nothing.
+            ' Any failure while loading branches is shown in a message box, and BranchesList
+            ' then stays Nothing.
             BranchesList = dt
-        Catch : End Try
+        Catch ex As Exception
+            MessageBoxHelper.MsgBox("Error loading branches: " & ex.Message, MsgBoxStyle.Exclamation, "Stock Report Error")
+        End Try
     End Sub
 
     Private Sub ResetFilters()
@@ -361,8 +363,8 @@ Public Class StockReportViewModel
     Public Sub LoadLiveStockData()
         Try
             ' The master lists are cleared before the query. If the query fails or returns
-            ' Nothing, ApplyFilters is not reached, so the bound lists and totals keep their
-            ' previous contents while the master lists stay empty.
+            ' Nothing, ApplyFilters still runs on the empty master lists, so the bound lists and
+            ' totals are cleared as well.
             _allMetalStock.Clear() : _allLooseStones.Clear() : _allAlloyStock.Clear()
 
             ' The financial year starts in April: month 4 or later of year N gives N, months 1 to
@@ -373,7 +375,7 @@ Public Class StockReportViewModel
             ' Result tables are read by position: 0 metal categories, 1 loose stones, 2 alloys. A
             ' missing table leaves its list empty.
             Dim ds = GarsaVia.DBHelper.ExecuteRegisterDataSet("LIVE_STOCK_SUMMARY", param)
-            If ds Is Nothing Then Return
+            If ds Is Nothing Then ApplyFilters() : Return
 
             ' Table 1: Metal Category Stock
             If ds.Tables.Count >= 1 Then
@@ -447,12 +449,14 @@ Public Class StockReportViewModel
                 Next
             End If
 
-            ' The bound collections and totals are rebuilt only after all three master lists are
-            ' filled.
+            ' On success, the bound collections and totals are rebuilt after all three master
+            ' lists are filled.
             ApplyFilters()
         Catch ex As Exception
             ' Errors are shown and not rethrown, so callers such as the property setters never see
             ' an exception from here.
+            _allMetalStock.Clear() : _allLooseStones.Clear() : _allAlloyStock.Clear()
+            ApplyFilters()
             MessageBoxHelper.MsgBox("Error loading live stock report: " & ex.Message, MsgBoxStyle.Critical, "Stock Report Error")
         End Try
     End Sub
