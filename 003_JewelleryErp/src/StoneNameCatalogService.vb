@@ -354,8 +354,8 @@ Public Class StoneNameCatalogService
         ' For example, "Ruby" followed by "RUBY" keeps the second row.
         Dim mergedByName As New Dictionary(Of String, StoneNameMasterItem)(StringComparer.OrdinalIgnoreCase)
 
-        ' Any failure while reading rows ends the loop silently, such as a missing StoneName
-        ' column or an unconvertible number. Rows already read are still returned and cached.
+        ' Any failure while reading rows, such as a missing StoneName column or an unconvertible
+        ' number, is passed to the caller and nothing is cached.
         Try
             Dim dt As DataTable = DBHelper.ExecuteSettingsAdvanced("STONE_NAMES_MASTER", "SELECT", Nothing)
             If dt IsNot Nothing Then
@@ -409,6 +409,7 @@ Public Class StoneNameCatalogService
                 Next
             End If
         Catch
+            Throw
         End Try
 
         Dim finalList As New List(Of StoneNameMasterItem)()
@@ -430,7 +431,12 @@ Public Class StoneNameCatalogService
         ' An empty list counts as not loaded. While the table is empty or unreadable, every call
         ' queries the database again.
         If _cachedCatalog Is Nothing OrElse _cachedCatalog.Count = 0 Then
-            Return LoadCatalog()
+            ' A failed load gives an empty list here, and nothing is cached.
+            Try
+                Return LoadCatalog()
+            Catch
+                Return New List(Of StoneNameMasterItem)()
+            End Try
         End If
         Return _cachedCatalog
     End Function
@@ -475,8 +481,8 @@ Public Class StoneNameCatalogService
             catalog.Add(item)
         End If
 
-        ' Database errors are swallowed after the cache has already changed, so cache and table
-        ' can differ until the next LoadCatalog.
+        ' A database error after the cache has changed clears the cache, so the next call reloads
+        ' it from the table, and the error is passed to the caller.
         Try
             ' A blank shape is written as ROUND, while the cached item keeps its blank shape.
             DBHelper.ExecuteSettingsAdvancedNonQuery("STONE_NAMES_MASTER", "SAVE", New With {
@@ -492,6 +498,8 @@ Public Class StoneNameCatalogService
                 .MohsHardness = item.MohsHardness
             })
         Catch
+            _cachedCatalog = Nothing
+            Throw
         End Try
     End Sub
 
@@ -499,8 +507,8 @@ Public Class StoneNameCatalogService
         If String.IsNullOrWhiteSpace(stoneName) Then Exit Sub
         Dim catalog = GetCachedCatalog()
         Dim existing = catalog.FirstOrDefault(Function(x) String.Equals(x.StoneName, stoneName.Trim(), StringComparison.OrdinalIgnoreCase))
-        ' The cached record is removed before the database call, and a failed delete is swallowed.
-        ' The name is then gone from the cache but returns on the next LoadCatalog if the row
+        ' The cached record is removed before the database call. A failed delete clears the cache
+        ' and is passed to the caller, so the name returns on the next load if the row
         ' remains.
         If existing IsNot Nothing Then catalog.Remove(existing)
 
@@ -511,6 +519,8 @@ Public Class StoneNameCatalogService
                 .StoneName = stoneName.Trim()
             })
         Catch
+            _cachedCatalog = Nothing
+            Throw
         End Try
     End Sub
 End Class
