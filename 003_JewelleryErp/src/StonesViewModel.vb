@@ -123,7 +123,12 @@ Public Class StonesViewModel
 
     Private Sub LoadMasterStoneCatalog()
         ' Load isolated UI catalog storage list
-        Dim list = StoneNameCatalogService.LoadCatalog()
+        Dim list As New List(Of StoneNameMasterItem)()
+        Try
+            list = StoneNameCatalogService.LoadCatalog()
+        Catch ex As Exception
+            MessageBoxHelper.MsgBox("Error loading stone names: " & ex.Message, vbCritical, "Database Error")
+        End Try
         StoneNamesCatalog = New ObservableCollection(Of StoneNameMasterItem)(list)
         ApplyMasterCatalogFilter()
         ' An existing selection is kept. Only when none exists is the first filtered entry
@@ -345,8 +350,8 @@ Public Class StonesViewModel
     Private Sub LoadCategories()
         Dim list As New ObservableCollection(Of CategorySelectionItem)()
         Try
-            ' A failed query is ignored and leaves an empty list, so CategoriesList is never
-            ' Nothing after this call and rows then show no category names.
+            ' A failed query leaves CategoriesList as Nothing, so rows then show no category
+            ' names and saving a rate is refused.
             Dim dtCats As DataTable = DBHelper.ExecuteSettingsAdvanced("STONE", "GET_CATEGORIES", Nothing)
             For Each r As DataRow In dtCats.Rows
                 list.Add(New CategorySelectionItem With {
@@ -356,6 +361,7 @@ Public Class StonesViewModel
                 })
             Next
         Catch ex As Exception
+            list = Nothing
         End Try
         CategoriesList = list
     End Sub
@@ -447,7 +453,7 @@ Public Class StonesViewModel
                             .ColorName = If(derivedClsSearch IsNot Nothing, derivedClsSearch.ColorName, "Diamond Ice White"),
                             .SpecificGravity = If(derivedClsSearch IsNot Nothing, derivedClsSearch.SpecificGravity, 3.52D),
                             .RefractiveIndex = If(derivedClsSearch IsNot Nothing, derivedClsSearch.RefractiveIndex, 2.42D),
-                            .MohsHardness = If(derivedClsSearch IsNot Nothing, derivedClsSearch.MohsHardness, 9D)
+                            .MohsHardness = If(derivedClsSearch IsNot Nothing, derivedClsSearch.MohsHardness, 10D)
                         }
                         ' Added only to the in-memory collection. Later rows with the same name
                         ' find it at the lookup above, so each name is added once per load.
@@ -477,7 +483,7 @@ Public Class StonesViewModel
             ApplyFilter()
 
             ' Selecting the first row fills the setup form through the SelectedStone setter.
-            If dt.Rows.Count > 0 Then
+            If StonesList.Count > 0 Then
                 SelectedStone = StonesList(0)
             Else
                 SelectedStone = Nothing
@@ -496,7 +502,7 @@ Public Class StonesViewModel
             Else
                 ' Single quotes are doubled to keep the RowFilter string literal intact; for
                 ' example, O'NEIL becomes O''NEIL.
-                Dim q = SearchText.Trim().Replace("'", "''")
+                Dim q = System.Text.RegularExpressions.Regex.Replace(SearchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]")
                 Dim numericCode As Integer
                 ' Whole-number input also matches StoneCode exactly, so "12" finds code 12 as well
                 ' as names containing 12.
@@ -554,6 +560,10 @@ Public Class StonesViewModel
             ' lower than From is rejected.
             If CtTo < CtFrom Then
                 MessageBoxHelper.MsgBox("Carat To range cannot be less than Carat From.", vbExclamation, "Validation Error")
+                Return
+            End If
+            If CategoriesList Is Nothing Then
+                MessageBoxHelper.MsgBox("Categories could not be loaded, so the stone cannot be saved.", vbExclamation, "Validation Error")
                 Return
             End If
 
