@@ -165,6 +165,7 @@ Partial Public Class TagCreationWindow
         ClearControlValidation(SlSchgTextBox)
         If DwtTextBox IsNot Nothing Then ClearControlValidation(DwtTextBox)
         If AdwtTextBox IsNot Nothing Then ClearControlValidation(AdwtTextBox)
+        If HuidTextBox IsNot Nothing Then ClearControlValidation(HuidTextBox)
         _viewModel.HasItemError = False
         _viewModel.HasMakeError = False
     End Sub
