@@ -148,7 +148,7 @@ Private _corrFactor As Decimal = 0D
         ApplyFilter()
         
         ' Auto-select the first item
-        If dt.Rows.Count > 0 Then SelectedTag = TagsList(0) Else SelectedTag = Nothing
+        If TagsList.Count > 0 Then SelectedTag = TagsList(0) Else SelectedTag = Nothing
     End Sub
 
     Private Sub ApplyFilter()
@@ -160,7 +160,7 @@ Private _corrFactor As Decimal = 0D
             Else
                 ' Quotes are doubled for the RowFilter string literal. For example, O'NEIL becomes
                 ' 'O''NEIL'.
-                Dim filterText = SearchText.Trim.Replace("'", "''")
+                Dim filterText = System.Text.RegularExpressions.Regex.Replace(SearchText.Trim.Replace("'", "''"), "[\[\]*%]", "[$0]")
                 Dim tagId As Integer
                 
                 ' Check if search text is numeric (for TagCode)

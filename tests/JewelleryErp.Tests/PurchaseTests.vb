@@ -340,6 +340,10 @@ Public Class PurchaseTests
         GarsaVia.DBHelper.ExecuteSettingsAdvancedNonQuery("TAG", "DELETE", New With {.TagCode = 2}) ' after its confirmation box
         tags.RefreshCommand.Execute(Nothing)
         Assert.Equal({"PLAIN"}, tags.TagsList.Cast(Of DataRowView).Select(Function(r) r("TagName").ToString()))
+        ' A reload while the search matches nothing leaves no tag selected.
+        tags.SearchText = "FANCY"
+        tags.RefreshCommand.Execute(Nothing)
+        Assert.Null(tags.SelectedTag)
     End Sub
 
     ' ---------------------------------------------------------------------------------------------
