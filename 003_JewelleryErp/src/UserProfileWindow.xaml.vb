@@ -112,6 +112,7 @@ Public Class UserProfileWindow
                     End If
                 End If
             Catch ex As Exception
+                ShowMessage("Error loading user profile: " & ex.Message, True)
             End Try
         Catch ex As Exception
             ShowMessage("Error loading user profile: " & ex.Message, True)
@@ -232,8 +233,6 @@ Public Class UserProfileWindow
         If Not String.IsNullOrEmpty(dbCurPassStored) Then
             dbCurPassPlain = GarsaVia.PasswordSecurityService.DecryptPassword(dbCurPassStored)
             isCurrentMatch = (currentPwd.Trim() = dbCurPassPlain.Trim())
-        ElseIf (_currentUserName.Equals("Super", StringComparison.OrdinalIgnoreCase) AndAlso currentPwd = "123") OrElse (_currentUserName.Equals("admin", StringComparison.OrdinalIgnoreCase) AndAlso currentPwd = "admin") Then
-            isCurrentMatch = True
         End If
 
         If Not isCurrentMatch Then
