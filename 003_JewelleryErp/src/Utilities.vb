@@ -72,7 +72,7 @@ Public Class Utilities
                 Next
             End If
         Catch ex As Exception
-
+            Throw
         End Try
 
         Return ds
