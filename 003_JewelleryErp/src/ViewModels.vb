@@ -385,13 +385,14 @@ Public Class IssueSummaryRowViewModel
 
                 ' When the query returns nothing, Rate keeps its earlier value. Setting Rate here
                 ' triggers Recalculate.
+                Dim queryRate As Decimal = 0
                 If rateObj IsNot Nothing AndAlso Not IsDBNull(rateObj) Then
-                    Rate = Convert.ToDecimal(rateObj)
+                    queryRate = Convert.ToDecimal(rateObj)
+                    Rate = queryRate
                 End If
 
-                ' The cache is consulted only while Rate is still 0, so a non-zero rate left over
-                ' from an earlier purity is not replaced.
-                If Rate = 0 AndAlso Not String.IsNullOrWhiteSpace(metalName) Then
+                ' The cache is consulted whenever the query gives no rate for this purity.
+                If queryRate = 0 AndAlso Not String.IsNullOrWhiteSpace(metalName) Then
                     Dim cacheRate As Decimal = DataCache.GetPurityRate(metalName, Purity)
 
                     If cacheRate > 0 Then
