@@ -166,7 +166,13 @@ Public Class WeighingScaleService : Implements IDisposable
                 _serialPort = Nothing
             End If
         Catch ex As Exception
+            RaiseEvent ErrorOccurred("Disconnect failed: " & ex.Message)
+            Try
+                If _serialPort IsNot Nothing Then _serialPort.Dispose()
+            Catch
+            End Try
         Finally
+            _serialPort = Nothing
             If IsConnected Then
                 IsConnected = False
                 RaiseEvent ConnectionStatusChanged(False)
@@ -179,8 +185,17 @@ Public Class WeighingScaleService : Implements IDisposable
     ''' the UI thread.
     ''' </summary>
     Private Sub ReconnectTimer_Elapsed(sender As Object, e As ElapsedEventArgs)
+        ' A port that is closed or no longer present (cable unplugged) counts as disconnected.
+        If _isStarted AndAlso IsConnected AndAlso
+            (_serialPort Is Nothing OrElse Not _serialPort.IsOpen OrElse
+             Not (Array.Exists(SerialPort.GetPortNames(), Function(p) String.Equals(p, ComPort, StringComparison.OrdinalIgnoreCase)) OrElse IO.File.Exists(ComPort))) Then
+            Disconnect()
+        End If
         If _isStarted AndAlso Not IsConnected Then
             Connect()
+            ' A Stop that ran during this attempt has already disconnected, so the port opened
+            ' here is released again.
+            If Not _isStarted Then Disconnect()
         End If
     End Sub
 #End Region
@@ -214,6 +229,7 @@ Public Class WeighingScaleService : Implements IDisposable
                 End While
             End If
         Catch ex As Exception
+            RaiseEvent ErrorOccurred("Data reception failed: " & ex.Message)
         End Try
     End Sub
 
