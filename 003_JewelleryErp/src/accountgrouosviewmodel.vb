@@ -67,6 +67,7 @@ Public Class AccountGroupsViewModel
             If Me.SetProperty(_selectedGroup, value, "SelectedGroup") Then
                 If _selectedGroup IsNot Nothing Then
                     Gid = _selectedGroup("Gid").ToString()
+                    ParentGroupsLookup = ParentLookupExcluding(Gid)
                     Gname = _selectedGroup("Gname").ToString()
                     ' Only ParentId and Description are checked for DBNull. A DBNull in any
                     ' converted column makes Convert throw.
@@ -240,8 +241,8 @@ Public Class AccountGroupsViewModel
                 Dim rowGid As String = row("Gid").ToString()
                 Dim rowGname As String = row("Gname").ToString()
                 ' In edit mode, only the group itself is left out so it cannot be picked as its
-                ' own parent; its descendants stay in the list. The Gid used is the one current at
-                ' load time.
+                ' own parent; its descendants stay in the list. The list is rebuilt whenever a
+                ' group is selected.
                 If Not IsEditMode OrElse rowGid <> Gid Then
                     lookupList.Add(New ParentGroupItem() With {.Gid = rowGid, .DisplayName = $"{rowGid} - {rowGname}"})
                 End If
@@ -261,10 +262,26 @@ Public Class AccountGroupsViewModel
     End Sub
 
     ''' <summary>
+    ''' Builds the parent lookup from the loaded table, leaving out the given group.
+    ''' </summary>
+    Private Function ParentLookupExcluding(ByVal excludeGid As String) As List(Of ParentGroupItem)
+        Dim lookupList As New List(Of ParentGroupItem)() From {New ParentGroupItem() With {.Gid = "", .DisplayName = ""}}
+        If _groupsList Is Nothing OrElse _groupsList.Table Is Nothing Then Return lookupList
+        For Each row As DataRow In _groupsList.Table.Rows
+            Dim rowGid As String = row("Gid").ToString()
+            If rowGid <> excludeGid Then
+                lookupList.Add(New ParentGroupItem() With {.Gid = rowGid, .DisplayName = $"{rowGid} - {row("Gname")}"})
+            End If
+        Next
+        Return lookupList
+    End Function
+
+    ''' <summary>
     ''' Restores the same defaults as the field initialisers and leaves edit mode.
     ''' </summary>
     Private Sub ClearForm()
         Gid = ""
+        ParentGroupsLookup = ParentLookupExcluding(Gid)
         Gname = ""
         ParentId = ""
         Category = "ASSET"

@@ -32,6 +32,7 @@ Public Class AccountsTests
         vm.SelectedGroup = RowOf(vm.GroupsList, "Gid", "T101")
         Assert.Equal(("TEST SUB EXPENSES", "T100", "EXPENSE", "DEBIT", True, True), (vm.Gname, vm.ParentId, vm.Category, vm.Nature, vm.AffectProfit, vm.IsActive))
         Assert.Contains(vm.ParentGroupsLookup, Function(p) p.DisplayName = "T100 - TEST EXPENSES")
+        Assert.DoesNotContain(vm.ParentGroupsLookup, Function(p) p.Gid = "T101")
 
         ' The screen shows Status / Message: a name taken, a parent with sub-groups, a group over its own sub-group.
         Assert.Equal("ERROR", Group("T102", "TEST EXPENSES", ""))
