@@ -356,11 +356,13 @@ Partial Public Class Searchbox
             If Not SearchTextBox.IsKeyboardFocusWithin Then
                 e.Handled = True
                 SearchTextBox.Focus()
+                Dispatcher.BeginInvoke(Sub()
+                                           SearchTextBox.SelectAll()
+                                           If OpenOnFocus Then FilterItems(True, True)
+                                       End Sub, DispatcherPriority.Input)
+            ElseIf OpenOnFocus Then
+                Dispatcher.BeginInvoke(Sub() FilterItems(True, True), DispatcherPriority.Input)
             End If
-            Dispatcher.BeginInvoke(Sub()
-                                       SearchTextBox.SelectAll()
-                                       If OpenOnFocus Then FilterItems(True, True)
-                                   End Sub, DispatcherPriority.Input)
         End If
     End Sub
 
@@ -465,7 +467,8 @@ Partial Public Class Searchbox
     Private Sub SelectListBoxItem(item As Object)
         _isSelectingItem = True
         SelectedItem = item
-        SearchQuery = GetDisplayValue(item)
+        SearchQuery = If(CharacterCasing = System.Windows.Controls.CharacterCasing.Upper,
+                         GetDisplayValue(item).ToUpper(), GetDisplayValue(item))
 
         If ResultsPopup IsNot Nothing Then ResultsPopup.IsOpen = False
         If SearchTextBox IsNot Nothing Then
