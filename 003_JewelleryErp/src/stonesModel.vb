@@ -66,7 +66,7 @@ Partial Public Class StoneNameMasterItem
             Return _stoneTypeCode
         End Get
         Set(value As String)
-            SetProperty(_stoneTypeCode, If(value, "D"), NameOf(StoneTypeCode))
+            SetProperty(_stoneTypeCode, If(value, "P"), NameOf(StoneTypeCode))
         End Set
     End Property
 
