@@ -96,9 +96,11 @@ Partial Public Class IssueEntryViewModel
                 End If
             Catch ex As Exception
                 ' Fail safely; issue entry can continue even if Services settings could not be loaded.
+                MsgBox("Unable to load services: " & ex.Message, MsgBoxStyle.Exclamation, "Issue Entry")
             End Try
 
         Catch ex As Exception
+            MsgBox("Unable to load metals, categories and makes: " & ex.Message, MsgBoxStyle.Exclamation, "Issue Entry")
         End Try
     End Sub
 
@@ -312,7 +314,7 @@ Partial Public Class IssueEntryViewModel
             End If
 
         Catch ex As Exception
-            ' Silent catch
+            MsgBox("Unable to load issue types and purposes: " & ex.Message, MsgBoxStyle.Exclamation, "Issue Entry")
         End Try
     End Sub
 
@@ -479,7 +481,7 @@ Partial Public Class IssueEntryViewModel
             If Me.IsSameAsBillingAddress Then
                 Me.ShippingName = SelectedSupplier.Name
                 Me.ShippingAddress1 = AddressLine1
-                Me.ShippingAddress2 = ""
+                Me.ShippingAddress2 = AddressLine2
                 Me.ShippingAddress3 = Me.BillingPlacePin
                 Me.ShippingGstin = Me.GSTNumber
             End If
