@@ -246,6 +246,9 @@ SkipWeightValidation:
     Public Sub New()
         InitializeComponent()
 
+        If _textBoxClassHandlersRegistered Then Return
+        _textBoxClassHandlersRegistered = True
+
         ' Register class-level handler for TextBox.GotFocus early to ensure it runs
         ' before any parent/container-level handlers that might intercept focus
         System.Windows.EventManager.RegisterClassHandler(
@@ -260,6 +263,8 @@ SkipWeightValidation:
             System.Windows.UIElement.PreviewMouseLeftButtonDownEvent,
             New System.Windows.Input.MouseButtonEventHandler(AddressOf TextBox_PreviewMouseLeftButtonDown))
     End Sub
+
+    Private Shared _textBoxClassHandlersRegistered As Boolean
 
     ''' <summary>
     ''' ItemGrid and ServiceGrid share this handler. grid.Name decides which rows and commands are
@@ -851,7 +856,7 @@ SkipWeightValidation:
     End Sub
 
     ' Handler for GotFocus on TextBox to select all text
-    Private Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
+    Private Shared Sub TextBox_GotFocus(sender As Object, e As RoutedEventArgs)
         ' Selecting all on focus makes typing replace the value. Read-only boxes are left alone.
         Dim textBox As System.Windows.Controls.TextBox = TryCast(sender, System.Windows.Controls.TextBox)
         If textBox IsNot Nothing AndAlso Not textBox.IsReadOnly Then
@@ -862,7 +867,7 @@ SkipWeightValidation:
 
     ' Handler for PreviewMouseLeftButtonDown as a class handler to ensure text selection works
     ' even when the click is handled by a parent DataGridCell handler
-    Private Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
+    Private Shared Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         Dim textBox As System.Windows.Controls.TextBox = TryCast(sender, System.Windows.Controls.TextBox)
         ' Only an unfocused box is handled. Swallowing the click keeps mouse-down from placing the
         ' caret and undoing the SelectAll from GotFocus. Once the box is focused, clicks position
