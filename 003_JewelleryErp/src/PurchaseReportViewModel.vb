@@ -234,10 +234,10 @@ Public Class PurchaseReportViewModel
             ' attempt to resolve the supplier code from the in-memory SuppliersList by name.
             If String.IsNullOrEmpty(supplierId) AndAlso Not String.IsNullOrEmpty(supplierSearch) Then
                 ' Entries with an empty AcCode are skipped, which excludes the placeholder.
-                ' Because the containment test also covers equality, the first supplier in list
-                ' order whose name contains the text wins. Typing "GOLD" picks the first name
-                ' containing GOLD, not necessarily an exact match.
-                Dim matchedSupplier = SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso (s.Name.Equals(supplierSearch, StringComparison.OrdinalIgnoreCase) OrElse s.Name.IndexOf(supplierSearch, StringComparison.OrdinalIgnoreCase) >= 0))
+                ' An exact name wins; otherwise the first supplier in list order whose name
+                ' contains the text. Typing "GOLD" picks a supplier named GOLD if listed, else the
+                ' first name containing GOLD.
+                Dim matchedSupplier = If(SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso s.Name.Equals(supplierSearch, StringComparison.OrdinalIgnoreCase)), SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso s.Name.IndexOf(supplierSearch, StringComparison.OrdinalIgnoreCase) >= 0))
                 If matchedSupplier IsNot Nothing Then
                     supplierId = matchedSupplier.AcCode
                 End If
