@@ -246,11 +246,12 @@ Public Class SalesReportViewModel
             Dim supName As String = If(SupplierSearchText, "").Trim()
             If supName = "-- ALL SUPPLIERS --" Then supName = ""
 
-            ' The name lookup runs only when no code has been resolved yet. It picks the first
-            ' supplier with a code whose name contains the text, ignoring case. For example,
-            ' "gold" picks the first listed name containing "gold".
+            ' The name lookup runs only when no code has been resolved yet. Among suppliers with
+            ' a code, an exact name wins, ignoring case; otherwise the first whose name contains
+            ' the text. For example, "gold" picks a supplier named "Gold" if listed, else the
+            ' first listed name containing "gold".
             If String.IsNullOrEmpty(customerCode) AndAlso Not String.IsNullOrEmpty(supName) Then
-                Dim found = SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso (s.Name.Equals(supName, StringComparison.OrdinalIgnoreCase) OrElse s.Name.IndexOf(supName, StringComparison.OrdinalIgnoreCase) >= 0))
+                Dim found = If(SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso s.Name.Equals(supName, StringComparison.OrdinalIgnoreCase)), SuppliersList?.FirstOrDefault(Function(s) s.AcCode <> "" AndAlso s.Name.IndexOf(supName, StringComparison.OrdinalIgnoreCase) >= 0))
                 If found IsNot Nothing Then customerCode = found.AcCode
             End If
 
