@@ -286,9 +286,10 @@ Public Class HsnViewModel
                 If String.IsNullOrWhiteSpace(SearchText) Then
                     HsnList.RowFilter = ""
                 Else
-                    ' Single quotes are doubled to keep the RowFilter literal intact. A filter the
-                    ' expression parser still rejects falls back to showing all rows.
-                    Dim f As String = SearchText.Trim().Replace("'", "''")
+                    ' Single quotes are doubled to keep the RowFilter literal intact, and [, % and *
+                    ' are bracketed so they match literally. A filter the expression parser still
+                    ' rejects falls back to showing all rows.
+                    Dim f As String = SearchText.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
                     HsnList.RowFilter = $"HSNCode LIKE '%{f}%' OR HSNDescription LIKE '%{f}%' OR CategoryName LIKE '%{f}%'"
                 End If
 
