@@ -226,8 +226,8 @@ Public Class ItemsViewModel
             If String.IsNullOrWhiteSpace(SearchText) Then
                 ItemsList.RowFilter = ""
             Else
-                ' Escapes quotes so the text cannot break the filter expression
-                Dim safeText As String = SearchText.Trim().Replace("'", "''")
+                ' Escapes quotes and brackets [, % and * so the text cannot break the filter expression
+                Dim safeText As String = SearchText.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
 
                 ' Detect if the user searched by Item Code (number) or Item Name (text)
                 Dim codeSearch As Integer
