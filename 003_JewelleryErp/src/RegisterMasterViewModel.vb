@@ -366,7 +366,7 @@ Partial Public Class RegisterMasterViewModel
 
             ' Add search filter if provided
             If Not String.IsNullOrWhiteSpace(SearchText) Then
-                Dim searchValue As String = SearchText.Trim().Replace("'", "''")
+                Dim searchValue As String = SearchText.Trim().Replace("'", "''").Replace("[", "[[]").Replace("%", "[%]").Replace("*", "[*]")
                 ' One search term is matched as a substring across five columns. Text that still
                 ' forms an invalid expression is handled by the catch below.
                 filterParts.Add(String.Format("(RegisterCode LIKE '%{0}%' OR RegisterName LIKE '%{0}%' OR GroupName LIKE '%{0}%' OR Category LIKE '%{0}%' OR RegisterType LIKE '%{0}%')", searchValue))
