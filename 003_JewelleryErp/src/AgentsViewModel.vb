@@ -1066,11 +1066,11 @@ Partial Public Class AgentsViewModel
                 client.Timeout = TimeSpan.FromSeconds(5)
                 Dim response As String = Await client.GetStringAsync(url)
                 If Not String.IsNullOrEmpty(response) Then
-                    ' The JsonDocument is deliberately left undisposed. postOfficeList, a
-                    ' JsonElement taken from it, is read later inside the dispatcher callback,
-                    ' and reading an element after its document is disposed throws
-                    ' ObjectDisposedException.
-                    Dim doc As JsonElement = JsonDocument.Parse(response).RootElement
+                    ' postOfficeList, a JsonElement taken from the document, is read inside the
+                    ' dispatcher callback, so the callback is awaited before the document is
+                    ' disposed; reading an element after that throws ObjectDisposedException.
+                    Using jsonDoc As JsonDocument = JsonDocument.Parse(response)
+                    Dim doc As JsonElement = jsonDoc.RootElement
                     If doc.ValueKind = JsonValueKind.Array AndAlso doc.GetArrayLength() > 0 Then
                         Dim firstItem = doc(0)
                         ' Only the first array element is read, and its Status must equal
@@ -1086,7 +1086,9 @@ Partial Public Class AgentsViewModel
                                 Dim postOfficeName As String = firstPo.GetProperty("Name").GetString()
 
                                 ' Select + Upcase assignments on main thread
-                                Application.Current.Dispatcher.BeginInvoke(Sub()
+                                Await Application.Current.Dispatcher.InvokeAsync(Sub()
+                                                                               ' Results for a pincode that is no longer shown are ignored.
+                                                                               If _editPincode.Trim() <> pincode Then Return
                                                                                Dim currentPost As String = EditPost
                                                                                PostOfficesList.Clear()
 
@@ -1113,6 +1115,7 @@ Partial Public Class AgentsViewModel
                             End If
                         End If
                     End If
+                    End Using
                 End If
             End Using
         Catch
