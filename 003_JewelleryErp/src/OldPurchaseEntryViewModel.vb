@@ -3502,7 +3502,7 @@ Public Class OldPurchaseEntryViewModel
                 Dim response = Await client.GetStringAsync(url)
 
                 If Not String.IsNullOrEmpty(response) Then
-                    Dim doc = JsonDocument.Parse(response)
+                    Using doc = JsonDocument.Parse(response)
                     Dim root = doc.RootElement
 
                     If root.ValueKind = JsonValueKind.Array AndAlso root.GetArrayLength() > 0 Then
@@ -3523,6 +3523,8 @@ Public Class OldPurchaseEntryViewModel
                                 ' The updates run on the UI thread through the dispatcher, because
                                 ' the code after the HTTP call may not be on it.
                                 Await System.Windows.Application.Current.Dispatcher.InvokeAsync(Sub()
+                                                                                                    ' Results for a PIN that is no longer shown are ignored.
+                                                                                                    If _pin.Trim() <> pincode Then Return
                                                                                                     Me.PostOfficesList.Clear()
                                                                                                     For Each po In postOffices.EnumerateArray()
                                                                                                         Dim poName = po.GetProperty("Name").GetString()
@@ -3545,6 +3547,7 @@ Public Class OldPurchaseEntryViewModel
                             End If
                         End If
                     End If
+                    End Using
                 End If
             End Using
         Catch ex As Exception
