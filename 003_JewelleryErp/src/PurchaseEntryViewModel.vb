@@ -3470,7 +3470,8 @@ Public Class PurchaseEntryViewModel
                     Dim response As String = Await client.GetStringAsync(url)
                     If String.IsNullOrEmpty(response) Then Return
 
-                    Dim root As JsonElement = JsonDocument.Parse(response).RootElement
+                    Using doc As JsonDocument = JsonDocument.Parse(response)
+                    Dim root As JsonElement = doc.RootElement
                     If root.ValueKind = JsonValueKind.Array AndAlso root.GetArrayLength() > 0 Then
                         Dim first As JsonElement = root(0)
                         ' Only the first result is used, and only when its Status is "Success".
@@ -3488,6 +3489,8 @@ Public Class PurchaseEntryViewModel
                                 ' resumed on.
                                 Await Application.Current.Dispatcher.InvokeAsync(
                                     Sub()
+                                        ' Results for a pin that is no longer shown are ignored.
+                                        If If(_pin, "").Trim() <> pincode Then Return
                                         PostOfficesList.Clear()
                                         For Each po As JsonElement In postOffices.EnumerateArray()
                                             Dim poName As String = po.GetProperty("Name").GetString()
@@ -3508,6 +3511,7 @@ Public Class PurchaseEntryViewModel
                             End If
                         End If
                     End If
+                    End Using
                 End Using
             Catch ex As Exception
             End Try
