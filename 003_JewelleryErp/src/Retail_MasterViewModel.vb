@@ -2855,7 +2855,8 @@ Public Class Retail_MasterViewModel
                 Using client As New HttpClient()
                     Dim response As String = Await client.GetStringAsync(url)
                     If String.IsNullOrEmpty(response) Then Return
-                    Dim root As JsonElement = JsonDocument.Parse(response).RootElement
+                    Using doc As JsonDocument = JsonDocument.Parse(response)
+                    Dim root As JsonElement = doc.RootElement
                     If root.ValueKind = JsonValueKind.Array AndAlso root.GetArrayLength() > 0 Then
                         Dim first As JsonElement = root(0)
                         If first.GetProperty("Status").GetString() = "Success" Then
@@ -2865,8 +2866,10 @@ Public Class Retail_MasterViewModel
                                 Dim districtName As String = office.GetProperty("District").GetString()
                                 Dim stateName As String = office.GetProperty("State").GetString()
                                 Dim officeName As String = office.GetProperty("Name").GetString()
-                                System.Windows.Application.Current.Dispatcher.BeginInvoke(
+                                Await System.Windows.Application.Current.Dispatcher.InvokeAsync(
                                     Sub()
+                                        ' Results for a pin that is no longer shown are ignored.
+                                        If _customerPin.Trim() <> pincode Then Return
                                         Dim currentPost As String = If(CustomerPost, "").Trim().ToUpper()
                                         CustomerPostOfficesList.Clear()
                                         For Each po As JsonElement In postOffices.EnumerateArray()
@@ -2888,6 +2891,7 @@ Public Class Retail_MasterViewModel
                             End If
                         End If
                     End If
+                    End Using
                 End Using
             Catch ex As Exception
             End Try
