@@ -780,7 +780,7 @@ SkipWeightValidation:
                 Dim cellContainer As System.Windows.Controls.DataGridCell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), System.Windows.Controls.DataGridCell)
                 If cellContainer Is Nothing Then
                     ' Cell might not be realized yet, try to ensure the cell is in view
-                    grid.ScrollIntoView(rowContainer, grid.Columns(colIdx))
+                    grid.ScrollIntoView(rowContainer.Item, grid.Columns(colIdx))
                     grid.UpdateLayout()
                     cellContainer = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), System.Windows.Controls.DataGridCell)
                 End If
