@@ -401,7 +401,7 @@ Partial Public Class Retail_Sales
         If grid Is Nothing Then Return
 
         ' Handle direct character input (type-to-edit) with delayed edit mode entry
-        If IsTypingKey(e.Key) Then
+        If IsTypingKey(e.Key) AndAlso (Keyboard.Modifiers And (ModifierKeys.Control Or ModifierKeys.Alt)) = ModifierKeys.None Then
             Dim currentCell = grid.CurrentCell
             If currentCell.Column IsNot Nothing Then
                 Dim rowIndex = grid.Items.IndexOf(grid.SelectedItem)
@@ -767,7 +767,7 @@ Partial Public Class Retail_Sales
                 Dim cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 ' Handle virtualization: cell might not be generated yet
                 If cell Is Nothing Then
-                    grid.ScrollIntoView(row, grid.Columns(colIdx))
+                    grid.ScrollIntoView(row.Item, grid.Columns(colIdx))
                     cell = TryCast(presenter.ItemContainerGenerator.ContainerFromIndex(colIdx), DataGridCell)
                 End If
                 Return cell
