@@ -661,7 +661,7 @@ Public Class SalesServiceModalWindow
             If presenter IsNot Nothing Then
                 Dim cell As DataGridCell = CType(presenter.ItemContainerGenerator.ContainerFromIndex(column), DataGridCell)
                 If cell Is Nothing Then
-                    grid.ScrollIntoView(dgRow, grid.Columns(column))
+                    grid.ScrollIntoView(dgRow.Item, grid.Columns(column))
                     cell = CType(presenter.ItemContainerGenerator.ContainerFromIndex(column), DataGridCell)
                 End If
                 Return cell
