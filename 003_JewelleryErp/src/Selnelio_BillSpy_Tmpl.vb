@@ -136,7 +136,7 @@ Public Class Selnelio_BillSpy_Tmpl
             imageTable.SpacingAfter = 0
             imageTable.LockedWidth = True
 
-            Dim toymh As Single
+            Dim logoTableTop As Single
             Dim topPos As Single
 
             Dim directoryPath As String = System.AppDomain.CurrentDomain.BaseDirectory
@@ -149,7 +149,7 @@ Public Class Selnelio_BillSpy_Tmpl
             ' reserves that space.
             Dim actualHeaderHeight As Single = baseHeaderWidth
 
-            Dim toymhPdfPTable As PdfPCell
+            Dim logoCell As PdfPCell
             If templateHeaderImage IsNot Nothing Then
                 Try
                     ' ScaleToFit takes the width limit first. So baseHeaderHeight bounds the
@@ -158,43 +158,43 @@ Public Class Selnelio_BillSpy_Tmpl
                     templateHeaderImage.ScaleToFit(baseHeaderHeight, baseHeaderWidth)
                     templateHeaderImage.Alignment = Element.ALIGN_CENTER
                     actualHeaderHeight = templateHeaderImage.ScaledHeight
-                    toymhPdfPTable = New PdfPCell(templateHeaderImage)
+                    logoCell = New PdfPCell(templateHeaderImage)
                 Catch
-                    toymhPdfPTable = New PdfPCell(New Phrase("", New Font(gstBold, 9)))
+                    logoCell = New PdfPCell(New Phrase("", New Font(gstBold, 9)))
                 End Try
             ElseIf File.Exists(imagePath) Then
-                Dim imghpax As iTextSharp.text.Image
+                Dim logoImage As iTextSharp.text.Image
                 Try
-                    imghpax = iTextSharp.text.Image.GetInstance(imagePath)
-                    imghpax.ScaleToFit(baseHeaderHeight, baseHeaderWidth)
-                    imghpax.Alignment = Element.ALIGN_CENTER
-                    actualHeaderHeight = imghpax.ScaledHeight
-                    toymhPdfPTable = New PdfPCell(imghpax)
+                    logoImage = iTextSharp.text.Image.GetInstance(imagePath)
+                    logoImage.ScaleToFit(baseHeaderHeight, baseHeaderWidth)
+                    logoImage.Alignment = Element.ALIGN_CENTER
+                    actualHeaderHeight = logoImage.ScaledHeight
+                    logoCell = New PdfPCell(logoImage)
                 Catch
-                    toymhPdfPTable = New PdfPCell(New Phrase("", New Font(gstBold, 9)))
+                    logoCell = New PdfPCell(New Phrase("", New Font(gstBold, 9)))
                 End Try
             Else
-                toymhPdfPTable = New PdfPCell(New Phrase("", New Font(gstBold, 9)))
+                logoCell = New PdfPCell(New Phrase("", New Font(gstBold, 9)))
             End If
 
-            toymhPdfPTable.BorderColor = BaseColor.WHITE
-            toymhPdfPTable.VerticalAlignment = Element.ALIGN_BOTTOM
-            toymhPdfPTable.HorizontalAlignment = Element.ALIGN_CENTER
-            toymhPdfPTable.FixedHeight = actualHeaderHeight
-            toymhPdfPTable.PaddingBottom = 0
-            toymhPdfPTable.PaddingTop = 0
+            logoCell.BorderColor = BaseColor.WHITE
+            logoCell.VerticalAlignment = Element.ALIGN_BOTTOM
+            logoCell.HorizontalAlignment = Element.ALIGN_CENTER
+            logoCell.FixedHeight = actualHeaderHeight
+            logoCell.PaddingBottom = 0
+            logoCell.PaddingTop = 0
 
-            imageTable.AddCell(toymhPdfPTable)
+            imageTable.AddCell(logoCell)
             topPos = document.Top - 85 + deltaT
             ' Worked example: A4 is 842 pt tall and the top margin is 20, so document.Top is 822
-            ' and topPos is 822 - 85 + 10 = 747. A logo scaled to 82.8 pt high gives toymh =
+            ' and topPos is 822 - 85 + 10 = 747. A logo scaled to 82.8 pt high gives logoTableTop =
             ' 829.8. Because the cell's FixedHeight equals that height, the logo's bottom lands on
             ' 747, which is the top of the title row. In logo-only mode the table top is pinned at
             ' 832 instead.
-            toymh = If(branchPrintLogoOnly, document.Top + deltaT, topPos + actualHeaderHeight)
+            logoTableTop = If(branchPrintLogoOnly, document.Top + deltaT, topPos + actualHeaderHeight)
             ' WriteSelectedRows takes the table's top edge. PDF y grows upward, so smaller values
             ' sit lower on the page.
-            imageTable.WriteSelectedRows(0, -1, 40, toymh, writer.DirectContent)
+            imageTable.WriteSelectedRows(0, -1, 40, logoTableTop, writer.DirectContent)
 
             ' ─── PARTY SIGN SECTION ───
             Dim Party_Sign_Table As PdfPTable = New PdfPTable(3)

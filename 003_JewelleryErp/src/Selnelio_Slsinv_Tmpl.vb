@@ -187,7 +187,7 @@ Public Class Selnelio_Slsinv_Tmpl
             ' ── Logo ──
             Dim logoMaxWidth As Single = If(printLogoOnly, 309.12F, 242.88F)
             Dim logoMaxHeight As Single = If(printLogoOnly, 104.88F, 82.8F) ' 3.7 cm : 2.92 cm
-            ' The placeholder and the logo cell both use this height, and YogoEnd depends on it.
+            ' The placeholder and the logo cell both use this height, and YlogoEnd depends on it.
             ' When no image loads, the full box height is kept.
             Dim actualLogoHeight As Single = logoMaxHeight   ' default for placeholder
 
@@ -224,14 +224,14 @@ Public Class Selnelio_Slsinv_Tmpl
             logoTable.AddCell(imgCell)
 
             ' Define the top and bottom of the logo and title block
-            Dim YogoStart As Single = doc.Top - 85 + subTotalCustome
+            Dim YlogoStart As Single = doc.Top - 85 + subTotalCustome
             ' WriteSelectedRows takes the table's top edge. Normally the logo's bottom edge is
-            ' YogoStart (747), so a 60-point logo has its top at 807. In logo-only mode the top is
+            ' YlogoStart (747), so a 60-point logo has its top at 807. In logo-only mode the top is
             ' pinned at 832, and a full-height logo reaches down to 727.12.
-            Dim YogoEnd As Single = If(printLogoOnly, doc.Top + subTotalCustome, YogoStart + actualLogoHeight)
+            Dim YlogoEnd As Single = If(printLogoOnly, doc.Top + subTotalCustome, YlogoStart + actualLogoHeight)
 
             ' Write the logo table to the document
-            logoTable.WriteSelectedRows(0, -1, 40, YogoEnd, writer.DirectContent)
+            logoTable.WriteSelectedRows(0, -1, 40, YlogoEnd, writer.DirectContent)
 
             ' ── SECOND: Title / Company + QR on one row ──
 
@@ -346,7 +346,7 @@ Public Class Selnelio_Slsinv_Tmpl
             titleTable.AddCell(qrCell)
 
             ' Write the top middle right portion table to the document
-            titleTable.WriteSelectedRows(0, -1, 40, YogoStart, writer.DirectContent)
+            titleTable.WriteSelectedRows(0, -1, 40, YlogoStart, writer.DirectContent)
 
 
             ' ── THIRD: Invoice Info + Billing Address on one row ──
