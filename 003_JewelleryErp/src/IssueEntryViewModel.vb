@@ -126,7 +126,7 @@ Partial Public Class IssueEntryViewModel
         End Set
     End Property
 
-    ' --- NEW: Service Grid Collections ---
+    ' --- Service Grid Collections ---
     Public Property ServiceRows As ObservableCollection(Of IssueServiceRowViewModel)
 
     Private _selectedServiceRow As IssueServiceRowViewModel

@@ -153,7 +153,7 @@ Partial Public Class MfgDashboardViewModel
                 ' Without a portal view model this shortcut does nothing and no reload happens.
                 If _portalVM IsNot Nothing Then
                     _portalVM.ProductionVM.OpenNewJobCardModal()
-                    ' PSR Step 1: Refresh dashboard data cards instantly right after save/reopen
+                    ' Refresh dashboard data cards instantly right after save/reopen
                     LoadDashboardData()
                 End If
             End Sub)

@@ -607,7 +607,7 @@ Partial Public Class SalesRowViewModel
         Recalculate()
     End Sub
 
-    ' === RECALC-LOOP FIX: Separate total recalculation from NTWT recalculation ===
+    ' === Separate total recalculation from NTWT recalculation ===
     ' This prevents calculation loops when both Ntwt and TotalValue need to be recalculated
     ' RecalculateTotalValue() only updates total without touching NTWT
     Public Sub RecalculateTotalValue()

@@ -207,7 +207,7 @@ Public Class StockRegisterViewModel
         End Set
     End Property
 
-    ' Phase 6: 1. Opening Balance Dashboard Properties
+    ' Opening Balance Dashboard Properties
     Private _openingBalanceGross As Decimal = 0D
     Public Property OpeningBalanceGross As Decimal
         Get
@@ -248,7 +248,7 @@ Public Class StockRegisterViewModel
         End Set
     End Property
 
-    ' Phase 6: Additional Columns & Footer Summing & Closing Balance
+    ' Additional Columns & Footer Summing & Closing Balance
     Private _totalReceiptGross As Decimal = 0D
     Public Property TotalReceiptGross As Decimal
         Get
