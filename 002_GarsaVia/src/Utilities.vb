@@ -41,8 +41,7 @@ Public Class Utilities
     ''' </summary>
     Public Shared Function MinDataSet(dataSetXml As String) As String
         Dim xmlDs As DataSet = CnvXMLToDataSet(dataSetXml)
-        Dim dsStr As String = MinDataSet(xmlDs)
-        Return dsStr
+        Return MinDataSet(xmlDs)
     End Function
 
     ''' <summary>
@@ -108,8 +107,7 @@ Public Class Utilities
 
             Next
             xmlDs.Tables.Remove(dtsmp)
-            Dim strTbl As String = CnvDataSetToXml(xmlDs, False)
-            Return strTbl
+            Return CnvDataSetToXml(xmlDs, False)
 
         Catch
             Return dataSetXml
