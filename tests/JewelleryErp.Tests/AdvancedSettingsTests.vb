@@ -9,7 +9,7 @@ Imports MySql.Data.MySqlClient
 ''' payload through the call it makes (its Save / Delete end in a message box, which needs WPF).
 ''' </summary>
 <Collection("Database")>
-Public Class Masters2Tests
+Public Class AdvancedSettingsTests
 
     Private Const Company As String = "erp_test_masters2"
     ' A 1x1 PNG, as a logo or signature is stored.
