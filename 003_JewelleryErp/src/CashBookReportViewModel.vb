@@ -408,7 +408,7 @@ Public Class CashBookReportViewModel
 
         Dim view As New DataView(_rawTable)
         ' Single quotes are doubled so the text stays inside the RowFilter string literal.
-        Dim text As String = If(SearchText IsNot Nothing, EscapeLikeValue(SearchText.Trim().Replace("'", "''")), "")
+        Dim text As String = If(SearchText IsNot Nothing, System.Text.RegularExpressions.Regex.Replace(SearchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]"), "")
         If Not String.IsNullOrWhiteSpace(text) Then
             ' Every column named here must exist in the transaction table, or assigning RowFilter
             ' throws.
@@ -466,17 +466,5 @@ Public Class CashBookReportViewModel
             GrandTotalCredit = grandC
         End If
     End Sub
-
-    Private Shared Function EscapeLikeValue(value As String) As String
-        Dim sb As New System.Text.StringBuilder()
-        For Each c As Char In value
-            If c = "*"c OrElse c = "%"c OrElse c = "["c OrElse c = "]"c Then
-                sb.Append("["c).Append(c).Append("]"c)
-            Else
-                sb.Append(c)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
 
 End Class

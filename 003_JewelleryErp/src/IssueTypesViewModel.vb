@@ -609,7 +609,7 @@ Public Class IssueTypesViewModel
         If Not String.IsNullOrWhiteSpace(_searchText) Then
             ' Single quotes are doubled for the filter literal, so "O'NEIL" becomes 'O''NEIL'.
             ' ToCategory is not searched.
-            Dim safe = EscapeLikeValue(_searchText.Trim())
+            Dim safe = System.Text.RegularExpressions.Regex.Replace(_searchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]")
             Dim labelCol As String = If(_allTypesTable.Columns.Contains("IssueLabel"), "IssueLabel", "PurposeName")
             dv.RowFilter = $"{labelCol} LIKE '%{safe}%' OR ReceiptLabel LIKE '%{safe}%' OR WorkflowDisplay LIKE '%{safe}%' OR FromCategory LIKE '%{safe}%'"
         End If
@@ -627,20 +627,6 @@ Public Class IssueTypesViewModel
             RecordCountText = $"{filteredCount} of {totalCount} Types"
         End If
     End Sub
-
-    Private Shared Function EscapeLikeValue(value As String) As String
-        Dim sb As New System.Text.StringBuilder()
-        For Each ch As Char In value
-            If ch = "["c OrElse ch = "]"c OrElse ch = "*"c OrElse ch = "%"c Then
-                sb.Append("["c).Append(ch).Append("]"c)
-            ElseIf ch = "'"c Then
-                sb.Append("''")
-            Else
-                sb.Append(ch)
-            End If
-        Next
-        Return sb.ToString()
-    End Function
 
     Public Sub ClearForm()
         SelectedType = Nothing

@@ -254,7 +254,7 @@ Public Class JournalBookViewModel
 
         ' The text is trimmed, single quotes are doubled so they stay inside the RowFilter
         ' string literal, and LIKE wildcard and bracket characters are matched literally.
-        Dim searchStr As String = If(SearchText IsNot Nothing, EscapeLikeValue(SearchText.Trim()), "")
+        Dim searchStr As String = If(SearchText IsNot Nothing, System.Text.RegularExpressions.Regex.Replace(SearchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]"), "")
 
         If Not String.IsNullOrWhiteSpace(searchStr) Then
             ' Every named column must exist in the result table, or setting RowFilter raises an
@@ -325,20 +325,5 @@ Public Class JournalBookViewModel
     ''' </summary>
     Private Function IsNullOrEmpty(dt As DataTable) As Boolean
         Return dt Is Nothing OrElse dt.Rows.Count = 0
-    End Function
-
-    Private Function EscapeLikeValue(value As String) As String
-        Dim sb As New System.Text.StringBuilder()
-        For Each c As Char In value
-            Select Case c
-                Case "["c, "]"c, "%"c, "*"c
-                    sb.Append("[").Append(c).Append("]")
-                Case "'"c
-                    sb.Append("''")
-                Case Else
-                    sb.Append(c)
-            End Select
-        Next
-        Return sb.ToString()
     End Function
 End Class

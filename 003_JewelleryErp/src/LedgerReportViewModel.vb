@@ -329,7 +329,7 @@ Public Class LedgerReportViewModel
 
         ' The text is trimmed, single quotes are doubled for the RowFilter string literal, and LIKE
         ' wildcard characters are bracketed so they match literally.
-        Dim searchStr As String = If(SearchText IsNot Nothing, EscapeLikeValue(SearchText.Trim()), "")
+        Dim searchStr As String = If(SearchText IsNot Nothing, System.Text.RegularExpressions.Regex.Replace(SearchText.Trim().Replace("'", "''"), "[\[\]*%]", "[$0]"), "")
         If Not String.IsNullOrWhiteSpace(searchStr) Then
             ' Every named column must exist in the statement table, or setting RowFilter raises an
             ' error.
@@ -393,19 +393,4 @@ Public Class LedgerReportViewModel
             GrandTotalCredit = effectiveCr
         End If
     End Sub
-
-    Private Shared Function EscapeLikeValue(value As String) As String
-        Dim sb As New System.Text.StringBuilder(value.Length)
-        For Each c As Char In value
-            Select Case c
-                Case "*"c, "%"c, "["c, "]"c
-                    sb.Append("["c).Append(c).Append("]"c)
-                Case "'"c
-                    sb.Append("''")
-                Case Else
-                    sb.Append(c)
-            End Select
-        Next
-        Return sb.ToString()
-    End Function
 End Class
