@@ -234,20 +234,10 @@ Public Class AccountGroupsViewModel
 
             GroupsList = dt.DefaultView
 
-            ' Populate parent group selection source list
-            Dim lookupList As New List(Of ParentGroupItem)() From {New ParentGroupItem() With {.Gid = "", .DisplayName = ""}}
-
-            For Each row As DataRow In dt.Rows
-                Dim rowGid As String = row("Gid").ToString()
-                Dim rowGname As String = row("Gname").ToString()
-                ' In edit mode, only the group itself is left out so it cannot be picked as its
-                ' own parent; its descendants stay in the list. The list is rebuilt whenever a
-                ' group is selected.
-                If Not IsEditMode OrElse rowGid <> Gid Then
-                    lookupList.Add(New ParentGroupItem() With {.Gid = rowGid, .DisplayName = $"{rowGid} - {rowGname}"})
-                End If
-            Next
-            ParentGroupsLookup = lookupList
+            ' Populate parent group selection source list. In edit mode, only the group itself is
+            ' left out so it cannot be picked as its own parent; its descendants stay in the list.
+            ' The list is rebuilt whenever a group is selected.
+            ParentGroupsLookup = ParentLookupExcluding(If(IsEditMode, Gid, Nothing))
 
             ' Reposition selector if empty
             If dt.Rows.Count > 0 AndAlso SelectedGroup Is Nothing Then
