@@ -25,16 +25,24 @@ Public Class DatabaseSettingsWindow
         End If
     End Sub
 
+    ''' <summary>
+    ''' The built-in mysql schema on the typed host, port and login; the builder quotes any ; or
+    ''' quote in the typed values.
+    ''' </summary>
+    Private Function MasterConnectionString(port As String) As String
+        Dim builder As New MySqlConnectionStringBuilder()
+        builder("Server") = txtHost.Text
+        builder("Port") = port
+        builder("Database") = "mysql"
+        builder("Uid") = txtUser.Text
+        builder("Pwd") = txtPassword.Password
+        Return builder.ConnectionString
+    End Function
+
     Private Sub BtnTestConnection_Click(sender As Object, e As RoutedEventArgs)
         ' Step 1: Test connection string validity with Master database
         Try
-            Dim masterConnBuilder As New MySqlConnectionStringBuilder()
-            masterConnBuilder("Server") = txtHost.Text
-            masterConnBuilder("Port") = txtPort.Text
-            masterConnBuilder("Database") = "mysql"
-            masterConnBuilder("Uid") = txtUser.Text
-            masterConnBuilder("Pwd") = txtPassword.Password
-            Dim masterConnString = masterConnBuilder.ConnectionString
+            Dim masterConnString = MasterConnectionString(txtPort.Text)
 
             ' Connecting to the built-in mysql schema checks host, port and credentials apart from
             ' the target database, so a missing database is reported separately from a login
@@ -79,13 +87,7 @@ Public Class DatabaseSettingsWindow
         Dim selectedDb = txtDatabaseName.Text
 
         Try
-            Dim masterConnBuilder As New MySqlConnectionStringBuilder()
-            masterConnBuilder("Server") = txtHost.Text
-            masterConnBuilder("Port") = port
-            masterConnBuilder("Database") = "mysql"
-            masterConnBuilder("Uid") = txtUser.Text
-            masterConnBuilder("Pwd") = txtPassword.Password
-            Dim masterConnString = masterConnBuilder.ConnectionString
+            Dim masterConnString = MasterConnectionString(port)
 
             Using conn = New MySqlConnection(masterConnString)
                 conn.Open()
