@@ -25,12 +25,12 @@ Public Module AppUtils
         ' Key: SOFTWARE\TalneRa\Tagwts
         ' ValueName: TagWt_{tagCode}
 
-        ' 1. Check HKEY_LOCAL_MACHINE
+        ' 1. Check HKEY_CURRENT_USER
         Try
-            ' The machine-wide value wins over the per-user one. A missing key, a missing
-            ' value, a read error or a value Convert.ToDecimal rejects falls through to the
-            ' next step, ending at 0.05.
-            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\TalneRa\Tagwts", False)
+            ' The per-user value, which SaveRegistryTagWeight always writes, wins over the
+            ' machine-wide one. A missing key, a missing value, a read error or a value
+            ' Convert.ToDecimal rejects falls through to the next step, ending at 0.05.
+            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\TalneRa\Tagwts", False)
                 If key IsNot Nothing Then
                     Dim val = key.GetValue("TagWt_" & tagCode)
                     If val IsNot Nothing Then
@@ -39,12 +39,12 @@ Public Module AppUtils
                 End If
             End Using
         Catch ex As Exception
-            ' Ignore errors and try CurrentUser or default
+            ' Ignore errors and try LocalMachine or default
         End Try
 
-        ' 2. Fallback: Check HKEY_CURRENT_USER
+        ' 2. Fallback: Check HKEY_LOCAL_MACHINE
         Try
-            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\TalneRa\Tagwts", False)
+            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\TalneRa\Tagwts", False)
                 If key IsNot Nothing Then
                     Dim val = key.GetValue("TagWt_" & tagCode)
                     If val IsNot Nothing Then

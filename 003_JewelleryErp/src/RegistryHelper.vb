@@ -10,8 +10,8 @@ Public Class RegistryHelper
     Private Shared ReadOnly _noRegistryValues As New System.Collections.Concurrent.ConcurrentDictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     ''' <summary>
-    ''' Lookup order is section in HKLM, section in HKCU, then the base key in HKLM and HKCU. HKLM
-    ''' shadows a per-user value, and a base-key value fills in for a section that lacks the name.
+    ''' Lookup order is section in HKCU, section in HKLM, then the base key in HKCU and HKLM. A
+    ''' per-user value shadows HKLM, and a base-key value fills in for a section that lacks the name.
     ''' Values come back as text, so a stored integer 1 reads as "1".
     ''' </summary>
     Public Shared Function ReadValue(section As String, keyName As String, Optional defaultValue As String = "") As String
@@ -24,17 +24,7 @@ Public Class RegistryHelper
             Return defaultValue
         End If
 
-        ' 1. Try LocalMachine (HKLM)
-        Try
-            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(path, False)
-                If key IsNot Nothing AndAlso key.GetValue(keyName) IsNot Nothing Then
-                    Return key.GetValue(keyName).ToString()
-                End If
-            End Using
-        Catch
-        End Try
-
-        ' 2. Try CurrentUser (HKCU)
+        ' 1. Try CurrentUser (HKCU)
         Try
             Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(path, False)
                 If key IsNot Nothing AndAlso key.GetValue(keyName) IsNot Nothing Then
@@ -44,9 +34,19 @@ Public Class RegistryHelper
         Catch
         End Try
 
+        ' 2. Try LocalMachine (HKLM)
+        Try
+            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(path, False)
+                If key IsNot Nothing AndAlso key.GetValue(keyName) IsNot Nothing Then
+                    Return key.GetValue(keyName).ToString()
+                End If
+            End Using
+        Catch
+        End Try
+
         ' 3. Fallback to General Section (Backwards Compatibility based on prior code)
         Try
-            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(BaseRegistryPath, False)
+            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(BaseRegistryPath, False)
                 If key IsNot Nothing AndAlso key.GetValue(keyName) IsNot Nothing Then
                     Return key.GetValue(keyName).ToString()
                 End If
@@ -55,7 +55,7 @@ Public Class RegistryHelper
         End Try
 
         Try
-            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(BaseRegistryPath, False)
+            Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(BaseRegistryPath, False)
                 If key IsNot Nothing AndAlso key.GetValue(keyName) IsNot Nothing Then
                     Return key.GetValue(keyName).ToString()
                 End If
@@ -69,8 +69,8 @@ Public Class RegistryHelper
     End Function
 
     ''' <summary>
-    ''' Only one hive is written. A value written to HKCU is still shadowed on read by an older HKLM
-    ''' value of the same name.
+    ''' HKCU is always written, and HKLM too where the user may write it, so the value saved is the
+    ''' one read back.
     ''' </summary>
     Public Shared Sub WriteValue(section As String, keyName As String, value As Object)
         Dim path As String = If(String.IsNullOrWhiteSpace(section), BaseRegistryPath, $"{BaseRegistryPath}\{section}")
@@ -86,14 +86,13 @@ Public Class RegistryHelper
                     ' The stored kind follows the .NET type: Integer becomes a DWORD, String a
                     ' string value.
                     key.SetValue(keyName, value)
-                    Return ' Success
                 End If
             End Using
         Catch
         End Try
 
         Try
-            ' Fallback to CurrentUser
+            ' Then CurrentUser, which ReadValue checks first
             Using key As RegistryKey = Registry.CurrentUser.CreateSubKey(path, True)
                 If key IsNot Nothing Then
                     ' Failures here are swallowed too, so callers get no sign that nothing was
