@@ -128,7 +128,7 @@ Partial Public Class Application
                 GarsaVia.DBHelper.CurrentCompany = desiredDb.ToUpper()
             End If
             Dim portNum As Integer = 3306
-            Integer.TryParse(RegistryHelper.GetDbPort(), portNum)
+            If Not Integer.TryParse(RegistryHelper.GetDbPort(), portNum) Then portNum = 3306
             GarsaVia.DBHelper.Port = portNum
 
         Catch ex As Exception
