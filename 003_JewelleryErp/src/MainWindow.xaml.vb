@@ -476,8 +476,10 @@ Partial Public Class MainWindow
             End If
         End If
 
-        ' 6. Manage arrow navigation within expanded Sidebar treeview
-        If isSidebarFocused Then
+        ' 6. Manage arrow navigation within expanded Sidebar treeview (Left, Right, Home and End
+        ' in the search box move its caret)
+        If isSidebarFocused AndAlso Not (txtSidebarSearch.IsKeyboardFocusWithin AndAlso
+                (actualKey = Key.Left OrElse actualKey = Key.Right OrElse actualKey = Key.Home OrElse actualKey = Key.End)) Then
             vm.IsKeyboardNavActive = True
             Dim visibleItems = GetVisibleTreeViewItems()
             ' With nothing visible the key is not handled and keeps its default behaviour.
