@@ -4,8 +4,8 @@ Imports System.IO
 
 ''' <summary>
 ''' Bill-of-supply template for buying old gold and silver from customers. Every section is written
-''' at a fixed absolute position on one A4 page rather than flowed, so each section has a fixed
-''' vertical slot.
+''' at a fixed absolute position on an A4 page rather than flowed, so each section has a fixed
+''' vertical slot; item rows beyond the body slot continue on further pages.
 ''' </summary>
 Public Class Selnelio_BillSpy_Tmpl
     Implements IInvoiceTemplate
@@ -460,7 +460,16 @@ Public Class Selnelio_BillSpy_Tmpl
             Next
 
             Dim posdetaiTab As Single = document.Top - 345 + deltaT
-            dettTable.WriteSelectedRows(0, -1, 40, posdetaiTab, writer.DirectContent)
+            ' The body slot above the totals row holds 12 rows of 17 pt. Further rows are carried
+            ' on a new page under the column headings, and the sections below are drawn once,
+            ' after the last rows.
+            For firstRow As Integer = 0 To dettTable.Rows.Count - 1 Step 12
+                If firstRow > 0 Then
+                    document.NewPage()
+                    Detail_table.WriteSelectedRows(0, -1, 40, posDetail_table, writer.DirectContent)
+                End If
+                dettTable.WriteSelectedRows(firstRow, firstRow + 12, 40, posdetaiTab, writer.DirectContent)
+            Next
 
             ' ─── TOTAL ROW ───
             Dim TOTAL_table As PdfPTable = New PdfPTable(7)

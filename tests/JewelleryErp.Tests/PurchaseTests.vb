@@ -658,6 +658,41 @@ Public Class PurchaseTests
     End Sub
 
     <Fact>
+    Public Sub OldPurchaseReport_ReprintCarriesRowsPastTheItemSlotToASecondPage()
+        ' The item slot holds twelve rows: the thirteenth goes on a second page, with the totals
+        ' drawn once after it instead of over the rows.
+        Dim entry As New OldPurchaseEntryViewModel()
+        entry.SupplierName = "MANI"
+        For i = 0 To 12
+            If i > 0 Then entry.AddRowCommand.Execute(Nothing)
+            entry.PurchaseRows(i).Grwt = 1D
+            entry.PurchaseRows(i).Rate = 5000D
+        Next
+        entry.UpdateTotals()
+        SaveOld(entry, Sub(p) GarsaVia.DBHelper.ExecuteOldPurchase("SAVE_OLD_PURCHASE", p))
+        Dim report As New OldPurchaseReportViewModel() With {.SearchQuery = "mani"}
+        report.SearchCommand.Execute(Nothing)
+        Dim billNo = report.OldPurchasesList.Cast(Of DataRowView).Single()("BillInvoiceNo").ToString()
+
+        Dim pdf = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Invoices", $"OldPurchaseInvoice_{billNo.Replace("/", "_")}.pdf")
+        If File.Exists(pdf) Then File.Delete(pdf)
+        Dim home = Environment.GetEnvironmentVariable("HOME")
+        Dim fonts = Path.Combine(Path.GetTempPath(), "erp_oldbill_fonts")
+        Directory.CreateDirectory(Path.Combine(fonts, ".fonts"))
+        For Each name In {"segoeui.ttf", "segoeuib.ttf", "segoeuii.ttf", "seguisb.ttf"}
+            File.Copy(SalesTests.FontFile, Path.Combine(fonts, ".fonts", name), True)
+        Next
+        Try
+            Environment.SetEnvironmentVariable("HOME", fonts)
+            UntilWpf(Sub() report.PrintBillCommand.Execute(billNo))
+        Finally
+            Environment.SetEnvironmentVariable("HOME", home)
+        End Try
+        Dim text = SalesTests.PdfStrings(pdf)
+        Assert.Equal((2, 1, "65,000.00"), (New iTextSharp.text.pdf.PdfReader(pdf).NumberOfPages, text.FindAll(Function(t) t = "TOTAL").Count, text(text.IndexOf("TOTAL") + 6)))
+    End Sub
+
+    <Fact>
     Public Sub OldPurchaseEntry_ElevenBillsInARowGetElevenNumbers()
         ' Each opening offers the next number and the save keeps it: the tenth was once cut to /1, overwriting the first.
         Dim billNos As New List(Of String)
