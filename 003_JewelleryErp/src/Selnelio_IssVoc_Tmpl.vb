@@ -60,9 +60,9 @@ Public Class Selnelio_IssVoc_Tmpl
     End Sub
 
     ''' <summary>
-    ''' Draws a single A4 page. Every block is placed at a fixed offset below doc.Top, and nothing
-    ''' reflows, so moving one block means updating both its start y and the matching DrawLine. The
-    ''' file at outputPath is overwritten.
+    ''' Draws an A4 page. Every block is placed at a fixed offset below doc.Top, and nothing
+    ''' reflows, so moving one block means updating both its start y and the matching DrawLine; item
+    ''' rows beyond the item block continue on further pages. The file at outputPath is overwritten.
     ''' </summary>
     Private Shared Sub RenderIssueVoucher(outputPath As String, header As SalesHeaderData, rows As List(Of SalesRowData))
         Dim cname As String = ""
@@ -567,7 +567,16 @@ Public Class Selnelio_IssVoc_Tmpl
             Next
             Dim start2 As Single = doc.Top - 345 + fSize
 
-            table2.WriteSelectedRows(0, -1, 40, start2, writer.DirectContent)
+            ' The item block above the totals row holds 12 rows of 17 pt. Further rows are carried
+            ' on a new page under the column headings, and the blocks below are drawn once, after
+            ' the last rows.
+            For firstRow As Integer = 0 To table2.Rows.Count - 1 Step 12
+                If firstRow > 0 Then
+                    doc.NewPage()
+                    table1.WriteSelectedRows(0, -1, 40, start1, writer.DirectContent)
+                End If
+                table2.WriteSelectedRows(firstRow, firstRow + 12, 40, start2, writer.DirectContent)
+            Next
             If showDiamond Then
                 table4 = New PdfPTable(10)
                 table4.TotalWidth = 515.0F
