@@ -6,9 +6,9 @@ Imports System.IO
 Imports System.Windows
 
 ''' <summary>
-''' Invoice template that draws the whole invoice on one A4 page at fixed positions. GeneratePdf
-''' adapts InvoicePrintData to this layout, and Print writes a temporary PDF and sends it to the
-''' printer.
+''' Invoice template that draws the invoice on an A4 page at fixed positions; item rows past the
+''' twelfth go on to further pages, with the totals on the last. GeneratePdf adapts
+''' InvoicePrintData to this layout, and Print writes a temporary PDF and sends it to the printer.
 ''' </summary>
 Public Class Galrevex_SlsInvoce_Tmpl
     Implements IInvoiceTemplate
@@ -600,7 +600,13 @@ Public Class Galrevex_SlsInvoce_Tmpl
                 itemTable.AddCell(bCell)
             Next
 
-            itemTable.WriteSelectedRows(0, -1, 40, tableY, writer.DirectContent)
+            ' The band from doc.Top - 345 down to the total row at doc.Top - 551 holds 12 rows of
+            ' 17pt. Further rows go on the next page under the column header again, and the total
+            ' row and everything below it are drawn once, on the last page.
+            For pageStart As Integer = 0 To itemTable.Size - 1 Step 12
+                If pageStart > 0 Then doc.NewPage() : colHdrTable.WriteSelectedRows(0, -1, 40, colHeaderY, writer.DirectContent)
+                itemTable.WriteSelectedRows(pageStart, pageStart + 12, 40, tableY, writer.DirectContent)
+            Next
 
             ' ── Total row ────────────────────────────────────────────────────────────
             Dim totalTable As PdfPTable

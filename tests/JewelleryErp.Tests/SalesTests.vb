@@ -121,6 +121,19 @@ Public Class SalesTests
         Assert.Contains("₹ " & 59792D.ToString("N2"), text)
         ' The tag left the stock with the sale.
         Assert.Equal(0, Lookup("T1001").Rows.Count)
+
+        ' A sale of thirteen lines is more than the item band's twelve rows: the thirteenth goes
+        ' on to a second page, and the total row is printed once, after it.
+        Dim longSale = OpenSalesEntry(Gold)
+        longSale.SelectedSupplier = Customer(longSale, "S9001")
+        For i = 1 To 13
+            longSale.AddRowCommand.Execute(Nothing)
+            Dim row = longSale.IssueRows.Last()
+            row.ItemName = "RING" : row.Make = "PLAIN" : row.Unit = 1 : row.Grwt = i
+        Next
+        Dim pdf = PrintInvoice(Convert.ToInt64(Save(longSale, longSale.IssueRows.ToArray())("SalesId")))
+        Assert.Equal(2, New iTextSharp.text.pdf.PdfReader(pdf).NumberOfPages)
+        Assert.Single(PdfStrings(pdf), "TOTAL")
     End Sub
 
     <Fact>
