@@ -135,9 +135,9 @@ Public Class Selnelio_Slsinv_Tmpl
         If Not String.IsNullOrEmpty(brSignBase64) Then signImg = BranchHelper.GetImageFromBase64(brSignBase64)
 
         ' On A4 (595 x 842 points) with a top margin of 20, doc.Top is 822. Every section below is
-        ' written at an absolute Y measured down from doc.Top, so this is always a single-page
-        ' layout. Tables start at x 40 and are 515 wide, ending at 555, which is the page width
-        ' minus 40.
+        ' written at an absolute Y measured down from doc.Top; only item rows past the twelfth go on
+        ' to further pages. Tables start at x 40 and are 515 wide, ending at 555, which is the page
+        ' width minus 40.
         Dim doc As New Document(PageSize.A4, 40, 30, 20, 20)
 
         ' FileMode.Create truncates any existing file at once. An exception before doc.Close
@@ -670,7 +670,13 @@ Public Class Selnelio_Slsinv_Tmpl
 
             ' Write item rows
             Dim Yitem As Single = doc.Top - 345 + subTotalCustome
-            itemBodyTable.WriteSelectedRows(0, -1, 40, Yitem, writer.DirectContent)
+            ' The band from doc.Top - 345 down to the totals band at doc.Top - 551 holds 12 rows of
+            ' 17 points. Further rows go on the next page under the header band again, and the
+            ' totals and everything below them are drawn once, on the last page.
+            For pageStart As Integer = 0 To itemBodyTable.Size - 1 Step 12
+                If pageStart > 0 Then doc.NewPage() : itemBodyAreaTable.WriteSelectedRows(0, -1, 40, YItemBodyAreaTable, writer.DirectContent)
+                itemBodyTable.WriteSelectedRows(pageStart, pageStart + 12, 40, Yitem, writer.DirectContent)
+            Next
 
             Dim bTotalTable As PdfPTable
             If hasDiamonds Then

@@ -131,9 +131,13 @@ Public Class SalesTests
             Dim row = longSale.IssueRows.Last()
             row.ItemName = "RING" : row.Make = "PLAIN" : row.Unit = 1 : row.Grwt = i
         Next
-        Dim pdf = PrintInvoice(Convert.ToInt64(Save(longSale, longSale.IssueRows.ToArray())("SalesId")))
-        Assert.Equal(2, New iTextSharp.text.pdf.PdfReader(pdf).NumberOfPages)
-        Assert.Single(PdfStrings(pdf), "TOTAL")
+        Dim longId = Convert.ToInt64(Save(longSale, longSale.IssueRows.ToArray())("SalesId"))
+        ' The same with the template a branch's TAX_INVOICE mapping may name instead.
+        For Each template In {New Galrevex_SlsInvoce_Tmpl(), TemplateResolver.GetTemplateByStyleCode("Selnelio_Slsinv_Tmpl")}
+            Dim pdf = PrintInvoice(longId, template)
+            Assert.Equal(2, New iTextSharp.text.pdf.PdfReader(pdf).NumberOfPages)
+            Assert.Single(PdfStrings(pdf), "TOTAL")
+        Next
     End Sub
 
     <Fact>
@@ -523,11 +527,11 @@ Public Class SalesTests
 
     ''' <summary>
     ''' The sales report's Print (PrintInvoiceAction) beneath its WPF parts: the invoice as
-    ''' SALES_PRINT returns it, drawn by the default tax-invoice template. The templates read the
-    ''' Windows fonts folder; here it is a folder of the test's own holding a Linux font under the
-    ''' names they ask for.
+    ''' SALES_PRINT returns it, drawn by the default tax-invoice template or the one given. The
+    ''' templates read the Windows fonts folder; here it is a folder of the test's own holding a
+    ''' Linux font under the names they ask for.
     ''' </summary>
-    Private Shared Function PrintInvoice(salesId As Long) As String
+    Private Shared Function PrintInvoice(salesId As Long, Optional template As IInvoiceTemplate = Nothing) As String
         Dim ds = GarsaVia.DBHelper.ExecutePurchaseReportsDataSet("SALES_PRINT", New With {.SalesId = salesId})
         Dim b = ds.Tables(0).Rows(0)
         Dim header As New SalesHeaderData With {
@@ -552,7 +556,7 @@ Public Class SalesTests
         Dim pdf = Path.Combine(Path.GetTempPath(), $"SalesInvoice_{salesId}.pdf")
         Try
             Environment.SetEnvironmentVariable("HOME", fonts)
-            Assert.True(New Galrevex_SlsInvoce_Tmpl().GeneratePdf(pdf, New InvoicePrintData With {.OriginalSalesHeader = header, .OriginalSalesRows = rows}))
+            Assert.True(If(template, New Galrevex_SlsInvoce_Tmpl()).GeneratePdf(pdf, New InvoicePrintData With {.OriginalSalesHeader = header, .OriginalSalesRows = rows}))
         Finally
             Environment.SetEnvironmentVariable("HOME", home)
         End Try
