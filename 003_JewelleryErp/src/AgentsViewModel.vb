@@ -770,10 +770,12 @@ Partial Public Class AgentsViewModel
         EditAgentName = agent.AgentName
         EditBranch = agent.Branch
 
-        ' Update the selected branch object by matching the name or code
+        ' Update the selected branch object by matching the name or code. With no match, no
+        ' branch stays selected, so a save keeps the stored Branch text (EditBranch).
+        _selectedBranchItem = Nothing
+        OnPropertyChanged("SelectedBranchItem")
         If Not String.IsNullOrEmpty(agent.Branch) Then
-            ' The stored Branch text is compared with both name and code, ignoring case. With
-            ' no match, the previous SelectedBranchItem stays selected.
+            ' The stored Branch text is compared with both name and code, ignoring case.
             Dim matchedBranch = BranchesList.FirstOrDefault(Function(b) b.BranchName.Equals(agent.Branch, StringComparison.OrdinalIgnoreCase) OrElse b.BranchCode.Equals(agent.Branch, StringComparison.OrdinalIgnoreCase))
             If matchedBranch IsNot Nothing Then
                 ' Set field directly to avoid triggering the SelectedBranchItem setter logic,

@@ -1,4 +1,5 @@
 Imports System.Collections.Concurrent
+Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Threading
@@ -48,6 +49,17 @@ Public Class SchemesTests
         ConfirmTrial(7001)
         Assert.Equal({("14GS100000", "ANJALI MENON", 1000D)},
                      SchemeDataService.GetAgentCustomers("141001").Select(Function(c) (c.SchNo, c.CustomerName, c.TotalPaidAmount)))
+
+        ' The page: an agent of a branch no longer listed is saved again with its own branch.
+        Dim moved = Agent("141002", "LATHA", "9847022222")
+        moved.Branch = "KANNUR"
+        Assert.True(SchemeDataService.SaveAgent(moved, True).Item1)
+        Dim vm = AgentsPage()
+        Pump.Run(Sub()
+                     vm.SelectedAgent = vm.AgentsList.Single(Function(a) a.AgCode = "141002")
+                     vm.SaveAgentAsync()
+                 End Sub)
+        Assert.Equal("KANNUR", SchemeDataService.GetAgents("").Single(Function(a) a.AgCode = "141002").Branch)
     End Sub
 
     <Fact>
@@ -258,6 +270,23 @@ Public Class SchemesTests
     Private Shared Function Settings(Optional tab As Integer = 0) As SchemeSettingsViewModel
         Dim vm As SchemeSettingsViewModel = Nothing
         Pump.Run(Sub() vm = New SchemeSettingsViewModel(tab))
+        Return vm
+    End Function
+
+    ''' <summary>
+    ''' The agents page as its constructor leaves it (the constructor stops at the photo's WPF image
+    ''' field): branches loaded, then the agents with the first selected.
+    ''' </summary>
+    Private Shared Function AgentsPage() As AgentsViewModel
+        Dim vm = Uninitialized(Of AgentsViewModel)()
+        SetField(vm, "_allAgents", New List(Of SchemeAgentModel)())
+        SetField(vm, "_agentsList", New ObservableCollection(Of SchemeAgentModel)())
+        SetField(vm, "_assignedClientsList", New ObservableCollection(Of SchemeClientCartModel)())
+        SetField(vm, "_branchesList", New ObservableCollection(Of BranchItem)())
+        SetField(vm, "_postOfficesList", New ObservableCollection(Of String)())
+        SetField(vm, "_editPhotoBase64", "") : SetField(vm, "_editPhotoPath", "")
+        CallPrivate(vm, "LoadBranches")
+        Pump.Run(AddressOf vm.LoadAgentsAsync)
         Return vm
     End Function
 
