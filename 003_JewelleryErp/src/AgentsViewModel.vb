@@ -788,10 +788,8 @@ Partial Public Class AgentsViewModel
         EditAddress1 = agent.Address1
         EditAddress2 = agent.Address2
         EditAddress3 = agent.Address3
-        ' EditPost is assigned right after EditPincode. Any lookup result arrives only after
-        ' its HTTP call completes, so the stored post office is already in EditPost when the
-        ' callback reads it.
-        EditPincode = agent.Pincode
+        ' Stored directly so that only the lookup below, which keeps the saved post office, runs.
+        SetProperty(_editPincode, If(agent.Pincode, "").ToUpper(), "EditPincode")
         EditPost = agent.Post
         EditDistrict = agent.District
         EditState = agent.State

@@ -60,6 +60,13 @@ Public Class SchemesTests
                      vm.SaveAgentAsync()
                  End Sub)
         Assert.Equal("KANNUR", SchemeDataService.GetAgents("").Single(Function(a) a.AgCode = "141002").Branch)
+        ' Loading an agent with a pincode fills its saved post office before the lookup that keeps
+        ' it starts (the lookup answers through WPF's dispatcher); no lookup starts before that.
+        Dim posted = Agent("141003", "RAVI", "9847033333")
+        posted.Pincode = "673001" : posted.Post = "CHALAPPURAM"
+        Assert.True(SchemeDataService.SaveAgent(posted, True).Item1)
+        Assert.True(UntilWpf(Sub() vm.SelectedAgent = SchemeDataService.GetAgents("").Single(Function(a) a.AgCode = "141003")))
+        Assert.Equal(("673001", "CHALAPPURAM"), (vm.EditPincode, vm.EditPost))
     End Sub
 
     <Fact>
