@@ -280,10 +280,13 @@ Public Class MakesViewModel
             If String.IsNullOrEmpty(finalGroupNames) Then finalGroupNames = "GENERAL"
 
             Try
-                ' Saving replaces the whole make. The delete is called with only MakeCode, then
-                ' one row is written per ticked category with the same name and group string.
+                ' Saving replaces the whole make. The rows of the unticked categories are deleted,
+                ' then one row is written (or updated) per ticked category with the same name and
+                ' group string, so a refused write loses none of the make's ticked rows.
                 ' Example: 3 categories give 3 rows.
-                DBHelper.ExecuteSettingsAdvancedNonQuery("MAKE", "DELETE", New With {.MakeCode = MakeCode})
+                For Each catItem In CategoriesList.Where(Function(c) Not c.IsSelected)
+                    DBHelper.ExecuteSettingsAdvancedNonQuery("MAKE", "DELETE", New With {.MakeCode = MakeCode, .CategoryId = catItem.CategoryId})
+                Next
                 For Each cId In selectedCategoryIds
                     DBHelper.ExecuteSettingsAdvancedNonQuery("MAKE", "SAVE", New With {.MakeCode = MakeCode, .CategoryId = cId, .MakeName = MakeName.Trim().ToUpper(), .GroupName = finalGroupNames})
                 Next

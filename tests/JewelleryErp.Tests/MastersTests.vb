@@ -87,7 +87,7 @@ Public Class MastersTests
     <Fact>
     Public Sub Makes_PerCategory()
         Categories(1, 2)
-        ' MakesViewModel's save: the make's rows go, then one row per ticked category.
+        ' MakesViewModel's save: the make's unticked rows go (a new make has none), then one row per ticked category.
         Run("MAKE", "DELETE", New With {.MakeCode = 11})
         For Each cat In {1, 2}
             Run("MAKE", "SAVE", New With {.MakeCode = 11, .CategoryId = cat, .MakeName = "CASTING", .GroupName = "GENERAL,DIAMOND"})
@@ -102,6 +102,16 @@ Public Class MastersTests
         Assert.Equal({1}, vm.CategoriesList.Where(Function(c) c.IsSelected).Select(Function(c) c.CategoryId))
 
         Refused("already exists", "MAKE", New With {.MakeCode = 13, .CategoryId = 1, .MakeName = "HANDMADE", .GroupName = "GENERAL"})
+
+        ' The page's save of make 11 as HANDMADE, which category 1 refuses, keeps the make's rows.
+        Run("MAKE", "SAVE", New With {.MakeCode = 11, .CategoryId = 2, .MakeName = "CASTING", .GroupName = "GENERAL"})
+        vm.RefreshCommand.Execute(Nothing)
+        vm.SelectedMake = vm.MakesList(0)
+        vm.MakeName = "HANDMADE"
+        Assert.True(UntilWpf(Sub() vm.SaveMakeCommand.Execute(Nothing)))
+        vm.RefreshCommand.Execute(Nothing)
+        Assert.Equal({"11 CASTING 1", "11 CASTING 2", "12 HANDMADE 1"},
+                     vm.MakesList.Cast(Of DataRowView)().Select(Function(r) $"{r("MakeCode")} {r("MakeName")} {r("CategoryId")}"))
     End Sub
 
     <Fact>

@@ -419,8 +419,8 @@ BEGIN
                 ON DUPLICATE KEY UPDATE MakeName = VALUES(MakeName), GroupName = VALUES(GroupName);
 
             ELSEIF v_op = 'DELETE' THEN
-                -- With a CategoryId only that category's row goes, otherwise every row of the code
-                -- (the Makes screen deletes a make this way before writing it again).
+                -- With a CategoryId only that category's row goes (the Makes screen deletes a make's
+                -- unticked categories this way before writing the ticked ones), otherwise every row of the code.
                 DELETE FROM tbl_Makes WHERE MakeCode = v_code AND (v_cat <= 0 OR CategoryId = v_cat);
 
             ELSE
