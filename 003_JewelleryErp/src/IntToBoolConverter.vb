@@ -20,8 +20,10 @@ Public Class IntToBoolConverter
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        ' Only a checked button writes back the parameter as an Integer. Unchecking, or a
-        ' parameter that is not a whole number, returns 0.
+        ' Only a checked button writes back the parameter as an Integer. Unchecking writes
+        ' nothing (the group's newly checked button sets the value); a parameter that is not a
+        ' whole number returns 0.
+        If TypeOf value Is Boolean AndAlso Not CBool(value) Then Return Binding.DoNothing
         If value IsNot Nothing AndAlso TypeOf value Is Boolean AndAlso CBool(value) = True Then
             Dim intVal As Integer
             If Integer.TryParse(parameter?.ToString(), intVal) Then
