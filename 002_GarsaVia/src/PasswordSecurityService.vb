@@ -9,8 +9,13 @@ Imports System.Text
 ''' </summary>
 Public Class PasswordSecurityService
 
-    ' Master secret key for the ERP (Should ideally be in an external config for production)
-    Private Const MasterSecret As String = "YOUR_MASTER_SECRET_HERE"
+    ' Master secret key for the ERP: the installation's own in ERP_MASTER_SECRET; unset, the built-in
+    ' one below, which the seeded users' stored passwords are encrypted with
+    Private Shared ReadOnly Property MasterSecret As String
+        Get
+            Return If(Environment.GetEnvironmentVariable("ERP_MASTER_SECRET"), "YOUR_MASTER_SECRET_HERE")
+        End Get
+    End Property
     Private Const Pbkdf2Iterations As Integer = 100000
     Private Const Prefix As String = "ENC256$"
 

@@ -141,6 +141,20 @@ Public Class LoginTests
         Assert.Equal(1, UserCompanies(userId, pc.Id, "Bangle#2025").Rows.Count)
     End Sub
 
+    <Fact>
+    Public Sub StoredPassword_EncryptedWithTheInstallationsSecret()
+        Dim stored As String
+        Environment.SetEnvironmentVariable("ERP_MASTER_SECRET", "Branch-7f3c")
+        Try
+            stored = GarsaVia.PasswordSecurityService.EncryptPassword("Ring#2024")
+            Assert.Equal("Ring#2024", GarsaVia.PasswordSecurityService.DecryptPassword(stored))
+        Finally
+            Environment.SetEnvironmentVariable("ERP_MASTER_SECRET", Nothing)
+        End Try
+        ' The built-in secret does not open it.
+        Assert.NotEqual("Ring#2024", GarsaVia.PasswordSecurityService.DecryptPassword(stored))
+    End Sub
+
     ' ---- the calls LoginWindow, Company Management, User Management and My profile make ----
 
     Private Shared Function SignIn(userName As String, password As String, deviceId As String, keyHash As String) As String
