@@ -1532,6 +1532,11 @@ Public Class UserManagementSettingsViewModel
                         Continue For
                     End If
 
+                    ' Company admins see the users of their own company only
+                    If Not Me.IsSuperUser AndAlso Not If(row.Table.Columns.Contains("AssignedCompanyIds") AndAlso Not IsDBNull(row("AssignedCompanyIds")), row("AssignedCompanyIds").ToString(), "").Split(","c).Contains(Convert.ToString(System.Windows.Application.Current.Resources("CurrentCompanyId"))) Then
+                        Continue For
+                    End If
+
                     Dim pwdEncrypted = If(row.Table.Columns.Contains("Password") AndAlso Not IsDBNull(row("Password")), row("Password").ToString(), "")
                     Dim pwdDecrypted = GarsaVia.PasswordSecurityService.DecryptPassword(pwdEncrypted)
 
