@@ -357,9 +357,11 @@ Public Class UserManagementSettingsViewModel
                     assignedCompanyIds = value.AssignedCompanyIds.Split(","c).Select(Function(s) s.Trim()).ToList()
                 End If
 
-                ' Select companies matching IDs in assigned list
+                ' Select companies matching IDs in assigned list (availability is worked out once, below)
                 For Each comp In _companiesList
+                    RemoveHandler comp.PropertyChanged, AddressOf OnCompanyItemPropertyChanged
                     comp.IsSelected = assignedCompanyIds.Contains(comp.CompanyId.ToString())
+                    AddHandler comp.PropertyChanged, AddressOf OnCompanyItemPropertyChanged
                 Next
 
                 ' ── Sync section flags → section-by-section treeview ──
@@ -1859,6 +1861,7 @@ Public Class UserManagementSettingsViewModel
         Dim cCode As String = TryCast(System.Windows.Application.Current.Resources("CurrentCompany"), String)
 
         For Each comp In _companiesList
+            RemoveHandler comp.PropertyChanged, AddressOf OnCompanyItemPropertyChanged
             If Not Me.IsSuperUser Then
                 ' Company admin: auto-select and lock to their own company
                 comp.IsSelected = (cId > 0 AndAlso comp.CompanyId = cId) OrElse
@@ -1868,6 +1871,7 @@ Public Class UserManagementSettingsViewModel
             Else
                 comp.IsSelected = False
             End If
+            AddHandler comp.PropertyChanged, AddressOf OnCompanyItemPropertyChanged
         Next
 
         SelectedUser = Nothing
