@@ -223,16 +223,14 @@ Public Class UserProfileWindow
             Return
         End If
 
-        ' Validation 2: Check current password
+        ' Validation 2: Check current password against the stored salted hash, as the sign-in does
         Dim isCurrentMatch As Boolean = False
-        Dim dbCurPassPlain As String = ""
         Dim dbCurPassStored As String = ""
-        If _currentUserRow IsNot Nothing AndAlso _currentUserRow.Table.Columns.Contains("Password") AndAlso Not IsDBNull(_currentUserRow("Password")) Then
-            dbCurPassStored = _currentUserRow("Password").ToString().Trim()
+        If _currentUserRow IsNot Nothing AndAlso _currentUserRow.Table.Columns.Contains("PasswordHash") AndAlso Not IsDBNull(_currentUserRow("PasswordHash")) Then
+            dbCurPassStored = _currentUserRow("PasswordHash").ToString().Trim()
         End If
         If Not String.IsNullOrEmpty(dbCurPassStored) Then
-            dbCurPassPlain = GarsaVia.PasswordSecurityService.DecryptPassword(dbCurPassStored)
-            isCurrentMatch = (currentPwd.Trim() = dbCurPassPlain.Trim())
+            isCurrentMatch = String.Equals(GarsaVia.PasswordSecurityService.ComputeSha256(currentPwd.Trim(), Convert.ToString(_currentUserRow("PasswordSalt"))), dbCurPassStored, StringComparison.OrdinalIgnoreCase)
         End If
 
         If Not isCurrentMatch Then
@@ -283,6 +281,10 @@ Public Class UserProfileWindow
             db.MySelectSP_mysql("COMMON", "sp_Ctrl_ManageUsers", GarsaVia.Utilities.SerializeJson(spParams))
             If _currentUserRow IsNot Nothing AndAlso _currentUserRow.Table.Columns.Contains("Password") Then
                 _currentUserRow("Password") = encryptedPasswordHex
+            End If
+            If _currentUserRow IsNot Nothing AndAlso _currentUserRow.Table.Columns.Contains("PasswordHash") Then
+                _currentUserRow("PasswordHash") = newHashVal
+                _currentUserRow("PasswordSalt") = newSaltVal
             End If
             ShowMessage("Password updated successfully!", False)
             ClearInputs()

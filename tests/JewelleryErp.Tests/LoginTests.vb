@@ -129,8 +129,11 @@ Public Class LoginTests
         Dim name = NewUserName()
         Dim userId = SaveUser(0, name, "Ring#2024", 1, _companyId.ToString())
 
-        ' UserProfileWindow: the current password is checked against SELECT_USERS' stored form.
+        ' UserProfileWindow: the current password is checked against SELECT_USERS' hash and salt;
+        ' the stored form still decrypts.
         Dim users = UsersById()
+        Assert.Equal(users(userId)("PasswordHash").ToString(),
+                     GarsaVia.PasswordSecurityService.ComputeSha256("Ring#2024", users(userId)("PasswordSalt").ToString()))
         Assert.Equal("Ring#2024", GarsaVia.PasswordSecurityService.DecryptPassword(users(userId)("Password").ToString()))
         Assert.Equal("Super@123", GarsaVia.PasswordSecurityService.DecryptPassword(
             users.Values.First(Function(r) r("UserName").ToString() = "Super")("Password").ToString()))

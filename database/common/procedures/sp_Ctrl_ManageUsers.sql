@@ -1,6 +1,7 @@
 -- Users (User Management, User Profile, backup). Named parameters; every call sends the full
 -- set. OpMode:
---   SELECT_USERS  -> every user: UserId, UserName, Password (ENC256 form, the client decrypts it),
+--   SELECT_USERS  -> every user: UserId, UserName, Password (ENC256 form), PasswordHash and
+--                  PasswordSalt (My profile checks the current password against them),
 --                  UserRole, IsActive, CreatedAt, the twelve CanAccess* flags, MenuPermissions,
 --                  AssignedCompanyIds (csv of ids), AssignedCompaniesList (company names).
 --   SAVE_USER     p_UserId (0 or below = new user), p_UserName, p_Password (ENC256 form),
@@ -39,7 +40,7 @@ BEGIN
     DECLARE v_user_id  INT           DEFAULT COALESCE(p_UserId, 0);
 
     IF p_OpMode = 'SELECT_USERS' THEN
-        SELECT u.UserId, u.UserName, u.Password, u.UserRole, u.IsActive, u.CreatedAt,
+        SELECT u.UserId, u.UserName, u.Password, u.PasswordHash, u.PasswordSalt, u.UserRole, u.IsActive, u.CreatedAt,
                u.CanAccessRetail, u.CanAccessPurchase, u.CanAccessIssueSales, u.CanAccessBarcoding,
                u.CanAccessCreditDebitNote, u.CanAccessEInvoiceEWaybill, u.CanAccessReports, u.CanAccessAccounts,
                u.CanAccessRefining, u.CanAccessSettings, u.CanAccessUserManagement, u.CanAccessGeneralSettings,
