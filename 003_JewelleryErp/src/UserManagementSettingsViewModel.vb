@@ -1539,9 +1539,6 @@ Public Class UserManagementSettingsViewModel
                         Continue For
                     End If
 
-                    Dim pwdEncrypted = If(row.Table.Columns.Contains("Password") AndAlso Not IsDBNull(row("Password")), row("Password").ToString(), "")
-                    Dim pwdDecrypted = GarsaVia.PasswordSecurityService.DecryptPassword(pwdEncrypted)
-
                     Dim menuPerms As String = ""
                     ' Use batched result if available
                     If allMenuPerms IsNot Nothing AndAlso allMenuPerms.ContainsKey(uId) Then
@@ -1553,7 +1550,7 @@ Public Class UserManagementSettingsViewModel
                     Dim modelItem = New UserModel With {
                         .UserId = uId,
                         .UserName = uName,
-                        .Password = pwdDecrypted,
+                        .Password = "",
                         .UserRole = If(String.IsNullOrWhiteSpace(uRole), "USER", uRole),
                         .IsActive = GetBool(row, "IsActive", True),
                         .CreatedAt = If(row.Table.Columns.Contains("CreatedAt") AndAlso Not IsDBNull(row("CreatedAt")), Convert.ToDateTime(row("CreatedAt")).ToString("dd-MM-yyyy"), ""),
@@ -1605,7 +1602,8 @@ Public Class UserManagementSettingsViewModel
             Return
         End If
 
-        If String.IsNullOrWhiteSpace(EditPassword) Then
+        ' A user's password is not read back: left blank, an existing user's stored password is kept
+        If String.IsNullOrWhiteSpace(EditPassword) AndAlso EditUserId <= 0 Then
             UserMessage = "Password is required."
             UserMessageType = "Error"
             Return
