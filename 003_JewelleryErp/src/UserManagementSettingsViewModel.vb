@@ -1816,7 +1816,12 @@ Public Class UserManagementSettingsViewModel
             }
             Dim spParams = GarsaVia.Utilities.SerializeJson(spOptions)
 
-            db.MySelectSP_mysql("COMMON", "sp_Ctrl_ManageUsers", spParams)
+            Dim ds = db.MySelectSP_mysql("COMMON", "sp_Ctrl_ManageUsers", spParams)
+            If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 AndAlso ds.Tables(0).Rows(0)("Status").ToString() = "ERROR" Then
+                UserMessage = ds.Tables(0).Rows(0)("Message").ToString()
+                UserMessageType = "Error"
+                Return
+            End If
 
             UserMessage = $"User '{SelectedUser.UserName}' deleted successfully."
             UserMessageType = "Success"
