@@ -438,12 +438,12 @@ Partial Public Class SettingsViewModel
         ShowRefineSettingsCommand = New RelayCommand(Sub() CurrentViewModel = RefineChargeSettingsVM, Nothing)
         ShowHsnCommand = New RelayCommand(Sub() CurrentViewModel = HsnVM, Nothing)
         ShowRegisterMasterCommand = New RelayCommand(Sub() CurrentViewModel = RegisterMasterVM, Nothing)
-        ' The general and appearance commands both open AppearanceSettingsVM behind the same
-        ' "CanAccessGeneralSettings" check. When access is denied, the current section stays
-        ' unchanged.
+        ' The general and appearance commands open GeneralSettingsVM and AppearanceSettingsVM
+        ' behind the same "CanAccessGeneralSettings" check. When access is denied, the current
+        ' section stays unchanged.
         ShowGeneralSettingsCommand = New RelayCommand(Sub()
                                                           If CheckUserAccess("CanAccessGeneralSettings", "General Settings") Then
-                                                              CurrentViewModel = AppearanceSettingsVM
+                                                              CurrentViewModel = GeneralSettingsVM
                                                           End If
                                                       End Sub, Nothing)
         ShowScaleSettingsCommand = New RelayCommand(Sub() CurrentViewModel = ScaleSettingsVM, Nothing)
