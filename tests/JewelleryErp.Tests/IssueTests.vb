@@ -465,6 +465,8 @@ Public Class IssueTests
         Dim saved = SaveIssue(issue, {rebuilt})
         Assert.True(saved.ok, saved.sData)
         Assert.Equal("2 12.500 0.500 12.000 18 6000.00", Scalar("SELECT CONCAT_WS(' ', Unit, Grwt, Stwt, Ntwt, Purity, Rate) FROM tbl_Issue_Details"))
+        ' 18 karat is 75 % pure (no purity master here): 12 g net hold 9 g pure.
+        Assert.Equal("75.000 9.000", Scalar("SELECT CONCAT_WS(' ', PurityPct, PureWt) FROM tbl_Issue_Details"))
     End Sub
 
     <Fact>
