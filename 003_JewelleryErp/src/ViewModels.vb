@@ -401,7 +401,8 @@ Public Class IssueSummaryRowViewModel
                 End If
 
             Catch ex As Exception
-
+                ' A failed lookup leaves Rate as it was, so it is reported.
+                MessageBoxHelper.MsgBox("Error fetching the rate for purity " & Purity & ": " & ex.Message, MsgBoxStyle.Critical, "Rate Error")
             End Try
         End If
     End Sub

@@ -470,6 +470,21 @@ Public Class IssueTests
     End Sub
 
     <Fact>
+    Public Sub IssueSummaryRow_RateLookupFailing_IsReported()
+        Dim issue = IssueWithRow("FOR JOB WORK", "")
+        issue.AddSummaryRow()
+        Dim sum = issue.SummaryRows.Single()
+        sum.Purity = "18"
+        ' The company database out of reach, the purity's rate lookup fails: a message box (WPF) says so.
+        GarsaVia.DBHelper.CurrentCompany = "erp_test_unreachable"
+        Try
+            Assert.True(UntilWpf(Sub() sum.UpdateRateFromPurity()))
+        Finally
+            GarsaVia.DBHelper.CurrentCompany = Company
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub IssueRow_ClearedWithItsCharges_TotalsZero()
         Dim row = IssueWithRow("FOR JOB WORK", "").IssueRows(0)
         row.Grwt = 5D : row.Rate = 6000D : row.Schg = 100D : row.Mchg = 250D
