@@ -7,8 +7,8 @@ Imports iTextSharp.text.pdf
 Imports System.Windows
 
 ''' <summary>
-''' Backs the bill reprint dialog. Print writes a PDF to the temp folder, shows it, then raises
-''' RequestClose; Cancel raises RequestClose at once.
+''' Backs the bill reprint dialog. Print writes a PDF of each bill in the range to the temp folder,
+''' shows it, then raises RequestClose; Cancel raises RequestClose at once.
 ''' </summary>
 Public Class BillPrintoutsViewModel
     Inherits ViewModelBase
@@ -210,27 +210,38 @@ Public Class BillPrintoutsViewModel
             ' Get company name from app resources if available
             Dim compName = If(Application.Current.Resources("CurrentCompanyName")?.ToString(), "SPACE ERP JEWELLERY")
 
-            ' Generate temp PDF file path
-            Dim tempFilePath = Path.Combine(Path.GetTempPath(), $"BILL_{StartingNo.Replace("-", "_")}_{DateTime.Now:yyyyMMddHHmmss}.pdf")
+            ' Each bill from the starting number to the ending one is printed in turn, numbered
+            ' "CLT-S" and five digits as the Billing window numbers them. An ending number that is
+            ' not above the starting one, or a starting number not of that form, prints the
+            ' starting bill alone.
+            Dim firstNo, lastNo As Integer
+            If Integer.TryParse(StartingNo.Replace("CLT-S", ""), firstNo) Then Integer.TryParse(EndingNo.Replace("CLT-S", ""), lastNo)
+            For billNo = firstNo To Math.Max(firstNo, lastNo)
+                Dim bill = If(billNo = firstNo, StartingNo, $"CLT-S{billNo:D5}")
 
-            ' The invoice number is the starting number plus the suffix: "CLT-S12569" & "/24-25"
-            ' gives "CLT-S12569/24-25".
-            GenerateBillPdf(tempFilePath, compName, branch, StartingNo & FinancialYearSuffix, copyType)
+                ' Generate temp PDF file path
+                Dim tempFilePath = Path.Combine(Path.GetTempPath(), $"BILL_{bill.Replace("-", "_")}_{DateTime.Now:yyyyMMddHHmmss}.pdf")
 
-            ' Open with embedded PDF viewer window instead of system viewer
-            If File.Exists(tempFilePath) Then
-                ' If the viewer window fails, the file opens in the system's default PDF program.
-                ' UseShellExecute must be True for .NET to open a document by path. An error from
-                ' that call goes to the outer Catch.
-                Try
-                    Dim viewer As New PdfViewerWindow(tempFilePath)
-                    viewer.Owner = Application.Current.MainWindow
-                    ' ShowDialog blocks, so this dialog closes only after the viewer is closed.
-                    viewer.ShowDialog()
-                Catch
-                    Process.Start(New ProcessStartInfo(tempFilePath) With {.UseShellExecute = True})
-                End Try
-            End If
+                ' The invoice number is the bill number plus the suffix: "CLT-S12569" & "/24-25"
+                ' gives "CLT-S12569/24-25".
+                GenerateBillPdf(tempFilePath, compName, branch, bill & FinancialYearSuffix, copyType)
+
+                ' Open with embedded PDF viewer window instead of system viewer
+                If File.Exists(tempFilePath) Then
+                    ' If the viewer window fails, the file opens in the system's default PDF program.
+                    ' UseShellExecute must be True for .NET to open a document by path. An error from
+                    ' that call goes to the outer Catch.
+                    Try
+                        Dim viewer As New PdfViewerWindow(tempFilePath)
+                        viewer.Owner = Application.Current.MainWindow
+                        ' ShowDialog blocks, so the next bill, and the closing of this dialog, wait
+                        ' until the viewer is closed.
+                        viewer.ShowDialog()
+                    Catch
+                        Process.Start(New ProcessStartInfo(tempFilePath) With {.UseShellExecute = True})
+                    End Try
+                End If
+            Next
 
             RaiseEvent RequestClose(Me, EventArgs.Empty)
         Catch ex As Exception
@@ -314,7 +325,7 @@ Public Class BillPrintoutsViewModel
             ' The bill's lines: its trial's sales lines as the Billing window loads them (LOAD_SALES);
             ' the Billing window numbers the bill "CLT-S" and the trial number.
             Dim tid As Integer
-            Integer.TryParse(StartingNo.Replace("CLT-S", ""), tid)
+            Integer.TryParse(Split(billFullNo, FinancialYearSuffix)(0).Replace("CLT-S", ""), tid)
             Dim slNo = 1
             For Each line As DataRow In GarsaVia.DBHelper.ExecuteRetail("LOAD_SALES", New With {.Tid = tid}).Rows
                 itemTable.AddCell(New Phrase(slNo.ToString(), normalFont))
