@@ -54,8 +54,8 @@ Public Class SequenceManager
     End Function
 
     ''' <summary>
-    ''' Simulates a peek at the next sequence number by drawing from a separate "PEEK:" document type.
-    ''' Note: sp_GetNextSequenceNumber always increments, so the real sequence is left untouched.
+    ''' Peeks at the next sequence number: sp_GetNextSequenceNumber reads a "PEEK:" document type as
+    ''' a preview of that type's real next number and advances nothing.
     ''' </summary>
     Public Shared Function PeekNextDocumentNumber(docType As String, branchCode As String, finYear As String, prefix As String) As String
         Try
