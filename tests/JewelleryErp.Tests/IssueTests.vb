@@ -142,20 +142,9 @@ Public Class IssueTests
         Dim hdr As New SalesHeaderData With {.BranchId = 1, .CustomerName = "RAVI KARIGAR", .BillNo = "ISS/13", .TranNo = "", .DocumentTitle = "Delivery Challan"}
         Dim rows = Enumerable.Range(1, 13).Select(Function(i) New SalesRowData With {.Name = "GOLD ORNAMENTS", .Hsn = "7113", .GrsWt = 1D, .NetWt = 1D}).ToList()
         Dim pdf = Path.Combine(Path.GetTempPath(), "IssueInvoice_ISS_13.pdf")
-        Dim home = Environment.GetEnvironmentVariable("HOME")
-        Dim fonts = Path.Combine(Path.GetTempPath(), "erp_issue_fonts")
-        Directory.CreateDirectory(Path.Combine(fonts, ".fonts"))
-        For Each name In {"segoeui.ttf", "segoeuib.ttf", "segoeuii.ttf", "seguisb.ttf"}
-            File.Copy(SalesTests.FontFile, Path.Combine(fonts, ".fonts", name), True)
-        Next
-        Try
-            Environment.SetEnvironmentVariable("HOME", fonts)
-            Dim template = TemplateResolver.ResolveTemplate(hdr.BranchId, "DELIVERY_CHALLAN")
-            Assert.IsType(Of Selnelio_IssVoc_Tmpl)(template)
-            Assert.True(template.GeneratePdf(pdf, New InvoicePrintData With {.OriginalSalesHeader = hdr, .OriginalSalesRows = rows}))
-        Finally
-            Environment.SetEnvironmentVariable("HOME", home)
-        End Try
+        Dim template = TemplateResolver.ResolveTemplate(hdr.BranchId, "DELIVERY_CHALLAN")
+        Assert.IsType(Of Selnelio_IssVoc_Tmpl)(template)
+        SalesTests.WithWindowsFonts(Sub() Assert.True(template.GeneratePdf(pdf, New InvoicePrintData With {.OriginalSalesHeader = hdr, .OriginalSalesRows = rows})))
         Dim text = SalesTests.PdfStrings(pdf)
         Assert.Equal((2, 1, "13.000"), (New iTextSharp.text.pdf.PdfReader(pdf).NumberOfPages, text.FindAll(Function(t) t = "TOTAL").Count, text(text.IndexOf("TOTAL") + 1)))
     End Sub

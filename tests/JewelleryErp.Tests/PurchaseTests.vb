@@ -637,25 +637,20 @@ Public Class PurchaseTests
         Dim billNo = report.OldPurchasesList.Cast(Of DataRowView).Single()("BillInvoiceNo").ToString()
         Assert.Equal(20000.5D, report.TotalNetAmount)
 
-        ' Print writes the bill to Invoices (then opens a WPF viewer); its template reads the fonts
-        ' folder, here $HOME/.fonts holding a Linux font under the names it asks for.
-        Dim pdf = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Invoices", $"OldPurchaseInvoice_{billNo.Replace("/", "_")}.pdf")
-        If File.Exists(pdf) Then File.Delete(pdf)
-        Dim home = Environment.GetEnvironmentVariable("HOME")
-        Dim fonts = Path.Combine(Path.GetTempPath(), "erp_oldbill_fonts")
-        Directory.CreateDirectory(Path.Combine(fonts, ".fonts"))
-        For Each name In {"segoeui.ttf", "segoeuib.ttf", "segoeuii.ttf", "seguisb.ttf"}
-            File.Copy(SalesTests.FontFile, Path.Combine(fonts, ".fonts", name), True)
-        Next
-        Try
-            Environment.SetEnvironmentVariable("HOME", fonts)
-            UntilWpf(Sub() report.PrintBillCommand.Execute(billNo))
-        Finally
-            Environment.SetEnvironmentVariable("HOME", home)
-        End Try
-        Dim text = SalesTests.PdfStrings(pdf)
+        Dim text = SalesTests.PdfStrings(ReprintOldBill(report, billNo))
         Assert.Equal(("0.50", "₹ 20,000.50"), (text(text.IndexOf("Round off") + 1), text(text.IndexOf("Round off") + 3)))
     End Sub
+
+    ''' <summary>
+    ''' The report's Print, which writes the bill to Invoices (then opens a WPF viewer); its
+    ''' template reads the fonts folder.
+    ''' </summary>
+    Private Shared Function ReprintOldBill(report As OldPurchaseReportViewModel, billNo As String) As String
+        Dim pdf = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Invoices", $"OldPurchaseInvoice_{billNo.Replace("/", "_")}.pdf")
+        If File.Exists(pdf) Then File.Delete(pdf)
+        SalesTests.WithWindowsFonts(Sub() UntilWpf(Sub() report.PrintBillCommand.Execute(billNo)))
+        Return pdf
+    End Function
 
     <Fact>
     Public Sub OldPurchaseReport_ReprintCarriesRowsPastTheItemSlotToASecondPage()
@@ -674,20 +669,7 @@ Public Class PurchaseTests
         report.SearchCommand.Execute(Nothing)
         Dim billNo = report.OldPurchasesList.Cast(Of DataRowView).Single()("BillInvoiceNo").ToString()
 
-        Dim pdf = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Invoices", $"OldPurchaseInvoice_{billNo.Replace("/", "_")}.pdf")
-        If File.Exists(pdf) Then File.Delete(pdf)
-        Dim home = Environment.GetEnvironmentVariable("HOME")
-        Dim fonts = Path.Combine(Path.GetTempPath(), "erp_oldbill_fonts")
-        Directory.CreateDirectory(Path.Combine(fonts, ".fonts"))
-        For Each name In {"segoeui.ttf", "segoeuib.ttf", "segoeuii.ttf", "seguisb.ttf"}
-            File.Copy(SalesTests.FontFile, Path.Combine(fonts, ".fonts", name), True)
-        Next
-        Try
-            Environment.SetEnvironmentVariable("HOME", fonts)
-            UntilWpf(Sub() report.PrintBillCommand.Execute(billNo))
-        Finally
-            Environment.SetEnvironmentVariable("HOME", home)
-        End Try
+        Dim pdf = ReprintOldBill(report, billNo)
         Dim text = SalesTests.PdfStrings(pdf)
         Assert.Equal((2, 1, "65,000.00"), (New iTextSharp.text.pdf.PdfReader(pdf).NumberOfPages, text.FindAll(Function(t) t = "TOTAL").Count, text(text.IndexOf("TOTAL") + 6)))
     End Sub

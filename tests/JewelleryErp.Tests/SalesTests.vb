@@ -547,21 +547,29 @@ Public Class SalesTests
             .NetWt = Convert.ToDecimal(r("Ntwt")), .RatePerGram = Convert.ToDecimal(r("Rate")),
             .Mc = Convert.ToDecimal(r("Mchg")), .Amount = Convert.ToDecimal(r("RowAmount"))}).ToList()
 
+        Dim pdf = Path.Combine(Path.GetTempPath(), $"SalesInvoice_{salesId}.pdf")
+        WithWindowsFonts(Sub() Assert.True(If(template, New Galrevex_SlsInvoce_Tmpl()).GeneratePdf(pdf, New InvoicePrintData With {.OriginalSalesHeader = header, .OriginalSalesRows = rows})))
+        Return pdf
+    End Function
+
+    ''' <summary>
+    ''' Runs a template's drawing with $HOME/.fonts holding a Linux font under the Windows font
+    ''' names the templates ask for.
+    ''' </summary>
+    Friend Shared Sub WithWindowsFonts(draw As Action)
         Dim home = Environment.GetEnvironmentVariable("HOME")
         Dim fonts = Path.Combine(Path.GetTempPath(), "erp_sales_fonts")
         Directory.CreateDirectory(Path.Combine(fonts, ".fonts"))
         For Each name In {"segoeui.ttf", "segoeuib.ttf", "segoeuii.ttf", "seguisb.ttf"}
             File.Copy(FontFile, Path.Combine(fonts, ".fonts", name), True)
         Next
-        Dim pdf = Path.Combine(Path.GetTempPath(), $"SalesInvoice_{salesId}.pdf")
         Try
             Environment.SetEnvironmentVariable("HOME", fonts)
-            Assert.True(If(template, New Galrevex_SlsInvoce_Tmpl()).GeneratePdf(pdf, New InvoicePrintData With {.OriginalSalesHeader = header, .OriginalSalesRows = rows}))
+            draw()
         Finally
             Environment.SetEnvironmentVariable("HOME", home)
         End Try
-        Return pdf
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The text strings a PDF's pages show, decoded through the ToUnicode maps of its embedded
