@@ -53,10 +53,15 @@ Partial Public Class SalesEntryViewModel
             ' Serial numbers start at 1 and follow the order of saleRows.
             Dim sn = 1
             For Each row In saleRows
-                ' Purity percent is fixed at 91.6 for every row, whatever the Purity text says.
-                ' Pure weight is net weight × 0.916, so 10 g net gives 9.16 g. Dno must convert to
-                ' an integer, or the outer Catch reports a save error. Per-item GST is always zero
-                ' here; tax travels in the header totals.
+                ' Purity percent is the fineness the purity masters give the row's karat (22 gives
+                ' 91.6), else karat / 24 × 100 (18 gives 75), a value above 24 being the percent
+                ' itself. Pure weight is net weight at that percent, so 10 g net at 22 gives 9.16 g.
+                ' Dno must convert to an integer, or the outer Catch reports a save error. Per-item
+                ' GST is always zero here; tax travels in the header totals.
+                Dim karat As Decimal = 0
+                Decimal.TryParse(row.Purity, karat)
+                Dim fineRows = If(PuritiesTable?.Select($"Karat = {karat.ToString(Globalization.CultureInfo.InvariantCulture)}"), New DataRow() {})
+                Dim purityPct As Decimal = If(fineRows.Length > 0, Convert.ToDecimal(fineRows(0)("Fineness")), If(karat <= 24D, Math.Round(karat / 24D * 100D, 2), karat))
                 items.Add(New With {
                     .SlNo = sn,
                     .Barcode = AppUtils.SafeToUpper(row.Barcode),
@@ -72,8 +77,8 @@ Partial Public Class SalesEntryViewModel
                     .AddWt = row.Adwt,
                     .NetWt = row.Ntwt,
                     .Purity = AppUtils.SafeToUpper(row.Purity),
-                    .PurityPct = 91.6D,
-                    .PureWt = row.Ntwt * 0.916D,
+                    .PurityPct = purityPct,
+                    .PureWt = row.Ntwt * purityPct / 100D,
                     .Rate = row.Rate,
                     .TagWt = row.Tagwt,
                     .PurCost = row.PurCost,

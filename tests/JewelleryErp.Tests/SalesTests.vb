@@ -100,6 +100,15 @@ Public Class SalesTests
         Assert.Equal({"", "RING", "PLAIN", "GOLD"}, {"Barcode", "ItemName", "Make", "Metal"}.Select(Function(c) lines(0)(c).ToString()))
         Assert.Equal({2D, 2.5D, 0.5D, 2D, 6000D, 12000D}, {"Unit", "Grwt", "Stwt", "Ntwt", "Rate", "RowAmount"}.Select(Function(c) CDec(lines(0)(c))))
         Assert.Equal({1D, 4D, 24000D}, {"Unit", "Grwt", "RowAmount"}.Select(Function(c) CDec(lines(1)(c))))
+
+        ' A row of 18 karat (no purity master for it) is 75 % pure: its 4 g net hold 3 g pure.
+        vm.AddRowCommand.Execute(Nothing)
+        Dim eighteen = vm.IssueRows.Last()
+        eighteen.ItemName = "RING" : eighteen.Make = "PLAIN" : eighteen.Purity = "18" : eighteen.Unit = 1 : eighteen.Grwt = 4D : eighteen.Rate = 4500D
+        Assert.Equal(75D, CDec(vm.SalesPayload({eighteen}.ToList(), False).Details(0).PurityPct))
+        Dim sale18 = Save(vm, eighteen)
+        Dim line18 = GarsaVia.DBHelper.ExecuteSalesGeneralDataSet("GET_TRANSACTION_FOR_EDIT", New With {.InvoiceNo = sale18("BillInvoiceNo"), .Id = 0L}).Tables(1).Rows(0)
+        Assert.Equal({4D, 75D, 3D}, {"Ntwt", "Touch", "Pure"}.Select(Function(c) CDec(line18(c))))
     End Sub
 
     <Fact>
