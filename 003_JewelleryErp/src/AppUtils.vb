@@ -20,6 +20,17 @@ Public Module AppUtils
         End If
     End Function
 
+    ''' <summary>
+    ''' A line's purity percent: the fineness the purity masters give its karat (22 gives 91.6),
+    ''' else karat / 24 * 100 (18 gives 75), a value above 24 being the percent itself.
+    ''' </summary>
+    Public Function PurityPercent(purity As String, puritiesTable As DataTable) As Decimal
+        Dim karat As Decimal = 0
+        Decimal.TryParse(purity, karat)
+        Dim fineRows = If(puritiesTable?.Select($"Karat = {karat.ToString(Globalization.CultureInfo.InvariantCulture)}"), New DataRow() {})
+        Return If(fineRows.Length > 0, Convert.ToDecimal(fineRows(0)("Fineness")), If(karat <= 24D, Math.Round(karat / 24D * 100D, 2), karat))
+    End Function
+
 
     Public Function GetRegistryTagWeight(tagCode As Integer) As Decimal
         ' Key: SOFTWARE\TalneRa\Tagwts

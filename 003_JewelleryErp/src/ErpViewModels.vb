@@ -114,14 +114,9 @@ Partial Public Class IssueEntryViewModel
         Dim sNo As Integer = 1
 
         For Each row In rows
-            ' PurityPct is the fineness the purity masters give the row's
-            ' karat (22 gives 91.6), else karat / 24 × 100 (18 gives 75), a
-            ' value above 24 being the percent itself; PureWt is NetWt at
-            ' that percent, so a NetWt of 10.000 at 22 gives 9.160.
-            Dim karat As Decimal = 0
-            Decimal.TryParse(row.Purity, karat)
-            Dim fineRows = If(PuritiesTable?.Select($"Karat = {karat.ToString(Globalization.CultureInfo.InvariantCulture)}"), New DataRow() {})
-            Dim purityPct As Decimal = If(fineRows.Length > 0, Convert.ToDecimal(fineRows(0)("Fineness")), If(karat <= 24D, Math.Round(karat / 24D * 100D, 2), karat))
+            ' PurityPct is the row's own purity percent (AppUtils.PurityPercent) and
+            ' PureWt is NetWt at that percent, so a NetWt of 10.000 at 22 gives 9.160.
+            Dim purityPct As Decimal = AppUtils.PurityPercent(row.Purity, PuritiesTable)
             ' Item GST fields are always zero, so tax reaches the
             ' database only through the header totals and the service
             ' lines.

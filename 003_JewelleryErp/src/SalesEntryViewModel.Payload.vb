@@ -53,15 +53,11 @@ Partial Public Class SalesEntryViewModel
             ' Serial numbers start at 1 and follow the order of saleRows.
             Dim sn = 1
             For Each row In saleRows
-                ' Purity percent is the fineness the purity masters give the row's karat (22 gives
-                ' 91.6), else karat / 24 × 100 (18 gives 75), a value above 24 being the percent
-                ' itself. Pure weight is net weight at that percent, so 10 g net at 22 gives 9.16 g.
-                ' Dno must convert to an integer, or the outer Catch reports a save error. Per-item
-                ' GST is always zero here; tax travels in the header totals.
-                Dim karat As Decimal = 0
-                Decimal.TryParse(row.Purity, karat)
-                Dim fineRows = If(PuritiesTable?.Select($"Karat = {karat.ToString(Globalization.CultureInfo.InvariantCulture)}"), New DataRow() {})
-                Dim purityPct As Decimal = If(fineRows.Length > 0, Convert.ToDecimal(fineRows(0)("Fineness")), If(karat <= 24D, Math.Round(karat / 24D * 100D, 2), karat))
+                ' Purity percent is the row's own (AppUtils.PurityPercent), and pure weight is net
+                ' weight at that percent, so 10 g net at 22 gives 9.16 g. Dno must convert to an
+                ' integer, or the outer Catch reports a save error. Per-item GST is always zero
+                ' here; tax travels in the header totals.
+                Dim purityPct As Decimal = AppUtils.PurityPercent(row.Purity, PuritiesTable)
                 items.Add(New With {
                     .SlNo = sn,
                     .Barcode = AppUtils.SafeToUpper(row.Barcode),

@@ -43,13 +43,8 @@ Public Class ViewModelSales
                 item.MakeName = If(String.IsNullOrEmpty(item.MakeName), entryLine.Make, item.MakeName)
                 item.PurityName = If(String.IsNullOrEmpty(item.PurityName), entryLine.Purity, item.PurityName)
             End If
-            ' PurityPct is the fineness the purity masters give the line's karat (22 gives 91.6),
-            ' else karat / 24 * 100 (18 gives 75), a value above 24 being the percent itself;
-            ' PureWt is NetWt at that percent.
-            Dim karat As Decimal = 0
-            Decimal.TryParse(item.PurityName, karat)
-            Dim fineRows = If(DataCache.PuritiesTable?.Select($"Karat = {karat.ToString(Globalization.CultureInfo.InvariantCulture)}"), New DataRow() {})
-            Dim purityPct As Decimal = If(fineRows.Length > 0, Convert.ToDecimal(fineRows(0)("Fineness")), If(karat <= 24D, Math.Round(karat / 24D * 100D, 2), karat))
+            ' PurityPct is the line's own purity percent and PureWt is NetWt at that percent.
+            Dim purityPct As Decimal = AppUtils.PurityPercent(item.PurityName, DataCache.PuritiesTable)
             details.Add(New With {
                 .SlNo = slNo,
                 .TableName = item.TableName,
