@@ -674,7 +674,10 @@ Public Class Selnelio_Slsinv_Tmpl
             ' 17 points. Further rows go on the next page under the header band again, and the
             ' totals and everything below them are drawn once, on the last page.
             For pageStart As Integer = 0 To itemBodyTable.Size - 1 Step 12
-                If pageStart > 0 Then doc.NewPage() : itemBodyAreaTable.WriteSelectedRows(0, -1, 40, YItemBodyAreaTable, writer.DirectContent)
+                If pageStart > 0 Then
+                    doc.NewPage()
+                    itemBodyAreaTable.WriteSelectedRows(0, -1, 40, YItemBodyAreaTable, writer.DirectContent)
+                End If
                 itemBodyTable.WriteSelectedRows(pageStart, pageStart + 12, 40, Yitem, writer.DirectContent)
             Next
 

@@ -1520,6 +1520,7 @@ Public Class UserManagementSettingsViewModel
             }))
 
             If ds IsNot Nothing AndAlso ds.Tables.Count > 0 Then
+                Dim sessionCompanyId = Convert.ToString(System.Windows.Application.Current.Resources("CurrentCompanyId"))
                 For Each row As DataRow In ds.Tables(0).Rows
                     Dim uId As Integer = If(row.Table.Columns.Contains("UserId") AndAlso Not IsDBNull(row("UserId")), Convert.ToInt32(row("UserId")), 0)
                     Dim uName As String = If(row.Table.Columns.Contains("UserName") AndAlso Not IsDBNull(row("UserName")), row("UserName").ToString().Trim(), "")
@@ -1535,7 +1536,7 @@ Public Class UserManagementSettingsViewModel
                     End If
 
                     ' Company admins see the users of their own company only
-                    If Not Me.IsSuperUser AndAlso Not If(row.Table.Columns.Contains("AssignedCompanyIds") AndAlso Not IsDBNull(row("AssignedCompanyIds")), row("AssignedCompanyIds").ToString(), "").Split(","c).Contains(Convert.ToString(System.Windows.Application.Current.Resources("CurrentCompanyId"))) Then
+                    If Not Me.IsSuperUser AndAlso Not If(row.Table.Columns.Contains("AssignedCompanyIds") AndAlso Not IsDBNull(row("AssignedCompanyIds")), row("AssignedCompanyIds").ToString(), "").Split(","c).Contains(sessionCompanyId) Then
                         Continue For
                     End If
 
