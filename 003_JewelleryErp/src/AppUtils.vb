@@ -31,6 +31,20 @@ Public Module AppUtils
         Return If(fineRows.Length > 0, Convert.ToDecimal(fineRows(0)("Fineness")), If(karat <= 24D, Math.Round(karat / 24D * 100D, 2), karat))
     End Function
 
+    ''' <summary>
+    ''' An invoice template's item rows, rowsPerPage to a page, written at (40, bodyY). Each page
+    ''' after the first starts with the column header table written again at (40, headerY).
+    ''' </summary>
+    Public Sub WriteItemRowsByPage(doc As iTextSharp.text.Document, writer As iTextSharp.text.pdf.PdfWriter, header As iTextSharp.text.pdf.PdfPTable, headerY As Single, body As iTextSharp.text.pdf.PdfPTable, bodyY As Single, rowsPerPage As Integer)
+        For firstRow As Integer = 0 To body.Size - 1 Step rowsPerPage
+            If firstRow > 0 Then
+                doc.NewPage()
+                header.WriteSelectedRows(0, -1, 40, headerY, writer.DirectContent)
+            End If
+            body.WriteSelectedRows(firstRow, firstRow + rowsPerPage, 40, bodyY, writer.DirectContent)
+        Next
+    End Sub
+
 
     Public Function GetRegistryTagWeight(tagCode As Integer) As Decimal
         ' Key: SOFTWARE\TalneRa\Tagwts

@@ -603,13 +603,7 @@ Public Class Galrevex_SlsInvoce_Tmpl
             ' The band from doc.Top - 345 down to the total row at doc.Top - 551 holds 12 rows of
             ' 17pt. Further rows go on the next page under the column header again, and the total
             ' row and everything below it are drawn once, on the last page.
-            For pageStart As Integer = 0 To itemTable.Size - 1 Step 12
-                If pageStart > 0 Then
-                    doc.NewPage()
-                    colHdrTable.WriteSelectedRows(0, -1, 40, colHeaderY, writer.DirectContent)
-                End If
-                itemTable.WriteSelectedRows(pageStart, pageStart + 12, 40, tableY, writer.DirectContent)
-            Next
+            AppUtils.WriteItemRowsByPage(doc, writer, colHdrTable, colHeaderY, itemTable, tableY, 12)
 
             ' ── Total row ────────────────────────────────────────────────────────────
             Dim totalTable As PdfPTable

@@ -463,13 +463,7 @@ Public Class Selnelio_BillSpy_Tmpl
             ' The body slot above the totals row holds 12 rows of 17 pt. Further rows are carried
             ' on a new page under the column headings, and the sections below are drawn once,
             ' after the last rows.
-            For firstRow As Integer = 0 To dettTable.Rows.Count - 1 Step 12
-                If firstRow > 0 Then
-                    document.NewPage()
-                    Detail_table.WriteSelectedRows(0, -1, 40, posDetail_table, writer.DirectContent)
-                End If
-                dettTable.WriteSelectedRows(firstRow, firstRow + 12, 40, posdetaiTab, writer.DirectContent)
-            Next
+            AppUtils.WriteItemRowsByPage(document, writer, Detail_table, posDetail_table, dettTable, posdetaiTab, 12)
 
             ' ─── TOTAL ROW ───
             Dim TOTAL_table As PdfPTable = New PdfPTable(7)

@@ -570,13 +570,7 @@ Public Class Selnelio_IssVoc_Tmpl
             ' The item block above the totals row holds 12 rows of 17 pt. Further rows are carried
             ' on a new page under the column headings, and the blocks below are drawn once, after
             ' the last rows.
-            For firstRow As Integer = 0 To table2.Rows.Count - 1 Step 12
-                If firstRow > 0 Then
-                    doc.NewPage()
-                    table1.WriteSelectedRows(0, -1, 40, start1, writer.DirectContent)
-                End If
-                table2.WriteSelectedRows(firstRow, firstRow + 12, 40, start2, writer.DirectContent)
-            Next
+            AppUtils.WriteItemRowsByPage(doc, writer, table1, start1, table2, start2, 12)
             If showDiamond Then
                 table4 = New PdfPTable(10)
                 table4.TotalWidth = 515.0F

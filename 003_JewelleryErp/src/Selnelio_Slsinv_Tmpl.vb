@@ -673,13 +673,7 @@ Public Class Selnelio_Slsinv_Tmpl
             ' The band from doc.Top - 345 down to the totals band at doc.Top - 551 holds 12 rows of
             ' 17 points. Further rows go on the next page under the header band again, and the
             ' totals and everything below them are drawn once, on the last page.
-            For pageStart As Integer = 0 To itemBodyTable.Size - 1 Step 12
-                If pageStart > 0 Then
-                    doc.NewPage()
-                    itemBodyAreaTable.WriteSelectedRows(0, -1, 40, YItemBodyAreaTable, writer.DirectContent)
-                End If
-                itemBodyTable.WriteSelectedRows(pageStart, pageStart + 12, 40, Yitem, writer.DirectContent)
-            Next
+            AppUtils.WriteItemRowsByPage(doc, writer, itemBodyAreaTable, YItemBodyAreaTable, itemBodyTable, Yitem, 12)
 
             Dim bTotalTable As PdfPTable
             If hasDiamonds Then
